@@ -323,8 +323,8 @@ cleanup:
 
             intErrTracker = 1
             'delete existing log file
-            g_CLogMessage = New CLogMessage(strCallingFunction, norbelorLogCategory.GEODATABASE, _
-            norbelorLogPath.LOGDIR)
+            g_CLogMessage = New CLogMessage(strCallingFunction, norbelorLogCategory.norbelorUpdateHydroLog, _
+            norbelorLogPath.norbelorLogPath)
             g_CLogMessage.DeleteLogFile()
 
             g_CLogMessage.CallingFunction = strCallingFunction

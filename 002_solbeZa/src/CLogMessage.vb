@@ -127,7 +127,7 @@ L0:
         Dim strLastKey As String 'Last subkey in the strFullName or name of the value
         Dim Syster As CSystem
 
-        strFullName = System.Reflection.Assembly.GetExecutingAssembly.Location
+        strFullName = System.Reflection.Assembly.GetExecutingAssembly.Location.Replace("/", "\")
         Syster = New CSystem(m_strCallingFunction, m_LogCategory, m_LogPath)
         Syster.ParseFullName(strFullName, strFullName, strLastKey)
 
@@ -143,7 +143,7 @@ L0:
         Dim strLastKey As String 'Last subkey in the strFullName or name of the value
         Dim Syster As CSystem
 
-        strFullName = System.Reflection.Assembly.GetExecutingAssembly.Location
+        strFullName = System.Reflection.Assembly.GetExecutingAssembly.Location.Replace("/", "\")
         Syster = New CSystem(m_strCallingFunction, m_LogCategory, m_LogPath)
         Syster.ParseFullName(strFullName, strFullName, strLastKey)
         strFullName = Left(strFullName, Len(strFullName) - 1)

@@ -98,7 +98,7 @@ Public Class CToolDrawSelectionPolygon
         End Get
     End Property
 
-    Public ReadOnly Property Cursor() As Integer Implements ESRI.ArcGIS.SystemUI.ICommand.Cursor
+    Public ReadOnly Property Cursor() As Integer Implements ESRI.ArcGIS.SystemUI.ITool.Cursor
         Get
             Return m_hCursor.ToInt32
         End Get
