@@ -109,7 +109,7 @@ Namespace Geometry
     Public Interface IPolygon2
         Inherits IPolygon
         ReadOnly Property ExteriorRingCount As Integer
-        Sub GetConnectedComponents(ByVal Count As Integer, ByRef connectedComponents As IPolygon)
+        Sub GetConnectedComponents(ByVal Count As Integer, ByVal connectedComponents() As IPolygon)
     End Interface
 
     Public Interface IEnvelope
@@ -1180,17 +1180,16 @@ Namespace Geometry
             End Get
         End Property
 
-        ''' <summary>
-        ''' One polygon per exterior ring, holding its holes. Only the first lands in the argument:
-        ''' the caller hands over one array slot by reference.
-        ''' </summary>
-        Public Sub GetConnectedComponents(ByVal Count As Integer, ByRef connectedComponents As IPolygon) Implements IPolygon2.GetConnectedComponents
+        ''' <summary>One polygon per exterior ring, holding its holes, into the first Count slots.</summary>
+        Public Sub GetConnectedComponents(ByVal Count As Integer, ByVal connectedComponents() As IPolygon) Implements IPolygon2.GetConnectedComponents
             Dim g As NG.Geometry = Operand(Me)
-            If Count < 1 OrElse g.NumGeometries < 1 Then Exit Sub
-            Dim first As New Polygon
-            first.SpatialReference = m_sr
-            first.SetFromNts(g.GetGeometryN(0))
-            connectedComponents = first
+            For i As Integer = 0 To Math.Min(Count, Math.Min(g.NumGeometries, connectedComponents.Length)) - 1
+                Dim part As New Polygon
+                part.SpatialReference = m_sr
+                part.SetFromNts(g.GetGeometryN(i))
+                part.m_knownSimple = True
+                connectedComponents(i) = part
+            Next
         End Sub
     End Class
 
