@@ -746,7 +746,7 @@ Namespace Geometry
 
         Public ReadOnly Property Segment(ByVal i As Integer) As ISegment Implements ISegmentCollection.Segment
             Get
-                Return Line.Between(m_pts(i), m_pts(i + 1), m_sr)
+                Return LineClass.Between(m_pts(i), m_pts(i + 1), m_sr)
             End Get
         End Property
 
@@ -760,7 +760,7 @@ Namespace Geometry
         End Sub
     End Class
 
-    Public Class Path
+    Public Class PathClass
         Inherits PartBase
         Implements IPath
 
@@ -771,7 +771,7 @@ Namespace Geometry
         End Property
 
         Protected Overrides Function NewEmpty() As GeometryBase
-            Return New Path
+            Return New PathClass
         End Function
     End Class
 
@@ -797,12 +797,12 @@ Namespace Geometry
         End Function
     End Class
 
-    Public Class Line
+    Public Class LineClass
         Inherits PartBase
         Implements ISegment
 
-        Friend Shared Function Between(ByVal a As NG.Coordinate, ByVal b As NG.Coordinate, ByVal sr As ISpatialReference) As Line
-            Dim l As New Line
+        Friend Shared Function Between(ByVal a As NG.Coordinate, ByVal b As NG.Coordinate, ByVal sr As ISpatialReference) As LineClass
+            Dim l As New LineClass
             l.m_pts.Add(New NG.Coordinate(a.X, a.Y))
             l.m_pts.Add(New NG.Coordinate(b.X, b.Y))
             l.m_sr = sr
@@ -816,7 +816,7 @@ Namespace Geometry
         End Property
 
         Protected Overrides Function NewEmpty() As GeometryBase
-            Return New Line
+            Return New LineClass
         End Function
     End Class
 
@@ -1009,7 +1009,7 @@ Namespace Geometry
             Get
                 For Each p As PartBase In m_parts
                     Dim n As Integer = Math.Max(0, p.m_pts.Count - 1)
-                    If i < n Then Return Line.Between(p.m_pts(i), p.m_pts(i + 1), m_sr)
+                    If i < n Then Return LineClass.Between(p.m_pts(i), p.m_pts(i + 1), m_sr)
                     i -= n
                 Next
                 Throw New ArgumentOutOfRangeException("i")
@@ -1061,7 +1061,7 @@ Namespace Geometry
         End Property
 
         Friend Overrides Function NewPart() As PartBase
-            Return New Path
+            Return New PathClass
         End Function
 
         Protected Overrides Function NewEmpty() As GeometryBase
