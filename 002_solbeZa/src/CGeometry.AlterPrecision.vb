@@ -23,7 +23,8 @@ Partial Public Class CGeometry
         ' stops raising. The result goes to pOutputGeometry (pLeftGeometry and pRightGeometry for
         ' CUT; SIMPLIFY simplifies pInputGeometry1 itself) and carries the input's own spatial
         ' reference. On giving up, strOperationType is set to "failed" and the outputs are left as
-        ' they came in.
+        ' they came in. The search turns downward once only, so units that start above the upper
+        ' bound still end.
         On Error GoTo ERROR_HANDLER
 
         m_CLogMessage.CallingFunction = "solbeZa.AlterPrecision - " & strOperationType
@@ -75,7 +76,7 @@ nextIter:
 
         newPrecision = newPrecision * dblFactor
 
-        If newPrecision >= 100000000000.0# Then
+        If newPrecision >= 100000000000.0# And dblFactor = dblFactorSaved Then
             dblFactor = dblFactorInv
             newPrecision = tolerance * dblFactor
         ElseIf newPrecision <= (tolerance / 10000) Then

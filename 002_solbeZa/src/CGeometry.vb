@@ -439,7 +439,7 @@ ERROR_HANDLER:
         End If
 
         Dim dblConstAngle As Double = 360 / intNumberofVertices
-        Dim i As Integer
+        Dim i As Double
         Dim dblNorthing, dblEasting, dblPi, dblAngleInRadians As Double
         Dim pGeometry As ESRI.ArcGIS.Geometry.IGeometry
         ' 4 * Atan(1) is pi.
@@ -453,10 +453,10 @@ ERROR_HANDLER:
         dblNorthing = pCenter.Y
 
         'generating new points
-        For i = 0 To 360 - CInt(dblConstAngle) Step dblConstAngle
-            ' i is an Integer, so the loop runs over whole degrees. With 8 vertices the step is 45
-            ' and points lie at 0, 45, up to 315 degrees. The end value 360 - 45 stops before 360
-            ' would repeat the start.
+        For i = 0 To 360 - dblConstAngle / 2 Step dblConstAngle
+            ' i is a Double, so every step of 360 / n is taken. With 8 vertices the step is 45 and
+            ' points lie at 0, 45, up to 315 degrees. The end value, half a step short of 360, stops
+            ' before 360 would repeat the start.
             dblAngleInRadians = (i * dblPi) / 180
             dblEasting = Math.Cos(dblAngleInRadians) * dblRadius + pCenter.X
             dblNorthing = Math.Sin(dblAngleInRadians) * dblRadius + pCenter.Y
@@ -473,7 +473,7 @@ ERROR_HANDLER:
 
         SimplifyNorbelor(pGeometry)
 
-        Return pPtCol
+        Return pGeometry
 
 ERROR_HANDLER:
 
@@ -1945,6 +1945,7 @@ CHECKCOIN:
         blnRepeat = False
 
         SimplifyNorbelor(pInputPolyline)
+        pGeometryCollectionIn = pInputPolyline
 
         i = 0
         If pGeometryCollectionIn.GeometryCount <= 1 Then

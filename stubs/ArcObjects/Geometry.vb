@@ -351,7 +351,7 @@ Namespace Geometry
             geometries.Reset()
             Dim g As IGeometry = geometries.Next()
             Do While Not g Is Nothing
-                If Not g.IsEmpty Then parts.Add(Operand(g))
+                If Not g.IsEmpty Then parts.Add(GeometryOps.Operand(g, Me))
                 g = geometries.Next()
             Loop
             If parts.Count = 0 Then Exit Sub
@@ -421,7 +421,7 @@ Namespace Geometry
         End Function
 
         Public Function ReturnDistance(ByVal other As IGeometry) As Double Implements IProximityOperator.ReturnDistance
-            Return Run(Function() Operand(Me).Distance(Operand(other)))
+            Return Run(Function() Operand(Me).Distance(GeometryOps.Operand(other, Me)))
         End Function
 
         ''' <summary>The NetTopologySuite form of a shape handed to an operation; a broken area raises the non-simple error.</summary>
@@ -1086,6 +1086,7 @@ Namespace Geometry
         ''' where it does, and overlapping pieces are kept once.
         ''' </summary>
         Public Overrides Sub Simplify()
+            GeometryOps.GridCheck(Me, m_sr)
             For Each p As PartBase In m_parts
                 p.m_pts = LineMath.WithoutRepeats(p.m_pts)
             Next
@@ -1153,6 +1154,7 @@ Namespace Geometry
         ''' rings resolved, zero-area rings removed.
         ''' </summary>
         Public Overrides Sub Simplify()
+            GeometryOps.GridCheck(Me, m_sr)
             Dim g As NG.Geometry = ToNtsGeometry()
             If Not g.IsValid Then g = Run(Function() NetTopologySuite.Geometries.Utilities.GeometryFixer.Fix(g))
             SetFromNts(g)
@@ -1631,25 +1633,30 @@ Namespace Geometry
     Friend Module GeometryOps
 
         ''' <summary>
-        ''' A shape handed to an operation. An area that is not valid raises the non-simple error,
-        ''' and vertices that do not fit the integer grid of the spatial reference (2^53 cells
-        ''' from the false origin) raise the internal error, as the precision retries expect.
+        ''' A shape handed to an operation, on the grid of the operator (gridOf, else itself). An
+        ''' area that is not valid raises the non-simple error, and vertices that do not fit the
+        ''' integer grid (2^53 cells from the false origin) raise the internal error, as the
+        ''' precision retries expect.
         ''' </summary>
-        Function Operand(ByVal g As IGeometry) As NG.Geometry
+        Function Operand(ByVal g As IGeometry, Optional ByVal gridOf As IGeometry = Nothing) As NG.Geometry
             Dim n As NG.Geometry = GeometryBridge.ToNts(g)
-            Dim x0, y0 As Double
-            Dim units As Double = SrGrid.Units(g.SpatialReference, x0, y0)
-            If units > 0 Then
-                Const cells As Double = 9007199254740992.0R
-                For Each c As NG.Coordinate In CType(g, GeometryBase).Coordinates()
-                    If Math.Abs(c.X - x0) * units > cells OrElse Math.Abs(c.Y - y0) * units > cells Then
-                        Throw New COMException(GeoErr.Internal)
-                    End If
-                Next
-            End If
+            GridCheck(CType(g, GeometryBase), If(gridOf Is Nothing, g, gridOf).SpatialReference)
             If TypeOf n Is NG.IPolygonal AndAlso Not n.IsValid Then Throw New COMException(GeoErr.NonSimple)
             Return n
         End Function
+
+        ''' <summary>Raises the internal error when a vertex lies beyond the 2^53 cells of the grid.</summary>
+        Sub GridCheck(ByVal g As GeometryBase, ByVal sr As ISpatialReference)
+            Dim x0, y0 As Double
+            Dim units As Double = SrGrid.Units(sr, x0, y0)
+            If units <= 0 Then Exit Sub
+            Const cells As Double = 9007199254740992.0R
+            For Each c As NG.Coordinate In g.Coordinates()
+                If Math.Abs(c.X - x0) * units > cells OrElse Math.Abs(c.Y - y0) * units > cells Then
+                    Throw New COMException(GeoErr.Internal)
+                End If
+            Next
+        End Sub
 
         ''' <summary>Runs a NetTopologySuite step; its failures come out as the geometry system's internal error.</summary>
         Function Run(Of T)(ByVal f As Func(Of T)) As T
@@ -1673,7 +1680,7 @@ Namespace Geometry
         Function Overlay(ByVal a As GeometryBase, ByVal other As IGeometry, ByVal fn As SpatialFunction, _
                          ByVal dimension As esriGeometryDimension) As IGeometry
             Dim na As NG.Geometry = Operand(a)
-            Dim nb As NG.Geometry = Operand(other)
+            Dim nb As NG.Geometry = Operand(other, a)
             Dim r As NG.Geometry = Run(Function() OverlayNG.Overlay(na, nb, fn, Grid(a)))
             If a.GeometryType = esriGeometryType.esriGeometryPoint AndAlso r.NumPoints <= 1 Then
                 Dim p As New Point
@@ -1692,7 +1699,7 @@ Namespace Geometry
 
         Function Intersect(ByVal a As GeometryBase, ByVal other As IGeometry, ByVal dimension As esriGeometryDimension) As IGeometry
             Dim na As NG.Geometry = Operand(a)
-            Dim nb As NG.Geometry = Operand(other)
+            Dim nb As NG.Geometry = Operand(other, a)
             Dim pm As NG.PrecisionModel = Grid(a)
             If dimension = esriGeometryDimension.esriGeometryNoDimension Then
                 dimension = CType(Math.Min(CInt(a.Dimension), CInt(other.Dimension)), esriGeometryDimension)
@@ -1732,7 +1739,7 @@ Namespace Geometry
         ''' <summary>A point counts as on a shape within the XY tolerance of the spatial reference.</summary>
         Function Relate(ByVal a As GeometryBase, ByVal other As IGeometry, ByVal op As String) As Boolean
             Dim na As NG.Geometry = Operand(a)
-            Dim nb As NG.Geometry = Operand(other)
+            Dim nb As NG.Geometry = Operand(other, a)
             If na.IsEmpty OrElse nb.IsEmpty Then Return op = "DISJOINT"
             Return Run(Function()
                            Dim tol As Double = SrGrid.Tolerance(a.SpatialReference)
@@ -1773,7 +1780,7 @@ Namespace Geometry
         ''' </summary>
         Sub Cut(ByVal a As GeometryBase, ByVal cutter As IPolyline, ByRef leftGeom As IGeometry, ByRef rightGeom As IGeometry)
             Dim na As NG.Geometry = Operand(a)
-            Dim nc As NG.Geometry = Operand(cutter)
+            Dim nc As NG.Geometry = Operand(cutter, a)
             Dim cutRuns As List(Of List(Of NG.Coordinate)) = CType(cutter, CurveBase).Runs()
             Dim lefts As New List(Of NG.Geometry)
             Dim rights As New List(Of NG.Geometry)
