@@ -3,7 +3,10 @@
 
 Namespace esriSystem
 
+    ' The product licence: there is no licence server here, so nothing is ever available.
     Public Interface IAoInitialize
+        Function IsProductCodeAvailable(ByVal ProductCode As esriLicenseProductCode) As esriLicenseStatus
+        Function Initialize(ByVal ProductCode As esriLicenseProductCode) As esriLicenseStatus
     End Interface
 
     Public Interface IExtension
@@ -21,7 +24,17 @@ Namespace esriSystem
     Public Interface IUID
     End Interface
 
+    ' Refuses every product: no product is available and none is ever checked out.
     Public Class AoInitializeClass
+        Implements IAoInitialize
+
+        Public Function IsProductCodeAvailable(ByVal ProductCode As esriLicenseProductCode) As esriLicenseStatus Implements IAoInitialize.IsProductCodeAvailable
+            Return esriLicenseStatus.esriLicenseUnavailable
+        End Function
+
+        Public Function Initialize(ByVal ProductCode As esriLicenseProductCode) As esriLicenseStatus Implements IAoInitialize.Initialize
+            Return esriLicenseStatus.esriLicenseUnavailable
+        End Function
     End Class
 
     Public Class ExtensionManagerClass
