@@ -13,15 +13,19 @@ Namespace esriSystem
     End Interface
 
     Public Interface IExtensionConfig
+        Property State() As esriExtensionState
     End Interface
 
     Public Interface IExtensionManager
+        Function FindExtension(ByVal nameOrID As Object) As IExtension
     End Interface
 
     Public Interface IExtensionManagerAdmin
+        Sub AddExtension(ByVal extensionCLSID As UID, ByRef initializationData As Object)
     End Interface
 
     Public Interface IUID
+        Property Value() As Object
     End Interface
 
     ' Refuses every product: no product is available and none is ever checked out.
@@ -37,13 +41,66 @@ Namespace esriSystem
         End Function
     End Class
 
+    ' Keeps the extensions added to it, but no extension licence is available here: an added
+    ' extension stays unavailable and refuses to be enabled.
     Public Class ExtensionManagerClass
+        Implements IExtensionManager, IExtensionManagerAdmin
+
+        Private ReadOnly m_extensions As New Dictionary(Of String, LicensedExtension)(StringComparer.OrdinalIgnoreCase)
+
+        Public Sub AddExtension(ByVal extensionCLSID As UID, ByRef initializationData As Object) Implements IExtensionManagerAdmin.AddExtension
+            Dim id As String = CStr(extensionCLSID.Value)
+            If Not m_extensions.ContainsKey(id) Then m_extensions.Add(id, New LicensedExtension(id))
+        End Sub
+
+        Public Function FindExtension(ByVal nameOrID As Object) As IExtension Implements IExtensionManager.FindExtension
+            Dim id As String = If(TypeOf nameOrID Is IUID, CStr(CType(nameOrID, IUID).Value), CStr(nameOrID))
+            Dim found As LicensedExtension = Nothing
+            If id IsNot Nothing AndAlso m_extensions.TryGetValue(id, found) Then Return found
+            Return Nothing
+        End Function
     End Class
 
+    ' An extension that needs a licence; with none to be had it can only be left unavailable.
+    Friend Class LicensedExtension
+        Implements IExtension, IExtensionConfig
+
+        Private ReadOnly m_id As String
+
+        Friend Sub New(ByVal id As String)
+            m_id = id
+        End Sub
+
+        Public Property State() As esriExtensionState Implements IExtensionConfig.State
+            Get
+                Return esriExtensionState.esriESUnavailable
+            End Get
+            Set(ByVal value As esriExtensionState)
+                If value = esriExtensionState.esriESEnabled Then
+                    Throw New System.Runtime.InteropServices.COMException("No licence is available for the extension " & m_id & ".")
+                End If
+            End Set
+        End Property
+    End Class
+
+    ' A class or ProgID identifier, as text.
     Public Class UID
+        Implements IUID
+
+        Private m_value As Object
+
+        Public Property Value() As Object Implements IUID.Value
+            Get
+                Return m_value
+            End Get
+            Set(ByVal value As Object)
+                m_value = value
+            End Set
+        End Property
     End Class
 
     Public Class UIDClass
+        Inherits UID
     End Class
 
     Public Enum esriLicenseProductCode
@@ -62,24 +119,41 @@ Namespace esriSystem
     End Enum
 
     Public Enum esriExtensionState
-        esriESEnabled
+        esriESEnabled = 1
+        esriESDisabled = 2
+        esriESUnavailable = 4
     End Enum
 
 End Namespace
 
 Namespace Catalog
 
+    ' An item shown in a catalog tree: a folder, a geodatabase, a dataset. Category names its kind
+    ' ("Folder", "Personal Geodatabase", "Shapefile", ...).
     Public Interface IGxObject
+        ReadOnly Property IsValid() As Boolean
+        ReadOnly Property Category() As String
+        ReadOnly Property FullName() As String
+        ReadOnly Property Parent() As IGxObject
     End Interface
 
     Public Interface IGxObjectFilter
+        Function CanChooseObject(ByVal [object] As IGxObject, ByRef result As esriDoubleClickResult) As Boolean
+        Function CanDisplayObject(ByVal [object] As IGxObject) As Boolean
+        Function CanSaveObject(ByVal Location As IGxObject, ByVal newObjectName As String, ByRef objectAlreadyExists As Boolean) As Boolean
+        ReadOnly Property Description() As String
+        ReadOnly Property Name() As String
     End Interface
 
     Public Interface IGxSelection
+        Sub [Select](ByVal unk As IGxObject, ByVal addToSelection As Boolean, ByVal initiator As Object)
     End Interface
 
+    ' What a double click on an object does in a catalog dialog.
     Public Enum esriDoubleClickResult
-        None
+        esriDCRDefault = 0
+        esriDCRChooseAndDismiss = 1
+        esriDCRShowChildren = 2
     End Enum
 
 End Namespace
@@ -87,25 +161,98 @@ End Namespace
 Namespace CatalogUI
 
     Public Interface IGxApplication
+        ReadOnly Property SelectedObject() As Catalog.IGxObject
+        ReadOnly Property Selection() As Catalog.IGxSelection
+        Sub Refresh(ByVal Name As String)
     End Interface
 
+    ' A catalog filter judges an object by its category: the containers it may be browsed through
+    ' are shown (double click opens them), and only objects of the wanted categories are chosen
+    ' (double click chooses and closes the dialog).
+    Public MustInherit Class GxCategoryFilter
+        Implements Catalog.IGxObjectFilter
+
+        Private ReadOnly m_containers As String()
+        Private ReadOnly m_wanted As String()
+        Private ReadOnly m_name As String
+        Private ReadOnly m_description As String
+
+        Protected Sub New(ByVal name As String, ByVal description As String, ByVal containers As String(), ByVal wanted As String())
+            m_name = name
+            m_description = description
+            m_containers = containers
+            m_wanted = wanted
+        End Sub
+
+        Private Shared Function IsOneOf(ByVal obj As Catalog.IGxObject, ByVal categories As String()) As Boolean
+            If obj Is Nothing OrElse obj.Category Is Nothing Then Return False
+            Return categories.Contains(obj.Category, StringComparer.OrdinalIgnoreCase)
+        End Function
+
+        Public Function CanChooseObject(ByVal [object] As Catalog.IGxObject, ByRef result As Catalog.esriDoubleClickResult) As Boolean Implements Catalog.IGxObjectFilter.CanChooseObject
+            If IsOneOf([object], m_wanted) Then
+                result = Catalog.esriDoubleClickResult.esriDCRChooseAndDismiss
+                Return True
+            End If
+            If IsOneOf([object], m_containers) Then result = Catalog.esriDoubleClickResult.esriDCRShowChildren
+            Return False
+        End Function
+
+        Public Function CanDisplayObject(ByVal [object] As Catalog.IGxObject) As Boolean Implements Catalog.IGxObjectFilter.CanDisplayObject
+            Return IsOneOf([object], m_containers) OrElse IsOneOf([object], m_wanted)
+        End Function
+
+        ' A new object may be saved only into a container this filter browses.
+        Public Function CanSaveObject(ByVal Location As Catalog.IGxObject, ByVal newObjectName As String, ByRef objectAlreadyExists As Boolean) As Boolean Implements Catalog.IGxObjectFilter.CanSaveObject
+            Return IsOneOf(Location, m_containers) AndAlso Not String.IsNullOrEmpty(newObjectName)
+        End Function
+
+        Public ReadOnly Property Description() As String Implements Catalog.IGxObjectFilter.Description
+            Get
+                Return m_description
+            End Get
+        End Property
+
+        Public ReadOnly Property Name() As String Implements Catalog.IGxObjectFilter.Name
+            Get
+                Return m_name
+            End Get
+        End Property
+    End Class
+
     Public Class GxFilterPGDBFeatureClassesClass
+        Inherits GxCategoryFilter
+        Public Sub New()
+            MyBase.New("PGDBFeatureClasses", "Personal Geodatabase Feature Classes",
+                       {"Folder", "Folder Connection", "Personal Geodatabase", "Personal Geodatabase Feature Dataset"},
+                       {"Personal Geodatabase Feature Class"})
+        End Sub
     End Class
 
     Public Class GxFilterPersonalGeodatabasesClass
+        Inherits GxCategoryFilter
+        Public Sub New()
+            MyBase.New("PersonalGeodatabases", "Personal Geodatabases", {"Folder", "Folder Connection"}, {"Personal Geodatabase"})
+        End Sub
     End Class
 
     Public Class GxFilterShapefilesClass
+        Inherits GxCategoryFilter
+        Public Sub New()
+            MyBase.New("Shapefiles", "Shapefiles", {"Folder", "Folder Connection"}, {"Shapefile"})
+        End Sub
     End Class
 
 End Namespace
 
 Namespace Global.IWshRuntimeLibrary
 
+    ' The Windows Script Host shell: the code only creates it and lets it go.
     Public Interface IWshShell
     End Interface
 
     Public Class IWshShell_Class
+        Implements IWshShell
     End Class
 
 End Namespace
