@@ -98,8 +98,8 @@ Public Class CIniFile
             ByVal Key As String, _
             ByVal [Default] As Boolean) As Boolean
 
-        ' Only a stored value of exactly 1 reads as True.
-        ReadBoolean = GetPrivateProfileInt(Section, Key, CInt([Default]), m_strFullFilePath) = 1
+        ' Any nonzero value reads as True, so the -1 that WriteBoolean stores for True reads back True.
+        ReadBoolean = GetPrivateProfileInt(Section, Key, CInt([Default]), m_strFullFilePath) <> 0
     End Function
 
     Public Function ReadSection(ByVal strSection As String) As System.Collections.Specialized.StringCollection
