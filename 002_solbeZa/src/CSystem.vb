@@ -882,7 +882,7 @@ ErrorHandler:
                 For intJ = 1 To colInterim.Count
                     strTestItem = colInterim(intJ)
                     'If yes then blnFirstDup=true, blnUnique=false
-                    If strTestItem = strFrstColItem Then
+                    If UCase(strTestItem) = UCase(strFrstColItem) Then
                         blnFoundItem = True
                         Exit For
                     End If

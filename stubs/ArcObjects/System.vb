@@ -156,21 +156,11 @@ Namespace Catalog
         esriDCRShowChildren = 2
     End Enum
 
-End Namespace
-
-Namespace CatalogUI
-
-    Public Interface IGxApplication
-        ReadOnly Property SelectedObject() As Catalog.IGxObject
-        ReadOnly Property Selection() As Catalog.IGxSelection
-        Sub Refresh(ByVal Name As String)
-    End Interface
-
     ' A catalog filter judges an object by its category: the containers it may be browsed through
     ' are shown (double click opens them), and only objects of the wanted categories are chosen
     ' (double click chooses and closes the dialog).
     Public MustInherit Class GxCategoryFilter
-        Implements Catalog.IGxObjectFilter
+        Implements IGxObjectFilter
 
         Private ReadOnly m_containers As String()
         Private ReadOnly m_wanted As String()
@@ -184,36 +174,36 @@ Namespace CatalogUI
             m_wanted = wanted
         End Sub
 
-        Private Shared Function IsOneOf(ByVal obj As Catalog.IGxObject, ByVal categories As String()) As Boolean
+        Private Shared Function IsOneOf(ByVal obj As IGxObject, ByVal categories As String()) As Boolean
             If obj Is Nothing OrElse obj.Category Is Nothing Then Return False
             Return categories.Contains(obj.Category, StringComparer.OrdinalIgnoreCase)
         End Function
 
-        Public Function CanChooseObject(ByVal [object] As Catalog.IGxObject, ByRef result As Catalog.esriDoubleClickResult) As Boolean Implements Catalog.IGxObjectFilter.CanChooseObject
+        Public Function CanChooseObject(ByVal [object] As IGxObject, ByRef result As esriDoubleClickResult) As Boolean Implements IGxObjectFilter.CanChooseObject
             If IsOneOf([object], m_wanted) Then
-                result = Catalog.esriDoubleClickResult.esriDCRChooseAndDismiss
+                result = esriDoubleClickResult.esriDCRChooseAndDismiss
                 Return True
             End If
-            If IsOneOf([object], m_containers) Then result = Catalog.esriDoubleClickResult.esriDCRShowChildren
+            If IsOneOf([object], m_containers) Then result = esriDoubleClickResult.esriDCRShowChildren
             Return False
         End Function
 
-        Public Function CanDisplayObject(ByVal [object] As Catalog.IGxObject) As Boolean Implements Catalog.IGxObjectFilter.CanDisplayObject
+        Public Function CanDisplayObject(ByVal [object] As IGxObject) As Boolean Implements IGxObjectFilter.CanDisplayObject
             Return IsOneOf([object], m_containers) OrElse IsOneOf([object], m_wanted)
         End Function
 
         ' A new object may be saved only into a container this filter browses.
-        Public Function CanSaveObject(ByVal Location As Catalog.IGxObject, ByVal newObjectName As String, ByRef objectAlreadyExists As Boolean) As Boolean Implements Catalog.IGxObjectFilter.CanSaveObject
+        Public Function CanSaveObject(ByVal Location As IGxObject, ByVal newObjectName As String, ByRef objectAlreadyExists As Boolean) As Boolean Implements IGxObjectFilter.CanSaveObject
             Return IsOneOf(Location, m_containers) AndAlso Not String.IsNullOrEmpty(newObjectName)
         End Function
 
-        Public ReadOnly Property Description() As String Implements Catalog.IGxObjectFilter.Description
+        Public ReadOnly Property Description() As String Implements IGxObjectFilter.Description
             Get
                 Return m_description
             End Get
         End Property
 
-        Public ReadOnly Property Name() As String Implements Catalog.IGxObjectFilter.Name
+        Public ReadOnly Property Name() As String Implements IGxObjectFilter.Name
             Get
                 Return m_name
             End Get
@@ -242,6 +232,16 @@ Namespace CatalogUI
             MyBase.New("Shapefiles", "Shapefiles", {"Folder", "Folder Connection"}, {"Shapefile"})
         End Sub
     End Class
+
+End Namespace
+
+Namespace CatalogUI
+
+    Public Interface IGxApplication
+        ReadOnly Property SelectedObject() As Catalog.IGxObject
+        ReadOnly Property Selection() As Catalog.IGxSelection
+        Sub Refresh(ByVal Name As String)
+    End Interface
 
 End Namespace
 
