@@ -3,6 +3,7 @@ Imports System.IO
 Imports System.Text.RegularExpressions
 Imports System.Threading
 Imports ESRI.ArcGIS.Catalog
+Imports ESRI.ArcGIS.Framework
 Imports solbeZa
 Imports Xunit
 
@@ -347,6 +348,39 @@ Public Class UtilityTests
         Assert.Equal(m_dir, sys.FClassSaveDialog(Nothing, CSystem.SaveDialogPath.UserDefined, m_dir))
         PressInFolderDialog("Cancel")
         Assert.Equal("", sys.FClassSaveDialog(Nothing, CSystem.SaveDialogPath.UserDefined, m_dir))
+    End Sub
+
+    ' ---------------------------------------------------------------- 7. map application queries
+
+    <Fact>
+    Public Sub TheMapApplicationIsQueried()
+        Dim sys = NewSystem()
+        Dim pApp As IApplication = New MxApplication(m_dir & "\maps\hydro.mxd")
+        Assert.Equal(m_dir & "\maps", sys.MxdPath(pApp))
+        Assert.IsAssignableFrom(Of ESRI.ArcGIS.Editor.IEditor)(sys.GetEditor(pApp))
+
+        sys.SetupProgressBar(pApp, "Updating", 1, 40, 2)
+        Dim bar = CType(pApp.StatusBar.ProgressBar, AppStepProgressor)
+        Assert.Equal(("Updating", 1, 40, 2, 0, True), (bar.Message, bar.MinRange, bar.MaxRange, bar.StepValue, bar.Position, bar.Visible))
+
+        PressInFolderDialog("OK")
+        Assert.Equal(m_dir & "\maps", sys.FClassSaveDialog(pApp, CSystem.SaveDialogPath.MxDPath, ""))
+
+        ' Only the map application runs, no catalog application: no lock to release, nothing logged.
+        Assert.Empty(LoggedBy(Sub() sys.ReleaseCatalogLock()))
+    End Sub
+
+    <Fact>
+    Public Sub MxdPathWithoutADocumentIsLoggedAndNothing()
+        Dim sys = NewSystem()
+        Dim strPath As String = "unset"
+        Dim lines = LoggedBy(Sub() strPath = sys.MxdPath(New MxApplication()))
+        Assert.Null(strPath)
+        Assert.Contains("  solbeZa.CSystem.MxdPath: System exception: ", lines(0))
+        ' A document name without a folder leaves no folder to give.
+        lines = LoggedBy(Sub() strPath = sys.MxdPath(New MxApplication("hydro.mxd")))
+        Assert.Null(strPath)
+        Assert.Contains("  solbeZa.CSystem.MxdPath: System exception: ", lines(0))
     End Sub
 
     ' ---------------------------------------------------------------- 8. extension licences
