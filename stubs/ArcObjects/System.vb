@@ -1,4 +1,5 @@
-' Stand-in for part of ESRI ArcObjects (see stubs/README.md): H7 system, licences, catalog.
+' Stand-in for part of ESRI ArcObjects (see stubs/README.md): H7 system, licences, catalog,
+' and the Windows Script Host shell.
 ' Declares only what the project's code calls, written from its callers.
 
 Namespace esriSystem
@@ -119,9 +120,9 @@ Namespace esriSystem
     End Enum
 
     Public Enum esriExtensionState
-        esriESEnabled = 1
-        esriESDisabled = 2
-        esriESUnavailable = 4
+        esriESEnabled
+        esriESDisabled
+        esriESUnavailable
     End Enum
 
 End Namespace
@@ -151,9 +152,9 @@ Namespace Catalog
 
     ' What a double click on an object does in a catalog dialog.
     Public Enum esriDoubleClickResult
-        esriDCRDefault = 0
-        esriDCRChooseAndDismiss = 1
-        esriDCRShowChildren = 2
+        esriDCRDefault
+        esriDCRChooseAndDismiss
+        esriDCRShowChildren
     End Enum
 
     ' A catalog filter judges an object by its category: the containers it may be browsed through
