@@ -974,7 +974,7 @@ AssignProjection:
             strInFClassPath = strInPath & "\" & strInGDB
             strOutFClassPath = strOutPath & "\" & strOutGDB
             If blnInputIsGDB And blnOutputIsGDB Then
-                If strInPath = strOutFClassPath And strInFClass = strOutFClass Then GoTo EndProjectVector
+                If strInFClassPath = strOutFClassPath And strInFClass = strOutFClass Then GoTo EndProjectVector
             End If
             intErrTracker = 3
             clsGDBApp = New CGDB(m_CLogMessage.CallingFunction, m_CLogMessage.LogCategory, m_CLogMessage.LogPath)
@@ -987,9 +987,7 @@ AssignProjection:
             End If
             intErrTracker = 4
             If blnInputIsGDB Then
-                ' No separator is inserted between strInPath and strInGDB, so strInPath must
-                ' already end with one. ".mdb" is appended here.
-                pInFeatureClass = clsGDBApp.OpenGDBFClass(strInPath & strInGDB & ".mdb", strInFClass)
+                pInFeatureClass = clsGDBApp.OpenGDBFClass(strInFClassPath, strInFClass)
             Else
                 pInFeatureClass = clsGDBApp.OpenFClassFromShapefile(strInPath, strInFClass)
             End If
