@@ -481,6 +481,26 @@ Namespace Geometry
             End Property
         End Class
 
+        ''' <summary>Moves NTS coordinates in place from one reference into another (ProjNET).</summary>
+        Public Sub TransformCoordinates(ByVal pFrom As ISpatialReference, ByVal pTo As ISpatialReference, _
+                                        ByVal coords As IEnumerable(Of NetTopologySuite.Geometries.Coordinate))
+            Dim pTransform As MathTransform = TransformBetween(pFrom, pTo)
+            If pTransform Is Nothing Then Exit Sub
+            For Each c As NetTopologySuite.Geometries.Coordinate In coords
+                Dim xy As Double() = pTransform.Transform(New Double() {c.X, c.Y})
+                c.X = xy(0)
+                c.Y = xy(1)
+            Next
+        End Sub
+
+        ''' <summary>The XY tolerance of a reference: ten steps of its XY grid (0 without precision).</summary>
+        Public Function XYTolerance(ByVal pSpatialReference As ISpatialReference) As Double
+            If pSpatialReference Is Nothing OrElse Not pSpatialReference.HasXYPrecision() Then Return 0
+            Dim x0, y0, dblUnits As Double
+            pSpatialReference.GetFalseOriginAndUnits(x0, y0, dblUnits)
+            Return 10 / dblUnits
+        End Function
+
         ''' <summary>A coordinate moved to the nearest point of the reference's XY grid.</summary>
         Public Sub SnapXY(ByVal pSpatialReference As ISpatialReference, ByRef x As Double, ByRef y As Double)
             If pSpatialReference Is Nothing OrElse Not pSpatialReference.HasXYPrecision() Then Exit Sub
