@@ -1,112 +1,215 @@
 ' Stand-in for part of ESRI ArcObjects (see stubs/README.md): H3 shapefiles and tables.
-' Declares only what the project's code calls, written from its callers.
+' Declares only what the project's code calls, written from its callers. Shapefiles and standalone
+' .dbf tables are read whole and written whole again through NetTopologySuite.IO.Esri.Shapefile;
+' geometry goes through GeometryBridge, spatial references through SpatialReferenceBridge.
+
+Imports System.IO
+Imports System.Globalization
+Imports System.Runtime.InteropServices
+Imports NetTopologySuite.IO.Esri
+Imports ShpType = NetTopologySuite.IO.Esri.ShapeType
+Imports NetTopologySuite.IO.Esri.Dbf
+Imports NetTopologySuite.IO.Esri.Dbf.Fields
+Imports Nts = NetTopologySuite.Geometries
+Imports ESRI.ArcGIS.Geometry
+Imports ESRI.ArcGIS.esriSystem
 
 Namespace Geodatabase
 
-    Public Interface ICursor
-    End Interface
-
-    Public Interface IDataset
-    End Interface
-
-    Public Interface IDatasetName
-    End Interface
-
-    Public Interface IEnumDatasetName
-    End Interface
-
-    Public Interface IFeature
-    End Interface
-
-    Public Interface IFeatureBuffer
-    End Interface
-
-    Public Interface IFeatureClass
-    End Interface
-
-    Public Interface IFeatureCursor
-    End Interface
-
-    Public Interface IFeatureDataset
-    End Interface
-
-    Public Interface IFeatureWorkspace
-    End Interface
-
-    Public Interface IFeatureWorkspaceManage
-    End Interface
-
-    Public Interface IField
-    End Interface
-
-    Public Interface IFieldEdit
-    End Interface
-
-    Public Interface IFields
-    End Interface
-
-    Public Interface IFieldsEdit
-    End Interface
-
-    Public Interface IGeoDataset
-    End Interface
-
-    Public Interface IGeometryDef
-    End Interface
-
-    Public Interface IGeometryDefEdit
-    End Interface
-
-    Public Interface IQueryFilter
+    Public Interface IRowBuffer
+        Property Value(ByVal Index As Integer) As Object
+        ReadOnly Property Fields As IFields
     End Interface
 
     Public Interface IRow
+        Inherits IRowBuffer
+        Sub Store()
     End Interface
 
-    Public Interface IRowBuffer
+    Public Interface IFeatureBuffer
+        Inherits IRowBuffer
+        Property Shape As IGeometry
     End Interface
 
-    Public Interface ISelectionSet
+    Public Interface IFeature
+        Inherits IRow
+        Property Shape As IGeometry
+        ReadOnly Property ShapeCopy As IGeometry
+        ReadOnly Property Extent As IEnvelope
+    End Interface
+
+    Public Interface ICursor
+        Function NextRow() As IRow
+        Function InsertRow(ByVal Buffer As IRowBuffer) As Object
+        Sub UpdateRow(ByVal Row As IRow)
+        Sub DeleteRow()
+        Sub Flush()
+    End Interface
+
+    Public Interface IFeatureCursor
+        Function NextFeature() As IFeature
+        Function InsertFeature(ByVal Buffer As IFeatureBuffer) As Object
+        Sub UpdateFeature(ByVal Feature As IFeature)
+        Sub DeleteFeature()
+        Sub Flush()
+    End Interface
+
+    Public Interface IField
+        ReadOnly Property Name As String
+        ReadOnly Property AliasName As String
+        ReadOnly Property Type As esriFieldType
+        ReadOnly Property Length As Integer
+        ReadOnly Property Precision As Integer
+        ReadOnly Property Scale As Integer
+        ReadOnly Property Editable As Boolean
+        ReadOnly Property IsNullable As Boolean
+        ReadOnly Property GeometryDef As IGeometryDef
+    End Interface
+
+    Public Interface IFieldEdit
+        Property Name As String
+        Property AliasName As String
+        Property Type As esriFieldType
+        Property Length As Integer
+        Property Precision As Integer
+        Property Scale As Integer
+        Property Editable As Boolean
+        Property IsNullable As Boolean
+        Property GeometryDef As IGeometryDef
+    End Interface
+
+    Public Interface IFields
+        ReadOnly Property FieldCount As Integer
+        ReadOnly Property Field(ByVal Index As Integer) As IField
+        Function FindField(ByVal Name As String) As Integer
+    End Interface
+
+    Public Interface IFieldsEdit
+        Property FieldCount As Integer
+        Property Field(ByVal Index As Integer) As IField
+        Sub AddField(ByVal Field As IField)
+        Sub DeleteField(ByVal Field As IField)
+    End Interface
+
+    Public Interface IGeometryDef
+        ReadOnly Property GeometryType As esriGeometryType
+        ReadOnly Property SpatialReference As ISpatialReference
+        ReadOnly Property HasM As Boolean
+        ReadOnly Property HasZ As Boolean
+        ReadOnly Property GridCount As Integer
+        ReadOnly Property GridSize(ByVal Index As Integer) As Double
+    End Interface
+
+    Public Interface IGeometryDefEdit
+        Property GeometryType As esriGeometryType
+        Property SpatialReference As ISpatialReference
+        Property HasM As Boolean
+        Property HasZ As Boolean
+        Property GridCount As Integer
+        Property GridSize(ByVal Index As Integer) As Double
+    End Interface
+
+    Public Interface IQueryFilter
+        Property WhereClause As String
     End Interface
 
     Public Interface ISpatialFilter
+        Inherits IQueryFilter
+        Property Geometry As IGeometry
+        Property GeometryField As String
+        Property SpatialRel As esriSpatialRelEnum
+    End Interface
+
+    Public Interface ISelectionSet
+        ReadOnly Property Count As Integer
+        Sub Add(ByVal OID As Integer)
+        Sub Search(ByVal QueryFilter As IQueryFilter, ByVal Recycling As Boolean, ByRef Cursor As ICursor)
     End Interface
 
     Public Interface ITable
+        ReadOnly Property Fields As IFields
+        Function FindField(ByVal Name As String) As Integer
+        Function CreateRowBuffer() As IRowBuffer
+        Function Insert(ByVal useBuffering As Boolean) As ICursor
+        Function Search(ByVal QueryFilter As IQueryFilter, ByVal Recycling As Boolean) As ICursor
+        Function Update(ByVal QueryFilter As IQueryFilter, ByVal Recycling As Boolean) As ICursor
+        Function RowCount(ByVal QueryFilter As IQueryFilter) As Integer
+    End Interface
+
+    Public Interface IFeatureClass
+        ReadOnly Property AliasName As String
+        ReadOnly Property ShapeType As esriGeometryType
+        ReadOnly Property Fields As IFields
+        ReadOnly Property FeatureDataset As IFeatureDataset
+        Function FindField(ByVal Name As String) As Integer
+        Function FeatureCount(ByVal QueryFilter As IQueryFilter) As Integer
+        Function Search(ByVal QueryFilter As IQueryFilter, ByVal Recycling As Boolean) As IFeatureCursor
+        Function Update(ByVal QueryFilter As IQueryFilter, ByVal Recycling As Boolean) As IFeatureCursor
+        Function Insert(ByVal useBuffering As Boolean) As IFeatureCursor
+        Function CreateFeature() As IFeature
+        Function CreateFeatureBuffer() As IFeatureBuffer
+        Function [Select](ByVal QueryFilter As IQueryFilter, ByVal selType As esriSelectionType, _
+            ByVal selOption As esriSelectionOption, ByVal selectionContainer As IWorkspace) As ISelectionSet
+    End Interface
+
+    Public Interface IDataset
+        ReadOnly Property Name As String
+        ReadOnly Property Workspace As IWorkspace
+        ReadOnly Property FullName As IName
+        Function CanDelete() As Boolean
+        Sub Delete()
+    End Interface
+
+    Public Interface IGeoDataset
+        ReadOnly Property SpatialReference As ISpatialReference
+        ReadOnly Property Extent As IEnvelope
+    End Interface
+
+    Public Interface IFeatureDataset
+        ReadOnly Property Name As String
+        Function CreateFeatureClass(ByVal Name As String, ByVal Fields As IFields, ByVal CLSID As UID, _
+            ByVal EXTCLSID As UID, ByVal FeatureType As esriFeatureType, ByVal ShapeFieldName As String, _
+            ByVal ConfigKeyword As String) As IFeatureClass
+    End Interface
+
+    Public Interface IDatasetName
+        Property Name As String
+        Property WorkspaceName As IWorkspaceName
+        ReadOnly Property SubsetNames As IEnumDatasetName
+    End Interface
+
+    Public Interface IEnumDatasetName
+        Function [Next]() As IDatasetName
+        Sub Reset()
     End Interface
 
     Public Interface IWorkspace
+        ReadOnly Property PathName As String
+        ReadOnly Property Type As esriWorkspaceType
+        ReadOnly Property DatasetNames(ByVal DatasetType As esriDatasetType) As IEnumDatasetName
+    End Interface
+
+    Public Interface IFeatureWorkspace
+        Function OpenFeatureClass(ByVal Name As String) As IFeatureClass
+        Function OpenTable(ByVal Name As String) As ITable
+        Function OpenFeatureDataset(ByVal Name As String) As IFeatureDataset
+        Function CreateTable(ByVal Name As String, ByVal Fields As IFields, ByVal CLSID As UID, _
+            ByVal EXTCLSID As UID, ByVal ConfigKeyword As String) As ITable
+        Function CreateFeatureClass(ByVal Name As String, ByVal Fields As IFields, ByVal CLSID As UID, _
+            ByVal EXTCLSID As UID, ByVal FeatureType As esriFeatureType, ByVal ShapeFieldName As String, _
+            ByVal ConfigKeyword As String) As IFeatureClass
+        Function CreateFeatureDataset(ByVal Name As String, ByVal SpatialReference As ISpatialReference) As IFeatureDataset
+    End Interface
+
+    Public Interface IFeatureWorkspaceManage
+        Sub DeleteByName(ByVal aName As IDatasetName)
     End Interface
 
     Public Interface IWorkspaceFactory
+        Function OpenFromFile(ByVal FileName As String, ByVal hWnd As Integer) As IWorkspace
+        Function Create(ByVal WorkspaceDirectory As String, ByVal Name As String, _
+            ByVal ConnectionProperties As Object, ByVal hWnd As Integer) As IWorkspaceName
     End Interface
-
-    Public Class Field
-    End Class
-
-    Public Class FieldClass
-    End Class
-
-    Public Class Fields
-    End Class
-
-    Public Class FieldsClass
-    End Class
-
-    Public Class GeometryDef
-    End Class
-
-    Public Class GeometryDefClass
-    End Class
-
-    Public Class QueryFilter
-    End Class
-
-    Public Class SpatialFilter
-    End Class
-
-    Public Class SpatialFilterClass
-    End Class
 
     Public Enum esriDatasetType
         esriDTFeatureDataset
@@ -114,6 +217,7 @@ Namespace Geodatabase
         esriDTTable
     End Enum
 
+    ' The ArcObjects order: the code compares Type < esriFieldTypeOID.
     Public Enum esriFieldType
         esriFieldTypeSmallInteger
         esriFieldTypeInteger
@@ -147,14 +251,1322 @@ Namespace Geodatabase
         esriSelectionOptionNormal
     End Enum
 
+    '================================================================ fields
+
+    Public Class Field
+        Implements IField, IFieldEdit
+
+        Private m_name As String = ""
+        Private m_alias As String = ""
+        Public Property Name As String Implements IField.Name, IFieldEdit.Name
+            Get
+                Return m_name
+            End Get
+            Set(ByVal value As String)
+                m_name = value
+            End Set
+        End Property
+        Public Property AliasName As String Implements IField.AliasName, IFieldEdit.AliasName
+            Get
+                If m_alias = "" Then Return m_name
+                Return m_alias
+            End Get
+            Set(ByVal value As String)
+                m_alias = value
+            End Set
+        End Property
+        Public Property Type As esriFieldType = esriFieldType.esriFieldTypeString Implements IField.Type, IFieldEdit.Type
+        Public Property Length As Integer Implements IField.Length, IFieldEdit.Length
+        Public Property Precision As Integer Implements IField.Precision, IFieldEdit.Precision
+        Public Property Scale As Integer Implements IField.Scale, IFieldEdit.Scale
+        Public Property Editable As Boolean = True Implements IField.Editable, IFieldEdit.Editable
+        Public Property IsNullable As Boolean = True Implements IField.IsNullable, IFieldEdit.IsNullable
+        Public Property GeometryDef As IGeometryDef Implements IField.GeometryDef, IFieldEdit.GeometryDef
+
+        Friend Function Copy() As Field
+            Dim f As Field = DirectCast(MemberwiseClone(), Field)
+            Return f
+        End Function
+    End Class
+
+    Public Class FieldClass
+        Inherits Field
+    End Class
+
+    Public Class Fields
+        Implements IFields, IFieldsEdit
+
+        Private ReadOnly m_list As New List(Of IField)
+
+        Public Property FieldCount As Integer Implements IFields.FieldCount, IFieldsEdit.FieldCount
+            Get
+                Return m_list.Count
+            End Get
+            Set(ByVal value As Integer)
+                While m_list.Count < value
+                    m_list.Add(Nothing)
+                End While
+                While m_list.Count > value
+                    m_list.RemoveAt(m_list.Count - 1)
+                End While
+            End Set
+        End Property
+
+        Public Property Field(ByVal Index As Integer) As IField Implements IFields.Field, IFieldsEdit.Field
+            Get
+                Return m_list(Index)
+            End Get
+            Set(ByVal value As IField)
+                m_list(Index) = value
+            End Set
+        End Property
+
+        Public Sub AddField(ByVal pField As IField) Implements IFieldsEdit.AddField
+            m_list.Add(pField)
+        End Sub
+
+        Public Sub DeleteField(ByVal pField As IField) Implements IFieldsEdit.DeleteField
+            m_list.Remove(pField)
+        End Sub
+
+        ''' <summary>Index of the field of that name, ignoring case; -1 when there is none.</summary>
+        Public Function FindField(ByVal Name As String) As Integer Implements IFields.FindField
+            For i As Integer = 0 To m_list.Count - 1
+                If m_list(i) IsNot Nothing AndAlso String.Equals(m_list(i).Name, Name, StringComparison.OrdinalIgnoreCase) Then Return i
+            Next
+            Return -1
+        End Function
+    End Class
+
+    Public Class FieldsClass
+        Inherits Fields
+    End Class
+
+    Public Class GeometryDef
+        Implements IGeometryDef, IGeometryDefEdit
+
+        Private ReadOnly m_grid As New List(Of Double)
+        Public Property GeometryType As esriGeometryType Implements IGeometryDef.GeometryType, IGeometryDefEdit.GeometryType
+        Public Property SpatialReference As ISpatialReference Implements IGeometryDef.SpatialReference, IGeometryDefEdit.SpatialReference
+        Public Property HasM As Boolean Implements IGeometryDef.HasM, IGeometryDefEdit.HasM
+        Public Property HasZ As Boolean Implements IGeometryDef.HasZ, IGeometryDefEdit.HasZ
+        Public Property GridCount As Integer Implements IGeometryDef.GridCount, IGeometryDefEdit.GridCount
+            Get
+                Return m_grid.Count
+            End Get
+            Set(ByVal value As Integer)
+                While m_grid.Count < value
+                    m_grid.Add(0)
+                End While
+                While m_grid.Count > value
+                    m_grid.RemoveAt(m_grid.Count - 1)
+                End While
+            End Set
+        End Property
+        Public Property GridSize(ByVal Index As Integer) As Double Implements IGeometryDef.GridSize, IGeometryDefEdit.GridSize
+            Get
+                Return m_grid(Index)
+            End Get
+            Set(ByVal value As Double)
+                m_grid(Index) = value
+            End Set
+        End Property
+    End Class
+
+    Public Class GeometryDefClass
+        Inherits GeometryDef
+    End Class
+
+    '================================================================ filters
+
+    Public Class QueryFilter
+        Implements IQueryFilter
+        Public Property WhereClause As String = "" Implements IQueryFilter.WhereClause
+    End Class
+
+    Public Class SpatialFilter
+        Implements ISpatialFilter
+        Public Property WhereClause As String = "" Implements IQueryFilter.WhereClause
+        Public Property Geometry As IGeometry Implements ISpatialFilter.Geometry
+        Public Property GeometryField As String = "" Implements ISpatialFilter.GeometryField
+        Public Property SpatialRel As esriSpatialRelEnum Implements ISpatialFilter.SpatialRel
+    End Class
+
+    Public Class SpatialFilterClass
+        Inherits SpatialFilter
+    End Class
+
+    ''' <summary>
+    ''' A query or spatial filter turned into a row test. Where clauses: Field = 'text' (quotes
+    ''' doubled inside), Field = number, Field IN(n, ...), joined by AND; field names ignore case.
+    ''' Any other form throws.
+    ''' </summary>
+    Friend NotInheritable Class RowFilter
+        Private ReadOnly m_terms As New List(Of KeyValuePair(Of Integer, List(Of Object)))
+        Private ReadOnly m_shape As NetTopologySuite.Geometries.Prepared.IPreparedGeometry
+        Private ReadOnly m_rel As esriSpatialRelEnum
+
+        Public Sub New(ByVal pFilter As IQueryFilter, ByVal pFields As IFields)
+            If pFilter Is Nothing Then Exit Sub
+            Dim strWhere As String = pFilter.WhereClause
+            If strWhere IsNot Nothing AndAlso strWhere.Trim() <> "" Then Parse(strWhere, pFields)
+            Dim pSpatial As ISpatialFilter = TryCast(pFilter, ISpatialFilter)
+            If pSpatial IsNot Nothing AndAlso pSpatial.Geometry IsNot Nothing Then
+                m_shape = NetTopologySuite.Geometries.Prepared.PreparedGeometryFactory.Prepare(GeometryBridge.ToNts(pSpatial.Geometry))
+                m_rel = pSpatial.SpatialRel
+            End If
+        End Sub
+
+        Private Sub Parse(ByVal s As String, ByVal pFields As IFields)
+            Dim pos As Integer = 0
+            Do
+                SkipBlanks(s, pos)
+                Dim start As Integer = pos
+                While pos < s.Length AndAlso (Char.IsLetterOrDigit(s(pos)) OrElse s(pos) = "_"c)
+                    pos += 1
+                End While
+                If pos = start Then Throw New COMException("Cannot parse the where clause: " & s)
+                Dim strField As String = s.Substring(start, pos - start)
+                Dim intIndex As Integer = pFields.FindField(strField)
+                If intIndex < 0 Then Throw New COMException("Field not found in the where clause: " & strField)
+                SkipBlanks(s, pos)
+                Dim values As New List(Of Object)
+                If pos < s.Length AndAlso s(pos) = "="c Then
+                    pos += 1
+                    values.Add(ReadLiteral(s, pos))
+                ElseIf pos + 1 < s.Length AndAlso String.Compare(s.Substring(pos, 2), "IN", True) = 0 Then
+                    pos += 2
+                    SkipBlanks(s, pos)
+                    If pos >= s.Length OrElse s(pos) <> "("c Then Throw New COMException("Cannot parse the where clause: " & s)
+                    pos += 1
+                    Do
+                        values.Add(ReadLiteral(s, pos))
+                        SkipBlanks(s, pos)
+                        If pos < s.Length AndAlso s(pos) = ","c Then
+                            pos += 1
+                        ElseIf pos < s.Length AndAlso s(pos) = ")"c Then
+                            pos += 1
+                            Exit Do
+                        Else
+                            Throw New COMException("Cannot parse the where clause: " & s)
+                        End If
+                    Loop
+                Else
+                    Throw New COMException("Cannot parse the where clause: " & s)
+                End If
+                m_terms.Add(New KeyValuePair(Of Integer, List(Of Object))(intIndex, values))
+                SkipBlanks(s, pos)
+                If pos >= s.Length Then Exit Do
+                If pos + 3 <= s.Length AndAlso String.Compare(s.Substring(pos, 3), "AND", True) = 0 _
+                        AndAlso (pos + 3 = s.Length OrElse Char.IsWhiteSpace(s(pos + 3))) Then
+                    pos += 3
+                Else
+                    Throw New COMException("Cannot parse the where clause: " & s)
+                End If
+            Loop
+        End Sub
+
+        Private Shared Sub SkipBlanks(ByVal s As String, ByRef pos As Integer)
+            While pos < s.Length AndAlso Char.IsWhiteSpace(s(pos))
+                pos += 1
+            End While
+        End Sub
+
+        Private Shared Function ReadLiteral(ByVal s As String, ByRef pos As Integer) As Object
+            SkipBlanks(s, pos)
+            If pos < s.Length AndAlso s(pos) = "'"c Then
+                Dim sb As New System.Text.StringBuilder
+                pos += 1
+                Do
+                    If pos >= s.Length Then Throw New COMException("Unclosed text in the where clause: " & s)
+                    If s(pos) = "'"c Then
+                        If pos + 1 < s.Length AndAlso s(pos + 1) = "'"c Then
+                            sb.Append("'"c)
+                            pos += 2
+                        Else
+                            pos += 1
+                            Exit Do
+                        End If
+                    Else
+                        sb.Append(s(pos))
+                        pos += 1
+                    End If
+                Loop
+                Return sb.ToString()
+            End If
+            Dim start As Integer = pos
+            While pos < s.Length AndAlso (Char.IsDigit(s(pos)) OrElse "+-.eE".IndexOf(s(pos)) >= 0)
+                pos += 1
+            End While
+            Dim d As Double
+            If pos = start OrElse Not Double.TryParse(s.Substring(start, pos - start), NumberStyles.Float, CultureInfo.InvariantCulture, d) Then
+                Throw New COMException("Cannot parse the where clause: " & s)
+            End If
+            Return d
+        End Function
+
+        Public Function Matches(ByVal data As RowData) As Boolean
+            For Each term In m_terms
+                Dim v As Object = data.Values(term.Key)
+                Dim blnHit As Boolean = False
+                For Each lit In term.Value
+                    If SameValue(v, lit) Then
+                        blnHit = True
+                        Exit For
+                    End If
+                Next
+                If Not blnHit Then Return False
+            Next
+            If m_shape IsNot Nothing Then
+                Dim g As Nts.Geometry = data.Geometry
+                If g Is Nothing OrElse g.IsEmpty Then Return False
+                Select Case m_rel
+                    Case esriSpatialRelEnum.esriSpatialRelIntersects
+                        Return m_shape.Intersects(g)
+                    Case esriSpatialRelEnum.esriSpatialRelWithin
+                        Return m_shape.Within(g)
+                    Case esriSpatialRelEnum.esriSpatialRelContains
+                        Return m_shape.Contains(g)
+                End Select
+            End If
+            Return True
+        End Function
+
+        Private Shared Function SameValue(ByVal v As Object, ByVal lit As Object) As Boolean
+            If v Is Nothing OrElse TypeOf v Is DBNull Then Return False
+            If TypeOf lit Is String Then
+                If TypeOf v Is String Then Return CStr(v) = CStr(lit)
+                Dim d As Double
+                If Double.TryParse(CStr(lit), NumberStyles.Float, CultureInfo.InvariantCulture, d) AndAlso IsNumber(v) Then Return Convert.ToDouble(v) = d
+                Return False
+            End If
+            If IsNumber(v) Then Return Convert.ToDouble(v) = CDbl(lit)
+            Dim dv As Double
+            If TypeOf v Is String AndAlso Double.TryParse(CStr(v), NumberStyles.Float, CultureInfo.InvariantCulture, dv) Then Return dv = CDbl(lit)
+            Return False
+        End Function
+
+        Private Shared Function IsNumber(ByVal v As Object) As Boolean
+            Return TypeOf v Is Double OrElse TypeOf v Is Integer OrElse TypeOf v Is Short OrElse _
+                TypeOf v Is Single OrElse TypeOf v Is Long OrElse TypeOf v Is Decimal
+        End Function
+    End Class
+
+    '================================================================ rows and cursors
+
+    ''' <summary>One stored row: its values by field index (the shape slot unused) and its shape.</summary>
+    Public NotInheritable Class RowData
+        Public Values As Object()
+        Public Geometry As Nts.Geometry
+        Public Oid As Integer
+
+        Friend Function Copy() As RowData
+            Dim r As New RowData
+            r.Values = DirectCast(Values.Clone(), Object())
+            r.Geometry = If(Geometry Is Nothing, Nothing, Geometry.Copy())
+            r.Oid = Oid
+            Return r
+        End Function
+    End Class
+
+    ''' <summary>A row, feature or buffer of a ShapefileTable: a copy of the stored values.</summary>
+    Public Class Row
+        Implements IRow, IFeature, IFeatureBuffer
+
+        Private ReadOnly m_table As ShapefileTable
+        Friend ReadOnly Source As RowData
+        Friend ReadOnly Data As RowData
+        Private m_shape As IGeometry
+        Private m_shapeRead As Boolean
+
+        Friend Sub New(ByVal pTable As ShapefileTable, ByVal pSource As RowData)
+            m_table = pTable
+            Source = pSource
+            If pSource Is Nothing Then
+                Data = pTable.NewRowData()
+            Else
+                Data = pSource.Copy()
+            End If
+        End Sub
+
+        ''' <summary>The object id: the 0-based record number in the file (FID).</summary>
+        Public ReadOnly Property OID As Integer
+            Get
+                Return Data.Oid
+            End Get
+        End Property
+
+        Public Property Value(ByVal Index As Integer) As Object Implements IRowBuffer.Value
+            Get
+                If Index = m_table.ShapeIndex Then Return Shape
+                If Index = m_table.OidIndex Then Return Data.Oid
+                Return Data.Values(Index)
+            End Get
+            Set(ByVal value As Object)
+                If Index = m_table.ShapeIndex Then
+                    Shape = DirectCast(value, IGeometry)
+                ElseIf Index = m_table.OidIndex Then
+                    ' the object id is kept by the table
+                Else
+                    Data.Values(Index) = m_table.Coerce(Index, value)
+                End If
+            End Set
+        End Property
+
+        Public ReadOnly Property Fields As IFields Implements IRowBuffer.Fields
+            Get
+                Return m_table.Fields
+            End Get
+        End Property
+
+        Public Property Shape As IGeometry Implements IFeature.Shape, IFeatureBuffer.Shape
+            Get
+                If Not m_shapeRead Then
+                    m_shapeRead = True
+                    If Data.Geometry IsNot Nothing Then m_shape = GeometryBridge.FromNts(Data.Geometry.Copy(), m_table.SpatialReferenceOrNothing)
+                End If
+                Return m_shape
+            End Get
+            Set(ByVal value As IGeometry)
+                m_shapeRead = True
+                m_shape = value
+            End Set
+        End Property
+
+        Public ReadOnly Property ShapeCopy As IGeometry Implements IFeature.ShapeCopy
+            Get
+                Dim g As Nts.Geometry = CurrentGeometry()
+                If g Is Nothing Then Return Nothing
+                Return GeometryBridge.FromNts(g.Copy(), m_table.SpatialReferenceOrNothing)
+            End Get
+        End Property
+
+        Public ReadOnly Property Extent As IEnvelope Implements IFeature.Extent
+            Get
+                Dim g As Nts.Geometry = CurrentGeometry()
+                Return ShapefileTable.EnvelopeOf(If(g Is Nothing, Nothing, g.EnvelopeInternal), m_table.SpatialReferenceOrNothing)
+            End Get
+        End Property
+
+        ''' <summary>The shape as NTS: the one set through Shape, else the stored one.</summary>
+        Friend Function CurrentGeometry() As Nts.Geometry
+            If m_shapeRead Then
+                If m_shape Is Nothing Then Return Nothing
+                Return GeometryBridge.ToNts(m_shape)
+            End If
+            Return Data.Geometry
+        End Function
+
+        ''' <summary>Writes this row's values back over its stored row and saves the file.</summary>
+        Public Sub Store() Implements IRow.Store
+            m_table.StoreRow(Me)
+        End Sub
+    End Class
+
+    ''' <summary>Search, update and insert cursor over a ShapefileTable.</summary>
+    Public Class Cursor
+        Implements ICursor, IFeatureCursor
+
+        Private ReadOnly m_table As ShapefileTable
+        Private ReadOnly m_rows As List(Of RowData)
+        Private ReadOnly m_update As Boolean
+        Private ReadOnly m_buffered As Boolean
+        Private m_pos As Integer = -1
+        Private m_current As RowData
+
+        Friend Sub New(ByVal pTable As ShapefileTable, ByVal rows As List(Of RowData), ByVal blnUpdate As Boolean, ByVal blnBuffered As Boolean)
+            m_table = pTable
+            m_rows = rows
+            m_update = blnUpdate
+            m_buffered = blnBuffered
+        End Sub
+
+        Public Function NextRow() As IRow Implements ICursor.NextRow
+            If m_rows Is Nothing Then Throw New COMException("This is an insert cursor.")
+            Do
+                m_pos += 1
+                If m_pos >= m_rows.Count Then
+                    m_current = Nothing
+                    Return Nothing
+                End If
+                ' rows deleted through another cursor since the search are skipped
+            Loop Until m_table.Holds(m_rows(m_pos))
+            m_current = m_rows(m_pos)
+            Return New Row(m_table, m_current)
+        End Function
+
+        Public Function NextFeature() As IFeature Implements IFeatureCursor.NextFeature
+            Return DirectCast(NextRow(), IFeature)
+        End Function
+
+        Public Function InsertRow(ByVal Buffer As IRowBuffer) As Object Implements ICursor.InsertRow
+            Return m_table.InsertData(DirectCast(Buffer, Row), m_buffered)
+        End Function
+
+        Public Function InsertFeature(ByVal Buffer As IFeatureBuffer) As Object Implements IFeatureCursor.InsertFeature
+            Return m_table.InsertData(DirectCast(Buffer, Row), m_buffered)
+        End Function
+
+        Public Sub UpdateRow(ByVal pRow As IRow) Implements ICursor.UpdateRow
+            If Not m_update Then Throw New COMException("This is not an update cursor.")
+            m_table.StoreRow(DirectCast(pRow, Row))
+        End Sub
+
+        Public Sub UpdateFeature(ByVal Feature As IFeature) Implements IFeatureCursor.UpdateFeature
+            UpdateRow(Feature)
+        End Sub
+
+        Public Sub DeleteRow() Implements ICursor.DeleteRow
+            If Not m_update OrElse m_current Is Nothing Then Throw New COMException("No current row to delete.")
+            m_table.DeleteData(m_current)
+            m_current = Nothing
+        End Sub
+
+        Public Sub DeleteFeature() Implements IFeatureCursor.DeleteFeature
+            DeleteRow()
+        End Sub
+
+        Public Sub Flush() Implements ICursor.Flush, IFeatureCursor.Flush
+            m_table.FlushPending()
+        End Sub
+    End Class
+
+    ''' <summary>The selected object ids of a table or feature class.</summary>
+    Public Class SelectionSet
+        Implements ISelectionSet
+
+        Private ReadOnly m_table As ShapefileTable
+        Private ReadOnly m_ids As New List(Of Integer)
+
+        Public Sub New(ByVal pTable As Object)
+            m_table = DirectCast(pTable, ShapefileTable)
+        End Sub
+
+        Public ReadOnly Property Count As Integer Implements ISelectionSet.Count
+            Get
+                Return m_ids.Count
+            End Get
+        End Property
+
+        Public ReadOnly Property IDs As List(Of Integer)
+            Get
+                Return m_ids
+            End Get
+        End Property
+
+        Public Sub Add(ByVal OID As Integer) Implements ISelectionSet.Add
+            If Not m_ids.Contains(OID) Then m_ids.Add(OID)
+        End Sub
+
+        ''' <summary>A cursor (row and feature) over the selected rows that pass the filter.</summary>
+        Public Sub Search(ByVal QueryFilter As IQueryFilter, ByVal Recycling As Boolean, ByRef pCursor As ICursor) Implements ISelectionSet.Search
+            pCursor = m_table.OpenCursor(QueryFilter, False, m_ids)
+        End Sub
+    End Class
+
+    '================================================================ tables and feature classes
+
+    ''' <summary>
+    ''' A standalone dBASE table (Fields: OID, then the .dbf columns), read whole and written whole
+    ''' again on each change. ShapefileFeatureClass extends it to a shapefile.
+    ''' </summary>
+    Public Class ShapefileTable
+        Implements ITable, IDataset
+
+        Protected m_path As String
+        Protected m_fields As Fields
+        Protected m_rows As List(Of RowData)
+        Private m_stamp As String = ""
+        Private ReadOnly m_pending As New List(Of RowData)
+        Friend ShapeIndex As Integer = -1
+        Friend OidIndex As Integer = 0
+        Private m_workspace As IWorkspace
+
+        ''' <summary>Opens the .dbf file at that path (which may use "\").</summary>
+        Public Sub New(ByVal strPath As String)
+            m_path = ShapefileWorkspace.LocalPath(strPath)
+        End Sub
+
+        ''' <summary>The file that holds the rows.</summary>
+        Public ReadOnly Property FilePath As String
+            Get
+                Return m_path
+            End Get
+        End Property
+
+        ''' <summary>The workspace that IDataset.Workspace gives; by default the file's folder.</summary>
+        Public Property OwnerWorkspace As IWorkspace
+            Get
+                If m_workspace Is Nothing Then m_workspace = New ShapefileWorkspace(Path.GetDirectoryName(m_path))
+                Return m_workspace
+            End Get
+            Set(ByVal value As IWorkspace)
+                m_workspace = value
+            End Set
+        End Property
+
+        Friend Overridable ReadOnly Property SpatialReferenceOrNothing As ISpatialReference
+            Get
+                Return Nothing
+            End Get
+        End Property
+
+        '---------------------------------------------------------- file access
+
+        Protected Function Stamp() As String
+            Dim s As String = ""
+            For Each strFile In StampFiles()
+                Dim fi As New FileInfo(strFile)
+                If fi.Exists Then s &= fi.LastWriteTimeUtc.Ticks & ":" & fi.Length & ";" Else s &= "-;"
+            Next
+            Return s
+        End Function
+
+        Protected Overridable Function StampFiles() As String()
+            Return New String() {m_path}
+        End Function
+
+        ''' <summary>Reads the file again when it changed on disk since it was last read or written.</summary>
+        Protected Sub Load()
+            Dim s As String = Stamp()
+            If m_rows IsNot Nothing AndAlso s = m_stamp Then Exit Sub
+            If Not File.Exists(m_path) Then Throw New COMException("The file cannot be found: " & m_path)
+            m_rows = New List(Of RowData)
+            ReadFile()
+            m_stamp = Stamp()
+        End Sub
+
+        Protected Overridable Sub ReadFile()
+            Using reader As New DbfReader(m_path, Nothing)
+                SetFields(reader.Fields, False, Nothing, esriGeometryType.esriGeometryAny)
+                Dim deleted As Boolean
+                While reader.Read(deleted)
+                    If Not deleted Then m_rows.Add(ReadValues(reader.Fields, Nothing))
+                End While
+            End Using
+        End Sub
+
+        Protected Sub Save()
+            WriteFile()
+            m_stamp = Stamp()
+        End Sub
+
+        Protected Overridable Sub WriteFile()
+            Using writer As New DbfWriter(m_path, DbfFieldsFor(m_fields), Nothing)
+                For Each r In m_rows
+                    SetDbfValues(writer.Fields, r)
+                    writer.Write()
+                Next
+            End Using
+        End Sub
+
+        ''' <summary>Builds Fields from the .dbf columns: OID first, then Shape for a shapefile.</summary>
+        Protected Sub SetFields(ByVal dbfFields As DbfFieldCollection, ByVal blnShape As Boolean, _
+                ByVal pSR As ISpatialReference, ByVal geomType As esriGeometryType)
+            m_fields = New Fields
+            Dim f As New Field With {.Name = If(blnShape, "FID", "OID"), .Type = esriFieldType.esriFieldTypeOID, .Length = 4, .Editable = False, .IsNullable = False}
+            m_fields.AddField(f)
+            OidIndex = 0
+            ShapeIndex = -1
+            If blnShape Then
+                Dim gd As New GeometryDef With {.GeometryType = geomType, .SpatialReference = pSR}
+                m_fields.AddField(New Field With {.Name = "Shape", .Type = esriFieldType.esriFieldTypeGeometry, .GeometryDef = gd, .IsNullable = True})
+                ShapeIndex = 1
+            End If
+            For i As Integer = 0 To dbfFields.Count - 1
+                m_fields.AddField(FieldFromDbf(dbfFields(i)))
+            Next
+        End Sub
+
+        Private Shared Function FieldFromDbf(ByVal df As DbfField) As Field
+            Dim f As New Field With {.Name = df.Name, .Length = df.Length}
+            Select Case df.FieldType
+                Case DbfType.Character, DbfType.Logical
+                    f.Type = esriFieldType.esriFieldTypeString
+                Case DbfType.Date
+                    f.Type = esriFieldType.esriFieldTypeDate
+                Case Else
+                    f.Precision = df.Length
+                    f.Scale = df.NumericScale
+                    If df.NumericScale > 0 OrElse df.Length > 10 Then
+                        f.Type = esriFieldType.esriFieldTypeDouble
+                    ElseIf df.Length <= 4 Then
+                        f.Type = esriFieldType.esriFieldTypeSmallInteger
+                    Else
+                        f.Type = esriFieldType.esriFieldTypeInteger
+                    End If
+            End Select
+            Return f
+        End Function
+
+        ''' <summary>The .dbf columns for the fields other than the object id and shape.</summary>
+        Friend Shared Function DbfFieldsFor(ByVal pFields As IFields) As DbfField()
+            Dim list As New List(Of DbfField)
+            For i As Integer = 0 To pFields.FieldCount - 1
+                Dim f As IField = pFields.Field(i)
+                If f Is Nothing Then Continue For
+                Dim strName As String = f.Name
+                If strName.Length > 10 Then strName = strName.Substring(0, 10)
+                Select Case f.Type
+                    Case esriFieldType.esriFieldTypeOID, esriFieldType.esriFieldTypeGeometry
+                        Continue For
+                    Case esriFieldType.esriFieldTypeString
+                        Dim intLen As Integer = f.Length
+                        If intLen <= 0 Then intLen = 50
+                        If intLen > 254 Then intLen = 254
+                        list.Add(New DbfCharacterField(strName, intLen))
+                    Case esriFieldType.esriFieldTypeSmallInteger
+                        list.Add(New DbfNumericInt32Field(strName, If(f.Precision > 0 AndAlso f.Precision <= 4, f.Precision, 4)))
+                    Case esriFieldType.esriFieldTypeInteger
+                        list.Add(New DbfNumericInt32Field(strName, If(f.Precision > 4 AndAlso f.Precision <= 10, f.Precision, 9)))
+                    Case esriFieldType.esriFieldTypeDate
+                        list.Add(New DbfDateField(strName, 8))
+                    Case Else
+                        ' Double and Single: the precision and scale when given, else N(19,11).
+                        If f.Precision > 10 OrElse (f.Precision > 0 AndAlso f.Scale > 0) Then
+                            list.Add(New DbfNumericDoubleField(strName, f.Precision, Math.Min(f.Scale, f.Precision - 2)))
+                        Else
+                            list.Add(New DbfNumericDoubleField(strName, 19, 11))
+                        End If
+                End Select
+            Next
+            Return list.ToArray()
+        End Function
+
+        Friend Function NewRowData() As RowData
+            Dim r As New RowData
+            r.Values = New Object(m_fields.FieldCount - 1) {}
+            For i As Integer = 0 To m_fields.FieldCount - 1
+                If i <> OidIndex AndAlso i <> ShapeIndex Then r.Values(i) = Coerce(i, Nothing)
+            Next
+            r.Oid = -1
+            Return r
+        End Function
+
+        Protected Function ReadValues(ByVal dbfFields As DbfFieldCollection, ByVal g As Nts.Geometry) As RowData
+            Dim r As RowData = NewRowData()
+            Dim intFirst As Integer = If(ShapeIndex >= 0, 2, 1)
+            For i As Integer = 0 To dbfFields.Count - 1
+                Dim v As Object = dbfFields(i).Value
+                If TypeOf v Is String Then v = CStr(v).TrimEnd()
+                r.Values(intFirst + i) = Coerce(intFirst + i, v)
+            Next
+            r.Geometry = g
+            r.Oid = m_rows.Count
+            Return r
+        End Function
+
+        Protected Sub SetDbfValues(ByVal dbfFields As DbfFieldCollection, ByVal r As RowData)
+            Dim intFirst As Integer = If(ShapeIndex >= 0, 2, 1)
+            For i As Integer = 0 To dbfFields.Count - 1
+                Dim v As Object = r.Values(intFirst + i)
+                Dim df As DbfField = dbfFields(i)
+                If v Is Nothing OrElse TypeOf v Is DBNull Then
+                    df.Value = Nothing
+                ElseIf TypeOf df Is DbfCharacterField Then
+                    Dim s As String = CStr(v)
+                    If s.Length > df.Length Then s = s.Substring(0, df.Length)
+                    df.Value = s
+                ElseIf TypeOf df Is DbfNumericInt32Field Then
+                    df.Value = CInt(v)
+                ElseIf TypeOf df Is DbfNumericInt64Field Then
+                    df.Value = CLng(v)
+                ElseIf TypeOf df Is DbfDateField Then
+                    df.Value = CDate(v)
+                ElseIf TypeOf df Is DbfNumericDecimalField Then
+                    df.Value = CDec(v)
+                ElseIf TypeOf df Is DbfLogicalField Then
+                    df.Value = CBool(v)
+                Else
+                    df.Value = CDbl(v)
+                End If
+            Next
+        End Sub
+
+        ''' <summary>A value as the field's type holds it: "" for blank text, 0 for blank numbers.</summary>
+        Friend Function Coerce(ByVal intIndex As Integer, ByVal v As Object) As Object
+            Dim f As IField = m_fields.Field(intIndex)
+            Dim blnBlank As Boolean = v Is Nothing OrElse TypeOf v Is DBNull
+            Select Case f.Type
+                Case esriFieldType.esriFieldTypeString
+                    If blnBlank Then Return ""
+                    If TypeOf v Is Boolean Then Return If(CBool(v), "T", "F")
+                    Return CStr(v)
+                Case esriFieldType.esriFieldTypeSmallInteger
+                    Return If(blnBlank, CShort(0), CShort(v))
+                Case esriFieldType.esriFieldTypeInteger
+                    Return If(blnBlank, 0, CInt(v))
+                Case esriFieldType.esriFieldTypeSingle, esriFieldType.esriFieldTypeDouble
+                    Return If(blnBlank, 0.0, CDbl(v))
+                Case esriFieldType.esriFieldTypeDate
+                    If blnBlank Then Return DBNull.Value
+                    Return CDate(v)
+            End Select
+            Return v
+        End Function
+
+        '---------------------------------------------------------- rows
+
+        Friend Function Holds(ByVal r As RowData) As Boolean
+            Return m_rows.Contains(r)
+        End Function
+
+        Friend Function OpenCursor(ByVal pFilter As IQueryFilter, ByVal blnUpdate As Boolean, ByVal ids As List(Of Integer)) As Cursor
+            FlushPending()
+            Load()
+            Dim filter As New RowFilter(pFilter, m_fields)
+            Dim rows As New List(Of RowData)
+            For Each r In m_rows
+                If (ids Is Nothing OrElse ids.Contains(r.Oid)) AndAlso filter.Matches(r) Then rows.Add(r)
+            Next
+            Return New Cursor(Me, rows, blnUpdate, False)
+        End Function
+
+        Friend Function InsertData(ByVal pBuffer As Row, ByVal blnBuffered As Boolean) As Object
+            Load()
+            Dim r As RowData = pBuffer.Data.Copy()
+            r.Geometry = pBuffer.CurrentGeometry()
+            If r.Geometry IsNot Nothing Then r.Geometry = r.Geometry.Copy()
+            r.Oid = NextOid()
+            m_pending.Add(r)
+            If Not blnBuffered Then FlushPending()
+            Return r.Oid
+        End Function
+
+        Private Function NextOid() As Integer
+            Dim n As Integer = 0
+            For Each r In m_rows
+                n = Math.Max(n, r.Oid + 1)
+            Next
+            For Each r In m_pending
+                n = Math.Max(n, r.Oid + 1)
+            Next
+            Return n
+        End Function
+
+        Friend Sub FlushPending()
+            If m_pending.Count = 0 Then Exit Sub
+            Load()
+            m_rows.AddRange(m_pending)
+            m_pending.Clear()
+            Save()
+        End Sub
+
+        Friend Sub StoreRow(ByVal pRow As Row)
+            Load()
+            Dim target As RowData = pRow.Source
+            If target Is Nothing OrElse Not m_rows.Contains(target) Then Throw New COMException("The row is not stored in this table.")
+            target.Values = DirectCast(pRow.Data.Values.Clone(), Object())
+            Dim g As Nts.Geometry = pRow.CurrentGeometry()
+            target.Geometry = If(g Is Nothing, Nothing, g.Copy())
+            Save()
+        End Sub
+
+        Friend Sub DeleteData(ByVal r As RowData)
+            Load()
+            m_rows.Remove(r)
+            Save()
+        End Sub
+
+        '---------------------------------------------------------- ITable
+
+        Public ReadOnly Property Fields As IFields Implements ITable.Fields
+            Get
+                Load()
+                Return m_fields
+            End Get
+        End Property
+
+        Public Function FindField(ByVal Name As String) As Integer Implements ITable.FindField
+            Return Fields.FindField(Name)
+        End Function
+
+        Public Function CreateRowBuffer() As IRowBuffer Implements ITable.CreateRowBuffer
+            Load()
+            Return New Row(Me, Nothing)
+        End Function
+
+        Public Function Insert(ByVal useBuffering As Boolean) As ICursor Implements ITable.Insert
+            Load()
+            Return New Cursor(Me, Nothing, False, useBuffering)
+        End Function
+
+        Public Function Search(ByVal QueryFilter As IQueryFilter, ByVal Recycling As Boolean) As ICursor Implements ITable.Search
+            Return OpenCursor(QueryFilter, False, Nothing)
+        End Function
+
+        Public Function Update(ByVal QueryFilter As IQueryFilter, ByVal Recycling As Boolean) As ICursor Implements ITable.Update
+            Return OpenCursor(QueryFilter, True, Nothing)
+        End Function
+
+        Public Function RowCount(ByVal QueryFilter As IQueryFilter) As Integer Implements ITable.RowCount
+            Dim c As Cursor = OpenCursor(QueryFilter, False, Nothing)
+            Dim n As Integer = 0
+            While c.NextRow() IsNot Nothing
+                n += 1
+            End While
+            Return n
+        End Function
+
+        Public Function [Select](ByVal QueryFilter As IQueryFilter, ByVal selType As esriSelectionType, _
+                ByVal selOption As esriSelectionOption, ByVal selectionContainer As IWorkspace) As ISelectionSet
+            Dim sel As New SelectionSet(Me)
+            Dim c As Cursor = OpenCursor(QueryFilter, False, Nothing)
+            Dim pRow As Row = DirectCast(c.NextRow(), Row)
+            While pRow IsNot Nothing
+                sel.Add(pRow.OID)
+                pRow = DirectCast(c.NextRow(), Row)
+            End While
+            Return sel
+        End Function
+
+        '---------------------------------------------------------- IDataset
+
+        ''' <summary>The file name without its extension.</summary>
+        Public Overridable ReadOnly Property Name As String Implements IDataset.Name
+            Get
+                Return Path.GetFileNameWithoutExtension(m_path)
+            End Get
+        End Property
+
+        Public ReadOnly Property Workspace As IWorkspace Implements IDataset.Workspace
+            Get
+                Return OwnerWorkspace
+            End Get
+        End Property
+
+        Public Overridable ReadOnly Property FullName As IName Implements IDataset.FullName
+            Get
+                Throw New NotImplementedException()
+            End Get
+        End Property
+
+        Public Function CanDelete() As Boolean Implements IDataset.CanDelete
+            Return True
+        End Function
+
+        ''' <summary>Deletes the file and its companion files.</summary>
+        Public Overridable Sub Delete() Implements IDataset.Delete
+            ShapefileWorkspace.DeleteFiles(m_path, False)
+            m_rows = Nothing
+        End Sub
+
+        Friend Shared Function EnvelopeOf(ByVal env As Nts.Envelope, ByVal pSR As ISpatialReference) As IEnvelope
+            Throw New NotImplementedException()
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' A shapefile (Fields: FID, Shape, then the .dbf columns); its spatial reference comes from the
+    ''' .prj beside it.
+    ''' </summary>
+    Public Class ShapefileFeatureClass
+        Inherits ShapefileTable
+        Implements IFeatureClass, IGeoDataset
+
+        Private m_shapeType As esriGeometryType
+        Private m_sr As ISpatialReference
+        Private m_featureDataset As IFeatureDataset
+
+        ''' <summary>Opens the shapefile at that .shp path (which may use "\").</summary>
+        Public Sub New(ByVal strShpPath As String)
+            MyBase.New(strShpPath)
+        End Sub
+
+        Friend Overrides ReadOnly Property SpatialReferenceOrNothing As ISpatialReference
+            Get
+                Load()
+                Return m_sr
+            End Get
+        End Property
+
+        Protected Overrides Function StampFiles() As String()
+            Return New String() {m_path, Path.ChangeExtension(m_path, ".dbf")}
+        End Function
+
+        Protected Overrides Sub ReadFile()
+            If m_sr Is Nothing Then m_sr = SpatialReferenceBridge.FromPrjFile(Path.ChangeExtension(m_path, ".prj"))
+            Using reader = Shapefile.OpenRead(m_path)
+                m_shapeType = EsriType(reader.ShapeType)
+                SetFields(reader.Fields, True, m_sr, m_shapeType)
+                Dim deleted As Boolean
+                While reader.Read(deleted)
+                    If deleted Then Continue While
+                    Dim g As Nts.Geometry = reader.Geometry
+                    If g IsNot Nothing AndAlso g.IsEmpty Then g = Nothing
+                    m_rows.Add(ReadValues(reader.Fields, g))
+                End While
+            End Using
+        End Sub
+
+        Protected Overrides Sub WriteFile()
+            Dim options As New Shapefiles.Writers.ShapefileWriterOptions(NtsType(m_shapeType), DbfFieldsFor(m_fields))
+            Using writer = Shapefile.OpenWrite(m_path, options)
+                For Each r In m_rows
+                    SetDbfValues(writer.Fields, r)
+                    writer.Geometry = If(r.Geometry, EmptyOf(m_shapeType))
+                    writer.Write()
+                Next
+            End Using
+        End Sub
+
+        Friend Shared Function EsriType(ByVal t As ShpType) As esriGeometryType
+            Select Case t
+                Case ShpType.Point, ShpType.PointM, ShpType.PointZM
+                    Return esriGeometryType.esriGeometryPoint
+                Case ShpType.MultiPoint, ShpType.MultiPointM, ShpType.MultiPointZM
+                    Return esriGeometryType.esriGeometryMultipoint
+                Case ShpType.PolyLine, ShpType.PolyLineM, ShpType.PolyLineZM
+                    Return esriGeometryType.esriGeometryPolyline
+                Case ShpType.Polygon, ShpType.PolygonM, ShpType.PolygonZM
+                    Return esriGeometryType.esriGeometryPolygon
+            End Select
+            Return esriGeometryType.esriGeometryAny
+        End Function
+
+        Friend Shared Function NtsType(ByVal t As esriGeometryType) As ShpType
+            Select Case t
+                Case esriGeometryType.esriGeometryPoint
+                    Return ShpType.Point
+                Case esriGeometryType.esriGeometryMultipoint
+                    Return ShpType.MultiPoint
+                Case esriGeometryType.esriGeometryPolyline
+                    Return ShpType.PolyLine
+                Case esriGeometryType.esriGeometryPolygon
+                    Return ShpType.Polygon
+            End Select
+            Throw New COMException("A shapefile cannot hold this geometry type: " & t.ToString())
+        End Function
+
+        Private Shared Function EmptyOf(ByVal t As esriGeometryType) As Nts.Geometry
+            Dim gf As Nts.GeometryFactory = Nts.GeometryFactory.Default
+            Select Case t
+                Case esriGeometryType.esriGeometryPoint
+                    Return gf.CreatePoint()
+                Case esriGeometryType.esriGeometryMultipoint
+                    Return gf.CreateMultiPoint()
+                Case esriGeometryType.esriGeometryPolyline
+                    Return gf.CreateMultiLineString()
+            End Select
+            Return gf.CreateMultiPolygon()
+        End Function
+
+        '---------------------------------------------------------- IFeatureClass
+
+        Public ReadOnly Property AliasName As String Implements IFeatureClass.AliasName
+            Get
+                Return Name
+            End Get
+        End Property
+
+        Public ReadOnly Property ShapeType As esriGeometryType Implements IFeatureClass.ShapeType
+            Get
+                Load()
+                Return m_shapeType
+            End Get
+        End Property
+
+        Private ReadOnly Property IFeatureClass_Fields As IFields Implements IFeatureClass.Fields
+            Get
+                Return Fields
+            End Get
+        End Property
+
+        ''' <summary>Nothing for a shapefile; a geodatabase stand-in may set it.</summary>
+        Public Property FeatureDataset As IFeatureDataset Implements IFeatureClass.FeatureDataset
+            Get
+                Return m_featureDataset
+            End Get
+            Set(ByVal value As IFeatureDataset)
+                m_featureDataset = value
+            End Set
+        End Property
+
+        Private Function IFeatureClass_FindField(ByVal Name As String) As Integer Implements IFeatureClass.FindField
+            Return FindField(Name)
+        End Function
+
+        Public Function FeatureCount(ByVal QueryFilter As IQueryFilter) As Integer Implements IFeatureClass.FeatureCount
+            Return RowCount(QueryFilter)
+        End Function
+
+        Private Function IFeatureClass_Search(ByVal QueryFilter As IQueryFilter, ByVal Recycling As Boolean) As IFeatureCursor Implements IFeatureClass.Search
+            Return OpenCursor(QueryFilter, False, Nothing)
+        End Function
+
+        Private Function IFeatureClass_Update(ByVal QueryFilter As IQueryFilter, ByVal Recycling As Boolean) As IFeatureCursor Implements IFeatureClass.Update
+            Return OpenCursor(QueryFilter, True, Nothing)
+        End Function
+
+        Private Function IFeatureClass_Insert(ByVal useBuffering As Boolean) As IFeatureCursor Implements IFeatureClass.Insert
+            Return DirectCast(Insert(useBuffering), IFeatureCursor)
+        End Function
+
+        ''' <summary>Adds an empty feature to the file; Store writes its values and shape.</summary>
+        Public Function CreateFeature() As IFeature Implements IFeatureClass.CreateFeature
+            Dim pBuffer As Row = DirectCast(CreateRowBuffer(), Row)
+            InsertData(pBuffer, False)
+            Return DirectCast(New Row(Me, m_rows(m_rows.Count - 1)), IFeature)
+        End Function
+
+        Public Function CreateFeatureBuffer() As IFeatureBuffer Implements IFeatureClass.CreateFeatureBuffer
+            Return DirectCast(CreateRowBuffer(), IFeatureBuffer)
+        End Function
+
+        Private Function IFeatureClass_Select(ByVal QueryFilter As IQueryFilter, ByVal selType As esriSelectionType, _
+                ByVal selOption As esriSelectionOption, ByVal selectionContainer As IWorkspace) As ISelectionSet Implements IFeatureClass.Select
+            Return [Select](QueryFilter, selType, selOption, selectionContainer)
+        End Function
+
+        '---------------------------------------------------------- IGeoDataset
+
+        Public ReadOnly Property SpatialReference As ISpatialReference Implements IGeoDataset.SpatialReference
+            Get
+                Return SpatialReferenceOrNothing
+            End Get
+        End Property
+
+        Public ReadOnly Property Extent As IEnvelope Implements IGeoDataset.Extent
+            Get
+                Load()
+                Dim env As New Nts.Envelope()
+                For Each r In m_rows
+                    If r.Geometry IsNot Nothing Then env.ExpandToInclude(r.Geometry.EnvelopeInternal)
+                Next
+                Return EnvelopeOf(env, m_sr)
+            End Get
+        End Property
+
+        Public Overrides Sub Delete()
+            ShapefileWorkspace.DeleteFiles(m_path, True)
+            m_rows = Nothing
+        End Sub
+
+        ''' <summary>Writes an empty shapefile with these fields (the Shape field's GeometryDef gives
+        ''' the type and the .prj).</summary>
+        Public Shared Function Create(ByVal strShpPath As String, ByVal pFields As IFields) As ShapefileFeatureClass
+            strShpPath = ShapefileWorkspace.LocalPath(strShpPath)
+            Dim pDef As IGeometryDef = Nothing
+            For i As Integer = 0 To pFields.FieldCount - 1
+                If pFields.Field(i) IsNot Nothing AndAlso pFields.Field(i).Type = esriFieldType.esriFieldTypeGeometry Then pDef = pFields.Field(i).GeometryDef
+            Next
+            If pDef Is Nothing Then Throw New COMException("The fields hold no geometry field.")
+            Dim options As New Shapefiles.Writers.ShapefileWriterOptions(NtsType(pDef.GeometryType), DbfFieldsFor(pFields))
+            Using writer = Shapefile.OpenWrite(strShpPath, options)
+            End Using
+            Dim strPrj As String = Path.ChangeExtension(strShpPath, ".prj")
+            Dim strWkt As String = ""
+            If pDef.SpatialReference IsNot Nothing Then strWkt = SpatialReferenceBridge.ToWkt(pDef.SpatialReference)
+            If strWkt <> "" Then File.WriteAllText(strPrj, strWkt) Else If File.Exists(strPrj) Then File.Delete(strPrj)
+            Return New ShapefileFeatureClass(strShpPath)
+        End Function
+    End Class
+
+    '================================================================ workspace and names
+
+    ''' <summary>The name of a shapefile or a standalone .dbf table in a ShapefileWorkspace.</summary>
+    Public Class ShapefileDatasetName
+        Implements IDatasetName
+
+        Public ReadOnly Property DatasetType As esriDatasetType
+        Public ReadOnly Property FolderPath As String
+
+        Public Sub New(ByVal strFolder As String, ByVal strName As String, ByVal dsType As esriDatasetType)
+            FolderPath = strFolder
+            Name = strName
+            DatasetType = dsType
+        End Sub
+
+        Public Property Name As String Implements IDatasetName.Name
+        Public Property WorkspaceName As IWorkspaceName Implements IDatasetName.WorkspaceName
+
+        Public ReadOnly Property SubsetNames As IEnumDatasetName Implements IDatasetName.SubsetNames
+            Get
+                Return New EnumDatasetName(New List(Of IDatasetName))
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>A snapshot list of dataset names.</summary>
+    Public Class EnumDatasetName
+        Implements IEnumDatasetName
+
+        Private ReadOnly m_names As List(Of IDatasetName)
+        Private m_pos As Integer
+
+        Public Sub New(ByVal names As List(Of IDatasetName))
+            m_names = names
+        End Sub
+
+        Public Function [Next]() As IDatasetName Implements IEnumDatasetName.Next
+            If m_pos >= m_names.Count Then Return Nothing
+            m_pos += 1
+            Return m_names(m_pos - 1)
+        End Function
+
+        Public Sub Reset() Implements IEnumDatasetName.Reset
+            m_pos = 0
+        End Sub
+    End Class
+
+    ''' <summary>A folder of shapefiles and standalone .dbf tables.</summary>
+    Public Class ShapefileWorkspace
+        Implements IWorkspace, IFeatureWorkspace, IFeatureWorkspaceManage
+
+        Private ReadOnly m_folder As String
+
+        ''' <summary>Opens the folder (which may be written with "\").</summary>
+        Public Sub New(ByVal strFolder As String)
+            m_folder = LocalPath(strFolder)
+            If m_folder.Length > 1 Then m_folder = m_folder.TrimEnd(Path.DirectorySeparatorChar)
+        End Sub
+
+        ''' <summary>A path with "\" turned into this system's separator.</summary>
+        Public Shared Function LocalPath(ByVal strPath As String) As String
+            If strPath Is Nothing Then Return ""
+            If Path.DirectorySeparatorChar <> "\"c Then strPath = strPath.Replace("\"c, Path.DirectorySeparatorChar)
+            Return strPath
+        End Function
+
+        ''' <summary>The file in the folder with that name and extension, matched ignoring case, or "".</summary>
+        Public Function FindFile(ByVal strName As String, ByVal strExt As String) As String
+            If Not Directory.Exists(m_folder) Then Return ""
+            For Each f In Directory.GetFiles(m_folder)
+                If String.Equals(Path.GetFileName(f), strName & strExt, StringComparison.OrdinalIgnoreCase) Then Return f
+            Next
+            Return ""
+        End Function
+
+        Private Shared Function StripExt(ByVal strName As String, ByVal strExt As String) As String
+            If strName.EndsWith(strExt, StringComparison.OrdinalIgnoreCase) Then Return strName.Substring(0, strName.Length - strExt.Length)
+            Return strName
+        End Function
+
+        ''' <summary>Deletes a .dbf table, or a shapefile with all its companion files.</summary>
+        Friend Shared Sub DeleteFiles(ByVal strPath As String, ByVal blnShapefile As Boolean)
+            Dim strFolder As String = Path.GetDirectoryName(strPath)
+            Dim strBase As String = Path.GetFileNameWithoutExtension(strPath)
+            Dim exts As String() = If(blnShapefile, _
+                New String() {".shp", ".shx", ".dbf", ".prj", ".cpg", ".sbn", ".sbx", ".shp.xml"}, _
+                New String() {".dbf", ".cpg", ".dbf.xml"})
+            For Each f In Directory.GetFiles(strFolder)
+                For Each e In exts
+                    If String.Equals(Path.GetFileName(f), strBase & e, StringComparison.OrdinalIgnoreCase) Then File.Delete(f)
+                Next
+            Next
+        End Sub
+
+        Public ReadOnly Property PathName As String Implements IWorkspace.PathName
+            Get
+                Return m_folder
+            End Get
+        End Property
+
+        Public ReadOnly Property Type As esriWorkspaceType Implements IWorkspace.Type
+            Get
+                Return esriWorkspaceType.esriFileSystemWorkspace
+            End Get
+        End Property
+
+        ''' <summary>Shapefiles (esriDTFeatureClass) or .dbf files that are no shapefile's own
+        ''' (esriDTTable), by name without extension; no feature datasets.</summary>
+        Public ReadOnly Property DatasetNames(ByVal DatasetType As esriDatasetType) As IEnumDatasetName Implements IWorkspace.DatasetNames
+            Get
+                Dim names As New List(Of IDatasetName)
+                If Directory.Exists(m_folder) Then
+                    Dim files As String() = Directory.GetFiles(m_folder)
+                    Array.Sort(files, StringComparer.OrdinalIgnoreCase)
+                    Dim shps As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+                    For Each f In files
+                        If Path.GetExtension(f).ToLowerInvariant() = ".shp" Then shps.Add(Path.GetFileNameWithoutExtension(f))
+                    Next
+                    For Each f In files
+                        Dim strExt As String = Path.GetExtension(f).ToLowerInvariant()
+                        Dim strName As String = Path.GetFileNameWithoutExtension(f)
+                        If DatasetType = esriDatasetType.esriDTFeatureClass AndAlso strExt = ".shp" Then
+                            names.Add(New ShapefileDatasetName(m_folder, strName, DatasetType))
+                        ElseIf DatasetType = esriDatasetType.esriDTTable AndAlso strExt = ".dbf" AndAlso Not shps.Contains(strName) Then
+                            names.Add(New ShapefileDatasetName(m_folder, strName, DatasetType))
+                        End If
+                    Next
+                End If
+                Return New EnumDatasetName(names)
+            End Get
+        End Property
+
+        Public Function OpenFeatureClass(ByVal Name As String) As IFeatureClass Implements IFeatureWorkspace.OpenFeatureClass
+            Dim f As String = FindFile(StripExt(Name, ".shp"), ".shp")
+            If f = "" Then Throw New COMException("The shapefile cannot be found: " & Name)
+            Return New ShapefileFeatureClass(f)
+        End Function
+
+        Public Function OpenTable(ByVal Name As String) As ITable Implements IFeatureWorkspace.OpenTable
+            Dim f As String = FindFile(StripExt(Name, ".dbf"), ".dbf")
+            If f = "" Then Throw New COMException("The table cannot be found: " & Name)
+            Return New ShapefileTable(f)
+        End Function
+
+        Public Function OpenFeatureDataset(ByVal Name As String) As IFeatureDataset Implements IFeatureWorkspace.OpenFeatureDataset
+            Throw New COMException("A shapefile folder holds no feature datasets: " & Name)
+        End Function
+
+        ''' <summary>Writes an empty .dbf with the given fields (object id and shape fields left out).</summary>
+        Public Function CreateTable(ByVal Name As String, ByVal pFields As IFields, ByVal CLSID As UID, _
+                ByVal EXTCLSID As UID, ByVal ConfigKeyword As String) As ITable Implements IFeatureWorkspace.CreateTable
+            Dim strPath As String = Path.Combine(m_folder, StripExt(Name, ".dbf") & ".dbf")
+            Using writer As New DbfWriter(strPath, ShapefileTable.DbfFieldsFor(pFields), Nothing)
+            End Using
+            Return New ShapefileTable(strPath)
+        End Function
+
+        Public Function CreateFeatureClass(ByVal Name As String, ByVal pFields As IFields, ByVal CLSID As UID, _
+                ByVal EXTCLSID As UID, ByVal FeatureType As esriFeatureType, ByVal ShapeFieldName As String, _
+                ByVal ConfigKeyword As String) As IFeatureClass Implements IFeatureWorkspace.CreateFeatureClass
+            Return ShapefileFeatureClass.Create(Path.Combine(m_folder, StripExt(Name, ".shp") & ".shp"), pFields)
+        End Function
+
+        Public Function CreateFeatureDataset(ByVal Name As String, ByVal pSR As ISpatialReference) As IFeatureDataset Implements IFeatureWorkspace.CreateFeatureDataset
+            Throw New COMException("A shapefile folder cannot hold feature datasets: " & Name)
+        End Function
+
+        ''' <summary>Deletes the named shapefile or table (by a name from DatasetNames, or by name alone:
+        ''' a shapefile when one of that name exists, else a table).</summary>
+        Public Sub DeleteByName(ByVal aName As IDatasetName) Implements IFeatureWorkspaceManage.DeleteByName
+            Dim blnShape As Boolean
+            Dim pName As ShapefileDatasetName = TryCast(aName, ShapefileDatasetName)
+            If pName IsNot Nothing Then
+                blnShape = pName.DatasetType = esriDatasetType.esriDTFeatureClass
+            Else
+                blnShape = FindFile(aName.Name, ".shp") <> ""
+            End If
+            Dim f As String = FindFile(aName.Name, If(blnShape, ".shp", ".dbf"))
+            If f = "" Then Throw New COMException("The dataset cannot be found: " & aName.Name)
+            DeleteFiles(f, blnShape)
+        End Sub
+    End Class
+
 End Namespace
 
 Namespace DataSourcesFile
 
     Public Class ShapefileWorkspaceFactory
+        Implements Geodatabase.IWorkspaceFactory
+
+        ''' <summary>The folder as a ShapefileWorkspace; an error when the folder is missing.</summary>
+        Public Function OpenFromFile(ByVal FileName As String, ByVal hWnd As Integer) As Geodatabase.IWorkspace Implements Geodatabase.IWorkspaceFactory.OpenFromFile
+            Dim ws As New Geodatabase.ShapefileWorkspace(FileName)
+            If Not System.IO.Directory.Exists(ws.PathName) Then Throw New COMException("The folder cannot be found: " & FileName)
+            Return ws
+        End Function
+
+        Public Function Create(ByVal WorkspaceDirectory As String, ByVal Name As String, _
+                ByVal ConnectionProperties As Object, ByVal hWnd As Integer) As Geodatabase.IWorkspaceName Implements Geodatabase.IWorkspaceFactory.Create
+            Throw New NotImplementedException()
+        End Function
     End Class
 
     Public Class ShapefileWorkspaceFactoryClass
+        Inherits ShapefileWorkspaceFactory
     End Class
 
 End Namespace
