@@ -347,7 +347,7 @@ Namespace Geodatabase
 
         Private ReadOnly m_grid As New List(Of Double)
         Public Property GeometryType As esriGeometryType Implements IGeometryDef.GeometryType, IGeometryDefEdit.GeometryType
-        Public Property SpatialReference As ISpatialReference Implements IGeometryDef.SpatialReference, IGeometryDefEdit.SpatialReference
+        Public Overridable Property SpatialReference As ISpatialReference Implements IGeometryDef.SpatialReference, IGeometryDefEdit.SpatialReference
         Public Property HasM As Boolean Implements IGeometryDef.HasM, IGeometryDefEdit.HasM
         Public Property HasZ As Boolean Implements IGeometryDef.HasZ, IGeometryDefEdit.HasZ
         Public Property GridCount As Integer Implements IGeometryDef.GridCount, IGeometryDefEdit.GridCount
@@ -405,8 +405,12 @@ Namespace Geodatabase
         Private ReadOnly m_terms As New List(Of KeyValuePair(Of Integer, List(Of Object)))
         Private ReadOnly m_shape As NetTopologySuite.Geometries.Prepared.IPreparedGeometry
         Private ReadOnly m_rel As esriSpatialRelEnum
+        Private ReadOnly m_oidIndex As Integer = -1
 
         Public Sub New(ByVal pFilter As IQueryFilter, ByVal pFields As IFields)
+            For i As Integer = 0 To pFields.FieldCount - 1
+                If pFields.Field(i).Type = esriFieldType.esriFieldTypeOID Then m_oidIndex = i
+            Next
             If pFilter Is Nothing Then Exit Sub
             Dim strWhere As String = pFilter.WhereClause
             If strWhere IsNot Nothing AndAlso strWhere.Trim() <> "" Then Parse(strWhere, pFields)
@@ -507,7 +511,7 @@ Namespace Geodatabase
 
         Public Function Matches(ByVal data As RowData) As Boolean
             For Each term In m_terms
-                Dim v As Object = data.Values(term.Key)
+                Dim v As Object = If(term.Key = m_oidIndex, CObj(data.Oid), data.Values(term.Key))
                 Dim blnHit As Boolean = False
                 For Each lit In term.Value
                     If SameValue(v, lit) Then
@@ -811,6 +815,10 @@ Namespace Geodatabase
             End Get
         End Property
 
+        Protected Overridable Function NewGeometryDef() As GeometryDef
+            Return New GeometryDef
+        End Function
+
         '---------------------------------------------------------- file access
 
         Protected Function Stamp() As String
@@ -838,7 +846,7 @@ Namespace Geodatabase
 
         Protected Overridable Sub ReadFile()
             Using reader As New DbfReader(m_path, Nothing)
-                SetFields(reader.Fields, False, Nothing, esriGeometryType.esriGeometryAny)
+                SetFields(reader.Fields, False, esriGeometryType.esriGeometryAny)
                 Dim deleted As Boolean
                 While reader.Read(deleted)
                     If Not deleted Then m_rows.Add(ReadValues(reader.Fields, Nothing))
@@ -862,14 +870,15 @@ Namespace Geodatabase
 
         ''' <summary>Builds Fields from the .dbf columns: OID first, then Shape for a shapefile.</summary>
         Protected Sub SetFields(ByVal dbfFields As DbfFieldCollection, ByVal blnShape As Boolean, _
-                ByVal pSR As ISpatialReference, ByVal geomType As esriGeometryType)
+                ByVal geomType As esriGeometryType)
             m_fields = New Fields
             Dim f As New Field With {.Name = If(blnShape, "FID", "OID"), .Type = esriFieldType.esriFieldTypeOID, .Length = 4, .Editable = False, .IsNullable = False}
             m_fields.AddField(f)
             OidIndex = 0
             ShapeIndex = -1
             If blnShape Then
-                Dim gd As New GeometryDef With {.GeometryType = geomType, .SpatialReference = pSR}
+                Dim gd As GeometryDef = NewGeometryDef()
+                gd.GeometryType = geomType
                 m_fields.AddField(New Field With {.Name = "Shape", .Type = esriFieldType.esriFieldTypeGeometry, .GeometryDef = gd, .IsNullable = True})
                 ShapeIndex = 1
             End If
@@ -1173,22 +1182,42 @@ Namespace Geodatabase
             MyBase.New(strShpPath)
         End Sub
 
+        ''' <summary>Read from the .prj on first use.</summary>
         Friend Overrides ReadOnly Property SpatialReferenceOrNothing As ISpatialReference
             Get
-                Load()
+                If m_sr Is Nothing Then m_sr = SpatialReferenceBridge.FromPrjFile(Path.ChangeExtension(m_path, ".prj"))
                 Return m_sr
             End Get
         End Property
+
+        Protected Overrides Function NewGeometryDef() As GeometryDef
+            Return New PrjGeometryDef(Me)
+        End Function
+
+        ''' <summary>The Shape field's definition, whose reference comes from the .prj when asked for.</summary>
+        Private Class PrjGeometryDef
+            Inherits GeometryDef
+            Private ReadOnly m_owner As ShapefileFeatureClass
+            Public Sub New(ByVal pOwner As ShapefileFeatureClass)
+                m_owner = pOwner
+            End Sub
+            Public Overrides Property SpatialReference As ISpatialReference
+                Get
+                    Return m_owner.SpatialReferenceOrNothing
+                End Get
+                Set(ByVal value As ISpatialReference)
+                End Set
+            End Property
+        End Class
 
         Protected Overrides Function StampFiles() As String()
             Return New String() {m_path, Path.ChangeExtension(m_path, ".dbf")}
         End Function
 
         Protected Overrides Sub ReadFile()
-            If m_sr Is Nothing Then m_sr = SpatialReferenceBridge.FromPrjFile(Path.ChangeExtension(m_path, ".prj"))
             Using reader = Shapefile.OpenRead(m_path)
                 m_shapeType = EsriType(reader.ShapeType)
-                SetFields(reader.Fields, True, m_sr, m_shapeType)
+                SetFields(reader.Fields, True, m_shapeType)
                 Dim deleted As Boolean
                 While reader.Read(deleted)
                     If deleted Then Continue While
@@ -1333,7 +1362,7 @@ Namespace Geodatabase
                 For Each r In m_rows
                     If r.Geometry IsNot Nothing Then env.ExpandToInclude(r.Geometry.EnvelopeInternal)
                 Next
-                Return EnvelopeOf(env, m_sr)
+                Return EnvelopeOf(env, SpatialReferenceOrNothing)
             End Get
         End Property
 
