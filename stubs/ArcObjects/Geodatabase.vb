@@ -563,6 +563,8 @@ Namespace Geodatabase
         Public Values As Object()
         Public Geometry As Nts.Geometry
         Public Oid As Integer
+        ''' <summary>The row list of the table that holds this row; Nothing once deleted.</summary>
+        Friend Owner As List(Of RowData)
 
         Friend Function Copy() As RowData
             Dim r As New RowData
@@ -786,6 +788,14 @@ Namespace Geodatabase
         Friend OidIndex As Integer = 0
         Private m_workspace As IWorkspace
 
+        ''' <summary>Writes an empty .dbf with these fields (object id and shape fields left out).</summary>
+        Public Shared Function Create(ByVal strDbfPath As String, ByVal pFields As IFields) As ShapefileTable
+            strDbfPath = ShapefileWorkspace.LocalPath(strDbfPath)
+            Using writer As New DbfWriter(strDbfPath, DbfFieldsFor(pFields), Nothing)
+            End Using
+            Return New ShapefileTable(strDbfPath)
+        End Function
+
         ''' <summary>Opens the .dbf file at that path (which may use "\").</summary>
         Public Sub New(ByVal strPath As String)
             m_path = ShapefileWorkspace.LocalPath(strPath)
@@ -962,6 +972,7 @@ Namespace Geodatabase
             Next
             r.Geometry = g
             r.Oid = m_rows.Count
+            r.Owner = m_rows
             Return r
         End Function
 
@@ -1017,7 +1028,7 @@ Namespace Geodatabase
         '---------------------------------------------------------- rows
 
         Friend Function Holds(ByVal r As RowData) As Boolean
-            Return m_rows.Contains(r)
+            Return r IsNot Nothing AndAlso r.Owner IsNot Nothing AndAlso r.Owner Is m_rows
         End Function
 
         Friend Function OpenCursor(ByVal pFilter As IQueryFilter, ByVal blnUpdate As Boolean, ByVal ids As List(Of Integer)) As Cursor
@@ -1056,6 +1067,9 @@ Namespace Geodatabase
         Friend Sub FlushPending()
             If m_pending.Count = 0 Then Exit Sub
             Load()
+            For Each r In m_pending
+                r.Owner = m_rows
+            Next
             m_rows.AddRange(m_pending)
             m_pending.Clear()
             Save()
@@ -1064,7 +1078,7 @@ Namespace Geodatabase
         Friend Sub StoreRow(ByVal pRow As Row)
             Load()
             Dim target As RowData = pRow.Source
-            If target Is Nothing OrElse Not m_rows.Contains(target) Then Throw New COMException("The row is not stored in this table.")
+            If Not Holds(target) Then Throw New COMException("The row is not stored in this table.")
             target.Values = DirectCast(pRow.Data.Values.Clone(), Object())
             Dim g As Nts.Geometry = pRow.CurrentGeometry()
             target.Geometry = If(g Is Nothing, Nothing, g.Copy())
@@ -1073,7 +1087,9 @@ Namespace Geodatabase
 
         Friend Sub DeleteData(ByVal r As RowData)
             Load()
+            If Not Holds(r) Then Throw New COMException("The row is not stored in this table.")
             m_rows.Remove(r)
+            r.Owner = Nothing
             Save()
         End Sub
 
@@ -1542,10 +1558,7 @@ Namespace Geodatabase
         ''' <summary>Writes an empty .dbf with the given fields (object id and shape fields left out).</summary>
         Public Function CreateTable(ByVal Name As String, ByVal pFields As IFields, ByVal CLSID As UID, _
                 ByVal EXTCLSID As UID, ByVal ConfigKeyword As String) As ITable Implements IFeatureWorkspace.CreateTable
-            Dim strPath As String = Path.Combine(m_folder, StripExt(Name, ".dbf") & ".dbf")
-            Using writer As New DbfWriter(strPath, ShapefileTable.DbfFieldsFor(pFields), Nothing)
-            End Using
-            Return New ShapefileTable(strPath)
+            Return ShapefileTable.Create(Path.Combine(m_folder, StripExt(Name, ".dbf") & ".dbf"), pFields)
         End Function
 
         Public Function CreateFeatureClass(ByVal Name As String, ByVal pFields As IFields, ByVal CLSID As UID, _
