@@ -1,127 +1,924 @@
 ' Stand-in for part of ESRI ArcObjects (see stubs/README.md): H5 map application stand-in.
 ' Declares only what the project's code calls, written from its callers.
+' The map application is not rebuilt: it is a plain in-memory stand-in that keeps the state the code
+' reads back; nothing is drawn, refreshes only count. To start one: New ESRI.ArcGIS.Framework.MxApplication
+' (an IApplication and IMxApplication whose Document is an MxDocument with one empty focus map); it becomes
+' the running application that New AppRef and New AppROT reach.
+
+Imports ESRI.ArcGIS.Geometry
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.Display
+Imports ESRI.ArcGIS.esriSystem
 
 Namespace Carto
 
     Public Interface IActiveView
+        Sub Refresh()
+        Sub PartialRefresh(ByVal phase As esriViewDrawPhase, ByVal data As Object, ByVal envelope As IEnvelope)
+        ReadOnly Property ScreenDisplay() As IScreenDisplay
     End Interface
 
-    Public Interface ICompositeGraphicsLayer
+    Public Interface ILayer
+        Property Name() As String
+        Property Visible() As Boolean
+        ReadOnly Property Valid() As Boolean
     End Interface
 
     Public Interface ICompositeLayer
+        ReadOnly Property Count() As Integer
+        ReadOnly Property Layer(ByVal index As Integer) As ILayer
+    End Interface
+
+    Public Interface IGraphicsLayer
+    End Interface
+
+    Public Interface ICompositeGraphicsLayer
+        Function AddLayer(ByVal name As String, ByVal pFeatureLayer As IFeatureLayer) As IGraphicsLayer
+        Sub DeleteLayer(ByVal name As String)
+    End Interface
+
+    Public Interface IGraphicsContainer
+        Sub AddElement(ByVal pElement As IElement, ByVal zorder As Integer)
+        Sub DeleteElement(ByVal pElement As IElement)
+        Sub DeleteAllElements()
+        Sub Reset()
+        Function [Next]() As IElement
     End Interface
 
     Public Interface IDataLayer2
+        Sub Disconnect()
     End Interface
 
     Public Interface IElement
+        Property Geometry() As IGeometry
+        Property Locked() As Boolean
+    End Interface
+
+    Public Interface ILineElement
+        Property Symbol() As ILineSymbol
+    End Interface
+
+    Public Interface IMarkerElement
+        Property Symbol() As IMarkerSymbol
+    End Interface
+
+    Public Interface IFillShapeElement
+        Property Symbol() As IFillSymbol
+    End Interface
+
+    Public Interface ITextElement
+        Property ScaleText() As Boolean
+        Property Text() As String
+        Property Symbol() As ITextSymbol
     End Interface
 
     Public Interface IEnumLayer
+        Sub Reset()
+        Function [Next]() As ILayer
+    End Interface
+
+    Public Interface IMap
+        Property Name() As String
+        ReadOnly Property LayerCount() As Integer
+        ReadOnly Property Layer(ByVal index As Integer) As ILayer
+        ReadOnly Property Layers(Optional ByVal uid As IUID = Nothing, Optional ByVal recursive As Boolean = False) As IEnumLayer
+        Sub AddLayer(ByVal pLayer As ILayer)
+        Sub DeleteLayer(ByVal pLayer As ILayer)
+        ReadOnly Property BasicGraphicsLayer() As IGraphicsLayer
+        ReadOnly Property SelectionCount() As Integer
+        Property SpatialReference() As ISpatialReference
+        Sub SelectByShape(ByVal pShape As IGeometry, ByVal pEnv As ISelectionEnvironment, ByVal justOne As Boolean)
+    End Interface
+
+    Public Interface IMaps
+        ReadOnly Property Count() As Integer
+        ReadOnly Property Item(ByVal index As Integer) As IMap
     End Interface
 
     Public Interface IFeatureLayer
+        Inherits ILayer
+        Property FeatureClass() As IFeatureClass
+        Property Selectable() As Boolean
+    End Interface
+
+    Public Interface IGeoFeatureLayer
+        Inherits IFeatureLayer
+        Property Renderer() As IFeatureRenderer
     End Interface
 
     Public Interface IFeatureRenderer
     End Interface
 
     Public Interface IFeatureSelection
-    End Interface
-
-    Public Interface IFillShapeElement
-    End Interface
-
-    Public Interface IGeoFeatureLayer
-    End Interface
-
-    Public Interface IGraphicsContainer
-    End Interface
-
-    Public Interface IGraphicsLayer
-    End Interface
-
-    Public Interface ILayer
+        Property SelectionSet() As ISelectionSet
+        Sub SelectionChanged()
     End Interface
 
     Public Interface ILayerEffects
-    End Interface
-
-    Public Interface ILineElement
-    End Interface
-
-    Public Interface IMap
-    End Interface
-
-    Public Interface IMaps
-    End Interface
-
-    Public Interface IMarkerElement
+        Property Transparency() As Short
     End Interface
 
     Public Interface IRasterLayer
+        Inherits ILayer
+        Sub CreateFromRaster(ByVal pRaster As IRaster)
+        Property Renderer() As IRasterRenderer
+        ReadOnly Property FilePath() As String
     End Interface
 
     Public Interface IRasterRenderer
+        Property Raster() As IRaster
+        Sub Update()
     End Interface
 
     Public Interface IRasterStretchColorRampRenderer
+        Property BandIndex() As Integer
+        Property ColorRamp() As IColorRamp
     End Interface
 
     Public Interface ISimpleRenderer
+        Property Symbol() As ISymbol
     End Interface
 
-    Public Interface ITextElement
+    Public Interface IUniqueValueRenderer
+        Property ColorScheme() As String
+        Property FieldCount() As Integer
+        Property Field(ByVal index As Integer) As String
+        Property FieldType(ByVal index As Integer) As Boolean
+        Sub AddValue(ByVal value As String, ByVal heading As String, ByVal pSymbol As ISymbol)
+        ReadOnly Property ValueCount() As Integer
+        ReadOnly Property Value(ByVal index As Integer) As String
+        ReadOnly Property Symbol(ByVal strValue As String) As ISymbol
     End Interface
 
     Public Interface ITinLayer
     End Interface
 
-    Public Interface IUniqueValueRenderer
-    End Interface
-
     Public Interface ISelectionEnvironment
+        Property CombinationMethod() As esriSelectionResultEnum
     End Interface
-
-    Public Class FeatureLayer
-    End Class
-
-    Public Class RasterLayer
-    End Class
-
-    Public Class LineElement
-    End Class
-
-    Public Class MarkerElement
-    End Class
-
-    Public Class PolygonElement
-    End Class
-
-    Public Class TextElement
-    End Class
-
-    Public Class SimpleRenderer
-    End Class
-
-    Public Class UniqueValueRenderer
-    End Class
-
-    Public Class RasterStretchColorRampRenderer
-    End Class
 
     Public Enum esriViewDrawPhase
-        esriViewGeography
-        esriViewGeoSelection
-        esriViewGraphics
+        esriViewNone = 0
+        esriViewBackground = 1
+        esriViewGeography = 2
+        esriViewGeoSelection = 4
+        esriViewGraphics = 8
+        esriViewGraphicSelection = 16
+        esriViewLabels = 32
+        esriViewForeground = 64
     End Enum
 
     Public Enum esriSelectionResultEnum
         esriSelectionResultNew
         esriSelectionResultAdd
+        esriSelectionResultSubtract
+        esriSelectionResultAnd
         esriSelectionResultXOR
     End Enum
+
+    ''' <summary>A map: an ordered list of layers (index 0 on top), one basic graphics layer, a
+    ''' spatial reference; it is also its own active view, which counts refreshes.</summary>
+    Public Class Map
+        Implements IMap, IActiveView
+
+        Private ReadOnly m_Layers As New List(Of ILayer)
+        Private ReadOnly m_Graphics As New CompositeGraphicsLayer()
+        Private ReadOnly m_Display As New ScreenDisplay()
+        Private m_Name As String = "Layers"
+        Private m_SpatialReference As ISpatialReference
+
+        ''' <summary>Refresh and PartialRefresh calls, in order ("Refresh" or the phase name).</summary>
+        Public ReadOnly Refreshes As New List(Of String)
+
+        Public Property Name() As String Implements IMap.Name
+            Get
+                Return m_Name
+            End Get
+            Set(ByVal value As String)
+                m_Name = value
+            End Set
+        End Property
+
+        Public ReadOnly Property LayerCount() As Integer Implements IMap.LayerCount
+            Get
+                Return m_Layers.Count
+            End Get
+        End Property
+
+        Public ReadOnly Property Layer(ByVal index As Integer) As ILayer Implements IMap.Layer
+            Get
+                Return m_Layers(index)
+            End Get
+        End Property
+
+        ''' <summary>A snapshot, group layers before their children when recursive, so callers may
+        ''' change the map while they walk it.</summary>
+        Public ReadOnly Property Layers(Optional ByVal uid As IUID = Nothing, Optional ByVal recursive As Boolean = False) As IEnumLayer Implements IMap.Layers
+            Get
+                Dim all As New List(Of ILayer)
+                For Each pLayer As ILayer In m_Layers
+                    all.Add(pLayer)
+                    If recursive AndAlso TypeOf pLayer Is GroupLayer Then CType(pLayer, GroupLayer).AddDescendants(all)
+                Next
+                Return New EnumLayer(all)
+            End Get
+        End Property
+
+        Public Sub AddLayer(ByVal pLayer As ILayer) Implements IMap.AddLayer
+            If pLayer Is Nothing Then Throw New ArgumentNullException("pLayer")
+            m_Layers.Insert(0, pLayer)
+        End Sub
+
+        ''' <summary>Removes the layer wherever it is, inside group layers too; a layer that is not
+        ''' in the map is ignored.</summary>
+        Public Sub DeleteLayer(ByVal pLayer As ILayer) Implements IMap.DeleteLayer
+            If m_Layers.Remove(pLayer) Then Return
+            For Each pGroup As GroupLayer In m_Layers.OfType(Of GroupLayer)()
+                If pGroup.RemoveDescendant(pLayer) Then Return
+            Next
+        End Sub
+
+        Public ReadOnly Property BasicGraphicsLayer() As IGraphicsLayer Implements IMap.BasicGraphicsLayer
+            Get
+                Return m_Graphics
+            End Get
+        End Property
+
+        ''' <summary>The number of selected features over all feature layers of the map.</summary>
+        Public ReadOnly Property SelectionCount() As Integer Implements IMap.SelectionCount
+            Get
+                Dim n As Integer = 0
+                Dim pEnum As IEnumLayer = Layers(Nothing, True)
+                Dim pLayer As ILayer = pEnum.Next
+                Do Until pLayer Is Nothing
+                    If TypeOf pLayer Is FeatureLayer Then
+                        Dim pSet As Object = CType(pLayer, IFeatureSelection).SelectionSet
+                        If pSet IsNot Nothing Then n += CInt(pSet.Count)
+                    End If
+                    pLayer = pEnum.Next
+                Loop
+                Return n
+            End Get
+        End Property
+
+        Public Property SpatialReference() As ISpatialReference Implements IMap.SpatialReference
+            Get
+                Return m_SpatialReference
+            End Get
+            Set(ByVal value As ISpatialReference)
+                m_SpatialReference = value
+            End Set
+        End Property
+
+        Public Sub SelectByShape(ByVal pShape As IGeometry, ByVal pEnv As ISelectionEnvironment, ByVal justOne As Boolean) Implements IMap.SelectByShape
+            Throw New NotImplementedException()
+        End Sub
+
+        Public Sub Refresh() Implements IActiveView.Refresh
+            Refreshes.Add("Refresh")
+        End Sub
+
+        Public Sub PartialRefresh(ByVal phase As esriViewDrawPhase, ByVal data As Object, ByVal envelope As IEnvelope) Implements IActiveView.PartialRefresh
+            Refreshes.Add(phase.ToString())
+        End Sub
+
+        Public ReadOnly Property ScreenDisplay() As IScreenDisplay Implements IActiveView.ScreenDisplay
+            Get
+                Return m_Display
+            End Get
+        End Property
+    End Class
+
+    Public Class Maps
+        Implements IMaps
+
+        Private ReadOnly m_Maps As New List(Of IMap)
+
+        Public Sub Add(ByVal pMap As IMap)
+            m_Maps.Add(pMap)
+        End Sub
+
+        Public ReadOnly Property Count() As Integer Implements IMaps.Count
+            Get
+                Return m_Maps.Count
+            End Get
+        End Property
+
+        Public ReadOnly Property Item(ByVal index As Integer) As IMap Implements IMaps.Item
+            Get
+                Return m_Maps(index)
+            End Get
+        End Property
+    End Class
+
+    Public Class EnumLayer
+        Implements IEnumLayer
+
+        Private ReadOnly m_Layers As List(Of ILayer)
+        Private m_Index As Integer
+
+        Public Sub New(ByVal layers As List(Of ILayer))
+            m_Layers = layers
+        End Sub
+
+        Public Sub Reset() Implements IEnumLayer.Reset
+            m_Index = 0
+        End Sub
+
+        Public Function [Next]() As ILayer Implements IEnumLayer.Next
+            If m_Index >= m_Layers.Count Then Return Nothing
+            m_Index += 1
+            Return m_Layers(m_Index - 1)
+        End Function
+    End Class
+
+    ''' <summary>A group layer: child layers in order, index 0 on top.</summary>
+    Public Class GroupLayer
+        Implements ILayer, ICompositeLayer
+
+        Private ReadOnly m_Layers As New List(Of ILayer)
+        Private m_Name As String = "New Group Layer"
+        Private m_Visible As Boolean = True
+
+        Public Sub Add(ByVal pLayer As ILayer)
+            m_Layers.Add(pLayer)
+        End Sub
+
+        Friend Sub AddDescendants(ByVal all As List(Of ILayer))
+            For Each pLayer As ILayer In m_Layers
+                all.Add(pLayer)
+                If TypeOf pLayer Is GroupLayer Then CType(pLayer, GroupLayer).AddDescendants(all)
+            Next
+        End Sub
+
+        Friend Function RemoveDescendant(ByVal pLayer As ILayer) As Boolean
+            If m_Layers.Remove(pLayer) Then Return True
+            For Each pGroup As GroupLayer In m_Layers.OfType(Of GroupLayer)()
+                If pGroup.RemoveDescendant(pLayer) Then Return True
+            Next
+            Return False
+        End Function
+
+        Public Property Name() As String Implements ILayer.Name
+            Get
+                Return m_Name
+            End Get
+            Set(ByVal value As String)
+                m_Name = value
+            End Set
+        End Property
+
+        Public Property Visible() As Boolean Implements ILayer.Visible
+            Get
+                Return m_Visible
+            End Get
+            Set(ByVal value As Boolean)
+                m_Visible = value
+            End Set
+        End Property
+
+        Public ReadOnly Property Valid() As Boolean Implements ILayer.Valid
+            Get
+                Return True
+            End Get
+        End Property
+
+        Public ReadOnly Property Count() As Integer Implements ICompositeLayer.Count
+            Get
+                Return m_Layers.Count
+            End Get
+        End Property
+
+        Public ReadOnly Property Layer(ByVal index As Integer) As ILayer Implements ICompositeLayer.Layer
+            Get
+                Return m_Layers(index)
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>The map's basic graphics layer: a graphics container of its own plus named graphics
+    ''' sub-layers, which are the only layers it lists.</summary>
+    Public Class CompositeGraphicsLayer
+        Inherits GraphicsSubLayer
+        Implements ICompositeGraphicsLayer, ICompositeLayer
+
+        Private ReadOnly m_SubLayers As New List(Of GraphicsSubLayer)
+
+        Public Sub New()
+            MyBase.New("<Default>")
+        End Sub
+
+        Public Function AddLayer(ByVal name As String, ByVal pFeatureLayer As IFeatureLayer) As IGraphicsLayer Implements ICompositeGraphicsLayer.AddLayer
+            Dim pNew As New GraphicsSubLayer(name)
+            m_SubLayers.Add(pNew)
+            Return pNew
+        End Function
+
+        Public Sub DeleteLayer(ByVal name As String) Implements ICompositeGraphicsLayer.DeleteLayer
+            Dim pFound As GraphicsSubLayer = m_SubLayers.FirstOrDefault(Function(l) l.Name = name)
+            If pFound Is Nothing Then Throw New ArgumentException("No graphics layer named " & name)
+            m_SubLayers.Remove(pFound)
+        End Sub
+
+        Public ReadOnly Property Count() As Integer Implements ICompositeLayer.Count
+            Get
+                Return m_SubLayers.Count
+            End Get
+        End Property
+
+        Public ReadOnly Property Layer(ByVal index As Integer) As ILayer Implements ICompositeLayer.Layer
+            Get
+                Return m_SubLayers(index)
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>A named graphics layer holding elements in the order they were added.</summary>
+    Public Class GraphicsSubLayer
+        Implements ILayer, IGraphicsLayer, IGraphicsContainer
+
+        Private ReadOnly m_Elements As New List(Of IElement)
+        Private m_Index As Integer
+        Private m_Name As String
+        Private m_Visible As Boolean = True
+
+        Public Sub New(ByVal name As String)
+            m_Name = name
+        End Sub
+
+        Public Property Name() As String Implements ILayer.Name
+            Get
+                Return m_Name
+            End Get
+            Set(ByVal value As String)
+                m_Name = value
+            End Set
+        End Property
+
+        Public Property Visible() As Boolean Implements ILayer.Visible
+            Get
+                Return m_Visible
+            End Get
+            Set(ByVal value As Boolean)
+                m_Visible = value
+            End Set
+        End Property
+
+        Public ReadOnly Property Valid() As Boolean Implements ILayer.Valid
+            Get
+                Return True
+            End Get
+        End Property
+
+        Public Sub AddElement(ByVal pElement As IElement, ByVal zorder As Integer) Implements IGraphicsContainer.AddElement
+            If pElement Is Nothing Then Throw New ArgumentNullException("pElement")
+            m_Elements.Add(pElement)
+        End Sub
+
+        Public Sub DeleteElement(ByVal pElement As IElement) Implements IGraphicsContainer.DeleteElement
+            Dim i As Integer = m_Elements.IndexOf(pElement)
+            If i < 0 Then Throw New ArgumentException("The element is not in this graphics layer")
+            m_Elements.RemoveAt(i)
+            If i < m_Index Then m_Index -= 1
+        End Sub
+
+        Public Sub DeleteAllElements() Implements IGraphicsContainer.DeleteAllElements
+            m_Elements.Clear()
+            m_Index = 0
+        End Sub
+
+        Public Sub Reset() Implements IGraphicsContainer.Reset
+            m_Index = 0
+        End Sub
+
+        Public Function [Next]() As IElement Implements IGraphicsContainer.Next
+            If m_Index >= m_Elements.Count Then Return Nothing
+            m_Index += 1
+            Return m_Elements(m_Index - 1)
+        End Function
+    End Class
+
+    Public MustInherit Class ElementBase
+        Implements IElement
+
+        Private m_Geometry As IGeometry
+        Private m_Locked As Boolean
+
+        Public Property Geometry() As IGeometry Implements IElement.Geometry
+            Get
+                Return m_Geometry
+            End Get
+            Set(ByVal value As IGeometry)
+                m_Geometry = value
+            End Set
+        End Property
+
+        Public Property Locked() As Boolean Implements IElement.Locked
+            Get
+                Return m_Locked
+            End Get
+            Set(ByVal value As Boolean)
+                m_Locked = value
+            End Set
+        End Property
+    End Class
+
+    Public Class LineElement
+        Inherits ElementBase
+        Implements ILineElement
+
+        Private m_Symbol As ILineSymbol = New SimpleLineSymbol()
+
+        Public Property Symbol() As ILineSymbol Implements ILineElement.Symbol
+            Get
+                Return m_Symbol
+            End Get
+            Set(ByVal value As ILineSymbol)
+                m_Symbol = value
+            End Set
+        End Property
+    End Class
+
+    Public Class MarkerElement
+        Inherits ElementBase
+        Implements IMarkerElement
+
+        Private m_Symbol As IMarkerSymbol = New SimpleMarkerSymbol()
+
+        Public Property Symbol() As IMarkerSymbol Implements IMarkerElement.Symbol
+            Get
+                Return m_Symbol
+            End Get
+            Set(ByVal value As IMarkerSymbol)
+                m_Symbol = value
+            End Set
+        End Property
+    End Class
+
+    Public Class PolygonElement
+        Inherits ElementBase
+        Implements IFillShapeElement
+
+        Private m_Symbol As IFillSymbol = New SimpleFillSymbol()
+
+        Public Property Symbol() As IFillSymbol Implements IFillShapeElement.Symbol
+            Get
+                Return m_Symbol
+            End Get
+            Set(ByVal value As IFillSymbol)
+                m_Symbol = value
+            End Set
+        End Property
+    End Class
+
+    Public Class TextElement
+        Inherits ElementBase
+        Implements ITextElement
+
+        Private m_ScaleText As Boolean = True
+        Private m_Text As String = ""
+        Private m_Symbol As ITextSymbol = New TextSymbol()
+
+        Public Property ScaleText() As Boolean Implements ITextElement.ScaleText
+            Get
+                Return m_ScaleText
+            End Get
+            Set(ByVal value As Boolean)
+                m_ScaleText = value
+            End Set
+        End Property
+
+        Public Property Text() As String Implements ITextElement.Text
+            Get
+                Return m_Text
+            End Get
+            Set(ByVal value As String)
+                m_Text = value
+            End Set
+        End Property
+
+        Public Property Symbol() As ITextSymbol Implements ITextElement.Symbol
+            Get
+                Return m_Symbol
+            End Get
+            Set(ByVal value As ITextSymbol)
+                m_Symbol = value
+            End Set
+        End Property
+    End Class
+
+    ''' <summary>A layer over a feature class, with its renderer, selectability and selection.</summary>
+    Public Class FeatureLayer
+        Implements IGeoFeatureLayer, IFeatureSelection, IDataLayer2
+
+        Private m_FeatureClass As IFeatureClass
+        Private m_Name As String = ""
+        Private m_Visible As Boolean = True
+        Private m_Selectable As Boolean = True
+        Private m_Renderer As IFeatureRenderer
+        Private m_SelectionSet As ISelectionSet
+        Private m_Connected As Boolean = True
+
+        Public Property Name() As String Implements ILayer.Name
+            Get
+                Return m_Name
+            End Get
+            Set(ByVal value As String)
+                m_Name = value
+            End Set
+        End Property
+
+        Public Property Visible() As Boolean Implements ILayer.Visible
+            Get
+                Return m_Visible
+            End Get
+            Set(ByVal value As Boolean)
+                m_Visible = value
+            End Set
+        End Property
+
+        ''' <summary>A layer is valid while it has its feature class and is connected.</summary>
+        Public ReadOnly Property Valid() As Boolean Implements ILayer.Valid
+            Get
+                Return m_FeatureClass IsNot Nothing AndAlso m_Connected
+            End Get
+        End Property
+
+        Public Property FeatureClass() As IFeatureClass Implements IFeatureLayer.FeatureClass
+            Get
+                Return m_FeatureClass
+            End Get
+            Set(ByVal value As IFeatureClass)
+                m_FeatureClass = value
+                m_SelectionSet = Nothing
+            End Set
+        End Property
+
+        Public Property Selectable() As Boolean Implements IFeatureLayer.Selectable
+            Get
+                Return m_Selectable
+            End Get
+            Set(ByVal value As Boolean)
+                m_Selectable = value
+            End Set
+        End Property
+
+        Public Property Renderer() As IFeatureRenderer Implements IGeoFeatureLayer.Renderer
+            Get
+                Return m_Renderer
+            End Get
+            Set(ByVal value As IFeatureRenderer)
+                m_Renderer = value
+            End Set
+        End Property
+
+        Public Property SelectionSet() As ISelectionSet Implements IFeatureSelection.SelectionSet
+            Get
+                Return m_SelectionSet
+            End Get
+            Set(ByVal value As ISelectionSet)
+                m_SelectionSet = value
+            End Set
+        End Property
+
+        Public Sub SelectionChanged() Implements IFeatureSelection.SelectionChanged
+        End Sub
+
+        Public Sub Disconnect() Implements IDataLayer2.Disconnect
+            m_Connected = False
+        End Sub
+
+        ''' <summary>False once the data source was disconnected.</summary>
+        Public ReadOnly Property Connected() As Boolean
+            Get
+                Return m_Connected
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>A layer over a raster, with its renderer and transparency.</summary>
+    Public Class RasterLayer
+        Implements IRasterLayer, IDataLayer2, ILayerEffects
+
+        Private m_Raster As IRaster
+        Private m_FilePath As String = ""
+        Private m_Name As String = ""
+        Private m_Visible As Boolean = True
+        Private m_Renderer As IRasterRenderer
+        Private m_Transparency As Short
+        Private m_Connected As Boolean = True
+
+        Public Sub CreateFromRaster(ByVal pRaster As IRaster) Implements IRasterLayer.CreateFromRaster
+            If pRaster Is Nothing Then Throw New ArgumentNullException("pRaster")
+            m_Raster = pRaster
+        End Sub
+
+        Public Property Name() As String Implements ILayer.Name
+            Get
+                Return m_Name
+            End Get
+            Set(ByVal value As String)
+                m_Name = value
+            End Set
+        End Property
+
+        Public Property Visible() As Boolean Implements ILayer.Visible
+            Get
+                Return m_Visible
+            End Get
+            Set(ByVal value As Boolean)
+                m_Visible = value
+            End Set
+        End Property
+
+        Public ReadOnly Property Valid() As Boolean Implements ILayer.Valid
+            Get
+                Return m_Raster IsNot Nothing AndAlso m_Connected
+            End Get
+        End Property
+
+        Public Property Renderer() As IRasterRenderer Implements IRasterLayer.Renderer
+            Get
+                Return m_Renderer
+            End Get
+            Set(ByVal value As IRasterRenderer)
+                m_Renderer = value
+            End Set
+        End Property
+
+        Public ReadOnly Property FilePath() As String Implements IRasterLayer.FilePath
+            Get
+                Return m_FilePath
+            End Get
+        End Property
+
+        Public Property Transparency() As Short Implements ILayerEffects.Transparency
+            Get
+                Return m_Transparency
+            End Get
+            Set(ByVal value As Short)
+                m_Transparency = value
+            End Set
+        End Property
+
+        Public Sub Disconnect() Implements IDataLayer2.Disconnect
+            m_Connected = False
+        End Sub
+
+        ''' <summary>False once the data source was disconnected.</summary>
+        Public ReadOnly Property Connected() As Boolean
+            Get
+                Return m_Connected
+            End Get
+        End Property
+    End Class
+
+    Public Class SimpleRenderer
+        Implements ISimpleRenderer, IFeatureRenderer
+
+        Private m_Symbol As ISymbol
+
+        Public Property Symbol() As ISymbol Implements ISimpleRenderer.Symbol
+            Get
+                Return m_Symbol
+            End Get
+            Set(ByVal value As ISymbol)
+                m_Symbol = value
+            End Set
+        End Property
+    End Class
+
+    ''' <summary>Keeps its fields and one symbol per value; a value added again keeps its first symbol.</summary>
+    Public Class UniqueValueRenderer
+        Implements IUniqueValueRenderer, IFeatureRenderer
+
+        Private m_ColorScheme As String = ""
+        Private m_Fields As String() = New String(0) {}
+        Private m_FieldTypes As Boolean() = New Boolean(0) {}
+        Private ReadOnly m_Values As New List(Of String)
+        Private ReadOnly m_Symbols As New Dictionary(Of String, ISymbol)
+
+        Public Property ColorScheme() As String Implements IUniqueValueRenderer.ColorScheme
+            Get
+                Return m_ColorScheme
+            End Get
+            Set(ByVal value As String)
+                m_ColorScheme = value
+            End Set
+        End Property
+
+        Public Property FieldCount() As Integer Implements IUniqueValueRenderer.FieldCount
+            Get
+                Return m_Fields.Length
+            End Get
+            Set(ByVal value As Integer)
+                ReDim Preserve m_Fields(value - 1)
+                ReDim Preserve m_FieldTypes(value - 1)
+            End Set
+        End Property
+
+        Public Property Field(ByVal index As Integer) As String Implements IUniqueValueRenderer.Field
+            Get
+                Return m_Fields(index)
+            End Get
+            Set(ByVal value As String)
+                m_Fields(index) = value
+            End Set
+        End Property
+
+        Public Property FieldType(ByVal index As Integer) As Boolean Implements IUniqueValueRenderer.FieldType
+            Get
+                Return m_FieldTypes(index)
+            End Get
+            Set(ByVal value As Boolean)
+                m_FieldTypes(index) = value
+            End Set
+        End Property
+
+        Public Sub AddValue(ByVal value As String, ByVal heading As String, ByVal pSymbol As ISymbol) Implements IUniqueValueRenderer.AddValue
+            If m_Symbols.ContainsKey(value) Then Return
+            m_Values.Add(value)
+            m_Symbols(value) = pSymbol
+        End Sub
+
+        Public ReadOnly Property ValueCount() As Integer Implements IUniqueValueRenderer.ValueCount
+            Get
+                Return m_Values.Count
+            End Get
+        End Property
+
+        Public ReadOnly Property Value(ByVal index As Integer) As String Implements IUniqueValueRenderer.Value
+            Get
+                Return m_Values(index)
+            End Get
+        End Property
+
+        Public ReadOnly Property Symbol(ByVal strValue As String) As ISymbol Implements IUniqueValueRenderer.Symbol
+            Get
+                Dim pSymbol As ISymbol = Nothing
+                m_Symbols.TryGetValue(strValue, pSymbol)
+                Return pSymbol
+            End Get
+        End Property
+    End Class
+
+    Public Class RasterStretchColorRampRenderer
+        Implements IRasterStretchColorRampRenderer, IRasterRenderer
+
+        Private m_BandIndex As Integer
+        Private m_ColorRamp As IColorRamp
+        Private m_Raster As IRaster
+
+        ''' <summary>How many times Update ran.</summary>
+        Public Updates As Integer
+
+        Public Property BandIndex() As Integer Implements IRasterStretchColorRampRenderer.BandIndex
+            Get
+                Return m_BandIndex
+            End Get
+            Set(ByVal value As Integer)
+                m_BandIndex = value
+            End Set
+        End Property
+
+        Public Property ColorRamp() As IColorRamp Implements IRasterStretchColorRampRenderer.ColorRamp
+            Get
+                Return m_ColorRamp
+            End Get
+            Set(ByVal value As IColorRamp)
+                m_ColorRamp = value
+            End Set
+        End Property
+
+        Public Property Raster() As IRaster Implements IRasterRenderer.Raster
+            Get
+                Return m_Raster
+            End Get
+            Set(ByVal value As IRaster)
+                m_Raster = value
+            End Set
+        End Property
+
+        Public Sub Update() Implements IRasterRenderer.Update
+            If m_Raster Is Nothing Then Throw New InvalidOperationException("The renderer has no raster")
+            Updates += 1
+        End Sub
+    End Class
+
+    Public Class SelectionEnvironment
+        Implements ISelectionEnvironment
+
+        Private m_Method As esriSelectionResultEnum = esriSelectionResultEnum.esriSelectionResultNew
+
+        Public Property CombinationMethod() As esriSelectionResultEnum Implements ISelectionEnvironment.CombinationMethod
+            Get
+                Return m_Method
+            End Get
+            Set(ByVal value As esriSelectionResultEnum)
+                m_Method = value
+            End Set
+        End Property
+    End Class
 
 End Namespace
 
@@ -130,136 +927,712 @@ Namespace Display
     Public Interface IColor
     End Interface
 
-    Public Interface IColorRamp
-    End Interface
-
-    Public Interface IColorRampSymbol
-    End Interface
-
-    Public Interface IEnumColors
-    End Interface
-
-    Public Interface IFillSymbol
-    End Interface
-
-    Public Interface ILineSymbol
-    End Interface
-
-    Public Interface IRandomColorRamp
-    End Interface
-
     Public Interface IRgbColor
-    End Interface
-
-    Public Interface IScreenDisplay
-    End Interface
-
-    Public Interface ISimpleFillSymbol
-    End Interface
-
-    Public Interface ISimpleLineSymbol
-    End Interface
-
-    Public Interface ISimpleMarkerSymbol
-    End Interface
-
-    Public Interface IStyleGallery
-    End Interface
-
-    Public Interface IStyleGalleryItem
-    End Interface
-
-    Public Interface IEnumStyleGalleryItem
+        Inherits IColor
+        Property Red() As Integer
+        Property Green() As Integer
+        Property Blue() As Integer
+        Property UseWindowsDithering() As Boolean
     End Interface
 
     Public Interface ISymbol
     End Interface
 
-    Public Interface ITextSymbol
+    Public Interface ILineSymbol
+        Inherits ISymbol
+        Property Color() As IColor
+        Property Width() As Double
     End Interface
 
-    Public Class RgbColor
-    End Class
+    Public Interface ISimpleLineSymbol
+        Inherits ILineSymbol
+        Property Style() As esriSimpleLineStyle
+    End Interface
 
-    Public Class SimpleFillSymbol
-    End Class
+    Public Interface IMarkerSymbol
+        Inherits ISymbol
+        Property Color() As IColor
+    End Interface
 
-    Public Class SimpleLineSymbol
-    End Class
+    Public Interface ISimpleMarkerSymbol
+        Inherits IMarkerSymbol
+    End Interface
 
-    Public Class SimpleMarkerSymbol
-    End Class
+    Public Interface IFillSymbol
+        Inherits ISymbol
+        Property Color() As IColor
+        Property Outline() As ILineSymbol
+    End Interface
 
-    Public Class TextSymbol
-    End Class
+    Public Interface ISimpleFillSymbol
+        Inherits IFillSymbol
+        Property Style() As esriSimpleFillStyle
+    End Interface
 
-    Public Class ColorRampSymbol
-    End Class
+    Public Interface ITextSymbol
+        Inherits ISymbol
+        Property Size() As Double
+        Property Angle() As Double
+    End Interface
+
+    Public Interface IEnumColors
+        Sub Reset()
+        Function [Next]() As IColor
+    End Interface
+
+    Public Interface IColorRamp
+        Property Name() As String
+        Property Size() As Integer
+        Sub CreateRamp(ByRef ok As Boolean)
+        ReadOnly Property Colors() As IEnumColors
+    End Interface
+
+    Public Interface IRandomColorRamp
+        Inherits IColorRamp
+    End Interface
+
+    Public Interface IColorRampSymbol
+        Inherits ISymbol
+        Property ColorRamp() As IColorRamp
+    End Interface
+
+    Public Interface IStyleGallery
+        ReadOnly Property Items(ByVal className As String, ByVal styleSet As Object, ByVal category As String) As IEnumStyleGalleryItem
+    End Interface
+
+    Public Interface IStyleGalleryItem
+        Property Name() As String
+        Property Category() As String
+        Property Item() As Object
+    End Interface
+
+    Public Interface IEnumStyleGalleryItem
+        Sub Reset()
+        Function [Next]() As IStyleGalleryItem
+    End Interface
+
+    Public Interface IScreenDisplay
+    End Interface
 
     Public Enum esriSimpleFillStyle
-        esriSFSSolid
-        esriSFSHollow
-        esriSFSBackwardDiagonal
+        esriSFSSolid = 0
+        esriSFSNull = 1
+        esriSFSHollow = 1
+        esriSFSHorizontal = 2
+        esriSFSVertical = 3
+        esriSFSForwardDiagonal = 4
+        esriSFSBackwardDiagonal = 5
+        esriSFSCross = 6
+        esriSFSDiagonalCross = 7
     End Enum
 
     Public Enum esriSimpleLineStyle
-        esriSLSSolid
+        esriSLSSolid = 0
+        esriSLSDash = 1
+        esriSLSDot = 2
+        esriSLSDashDot = 3
+        esriSLSDashDotDot = 4
+        esriSLSNull = 5
+        esriSLSInsideFrame = 6
     End Enum
+
+    Public Class RgbColor
+        Implements IRgbColor
+
+        Private m_Red, m_Green, m_Blue As Integer
+        Private m_Dithering As Boolean
+
+        Public Property Red() As Integer Implements IRgbColor.Red
+            Get
+                Return m_Red
+            End Get
+            Set(ByVal value As Integer)
+                m_Red = CheckComponent(value)
+            End Set
+        End Property
+
+        Public Property Green() As Integer Implements IRgbColor.Green
+            Get
+                Return m_Green
+            End Get
+            Set(ByVal value As Integer)
+                m_Green = CheckComponent(value)
+            End Set
+        End Property
+
+        Public Property Blue() As Integer Implements IRgbColor.Blue
+            Get
+                Return m_Blue
+            End Get
+            Set(ByVal value As Integer)
+                m_Blue = CheckComponent(value)
+            End Set
+        End Property
+
+        Public Property UseWindowsDithering() As Boolean Implements IRgbColor.UseWindowsDithering
+            Get
+                Return m_Dithering
+            End Get
+            Set(ByVal value As Boolean)
+                m_Dithering = value
+            End Set
+        End Property
+
+        Private Shared Function CheckComponent(ByVal value As Integer) As Integer
+            If value < 0 OrElse value > 255 Then Throw New ArgumentOutOfRangeException("value", "A colour component lies between 0 and 255")
+            Return value
+        End Function
+    End Class
+
+    Public Class SimpleLineSymbol
+        Implements ISimpleLineSymbol
+
+        Private m_Color As IColor
+        Private m_Width As Double = 1
+        Private m_Style As esriSimpleLineStyle = esriSimpleLineStyle.esriSLSSolid
+
+        Public Property Color() As IColor Implements ILineSymbol.Color
+            Get
+                Return m_Color
+            End Get
+            Set(ByVal value As IColor)
+                m_Color = value
+            End Set
+        End Property
+
+        Public Property Width() As Double Implements ILineSymbol.Width
+            Get
+                Return m_Width
+            End Get
+            Set(ByVal value As Double)
+                m_Width = value
+            End Set
+        End Property
+
+        Public Property Style() As esriSimpleLineStyle Implements ISimpleLineSymbol.Style
+            Get
+                Return m_Style
+            End Get
+            Set(ByVal value As esriSimpleLineStyle)
+                m_Style = value
+            End Set
+        End Property
+    End Class
+
+    Public Class SimpleMarkerSymbol
+        Implements ISimpleMarkerSymbol
+
+        Private m_Color As IColor
+
+        Public Property Color() As IColor Implements IMarkerSymbol.Color
+            Get
+                Return m_Color
+            End Get
+            Set(ByVal value As IColor)
+                m_Color = value
+            End Set
+        End Property
+    End Class
+
+    Public Class SimpleFillSymbol
+        Implements ISimpleFillSymbol
+
+        Private m_Color As IColor
+        Private m_Outline As ILineSymbol = New SimpleLineSymbol()
+        Private m_Style As esriSimpleFillStyle = esriSimpleFillStyle.esriSFSSolid
+
+        Public Property Color() As IColor Implements IFillSymbol.Color
+            Get
+                Return m_Color
+            End Get
+            Set(ByVal value As IColor)
+                m_Color = value
+            End Set
+        End Property
+
+        Public Property Outline() As ILineSymbol Implements IFillSymbol.Outline
+            Get
+                Return m_Outline
+            End Get
+            Set(ByVal value As ILineSymbol)
+                m_Outline = value
+            End Set
+        End Property
+
+        Public Property Style() As esriSimpleFillStyle Implements ISimpleFillSymbol.Style
+            Get
+                Return m_Style
+            End Get
+            Set(ByVal value As esriSimpleFillStyle)
+                m_Style = value
+            End Set
+        End Property
+    End Class
+
+    Public Class TextSymbol
+        Implements ITextSymbol
+
+        Private m_Size As Double = 8
+        Private m_Angle As Double
+
+        Public Property Size() As Double Implements ITextSymbol.Size
+            Get
+                Return m_Size
+            End Get
+            Set(ByVal value As Double)
+                m_Size = value
+            End Set
+        End Property
+
+        Public Property Angle() As Double Implements ITextSymbol.Angle
+            Get
+                Return m_Angle
+            End Get
+            Set(ByVal value As Double)
+                m_Angle = value
+            End Set
+        End Property
+    End Class
+
+    Public Class ColorRampSymbol
+        Implements IColorRampSymbol
+
+        Private m_ColorRamp As IColorRamp
+
+        Public Property ColorRamp() As IColorRamp Implements IColorRampSymbol.ColorRamp
+            Get
+                Return m_ColorRamp
+            End Get
+            Set(ByVal value As IColorRamp)
+                m_ColorRamp = value
+            End Set
+        End Property
+    End Class
+
+    Public Class EnumColors
+        Implements IEnumColors
+
+        Private ReadOnly m_Colors As List(Of IColor)
+        Private m_Index As Integer
+
+        Public Sub New(ByVal colors As List(Of IColor))
+            m_Colors = colors
+        End Sub
+
+        Public Sub Reset() Implements IEnumColors.Reset
+            m_Index = 0
+        End Sub
+
+        Public Function [Next]() As IColor Implements IEnumColors.Next
+            If m_Index >= m_Colors.Count Then Return Nothing
+            m_Index += 1
+            Return m_Colors(m_Index - 1)
+        End Function
+    End Class
+
+    Public Class ScreenDisplay
+        Implements IScreenDisplay
+    End Class
 
 End Namespace
 
 Namespace ArcMapUI
 
     Public Interface IMxApplication
+        ReadOnly Property SelectionEnvironment() As Carto.ISelectionEnvironment
     End Interface
 
     Public Interface IMxDocument
+        Property FocusMap() As Carto.IMap
+        ReadOnly Property Maps() As Carto.IMaps
+        ReadOnly Property ActiveView() As Carto.IActiveView
+        ReadOnly Property StyleGallery() As IStyleGallery
+        Sub UpdateContents()
+        ''' <summary>The mouse position in map units; a test driver sets it before each mouse event.</summary>
+        Property CurrentLocation() As IPoint
     End Interface
+
+    ''' <summary>The map document: its maps (the first is the focus map at start), style gallery and
+    ''' the mouse location.</summary>
+    Public Class MxDocument
+        Implements IMxDocument, Framework.IDocument
+
+        Private ReadOnly m_Maps As New Carto.Maps()
+        Private m_FocusMap As Carto.IMap
+        Private m_CurrentLocation As IPoint
+        Private ReadOnly m_CommandBars As New Framework.CommandBars()
+
+        ''' <summary>How many times UpdateContents ran.</summary>
+        Public ContentsUpdates As Integer
+
+        Public Sub New()
+            Dim pMap As New Carto.Map()
+            m_Maps.Add(pMap)
+            m_FocusMap = pMap
+        End Sub
+
+        Public Property FocusMap() As Carto.IMap Implements IMxDocument.FocusMap
+            Get
+                Return m_FocusMap
+            End Get
+            Set(ByVal value As Carto.IMap)
+                m_FocusMap = value
+            End Set
+        End Property
+
+        Public ReadOnly Property Maps() As Carto.IMaps Implements IMxDocument.Maps
+            Get
+                Return m_Maps
+            End Get
+        End Property
+
+        Public ReadOnly Property ActiveView() As Carto.IActiveView Implements IMxDocument.ActiveView
+            Get
+                Return CType(m_FocusMap, Carto.IActiveView)
+            End Get
+        End Property
+
+        Public ReadOnly Property StyleGallery() As IStyleGallery Implements IMxDocument.StyleGallery
+            Get
+                Throw New NotImplementedException()
+            End Get
+        End Property
+
+        Public Sub UpdateContents() Implements IMxDocument.UpdateContents
+            ContentsUpdates += 1
+        End Sub
+
+        Public Property CurrentLocation() As IPoint Implements IMxDocument.CurrentLocation
+            Get
+                Return m_CurrentLocation
+            End Get
+            Set(ByVal value As IPoint)
+                m_CurrentLocation = value
+            End Set
+        End Property
+
+        Public ReadOnly Property CommandBars() As Framework.ICommandBars Implements Framework.IDocument.CommandBars
+            Get
+                Return m_CommandBars
+            End Get
+        End Property
+    End Class
 
 End Namespace
 
 Namespace Framework
 
     Public Interface IApplication
+        ReadOnly Property Document() As IDocument
+        ReadOnly Property StatusBar() As IStatusBar
+        ReadOnly Property Templates() As ITemplates
+        Property CurrentTool() As ICommandItem
+        Function FindExtensionByCLSID(ByVal extensionCLSID As IUID) As Object
     End Interface
 
     Public Interface IDocument
+        ReadOnly Property CommandBars() As ICommandBars
+    End Interface
+
+    Public Interface ICommandBars
+        Function Find(ByVal identifier As Object, Optional ByVal noRecurse As Boolean = False, Optional ByVal noCreate As Boolean = False) As ICommandItem
     End Interface
 
     Public Interface ICommandBar
     End Interface
 
     Public Interface ICommandItem
+        Property Action() As String
+        ReadOnly Property BuiltIn() As Boolean
+        Property Caption() As String
+        ReadOnly Property Category() As String
+        ReadOnly Property Command() As SystemUI.ICommand
+        Sub Delete()
+        Sub Execute()
+        Property FaceID() As Object
+        Property Group() As Boolean
+        Property HelpContextID() As Integer
+        Property HelpFile() As String
+        ReadOnly Property ID() As UID
+        ReadOnly Property Index() As Integer
+        Property Message() As String
+        Property Name() As String
+        ReadOnly Property Parent() As ICommandBar
+        Sub Refresh()
+        Sub Reset()
+        Property Style() As SystemUI.esriCommandStyles
+        Property Tag() As String
+        Property Tooltip() As String
+        ReadOnly Property Type() As esriCommandTypes
     End Interface
 
     Public Interface ITemplates
+        ReadOnly Property Count() As Integer
+        ReadOnly Property Item(ByVal index As Integer) As String
     End Interface
 
     Public Interface IAppROT
+        ReadOnly Property Count() As Integer
+        ReadOnly Property Item(ByVal index As Integer) As IApplication
     End Interface
 
-    Public Class AppROT
-    End Class
-
-    Public Class AppRef
-    End Class
-
     Public Enum esriCommandTypes
-        None
+        esriCmdTypeCommand = 0
+        esriCmdTypeMenu = 1
+        esriCmdTypeToolbar = 2
+        esriCmdTypeTool = 3
+        esriCmdTypeToolControl = 4
+        esriCmdTypeMultiItem = 5
+        esriCmdTypeUIControl = 6
+        esriCmdTypeExtensionSubMenu = 7
     End Enum
+
+    ''' <summary>The stand-in map application. Each New one becomes the running application.</summary>
+    Public Class MxApplication
+        Implements IApplication, ArcMapUI.IMxApplication
+
+        Private Shared s_Running As MxApplication
+
+        Private ReadOnly m_Document As New ArcMapUI.MxDocument()
+        Private ReadOnly m_StatusBar As New AppStatusBar()
+        Private ReadOnly m_Templates As New Templates()
+        Private ReadOnly m_SelectionEnvironment As New Carto.SelectionEnvironment()
+        Private m_CurrentTool As ICommandItem
+
+        ''' <summary>Starts an application with an empty document; mxdPath, if given, is the open
+        ''' document's file, listed last in Templates.</summary>
+        Public Sub New(Optional ByVal mxdPath As String = "")
+            If mxdPath <> "" Then m_Templates.Add(mxdPath)
+            s_Running = Me
+        End Sub
+
+        ''' <summary>The running application, Nothing before the first is started.</summary>
+        Public Shared ReadOnly Property Running() As MxApplication
+            Get
+                Return s_Running
+            End Get
+        End Property
+
+        Public ReadOnly Property Document() As IDocument Implements IApplication.Document
+            Get
+                Return m_Document
+            End Get
+        End Property
+
+        Public ReadOnly Property StatusBar() As IStatusBar Implements IApplication.StatusBar
+            Get
+                Return m_StatusBar
+            End Get
+        End Property
+
+        Public ReadOnly Property Templates() As ITemplates Implements IApplication.Templates
+            Get
+                Return m_Templates
+            End Get
+        End Property
+
+        Public Property CurrentTool() As ICommandItem Implements IApplication.CurrentTool
+            Get
+                Return m_CurrentTool
+            End Get
+            Set(ByVal value As ICommandItem)
+                m_CurrentTool = value
+            End Set
+        End Property
+
+        ''' <summary>The editor extension is loaded; no other extension is.</summary>
+        Public Function FindExtensionByCLSID(ByVal extensionCLSID As IUID) As Object Implements IApplication.FindExtensionByCLSID
+            Throw New NotImplementedException()
+        End Function
+
+        Public ReadOnly Property SelectionEnvironment() As Carto.ISelectionEnvironment Implements ArcMapUI.IMxApplication.SelectionEnvironment
+            Get
+                Return m_SelectionEnvironment
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>A reference to the running application (one is started if none runs).</summary>
+    Public Class AppRef
+        Implements IApplication, ArcMapUI.IMxApplication
+
+        Private ReadOnly m_App As MxApplication
+
+        Public Sub New()
+            m_App = If(MxApplication.Running, New MxApplication())
+        End Sub
+
+        Public ReadOnly Property Document() As IDocument Implements IApplication.Document
+            Get
+                Return m_App.Document
+            End Get
+        End Property
+
+        Public ReadOnly Property StatusBar() As IStatusBar Implements IApplication.StatusBar
+            Get
+                Return m_App.StatusBar
+            End Get
+        End Property
+
+        Public ReadOnly Property Templates() As ITemplates Implements IApplication.Templates
+            Get
+                Return m_App.Templates
+            End Get
+        End Property
+
+        Public Property CurrentTool() As ICommandItem Implements IApplication.CurrentTool
+            Get
+                Return m_App.CurrentTool
+            End Get
+            Set(ByVal value As ICommandItem)
+                m_App.CurrentTool = value
+            End Set
+        End Property
+
+        Public Function FindExtensionByCLSID(ByVal extensionCLSID As IUID) As Object Implements IApplication.FindExtensionByCLSID
+            Return m_App.FindExtensionByCLSID(extensionCLSID)
+        End Function
+
+        Public ReadOnly Property SelectionEnvironment() As Carto.ISelectionEnvironment Implements ArcMapUI.IMxApplication.SelectionEnvironment
+            Get
+                Return m_App.SelectionEnvironment
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>The running applications: the running map application, if any. No catalog
+    ''' application runs.</summary>
+    Public Class AppROT
+        Implements IAppROT
+
+        Public ReadOnly Property Count() As Integer Implements IAppROT.Count
+            Get
+                Return If(MxApplication.Running Is Nothing, 0, 1)
+            End Get
+        End Property
+
+        Public ReadOnly Property Item(ByVal index As Integer) As IApplication Implements IAppROT.Item
+            Get
+                If index <> 0 OrElse MxApplication.Running Is Nothing Then Throw New ArgumentOutOfRangeException("index")
+                Return MxApplication.Running
+            End Get
+        End Property
+    End Class
+
+    Public Class Templates
+        Implements ITemplates
+
+        Private ReadOnly m_Paths As New List(Of String)
+
+        Public Sub Add(ByVal path As String)
+            m_Paths.Add(path)
+        End Sub
+
+        Public ReadOnly Property Count() As Integer Implements ITemplates.Count
+            Get
+                Return m_Paths.Count
+            End Get
+        End Property
+
+        Public ReadOnly Property Item(ByVal index As Integer) As String Implements ITemplates.Item
+            Get
+                Return m_Paths(index)
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>The document's command bars; the stand-in has no commands on them.</summary>
+    Public Class CommandBars
+        Implements ICommandBars
+
+        Public Function Find(ByVal identifier As Object, Optional ByVal noRecurse As Boolean = False, Optional ByVal noCreate As Boolean = False) As ICommandItem Implements ICommandBars.Find
+            Return Nothing
+        End Function
+    End Class
+
+    Public Class AppStatusBar
+        Implements IStatusBar
+
+        Private ReadOnly m_ProgressBar As New AppStepProgressor()
+
+        Public ReadOnly Property ProgressBar() As IStepProgressor Implements IStatusBar.ProgressBar
+            Get
+                Return m_ProgressBar
+            End Get
+        End Property
+
+        Public Sub ShowProgressBar(ByVal message As String, ByVal min As Integer, ByVal max As Integer, ByVal stepValue As Integer, ByVal onePanel As Boolean) Implements IStatusBar.ShowProgressBar
+            With m_ProgressBar
+                .Message = message
+                .MinRange = min
+                .MaxRange = max
+                .StepValue = stepValue
+                .Visible = True
+            End With
+        End Sub
+    End Class
+
+    Public Class AppStepProgressor
+        Implements IStepProgressor
+
+        Private m_Position As Integer
+
+        Public Message As String = ""
+        Public MinRange As Integer
+        Public MaxRange As Integer = 100
+        Public StepValue As Integer = 1
+        Public Visible As Boolean
+
+        Public Property Position() As Integer Implements IStepProgressor.Position
+            Get
+                Return m_Position
+            End Get
+            Set(ByVal value As Integer)
+                m_Position = value
+            End Set
+        End Property
+    End Class
 
 End Namespace
 
 Namespace esriSystem
 
     Public Interface IStatusBar
+        ReadOnly Property ProgressBar() As IStepProgressor
+        Sub ShowProgressBar(ByVal message As String, ByVal min As Integer, ByVal max As Integer, ByVal stepValue As Integer, ByVal onePanel As Boolean)
     End Interface
 
     Public Interface IStepProgressor
+        Property Position() As Integer
     End Interface
 
     Public Interface IArray
+        ReadOnly Property Count() As Integer
+        ReadOnly Property Element(ByVal index As Integer) As Object
+        Sub Add(ByVal unk As Object)
     End Interface
+
+    Public Class ArrayClass
+        Implements IArray
+
+        Private ReadOnly m_Items As New List(Of Object)
+
+        Public ReadOnly Property Count() As Integer Implements IArray.Count
+            Get
+                Return m_Items.Count
+            End Get
+        End Property
+
+        Public ReadOnly Property Element(ByVal index As Integer) As Object Implements IArray.Element
+            Get
+                Return m_Items(index)
+            End Get
+        End Property
+
+        Public Sub Add(ByVal unk As Object) Implements IArray.Add
+            m_Items.Add(unk)
+        End Sub
+    End Class
 
 End Namespace
 
