@@ -1234,6 +1234,205 @@ Namespace Display
         Implements IScreenDisplay
     End Class
 
+    ''' <summary>A ramp of Size colours picked at random, with fixed seed, in a pastel range.</summary>
+    Public Class RandomColorRamp
+        Implements IRandomColorRamp
+
+        Private m_Name As String = ""
+        Private m_Size As Integer
+        Private ReadOnly m_Colors As New List(Of IColor)
+
+        Public Property Name() As String Implements IColorRamp.Name
+            Get
+                Return m_Name
+            End Get
+            Set(ByVal value As String)
+                m_Name = value
+            End Set
+        End Property
+
+        Public Property Size() As Integer Implements IColorRamp.Size
+            Get
+                Return m_Size
+            End Get
+            Set(ByVal value As Integer)
+                m_Size = value
+            End Set
+        End Property
+
+        Public Sub CreateRamp(ByRef ok As Boolean) Implements IColorRamp.CreateRamp
+            m_Colors.Clear()
+            ok = m_Size > 0
+            Dim rnd As New Random(m_Size)
+            For i As Integer = 1 To m_Size
+                Dim pColor As New RgbColor()
+                pColor.Red = rnd.Next(150, 236)
+                pColor.Green = rnd.Next(150, 236)
+                pColor.Blue = rnd.Next(150, 236)
+                m_Colors.Add(pColor)
+            Next
+        End Sub
+
+        Public ReadOnly Property Colors() As IEnumColors Implements IColorRamp.Colors
+            Get
+                Return New EnumColors(New List(Of IColor)(m_Colors))
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>A ramp running through fixed colour stops; CreateRamp spreads Size colours along it.</summary>
+    Public Class MultiPartColorRamp
+        Implements IColorRamp
+
+        Private m_Name As String = ""
+        Private m_Size As Integer
+        Private ReadOnly m_Stops As Integer()()
+        Private ReadOnly m_Colors As New List(Of IColor)
+
+        Public Sub New(ByVal name As String, ByVal ParamArray stops As Integer()())
+            m_Name = name
+            m_Stops = stops
+        End Sub
+
+        Public ReadOnly Property Stops() As Integer()()
+            Get
+                Return m_Stops
+            End Get
+        End Property
+
+        Public Property Name() As String Implements IColorRamp.Name
+            Get
+                Return m_Name
+            End Get
+            Set(ByVal value As String)
+                m_Name = value
+            End Set
+        End Property
+
+        Public Property Size() As Integer Implements IColorRamp.Size
+            Get
+                Return m_Size
+            End Get
+            Set(ByVal value As Integer)
+                m_Size = value
+            End Set
+        End Property
+
+        Public Sub CreateRamp(ByRef ok As Boolean) Implements IColorRamp.CreateRamp
+            m_Colors.Clear()
+            ok = m_Size > 0
+            For i As Integer = 0 To m_Size - 1
+                Dim t As Double = If(m_Size = 1, 0, i / (m_Size - 1)) * (m_Stops.Length - 1)
+                Dim k As Integer = Math.Min(CInt(Math.Floor(t)), m_Stops.Length - 2)
+                Dim f As Double = t - k
+                Dim pColor As New RgbColor()
+                pColor.Red = CInt(m_Stops(k)(0) + f * (m_Stops(k + 1)(0) - m_Stops(k)(0)))
+                pColor.Green = CInt(m_Stops(k)(1) + f * (m_Stops(k + 1)(1) - m_Stops(k)(1)))
+                pColor.Blue = CInt(m_Stops(k)(2) + f * (m_Stops(k + 1)(2) - m_Stops(k)(2)))
+                m_Colors.Add(pColor)
+            Next
+        End Sub
+
+        Public ReadOnly Property Colors() As IEnumColors Implements IColorRamp.Colors
+            Get
+                Return New EnumColors(New List(Of IColor)(m_Colors))
+            End Get
+        End Property
+    End Class
+
+    Public Class StyleGalleryItem
+        Implements IStyleGalleryItem
+
+        Private m_Name As String = ""
+        Private m_Category As String = ""
+        Private m_Item As Object
+
+        ''' <summary>The style class the item belongs to, e.g. "Color Ramps".</summary>
+        Public ClassName As String = ""
+
+        Public Property Name() As String Implements IStyleGalleryItem.Name
+            Get
+                Return m_Name
+            End Get
+            Set(ByVal value As String)
+                m_Name = value
+            End Set
+        End Property
+
+        Public Property Category() As String Implements IStyleGalleryItem.Category
+            Get
+                Return m_Category
+            End Get
+            Set(ByVal value As String)
+                m_Category = value
+            End Set
+        End Property
+
+        Public Property Item() As Object Implements IStyleGalleryItem.Item
+            Get
+                Return m_Item
+            End Get
+            Set(ByVal value As Object)
+                m_Item = value
+            End Set
+        End Property
+    End Class
+
+    Public Class EnumStyleGalleryItem
+        Implements IEnumStyleGalleryItem
+
+        Private ReadOnly m_Items As List(Of IStyleGalleryItem)
+        Private m_Index As Integer
+
+        Public Sub New(ByVal items As List(Of IStyleGalleryItem))
+            m_Items = items
+        End Sub
+
+        Public Sub Reset() Implements IEnumStyleGalleryItem.Reset
+            m_Index = 0
+        End Sub
+
+        Public Function [Next]() As IStyleGalleryItem Implements IEnumStyleGalleryItem.Next
+            If m_Index >= m_Items.Count Then Return Nothing
+            m_Index += 1
+            Return m_Items(m_Index - 1)
+        End Function
+    End Class
+
+    ''' <summary>The style gallery of the stand-in: a few named symbols and colour ramps of the
+    ''' standard style. Each call hands out new copies. Categories are compared without surrounding
+    ''' blanks; an empty category lists the whole class.</summary>
+    Public Class StyleGallery
+        Implements IStyleGallery
+
+        Public ReadOnly Property Items(ByVal className As String, ByVal styleSet As Object, ByVal category As String) As IEnumStyleGalleryItem Implements IStyleGallery.Items
+            Get
+                Dim all As New List(Of IStyleGalleryItem)
+                Dim pArrow As New SimpleLineSymbol()
+                all.Add(NewItem("Line Symbols", "ArrowEnd", "Arrow at End", pArrow))
+                Dim pPastels As New RandomColorRamp()
+                pPastels.Name = "Muted Pastels"
+                all.Add(NewItem("Color Ramps", "Default Schemes", pPastels.Name, pPastels))
+                all.Add(NewItem("Color Ramps", "Default Ramps", "Elevation #1", New MultiPartColorRamp("Elevation #1", _
+                    New Integer() {56, 168, 0}, New Integer() {255, 255, 0}, New Integer() {168, 112, 0}, New Integer() {255, 255, 255})))
+                all.Add(NewItem("Color Ramps", "Default Ramps", "Cyan-Light to Blue-Dark", New MultiPartColorRamp("Cyan-Light to Blue-Dark", _
+                    New Integer() {190, 255, 255}, New Integer() {0, 38, 115})))
+                Dim strCategory As String = Trim(category)
+                Return New EnumStyleGalleryItem(all.Where(Function(i) _
+                    CType(i, StyleGalleryItem).ClassName = className AndAlso (strCategory = "" OrElse i.Category = strCategory)).ToList())
+            End Get
+        End Property
+
+        Private Shared Function NewItem(ByVal className As String, ByVal category As String, ByVal name As String, ByVal item As Object) As IStyleGalleryItem
+            Dim pItem As New StyleGalleryItem()
+            pItem.ClassName = className
+            pItem.Category = category
+            pItem.Name = name
+            pItem.Item = item
+            Return pItem
+        End Function
+    End Class
+
 End Namespace
 
 Namespace ArcMapUI
@@ -1261,6 +1460,7 @@ Namespace ArcMapUI
         Private m_FocusMap As Carto.IMap
         Private m_CurrentLocation As IPoint
         Private ReadOnly m_CommandBars As New Framework.CommandBars()
+        Private ReadOnly m_StyleGallery As New StyleGallery()
 
         ''' <summary>How many times UpdateContents ran.</summary>
         Public ContentsUpdates As Integer
@@ -1294,7 +1494,7 @@ Namespace ArcMapUI
 
         Public ReadOnly Property StyleGallery() As IStyleGallery Implements IMxDocument.StyleGallery
             Get
-                Throw New NotImplementedException()
+                Return m_StyleGallery
             End Get
         End Property
 
@@ -1398,6 +1598,7 @@ Namespace Framework
         Private ReadOnly m_Templates As New Templates()
         Private ReadOnly m_SelectionEnvironment As New Carto.SelectionEnvironment()
         Private m_CurrentTool As ICommandItem
+        Private ReadOnly m_Editor As New Editor.Editor()
 
         ''' <summary>Starts an application with an empty document; mxdPath, if given, is the open
         ''' document's file, listed last in Templates.</summary>
@@ -1442,7 +1643,9 @@ Namespace Framework
 
         ''' <summary>The editor extension is loaded; no other extension is.</summary>
         Public Function FindExtensionByCLSID(ByVal extensionCLSID As IUID) As Object Implements IApplication.FindExtensionByCLSID
-            Throw New NotImplementedException()
+            Dim pUID As Object = extensionCLSID
+            If pUID IsNot Nothing AndAlso UCase(CStr(pUID.Value)) = "ESRIEDITOR.EDITOR" Then Return m_Editor
+            Return Nothing
         End Function
 
         Public ReadOnly Property SelectionEnvironment() As Carto.ISelectionEnvironment Implements ArcMapUI.IMxApplication.SelectionEnvironment
@@ -1640,5 +1843,10 @@ Namespace Editor
 
     Public Interface IEditor
     End Interface
+
+    ''' <summary>The editor extension of the stand-in application; it keeps no edit session.</summary>
+    Public Class Editor
+        Implements IEditor
+    End Class
 
 End Namespace
