@@ -1391,7 +1391,7 @@ LogDSNotFound:
                         ' GetConnectedComponents yields one polygon per exterior ring, with that
                         ' ring's interior rings kept inside it. Holes therefore stay with their
                         ' outer ring instead of becoming features of their own.
-                        pCloneGeomColl.GetConnectedComponents(pCloneGeomColl.ExteriorRingCount, pPolyColl(0))
+                        pCloneGeomColl.GetConnectedComponents(pCloneGeomColl.ExteriorRingCount, pPolyColl)
 
                         For i = 0 To pCloneGeomColl.ExteriorRingCount - 1
                             InsertFeature(pInsertFC, pInsertFB, pFeature, pPolyColl(i))
