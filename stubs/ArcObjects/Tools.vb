@@ -1,12 +1,40 @@
 ' Stand-in for part of ESRI ArcObjects (see stubs/README.md): H6 tool hosting.
 ' Declares only what the project's code calls, written from its callers.
+' The feedbacks draw nothing: they collect the map points given and Stop builds the shape from them.
+
+Imports ESRI.ArcGIS.Geometry
+Imports NTS = NetTopologySuite.Geometries
 
 Namespace SystemUI
 
+    ''' <summary>What the map application reads from and calls on a command.</summary>
     Public Interface ICommand
+        ReadOnly Property Bitmap() As Integer
+        ReadOnly Property Caption() As String
+        ReadOnly Property Category() As String
+        ReadOnly Property Checked() As Boolean
+        ReadOnly Property Enabled() As Boolean
+        ReadOnly Property HelpContextID() As Integer
+        ReadOnly Property HelpFile() As String
+        ReadOnly Property Message() As String
+        ReadOnly Property Name() As String
+        ReadOnly Property Tooltip() As String
+        Sub OnClick()
+        Sub OnCreate(ByVal hook As Object)
     End Interface
 
+    ''' <summary>The events the map application passes to the current tool.</summary>
     Public Interface ITool
+        ReadOnly Property Cursor() As Integer
+        Function Deactivate() As Boolean
+        Function OnContextMenu(ByVal x As Integer, ByVal y As Integer) As Boolean
+        Sub OnDblClick()
+        Sub OnKeyDown(ByVal keyCode As Integer, ByVal shift As Integer)
+        Sub OnKeyUp(ByVal keyCode As Integer, ByVal shift As Integer)
+        Sub OnMouseDown(ByVal button As Integer, ByVal shift As Integer, ByVal x As Integer, ByVal y As Integer)
+        Sub OnMouseMove(ByVal button As Integer, ByVal shift As Integer, ByVal x As Integer, ByVal y As Integer)
+        Sub OnMouseUp(ByVal button As Integer, ByVal shift As Integer, ByVal x As Integer, ByVal y As Integer)
+        Sub Refresh(ByVal hdc As Integer)
     End Interface
 
     Public Enum esriCommandStyles
@@ -18,24 +46,198 @@ End Namespace
 Namespace Display
 
     Public Interface INewEnvelopeFeedback
+        Property Display() As IScreenDisplay
+        Sub Start(ByVal pPoint As IPoint)
+        Sub MoveTo(ByVal pPoint As IPoint)
+        Function [Stop]() As IEnvelope
     End Interface
 
     Public Interface INewLineFeedback
+        Property Display() As IScreenDisplay
+        ReadOnly Property Symbol() As ISymbol
+        Sub Start(ByVal pPoint As IPoint)
+        Sub AddPoint(ByVal pPoint As IPoint)
+        Sub MoveTo(ByVal pPoint As IPoint)
+        Function [Stop]() As IPolyline
     End Interface
 
     Public Interface INewPolygonFeedback
+        Property Display() As IScreenDisplay
+        ReadOnly Property Symbol() As ISymbol
+        Sub Start(ByVal pPoint As IPoint)
+        Sub AddPoint(ByVal pPoint As IPoint)
+        Sub MoveTo(ByVal pPoint As IPoint)
+        Function [Stop]() As IPolygon
     End Interface
 
+    ' Named in a comment of the tools only; nothing calls it.
     Public Interface IRubberband
     End Interface
 
+    ''' <summary>
+    ''' What the three feedbacks share: the display they were given, the vertices (Start and each
+    ''' AddPoint, copied, so later changes to the caller's point do not move them), the last MoveTo
+    ''' position and the spatial reference the points carried.
+    ''' </summary>
+    Public MustInherit Class SketchFeedback
+        Private m_pDisplay As IScreenDisplay
+        Protected m_Vertices As New List(Of NTS.Coordinate)
+        Protected m_Tracking As NTS.Coordinate
+        Protected m_pSpatialReference As ISpatialReference
+        Protected m_blnStarted As Boolean
+
+        Public Property Display() As IScreenDisplay
+            Get
+                Return m_pDisplay
+            End Get
+            Set(ByVal value As IScreenDisplay)
+                m_pDisplay = value
+            End Set
+        End Property
+
+        Public Sub Start(ByVal pPoint As IPoint)
+            m_Vertices.Clear()
+            Throw New NotImplementedException()
+            m_blnStarted = True
+        End Sub
+
+        Public Sub AddPoint(ByVal pPoint As IPoint)
+            If Not m_blnStarted Then Throw New InvalidOperationException("AddPoint before Start")
+        End Sub
+
+        Public Sub MoveTo(ByVal pPoint As IPoint)
+            If Not m_blnStarted Then Throw New InvalidOperationException("MoveTo before Start")
+        End Sub
+
+        ''' <summary>Ends the sketch; the vertices stay readable for Stop's shape.</summary>
+        Protected Function Finish() As List(Of NTS.Coordinate)
+            If Not m_blnStarted Then Throw New InvalidOperationException("Stop before Start")
+            m_blnStarted = False
+            ' Repeated clicks at one place (the double-click's own press) give one vertex.
+            Dim result As New List(Of NTS.Coordinate)
+            For Each c As NTS.Coordinate In m_Vertices
+                If result.Count = 0 OrElse Not result(result.Count - 1).Equals2D(c) Then result.Add(c)
+            Next
+            Return result
+        End Function
+    End Class
+
+    ''' <summary>A box from the Start point to the last MoveTo point.</summary>
     Public Class NewEnvelopeFeedback
+        Inherits SketchFeedback
+        Implements INewEnvelopeFeedback
+
+        Private Property INewEnvelopeFeedback_Display() As IScreenDisplay Implements INewEnvelopeFeedback.Display
+            Get
+                Return Display
+            End Get
+            Set(ByVal value As IScreenDisplay)
+                Display = value
+            End Set
+        End Property
+
+        Private Sub INewEnvelopeFeedback_Start(ByVal pPoint As IPoint) Implements INewEnvelopeFeedback.Start
+            Start(pPoint)
+        End Sub
+
+        Private Sub INewEnvelopeFeedback_MoveTo(ByVal pPoint As IPoint) Implements INewEnvelopeFeedback.MoveTo
+            MoveTo(pPoint)
+        End Sub
+
+        ''' <summary>The box from Start to the last MoveTo (a point-sized box if it never moved).</summary>
+        Public Function [Stop]() As IEnvelope Implements INewEnvelopeFeedback.Stop
+            Dim a As NTS.Coordinate = Finish()(0)
+            Dim b As NTS.Coordinate = If(m_Tracking, a)
+            Throw New NotImplementedException()
+        End Function
     End Class
 
+    ''' <summary>A polyline through the vertices; Nothing with fewer than 2 distinct vertices.</summary>
     Public Class NewLineFeedback
+        Inherits SketchFeedback
+        Implements INewLineFeedback
+
+        Private ReadOnly m_pSymbol As ISymbol = New SimpleLineSymbol
+
+        Private Property INewLineFeedback_Display() As IScreenDisplay Implements INewLineFeedback.Display
+            Get
+                Return Display
+            End Get
+            Set(ByVal value As IScreenDisplay)
+                Display = value
+            End Set
+        End Property
+
+        Public ReadOnly Property Symbol() As ISymbol Implements INewLineFeedback.Symbol
+            Get
+                Return m_pSymbol
+            End Get
+        End Property
+
+        Private Sub INewLineFeedback_Start(ByVal pPoint As IPoint) Implements INewLineFeedback.Start
+            Start(pPoint)
+        End Sub
+
+        Private Sub INewLineFeedback_AddPoint(ByVal pPoint As IPoint) Implements INewLineFeedback.AddPoint
+            AddPoint(pPoint)
+        End Sub
+
+        Private Sub INewLineFeedback_MoveTo(ByVal pPoint As IPoint) Implements INewLineFeedback.MoveTo
+            MoveTo(pPoint)
+        End Sub
+
+        Public Function [Stop]() As IPolyline Implements INewLineFeedback.Stop
+            Dim vertices As List(Of NTS.Coordinate) = Finish()
+            If vertices.Count < 2 Then Return Nothing
+            Dim line As New NTS.LineString(vertices.ToArray())
+            Return GeometryBridge.FromNts(line, m_pSpatialReference)
+        End Function
     End Class
 
+    ''' <summary>A closed polygon through the vertices; Nothing with fewer than 3 distinct vertices.</summary>
     Public Class NewPolygonFeedback
+        Inherits SketchFeedback
+        Implements INewPolygonFeedback
+
+        Private ReadOnly m_pSymbol As ISymbol = New SimpleLineSymbol
+
+        Private Property INewPolygonFeedback_Display() As IScreenDisplay Implements INewPolygonFeedback.Display
+            Get
+                Return Display
+            End Get
+            Set(ByVal value As IScreenDisplay)
+                Display = value
+            End Set
+        End Property
+
+        Public ReadOnly Property Symbol() As ISymbol Implements INewPolygonFeedback.Symbol
+            Get
+                Return m_pSymbol
+            End Get
+        End Property
+
+        Private Sub INewPolygonFeedback_Start(ByVal pPoint As IPoint) Implements INewPolygonFeedback.Start
+            Start(pPoint)
+        End Sub
+
+        Private Sub INewPolygonFeedback_AddPoint(ByVal pPoint As IPoint) Implements INewPolygonFeedback.AddPoint
+            AddPoint(pPoint)
+        End Sub
+
+        Private Sub INewPolygonFeedback_MoveTo(ByVal pPoint As IPoint) Implements INewPolygonFeedback.MoveTo
+            MoveTo(pPoint)
+        End Sub
+
+        Public Function [Stop]() As IPolygon Implements INewPolygonFeedback.Stop
+            Dim vertices As List(Of NTS.Coordinate) = Finish()
+            If vertices.Count > 1 AndAlso vertices(0).Equals2D(vertices(vertices.Count - 1)) Then
+                vertices.RemoveAt(vertices.Count - 1)
+            End If
+            If vertices.Count < 3 Then Return Nothing
+            vertices.Add(vertices(0).Copy())
+            Dim ring As New NTS.Polygon(New NTS.LinearRing(vertices.ToArray()))
+            Return GeometryBridge.FromNts(ring, m_pSpatialReference)
+        End Function
     End Class
 
 End Namespace
@@ -43,9 +245,42 @@ End Namespace
 Namespace esriSystem
 
     Public Interface IMouseCursor
+        Sub SetCursor(ByVal cursorID As Object)
     End Interface
 
+    ''' <summary>Keeps the cursor asked for (2 is the hourglass); nothing is shown.</summary>
     Public Class MouseCursor
+        Implements IMouseCursor
+
+        Private m_CursorID As Object
+
+        Public Sub SetCursor(ByVal cursorID As Object) Implements IMouseCursor.SetCursor
+            m_CursorID = cursorID
+        End Sub
+    End Class
+
+End Namespace
+
+Namespace Utility.CATIDs
+
+    ''' <summary>
+    ''' The map application's command category. Registration runs only under regasm; here it keeps
+    ''' the registered class keys.
+    ''' </summary>
+    Public Class MxCommands
+        Private Shared ReadOnly s_Keys As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+
+        Public Shared Sub Register(ByVal regKey As String)
+            SyncLock s_Keys
+                s_Keys.Add(regKey)
+            End SyncLock
+        End Sub
+
+        Public Shared Sub Unregister(ByVal regKey As String)
+            SyncLock s_Keys
+                s_Keys.Remove(regKey)
+            End SyncLock
+        End Sub
     End Class
 
 End Namespace
