@@ -221,7 +221,7 @@ Namespace DataSourcesRaster
     ''' and empty until AppendBands gives it a source; CreateDefaultRaster makes one over a file.
     ''' </summary>
     Public Class RasterClass
-        Implements Geodatabase.IRaster, IRasterProps, IRasterBandCollection
+        Implements Geodatabase.IRaster, IRasterProps, IRasterBandCollection, Geodatabase.IGeoDataset, Carto.IIdentify
 
         Friend m_pSource As RasterGrid
         Friend m_strFilePath As String = ""
@@ -259,7 +259,7 @@ Namespace DataSourcesRaster
             Return New Pnt((m_dblXMax - m_dblXMin) / m_intWidth, (m_dblYMax - m_dblYMin) / m_intHeight)
         End Function
 
-        Public Property Extent As Geometry.IEnvelope Implements IRasterProps.Extent
+        Public Property Extent As Geometry.IEnvelope Implements IRasterProps.Extent, Geodatabase.IGeoDataset.Extent
             Get
                 CheckSource()
                 Return RasterBridge.MakeEnvelope(m_dblXMin, m_dblYMin, m_dblXMax, m_dblYMax, m_pSR)
@@ -271,7 +271,7 @@ Namespace DataSourcesRaster
         End Property
 
         ''' <summary>Setting a new reference moves the extent into it (edges densified); the size stays.</summary>
-        Public Property SpatialReference As Geometry.ISpatialReference Implements IRasterProps.SpatialReference
+        Public Property SpatialReference As Geometry.ISpatialReference Implements IRasterProps.SpatialReference, Geodatabase.IGeoDataset.SpatialReference
             Get
                 Return m_pSR
             End Get
@@ -344,6 +344,21 @@ Namespace DataSourcesRaster
             Return g
         End Function
 
+        ''' <summary>
+        ''' The cell under a point (moved into the raster's reference first): one RasterIdentifyObj
+        ''' whose Name is the value, or Nothing outside the raster.
+        ''' </summary>
+        Public Function Identify(ByVal pGeom As Geometry.IGeometry) As esriSystem.IArray Implements Carto.IIdentify.Identify
+            Dim pPoint As Geometry.IPoint = DirectCast(pGeom, Geometry.IPoint)
+            Dim x As Double = pPoint.X, y As Double = pPoint.Y
+            Geometry.SpatialReferenceBridge.ProjectXY(x, y, pPoint.SpatialReference, m_pSR)
+            Dim strValue As String = RasterBridge.ValueText(Me, x, y)
+            If strValue Is Nothing Then Return Nothing
+            Dim pArray As esriSystem.IArray = New esriSystem.ArrayClass()
+            pArray.Add(New Carto.RasterIdentifyObj(strValue))
+            Return pArray
+        End Function
+
         ''' <summary>Writes the raster's cells as a new stand-in raster named newName in the workspace.</summary>
         Public Function SaveAs(ByVal newName As String, ByVal location As Geodatabase.IWorkspace, ByVal format As String) As Geodatabase.IDataset _
             Implements IRasterBandCollection.SaveAs
@@ -364,7 +379,7 @@ Namespace DataSourcesRaster
 
     ''' <summary>A raster in a workspace folder; opening reads it whole, so no file stays open.</summary>
     Public Class RasterDataset
-        Implements Geodatabase.IRasterDataset
+        Implements Geodatabase.IRasterDataset, Geodatabase.IGeoDataset, Geodatabase.IDataset
 
         Friend ReadOnly m_strFolder As String
         Friend ReadOnly m_strName As String
@@ -383,8 +398,42 @@ Namespace DataSourcesRaster
             Return New RasterClass(m_pGrid, RasterBridge.FilePathOf(m_strFolder, m_strName))
         End Function
 
+        Public ReadOnly Property SpatialReference As Geometry.ISpatialReference Implements Geodatabase.IGeoDataset.SpatialReference
+            Get
+                Return m_pGrid.SpatialReference
+            End Get
+        End Property
+
+        Public ReadOnly Property Extent As Geometry.IEnvelope Implements Geodatabase.IGeoDataset.Extent
+            Get
+                Return RasterBridge.MakeEnvelope(m_pGrid.XMin, m_pGrid.YMin, m_pGrid.XMax, m_pGrid.YMax, m_pGrid.SpatialReference)
+            End Get
+        End Property
+
+        Public ReadOnly Property Name As String Implements Geodatabase.IDataset.Name
+            Get
+                Return m_strName
+            End Get
+        End Property
+
+        Public ReadOnly Property Workspace As Geodatabase.IWorkspace Implements Geodatabase.IDataset.Workspace
+            Get
+                Return New RasterWorkspace(m_strFolder)
+            End Get
+        End Property
+
+        Public ReadOnly Property FullName As esriSystem.IName Implements Geodatabase.IDataset.FullName
+            Get
+                Throw New NotSupportedException("The stand-in raster has no name object")
+            End Get
+        End Property
+
+        Public Function CanDelete() As Boolean Implements Geodatabase.IDataset.CanDelete
+            Return True
+        End Function
+
         ''' <summary>Removes the raster's files (and its folder, for a folder raster).</summary>
-        Friend Sub DeleteFiles()
+        Public Sub Delete() Implements Geodatabase.IDataset.Delete
             Dim strAsc As String = Nothing, strPrj As String = Nothing
             RasterGrid.FilesOf(m_strFolder, m_strName, strAsc, strPrj)
             If Path.GetExtension(m_strName) = "" Then
@@ -398,7 +447,7 @@ Namespace DataSourcesRaster
     End Class
 
     Public Class RasterWorkspace
-        Implements IRasterWorkspace
+        Implements IRasterWorkspace, Geodatabase.IWorkspace
 
         Friend ReadOnly m_strFolder As String
 
@@ -412,9 +461,40 @@ Namespace DataSourcesRaster
         Public Function OpenRasterDataset(ByVal name As String) As Geodatabase.IRasterDataset Implements IRasterWorkspace.OpenRasterDataset
             Return New RasterDataset(m_strFolder, name)
         End Function
+
+        Public ReadOnly Property PathName As String Implements Geodatabase.IWorkspace.PathName
+            Get
+                Return m_strFolder
+            End Get
+        End Property
+
+        Public ReadOnly Property Type As Geodatabase.esriWorkspaceType Implements Geodatabase.IWorkspace.Type
+            Get
+                Return Geodatabase.esriWorkspaceType.esriFileSystemWorkspace
+            End Get
+        End Property
+
+        Public ReadOnly Property DatasetNames(ByVal DatasetType As Geodatabase.esriDatasetType) As Geodatabase.IEnumDatasetName _
+            Implements Geodatabase.IWorkspace.DatasetNames
+            Get
+                Throw New NotSupportedException("The stand-in raster workspace lists no dataset names")
+            End Get
+        End Property
     End Class
 
+    ''' <summary>Opens a folder of stand-in rasters; a missing folder raises.</summary>
     Public Class RasterWorkspaceFactory
+        Implements Geodatabase.IWorkspaceFactory
+
+        Public Function OpenFromFile(ByVal FileName As String, ByVal hWnd As Integer) As Geodatabase.IWorkspace _
+            Implements Geodatabase.IWorkspaceFactory.OpenFromFile
+            Return New RasterWorkspace(FileName)
+        End Function
+
+        Public Function Create(ByVal WorkspaceDirectory As String, ByVal Name As String, ByVal ConnectionProperties As Object, _
+                               ByVal hWnd As Integer) As Geodatabase.IWorkspaceName Implements Geodatabase.IWorkspaceFactory.Create
+            Throw New NotSupportedException("A raster workspace is a plain folder")
+        End Function
     End Class
 
     ''' <summary>
@@ -453,12 +533,20 @@ Namespace DataSourcesRaster
 
         Friend Function MakeEnvelope(ByVal xMin As Double, ByVal yMin As Double, ByVal xMax As Double, ByVal yMax As Double, _
                                      ByVal pSR As Geometry.ISpatialReference) As Geometry.IEnvelope
-            Throw New NotImplementedException()
+            Dim pEnvelope As Geometry.IEnvelope = New Geometry.EnvelopeClass()
+            pEnvelope.PutCoords(xMin, yMin, xMax, yMax)
+            pEnvelope.SpatialReference = pSR
+            Return pEnvelope
         End Function
 
         Friend Sub ReadEnvelope(ByVal pEnvelope As Geometry.IEnvelope, ByRef xMin As Double, ByRef yMin As Double, _
                                 ByRef xMax As Double, ByRef yMax As Double)
-            Throw New NotImplementedException()
+            If pEnvelope Is Nothing OrElse pEnvelope.IsEmpty OrElse Not pEnvelope.XMax > pEnvelope.XMin OrElse _
+               Not pEnvelope.YMax > pEnvelope.YMin Then
+                Throw New ArgumentException("The extent is empty")
+            End If
+            xMin = pEnvelope.XMin : yMin = pEnvelope.YMin
+            xMax = pEnvelope.XMax : yMax = pEnvelope.YMax
         End Sub
 
         ''' <summary>The bounds of a box moved from one reference into another, its edges densified.</summary>
