@@ -221,7 +221,7 @@ Namespace DataSourcesRaster
     ''' and empty until AppendBands gives it a source; CreateDefaultRaster makes one over a file.
     ''' </summary>
     Public Class RasterClass
-        Implements Geodatabase.IRaster, IRasterProps, IRasterBandCollection, Geodatabase.IGeoDataset, Carto.IIdentify
+        Implements Geodatabase.IRaster, IRasterProps, IRasterBandCollection, Geodatabase.IGeoDataset
 
         Friend m_pSource As RasterGrid
         Friend m_strFilePath As String = ""
@@ -342,21 +342,6 @@ Namespace DataSourcesRaster
                 Next
             Next
             Return g
-        End Function
-
-        ''' <summary>
-        ''' The cell under a point (moved into the raster's reference first): one RasterIdentifyObj
-        ''' whose Name is the value, or Nothing outside the raster.
-        ''' </summary>
-        Public Function Identify(ByVal pGeom As Geometry.IGeometry) As esriSystem.IArray Implements Carto.IIdentify.Identify
-            Dim pPoint As Geometry.IPoint = DirectCast(pGeom, Geometry.IPoint)
-            Dim x As Double = pPoint.X, y As Double = pPoint.Y
-            Geometry.SpatialReferenceBridge.ProjectXY(x, y, pPoint.SpatialReference, m_pSR)
-            Dim strValue As String = RasterBridge.ValueText(Me, x, y)
-            If strValue Is Nothing Then Return Nothing
-            Dim pArray As esriSystem.IArray = New esriSystem.ArrayClass()
-            pArray.Add(New Carto.RasterIdentifyObj(strValue))
-            Return pArray
         End Function
 
         ''' <summary>Writes the raster's cells as a new stand-in raster named newName in the workspace.</summary>
