@@ -26,8 +26,9 @@ Public Class UpdateHydroTests
             {TestData.Rect(0, 0, 100, 100), TestData.Rect(100, 0, 200, 100), TestData.Rect(0, 100, 100, 200)},
             {"BasinId:C2", "SUB_ID:C10", "AreaSF:D"},
             {New Object() {"01", "A1", 0.0}, New Object() {"01", "A2", 0.0}, New Object() {"02", "B1", 0.0}}, TestData.PrjFeet)
+        Dim codes As Object() = If(strLandUseCode.EndsWith(":I"), New Object() {1, 2, 2, 3}, New Object() {"R", "C", "C", "F"})
         TestData.WriteShapefile(Path.Combine(m_folder, "landuse.shp"), CodeShapes, {strLandUseCode},
-            {New Object() {"R"}, New Object() {"C"}, New Object() {"C"}, New Object() {"F"}}, TestData.PrjFeet)
+            codes.Select(Function(c) New Object() {c}).ToArray(), TestData.PrjFeet)
         TestData.WriteShapefile(Path.Combine(m_folder, "soils.shp"), CodeShapes, {"SOIL_CODE:D"},
             {New Object() {1.5}, New Object() {2.0}, New Object() {2.0}, New Object() {3.0}}, TestData.PrjFeet)
         TestData.WriteShapefile(Path.Combine(m_folder, "rainfall.shp"), CodeShapes, {"RAIN_CODE:C10", "Supplement:D"},
@@ -95,10 +96,11 @@ Public Class UpdateHydroTests
     <Fact>
     Public Sub ValidateSpRefsAcceptsLayersOfOneReference()
         Dim p = Setup()
-        Using box As New MsgBoxAnswer()
+        Dim box As New MsgBoxAnswer()
+        Using box
             Assert.True(modUpdateHydro.ValidateSpRefs(p))
-            Assert.Empty(box.Texts)
         End Using
+        Assert.Empty(box.Texts)
     End Sub
 
     <Fact>
@@ -126,10 +128,10 @@ Public Class UpdateHydroTests
         modUpdateHydro.UpdateRainfall(p, m_bar)
 
         Assert.True(modUpdateHydro.g_blnNoErrors)
-        ' B1 of basin 02 is taken too; it only touches R and the upper C. The code with a quote
-        ' goes through the merge's where clause.
+        ' B1 of basin 02 is taken too; it only touches R, the upper B and (at a corner) C. The code
+        ' with a quote goes through the merge's where clause.
         Assert.Equal({"01 A1 A'1 5000 1.25", "01 A1 B 5000 2", "01 A1 C 0 3", "01 A2 B 0 2", "01 A2 C 10000 3",
-                      "02 B1 A'1 0 1.25", "02 B1 B 0 2"}, Rows("TempRainData", "RainCode", True))
+                      "02 B1 A'1 0 1.25", "02 B1 B 0 2", "02 B1 C 0 3"}, Rows("TempRainData", "RainCode", True))
     End Sub
 
     <Fact>
@@ -167,19 +169,21 @@ Public Class UpdateHydroTests
     Public Sub ValidateSpRefsRejectsMissingLayersAndMixedReferences()
         Dim p = Setup()
         p.LandUseShapefileName = "nolanduse"
-        Using box As New MsgBoxAnswer()
+        Dim box As New MsgBoxAnswer()
+        Using box
             Assert.False(modUpdateHydro.ValidateSpRefs(p))
-            Assert.Equal({"The input land use shapefile 'nolanduse'" & vbCrLf & "cannot be found at path " & m_folder & vbCrLf &
-                          "Please remedy this error and begin again."}, box.Texts)
         End Using
+        Assert.Equal({"The input land use shapefile 'nolanduse'" & vbCrLf & "cannot be found at path " & m_folder & vbCrLf &
+                      "Please remedy this error and begin again."}, box.Texts)
 
         p.LandUseShapefileName = "landuse"
         File.WriteAllText(Path.Combine(m_folder, "tc.prj"), TestData.PrjWgs84)
-        Using box As New MsgBoxAnswer()
+        box = New MsgBoxAnswer()
+        Using box
             Assert.False(modUpdateHydro.ValidateSpRefs(p))
-            Assert.Equal({"The input shapefiles to be applied have inconsistent spatial" & vbCrLf &
-                          "references.  Please remedy this error and begin again."}, box.Texts)
         End Using
+        Assert.Equal({"The input shapefiles to be applied have inconsistent spatial" & vbCrLf &
+                      "references.  Please remedy this error and begin again."}, box.Texts)
     End Sub
 
     ''' <summary>An Integer code field and a missing code field are refused with their message,
@@ -187,22 +191,24 @@ Public Class UpdateHydroTests
     <Fact>
     Public Sub UpdateLandUseRefusesWrongOrMissingCodeField()
         Dim p = Setup("LU_CODE:I")
-        Using box As New MsgBoxAnswer()
+        Dim box As New MsgBoxAnswer()
+        Using box
             modUpdateHydro.UpdateLandUse(p, m_bar)
-            Assert.Single(box.Texts)
-            Assert.StartsWith("The type of the 'LU_CODE' field in the land use shapefile" & vbCrLf & "should be character or decimal.", box.Texts(0))
         End Using
+        Assert.Single(box.Texts)
+        Assert.StartsWith("The type of the 'LU_CODE' field in the land use shapefile" & vbCrLf & "should be character or decimal.", box.Texts(0))
         Assert.False(modUpdateHydro.g_blnNoErrors)
         Assert.False(File.Exists(Path.Combine(m_folder, "TempLuData.dbf")))
 
         modUpdateHydro.g_blnNoErrors = True
         p.LandUseField = "LANDUSE"
-        Using box As New MsgBoxAnswer()
+        box = New MsgBoxAnswer()
+        Using box
             modUpdateHydro.UpdateLandUse(p, m_bar)
-            Assert.Single(box.Texts)
-            Assert.StartsWith("The land use shapefile is missing the 'LANDUSE' field.", box.Texts(0))
-            Assert.Contains("Path: " & m_folder, box.Texts(0))
         End Using
+        Assert.Single(box.Texts)
+        Assert.StartsWith("The land use shapefile is missing the 'LANDUSE' field.", box.Texts(0))
+        Assert.Contains("Path: " & m_folder, box.Texts(0))
         Assert.False(modUpdateHydro.g_blnNoErrors)
     End Sub
 
