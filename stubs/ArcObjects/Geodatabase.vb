@@ -285,6 +285,8 @@ Namespace Geodatabase
 
         Friend Function Copy() As Field
             Dim f As Field = DirectCast(MemberwiseClone(), Field)
+            Dim gd As GeometryDef = TryCast(GeometryDef, GeometryDef)
+            If gd IsNot Nothing Then f.GeometryDef = gd.Copy()
             Return f
         End Function
     End Class
@@ -294,7 +296,17 @@ Namespace Geodatabase
     End Class
 
     Public Class Fields
-        Implements IFields, IFieldsEdit
+        Implements IFields, IFieldsEdit, IClone
+
+        ''' <summary>A copy holding copies of the fields.</summary>
+        Public Function Clone() As IClone Implements IClone.Clone
+            Dim c As New Fields
+            For Each f In m_list
+                Dim fc As Field = TryCast(f, Field)
+                c.m_list.Add(If(fc Is Nothing, f, fc.Copy()))
+            Next
+            Return c
+        End Function
 
         Private ReadOnly m_list As New List(Of IField)
 
@@ -371,6 +383,12 @@ Namespace Geodatabase
                 m_grid(Index) = value
             End Set
         End Property
+
+        Friend Function Copy() As GeometryDef
+            Dim gd As New GeometryDef With {.GeometryType = GeometryType, .SpatialReference = SpatialReference, .HasM = HasM, .HasZ = HasZ}
+            gd.m_grid.AddRange(m_grid)
+            Return gd
+        End Function
     End Class
 
     Public Class GeometryDefClass
@@ -1160,9 +1178,10 @@ Namespace Geodatabase
             End Get
         End Property
 
+        ''' <summary>Only a feature class has a name object here.</summary>
         Public Overridable ReadOnly Property FullName As IName Implements IDataset.FullName
             Get
-                Throw New NotImplementedException()
+                Throw New NotSupportedException("A table has no name object in this stand-in.")
             End Get
         End Property
 
@@ -1176,8 +1195,12 @@ Namespace Geodatabase
             m_rows = Nothing
         End Sub
 
+        ''' <summary>An envelope in the reference; empty for a missing or empty extent.</summary>
         Friend Shared Function EnvelopeOf(ByVal env As Nts.Envelope, ByVal pSR As ISpatialReference) As IEnvelope
-            Throw New NotImplementedException()
+            Dim pEnv As IEnvelope = New EnvelopeClass
+            If env IsNot Nothing AndAlso Not env.IsNull Then pEnv.PutCoords(env.MinX, env.MinY, env.MaxX, env.MaxY)
+            pEnv.SpatialReference = pSR
+            Return pEnv
         End Function
     End Class
 
@@ -1386,6 +1409,23 @@ Namespace Geodatabase
             ShapefileWorkspace.DeleteFiles(m_path, True)
             m_rows = Nothing
         End Sub
+
+        ''' <summary>A FeatureClassName for this shapefile in its folder's workspace name.</summary>
+        Public Overrides ReadOnly Property FullName As IName
+            Get
+                Dim pName As New FeatureClassName
+                pName.ShapeType = ShapeType
+                pName.FeatureType = esriFeatureType.esriFTSimple
+                pName.ShapeFieldName = "Shape"
+                Dim pWsName As New WorkspaceName
+                pWsName.PathName = OwnerWorkspace.PathName
+                pWsName.WorkspaceFactoryProgID = "esriDataSourcesFile.ShapefileWorkspaceFactory.1"
+                Dim pDsName As IDatasetName = pName
+                pDsName.Name = Name
+                pDsName.WorkspaceName = pWsName
+                Return pName
+            End Get
+        End Property
 
         ''' <summary>Writes an empty shapefile with these fields (the Shape field's GeometryDef gives
         ''' the type and the .prj).</summary>
