@@ -9,6 +9,7 @@ Imports ESRI.ArcGIS.Geometry
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Display
 Imports ESRI.ArcGIS.esriSystem
+Imports ESRI.ArcGIS.DataSourcesRaster
 
 Namespace Carto
 
@@ -252,8 +253,8 @@ Namespace Carto
                 Dim pLayer As ILayer = pEnum.Next
                 Do Until pLayer Is Nothing
                     If TypeOf pLayer Is FeatureLayer Then
-                        Dim pSet As Object = CType(pLayer, IFeatureSelection).SelectionSet
-                        If pSet IsNot Nothing Then n += CInt(pSet.Count)
+                        Dim pSet As ISelectionSet = CType(pLayer, IFeatureSelection).SelectionSet
+                        If pSet IsNot Nothing Then n += pSet.Count
                     End If
                     pLayer = pEnum.Next
                 Loop
@@ -270,8 +271,43 @@ Namespace Carto
             End Set
         End Property
 
+        ''' <summary>Selects in every valid, selectable feature layer the features the shape
+        ''' intersects (only the first with justOne), combined with the layer's selection by the
+        ''' environment's combination method.</summary>
         Public Sub SelectByShape(ByVal pShape As IGeometry, ByVal pEnv As ISelectionEnvironment, ByVal justOne As Boolean) Implements IMap.SelectByShape
-            Throw New NotImplementedException()
+            Dim pEnum As IEnumLayer = Layers(Nothing, True)
+            Dim pLayer As ILayer = pEnum.Next
+            Do Until pLayer Is Nothing
+                Dim pFLayer As FeatureLayer = TryCast(pLayer, FeatureLayer)
+                If pFLayer IsNot Nothing AndAlso pFLayer.Valid AndAlso pFLayer.Selectable Then
+                    Dim pFilter As ISpatialFilter = New SpatialFilter
+                    pFilter.Geometry = pShape
+                    pFilter.SpatialRel = esriSpatialRelEnum.esriSpatialRelIntersects
+                    Dim pHits As SelectionSet = CType(pFLayer.FeatureClass.Select(pFilter, esriSelectionType.esriSelectionTypeHybrid, _
+                                                                             esriSelectionOption.esriSelectionOptionNormal, Nothing), SelectionSet)
+                    Dim hits As List(Of Integer) = pHits.IDs.Take(If(justOne, 1, Integer.MaxValue)).ToList()
+                    Dim old As List(Of Integer) = CType(pFLayer.SelectionSet, SelectionSet).IDs
+                    Dim result As IEnumerable(Of Integer)
+                    Select Case If(pEnv Is Nothing, esriSelectionResultEnum.esriSelectionResultNew, pEnv.CombinationMethod)
+                        Case esriSelectionResultEnum.esriSelectionResultAdd
+                            result = old.Union(hits)
+                        Case esriSelectionResultEnum.esriSelectionResultSubtract
+                            result = old.Except(hits)
+                        Case esriSelectionResultEnum.esriSelectionResultAnd
+                            result = old.Intersect(hits)
+                        Case esriSelectionResultEnum.esriSelectionResultXOR
+                            result = old.Except(hits).Union(hits.Except(old))
+                        Case Else
+                            result = hits
+                    End Select
+                    Dim pNew As New SelectionSet(pFLayer.FeatureClass)
+                    For Each id As Integer In result.ToList()
+                        pNew.Add(id)
+                    Next
+                    pFLayer.SelectionSet = pNew
+                End If
+                pLayer = pEnum.Next
+            Loop
         End Sub
 
         Public Sub Refresh() Implements IActiveView.Refresh
@@ -573,7 +609,16 @@ Namespace Carto
 
     Public Class TextElement
         Inherits ElementBase
-        Implements ITextElement
+        Implements ITextElement, ITransform2D
+
+        ''' <summary>Turns the element's point about the origin by the angle (radians).</summary>
+        Public Sub Rotate(ByVal Origin As IPoint, ByVal rotationAngle As Double) Implements ITransform2D.Rotate
+            If rotationAngle = 0 Then Return
+            Dim p As IPoint = CType(Geometry, IPoint)
+            Dim dx As Double = p.X - Origin.X, dy As Double = p.Y - Origin.Y
+            p.X = Origin.X + dx * Math.Cos(rotationAngle) - dy * Math.Sin(rotationAngle)
+            p.Y = Origin.Y + dx * Math.Sin(rotationAngle) + dy * Math.Cos(rotationAngle)
+        End Sub
 
         Private m_ScaleText As Boolean = True
         Private m_Text As String = ""
@@ -609,7 +654,7 @@ Namespace Carto
 
     ''' <summary>A layer over a feature class, with its renderer, selectability and selection.</summary>
     Public Class FeatureLayer
-        Implements IGeoFeatureLayer, IFeatureSelection, IDataLayer2
+        Implements IGeoFeatureLayer, IFeatureSelection, IDataLayer2, IDataset, IGeoDataset
 
         Private m_FeatureClass As IFeatureClass
         Private m_Name As String = ""
@@ -672,8 +717,10 @@ Namespace Carto
             End Set
         End Property
 
+        ''' <summary>An empty selection until one is set.</summary>
         Public Property SelectionSet() As ISelectionSet Implements IFeatureSelection.SelectionSet
             Get
+                If m_SelectionSet Is Nothing AndAlso m_FeatureClass IsNot Nothing Then m_SelectionSet = New SelectionSet(m_FeatureClass)
                 Return m_SelectionSet
             End Get
             Set(ByVal value As ISelectionSet)
@@ -683,6 +730,45 @@ Namespace Carto
 
         Public Sub SelectionChanged() Implements IFeatureSelection.SelectionChanged
         End Sub
+
+        ' The layer's dataset is its feature class.
+        Public ReadOnly Property DatasetName() As String Implements IDataset.Name
+            Get
+                Return CType(m_FeatureClass, IDataset).Name
+            End Get
+        End Property
+
+        Public ReadOnly Property Workspace() As IWorkspace Implements IDataset.Workspace
+            Get
+                Return CType(m_FeatureClass, IDataset).Workspace
+            End Get
+        End Property
+
+        Public ReadOnly Property FullName() As IName Implements IDataset.FullName
+            Get
+                Return CType(m_FeatureClass, IDataset).FullName
+            End Get
+        End Property
+
+        Public Function CanDelete() As Boolean Implements IDataset.CanDelete
+            Return False
+        End Function
+
+        Public Sub Delete() Implements IDataset.Delete
+            Throw New NotSupportedException("A layer is not deleted through its dataset")
+        End Sub
+
+        Public ReadOnly Property SpatialReference() As ISpatialReference Implements IGeoDataset.SpatialReference
+            Get
+                Return CType(m_FeatureClass, IGeoDataset).SpatialReference
+            End Get
+        End Property
+
+        Public ReadOnly Property Extent() As IEnvelope Implements IGeoDataset.Extent
+            Get
+                Return CType(m_FeatureClass, IGeoDataset).Extent
+            End Get
+        End Property
 
         Public Sub Disconnect() Implements IDataLayer2.Disconnect
             m_Connected = False
@@ -698,7 +784,7 @@ Namespace Carto
 
     ''' <summary>A layer over a raster, with its renderer and transparency.</summary>
     Public Class RasterLayer
-        Implements IRasterLayer, IDataLayer2, ILayerEffects
+        Implements IRasterLayer, IDataLayer2, ILayerEffects, IDataset, IGeoDataset, IIdentify
 
         Private m_Raster As IRaster
         Private m_FilePath As String = ""
@@ -711,7 +797,60 @@ Namespace Carto
         Public Sub CreateFromRaster(ByVal pRaster As IRaster) Implements IRasterLayer.CreateFromRaster
             If pRaster Is Nothing Then Throw New ArgumentNullException("pRaster")
             m_Raster = pRaster
+            m_FilePath = RasterBridge.FilePathOf(pRaster)
+            m_Name = DatasetName
         End Sub
+
+        ' The layer's dataset is the raster file at FilePath ("folder\name").
+        Public ReadOnly Property DatasetName() As String Implements IDataset.Name
+            Get
+                Return m_FilePath.Substring(m_FilePath.LastIndexOf("\"c) + 1)
+            End Get
+        End Property
+
+        Public ReadOnly Property Workspace() As IWorkspace Implements IDataset.Workspace
+            Get
+                If m_FilePath.LastIndexOf("\"c) < 0 Then Return Nothing
+                Dim pFactory As Object = New RasterWorkspaceFactory()
+                Return CType(pFactory.OpenFromFile(m_FilePath.Substring(0, m_FilePath.LastIndexOf("\"c)), 0), IWorkspace)
+            End Get
+        End Property
+
+        Public ReadOnly Property FullName() As IName Implements IDataset.FullName
+            Get
+                Throw New NotSupportedException("A raster layer has no name object")
+            End Get
+        End Property
+
+        Public Function CanDelete() As Boolean Implements IDataset.CanDelete
+            Return False
+        End Function
+
+        Public Sub Delete() Implements IDataset.Delete
+            Throw New NotSupportedException("A layer is not deleted through its dataset")
+        End Sub
+
+        Public ReadOnly Property SpatialReference() As ISpatialReference Implements IGeoDataset.SpatialReference
+            Get
+                Return CType(m_Raster, IRasterProps).SpatialReference
+            End Get
+        End Property
+
+        Public ReadOnly Property Extent() As IEnvelope Implements IGeoDataset.Extent
+            Get
+                Return CType(m_Raster, IRasterProps).Extent
+            End Get
+        End Property
+
+        ''' <summary>The cell value under a point, as one RasterIdentifyObj; Nothing outside the raster.</summary>
+        Public Function Identify(ByVal pGeom As IGeometry) As IArray Implements IIdentify.Identify
+            Dim pPoint As IPoint = CType(pGeom, IPoint)
+            Dim strValue As String = RasterBridge.ValueText(m_Raster, pPoint.X, pPoint.Y)
+            If strValue Is Nothing Then Return Nothing
+            Dim pArray As IArray = New ArrayClass()
+            pArray.Add(New RasterIdentifyObj(strValue))
+            Return pArray
+        End Function
 
         Public Property Name() As String Implements ILayer.Name
             Get
