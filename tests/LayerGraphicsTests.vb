@@ -5,6 +5,7 @@ Imports ESRI.ArcGIS.Display
 Imports ESRI.ArcGIS.esriSystem
 Imports ESRI.ArcGIS.Framework
 Imports ESRI.ArcGIS.Geometry
+Imports ESRI.ArcGIS.Geodatabase
 Imports solbeZa
 Imports Xunit
 
@@ -224,6 +225,256 @@ Public Class LayerGraphicsTests
         Assert.StartsWith("solbeZa.ToggleGraphicsVisibility: Error: ", lines(0))
         Assert.StartsWith("solbeZa.DeleteGraphicsElement: Error: ", lines(1))
         Assert.StartsWith("solbeZa.BuildRGB: Error: ", lines(2))
+    End Sub
+
+    '---------------------------------------------------------------- CLayer
+
+    ''' <summary>A folder with basins.shp (polygons, GRIDCODE 1, 2, 1), streams.shp (two lines),
+    ''' wells.shp (a point) and the one-band grid dem, as the project's data would come.</summary>
+    Private Shared Function DataFolder() As String
+        Dim strFolder As String = NewTempFolder()
+        WriteShapefile(Path.Combine(strFolder, "basins.shp"), {Rect(0, 0, 10, 10), Rect(10, 0, 20, 10), Rect(0, 10, 10, 20)},
+                       {"GRIDCODE:I"}, {New Object() {1}, New Object() {2}, New Object() {1}})
+        WriteShapefile(Path.Combine(strFolder, "streams.shp"), {TestData.Line(0, 5, 20, 5), TestData.Line(5, 0, 5, 20)},
+                       {"NAME:C10"}, {New Object() {"main"}, New Object() {"fork"}})
+        WriteShapefile(Path.Combine(strFolder, "wells.shp"), {New NetTopologySuite.Geometries.Point(3, 3)}, {"ID:I"}, {New Object() {7}})
+        Directory.CreateDirectory(Path.Combine(strFolder, "dem"))
+        File.WriteAllText(Path.Combine(strFolder, "dem", "dem.asc"),
+                          "ncols 2" & vbLf & "nrows 2" & vbLf & "xllcorner 0" & vbLf & "yllcorner 0" & vbLf & "cellsize 10" & vbLf &
+                          "NODATA_value -9999" & vbLf & "1 2" & vbLf & "3 4" & vbLf)
+        Return strFolder
+    End Function
+
+    Private Shared Function FClass(ByVal strFolder As String, ByVal strName As String) As IFeatureClass
+        Return New CGDB("LayerGraphicsTests", norbelorLogCategory.norbelorHydraulics, norbelorLogPath.norbelorLogPath).OpenFClassFromShapefile(strFolder, strName)
+    End Function
+
+    Private Shared Function Grid(ByVal strFolder As String, ByVal strName As String) As IRaster
+        Return New CRaster("LayerGraphicsTests", norbelorLogCategory.norbelorHydraulics, norbelorLogPath.norbelorLogPath).OpenRasterDataset(strFolder, strName).CreateDefaultRaster
+    End Function
+
+    Private Shared Function Doc(ByVal pApp As IApplication) As IMxDocument
+        Return CType(pApp.Document, IMxDocument)
+    End Function
+
+    ''' <summary>The names of all layers of the focus map, groups before their children.</summary>
+    Private Shared Function Names(ByVal pApp As IApplication) As String()
+        Dim pEnum As IEnumLayer = Doc(pApp).FocusMap.Layers(Nothing, True)
+        Dim all As New List(Of String)
+        Dim pLayer As ILayer = pEnum.Next
+        Do Until pLayer Is Nothing
+            all.Add(pLayer.Name)
+            pLayer = pEnum.Next
+        Loop
+        Return all.ToArray()
+    End Function
+
+    Private Shared Function Named(ByVal pApp As IApplication, ByVal strName As String) As ILayer
+        Dim pEnum As IEnumLayer = Doc(pApp).FocusMap.Layers(Nothing, True)
+        Dim pLayer As ILayer = pEnum.Next
+        Do Until pLayer Is Nothing OrElse pLayer.Name = strName
+            pLayer = pEnum.Next
+        Loop
+        Return pLayer
+    End Function
+
+    Private Shared Function NewFeatureLayer(ByVal pClass As IFeatureClass, ByVal strName As String) As FeatureLayer
+        Dim pLayer As New FeatureLayer
+        pLayer.FeatureClass = pClass
+        pLayer.Name = strName
+        Return pLayer
+    End Function
+
+    Private Shared Function NewGroup(ByVal strName As String, ByVal ParamArray layers As ILayer()) As GroupLayer
+        Dim pGroup As New GroupLayer
+        pGroup.Name = strName
+        For Each pLayer As ILayer In layers
+            pGroup.Add(pLayer)
+        Next
+        Return pGroup
+    End Function
+
+    <Fact>
+    Public Sub AddFeatureLayerReplacesSameNamedLayersAndAddRasterLayerAddsAGrid()
+        Dim strFolder As String = DataFolder()
+        Dim pApp As IApplication = New MxApplication()
+        Dim pBasins As IFeatureClass = FClass(strFolder, "basins")
+        Doc(pApp).FocusMap.AddLayer(NewGroup("Hydro", NewFeatureLayer(pBasins, "BASINS"), NewFeatureLayer(FClass(strFolder, "wells"), "wells")))
+        Dim c As CLayer = NewLayer()
+
+        c.AddFeatureLayer(pApp, pBasins)
+        Dim pLayer As IFeatureLayer = c.AddFeatureLayer(pApp, pBasins)
+        Assert.Same(Doc(pApp).FocusMap.Layer(0), pLayer)
+        Assert.Same(pBasins, pLayer.FeatureClass)
+        Assert.Equal({"basins", "Hydro", "wells"}, Names(pApp))
+
+        c.AddRasterLayer(pApp, Grid(strFolder, "dem"), "Elevation")
+        Dim pGrid As IRasterLayer = CType(Doc(pApp).FocusMap.Layer(0), IRasterLayer)
+        Assert.Equal("Elevation", pGrid.Name)
+        Assert.Equal(strFolder & "\dem", pGrid.FilePath)
+        Assert.Equal(3, CType(Doc(pApp), MxDocument).ContentsUpdates)
+        Assert.Equal({"esriViewGeography", "esriViewGeography", "esriViewGeography"}, CType(Doc(pApp).FocusMap, Map).Refreshes)
+    End Sub
+
+    Private Shared Function Rgb(ByVal pSymbol As ISymbol) As String
+        If TypeOf pSymbol Is IFillSymbol Then Return Rgb(CType(pSymbol, IFillSymbol).Color)
+        Return Rgb(CType(pSymbol, ILineSymbol).Color)
+    End Function
+
+    Private Shared Function RendererSymbol(ByVal pLayer As ILayer) As ISymbol
+        Return CType(CType(pLayer, IGeoFeatureLayer).Renderer, ISimpleRenderer).Symbol
+    End Function
+
+    <Fact>
+    Public Sub DisplayFeatureLayersGiveEachItsNameAndRenderer()
+        Dim strFolder As String = DataFolder()
+        Dim pApp As IApplication = New MxApplication()
+        Dim pStreams As IFeatureClass = FClass(strFolder, "streams")
+        Dim c As CLayer = NewLayer()
+
+        c.DisplayBasins(pApp, FClass(strFolder, "basins"), "Basins")
+        c.DisplayBasins(pApp, FClass(strFolder, "basins"), "Basins")
+        c.DisplayFITLayer(pApp, FClass(strFolder, "basins"), "FIT")
+        c.DisplaySelectedFLayer(pApp, pStreams, "ChosenReaches")
+        c.DisplaySelectedFLayer(pApp, pStreams, "FITRiv")
+        c.DisplayShorelines(pApp, pStreams, "Shore")
+        c.DisplayShorelines(pApp, pStreams, "Shore")
+        c.DisplayStreamNetwork(pApp, pStreams, "Net")
+        Assert.Equal({"Net", "Shore", "streams", "streams", "FIT", "Basins"}, Names(pApp))
+
+        Dim pUnique As IUniqueValueRenderer = CType(CType(Named(pApp, "Basins"), IGeoFeatureLayer).Renderer, IUniqueValueRenderer)
+        Assert.Equal("GRIDCODE", pUnique.Field(0))
+        Assert.Equal("Muted Pastels", pUnique.ColorScheme)
+        Assert.Equal({"1", "2"}, Enumerable.Range(0, pUnique.ValueCount).Select(Function(i) pUnique.Value(i)).ToArray())
+        Assert.NotEqual(Rgb(pUnique.Symbol("1")), Rgb(pUnique.Symbol("2")))
+
+        Dim pFit As ISimpleFillSymbol = CType(RendererSymbol(Named(pApp, "FIT")), ISimpleFillSymbol)
+        Assert.Equal("225,0,255", Rgb(pFit.Color))
+        Assert.Equal(1.0, pFit.Outline.Width)
+        Dim pReach As ILineSymbol = CType(RendererSymbol(Doc(pApp).FocusMap.Layer(3)), ILineSymbol)
+        Assert.Equal("255,0,0", Rgb(pReach.Color))
+        Dim pRiv As ISimpleFillSymbol = CType(RendererSymbol(Doc(pApp).FocusMap.Layer(2)), ISimpleFillSymbol)
+        Assert.Equal(esriSimpleFillStyle.esriSFSBackwardDiagonal, pRiv.Style)
+        Assert.Equal("255,255,0", Rgb(pRiv.Color))
+        Dim pShore As ILineSymbol = CType(RendererSymbol(Named(pApp, "Shore")), ILineSymbol)
+        Assert.Equal("0,0,0", Rgb(pShore.Color))
+        Assert.Equal(2.0, pShore.Width)
+        Assert.Equal("0,0,205", Rgb(RendererSymbol(Named(pApp, "Net"))))
+    End Sub
+
+    <Fact>
+    Public Sub DisplayDEMAndDepthGridAddStretchedGrids()
+        Dim strFolder As String = DataFolder()
+        Dim pApp As IApplication = New MxApplication()
+        Dim c As CLayer = NewLayer()
+        c.DisplayDEM(Doc(pApp), strFolder, "dem")
+        c.DisplayDepthGrid(Doc(pApp), strFolder, "dem")
+        Assert.Equal({"dem", "RegionDEM"}, Names(pApp))
+
+        Dim pDem As RasterLayer = CType(Named(pApp, "RegionDEM"), RasterLayer)
+        Assert.Equal(50S, pDem.Transparency)
+        Dim pStretch As IRasterStretchColorRampRenderer = CType(pDem.Renderer, IRasterStretchColorRampRenderer)
+        Assert.Equal(0, pStretch.BandIndex)
+        Assert.Equal("Elevation #1", pStretch.ColorRamp.Name)
+        Dim pDepth As RasterLayer = CType(Named(pApp, "dem"), RasterLayer)
+        Assert.Equal(0S, pDepth.Transparency)
+        Assert.Equal("Cyan-Light to Blue-Dark", CType(pDepth.Renderer, IRasterStretchColorRampRenderer).ColorRamp.Name)
+        Assert.Equal(strFolder & "\dem", pDepth.FilePath)
+    End Sub
+
+    <Fact>
+    Public Sub DeleteLayersByNamePathAndPrefix()
+        Dim strFolder As String = DataFolder()
+        Dim pApp As IApplication = New MxApplication()
+        Dim c As CLayer = NewLayer()
+        Dim pMap As IMap = Doc(pApp).FocusMap
+        Dim pBasins As IFeatureClass = FClass(strFolder, "basins")
+        Dim pInGroup As FeatureLayer = NewFeatureLayer(pBasins, "Basins")
+        pMap.AddLayer(NewGroup("Group", pInGroup, NewFeatureLayer(FClass(strFolder, "wells"), "FLOOD_2")))
+        pMap.AddLayer(NewFeatureLayer(pBasins, "basins"))
+        pMap.AddLayer(NewFeatureLayer(pBasins, "FloodPlain"))
+        pMap.AddLayer(NewFeatureLayer(pBasins, "Flo"))
+        c.AddRasterLayer(pApp, Grid(strFolder, "dem"), "Depth")
+
+        c.DeleteLayer(pApp, "BASINS", "")
+        Assert.False(pInGroup.Connected)
+        c.DeleteLayer(pApp, "", strFolder & "\DEM")
+        Assert.Equal({"Flo", "FloodPlain", "Group", "FLOOD_2"}, Names(pApp))
+        c.DeleteLayerByWildCard(pApp, "flood", 5)
+        Assert.Equal({"Flo", "Group"}, Names(pApp))
+
+        c.DisplayShorelines(pApp, FClass(strFolder, "streams"), "Shore")
+        c.AddRasterLayer(pApp, Grid(strFolder, "dem"), "Depth")
+        Dim t As Task = Task.Run(Sub() c.DeleteLayerByPath(pApp, strFolder))
+        Assert.True(t.Wait(20000))
+        Assert.Equal({"Group"}, Names(pApp))
+    End Sub
+
+    <Fact>
+    Public Sub FindLayersAndListTheirNames()
+        Dim strFolder As String = DataFolder()
+        Dim pApp As IApplication = New MxApplication()
+        Dim c As CLayer = NewLayer()
+        Dim pMap As IMap = Doc(pApp).FocusMap
+        Dim pWells As FeatureLayer = NewFeatureLayer(FClass(strFolder, "wells"), "Wells")
+        Dim pInner As GroupLayer = NewGroup("Inner", pWells)
+        pMap.AddLayer(NewGroup("Outer", NewFeatureLayer(FClass(strFolder, "streams"), "Streams"), pInner))
+        c.AddFeatureLayer(pApp, FClass(strFolder, "basins"))
+        c.AddRasterLayer(pApp, Grid(strFolder, "dem"), "dem")
+
+        Assert.Same(pWells, c.FindLayerByName(pApp, "WELLS"))
+        Assert.Null(c.FindLayerByName(pApp, "Inner"))
+        Dim pFound As ILayer = Nothing
+        c.FindLayerInGroup(CType(pMap.Layer(2), ICompositeLayer), "wells", pFound)
+        Assert.Same(pWells, pFound)
+        Assert.Same(pMap.Layer(0), c.FindLayerByPath(pApp, strFolder))
+        Dim blnOpened As Boolean = False
+        Assert.Same(pMap.Layer(0), c.SelectionLayerByName(pApp, "DEM", blnOpened))
+        Assert.True(blnOpened)
+        blnOpened = False
+        Assert.Null(c.SelectionLayerByName(pApp, "Wells", blnOpened))
+        Assert.False(blnOpened)
+
+        Dim sc As New System.Collections.Specialized.StringCollection()
+        c.LayerNames(pApp, sc, CLayer.LayerType.All, CLayer.FeatureGeometry.All)
+        Assert.Equal({"dem", "basins", "Streams", "Wells"}, sc.Cast(Of String)().ToArray())
+        sc.Clear()
+        c.LayerNames(pApp, sc, CLayer.LayerType.FeatureLayer, CLayer.FeatureGeometry.Polyline)
+        c.LayerNames(pApp, sc, CLayer.LayerType.RasterLayer, CLayer.FeatureGeometry.All)
+        Assert.Equal({"Streams", "dem"}, sc.Cast(Of String)().ToArray())
+        sc.Clear()
+        c.GroupLayerNames(sc, pInner, CLayer.LayerType.FeatureLayer, esriGeometryType.esriGeometryPoint)
+        Assert.Equal({"Wells"}, sc.Cast(Of String)().ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub SelectabilityAndSelectedFeatures()
+        Dim strFolder As String = DataFolder()
+        Dim pApp As IApplication = New MxApplication()
+        Dim c As CLayer = NewLayer()
+        Dim pMap As IMap = Doc(pApp).FocusMap
+        Dim pWells As FeatureLayer = NewFeatureLayer(FClass(strFolder, "wells"), "wells")
+        pMap.AddLayer(NewGroup("Group", pWells))
+        Dim pBasins As IFeatureLayer = c.AddFeatureLayer(pApp, FClass(strFolder, "basins"))
+        Dim pStreams As IFeatureLayer = c.AddFeatureLayer(pApp, FClass(strFolder, "streams"))
+
+        c.SetSelectableFeatureLayer(pApp, "Basins", False)
+        Assert.Equal({False, True, False}, {pStreams.Selectable, pBasins.Selectable, pWells.Selectable})
+        pMap.SelectByShape(Square(1, 1, 2), CType(pApp, IMxApplication).SelectionEnvironment, False)
+        Dim intCount As Integer = -1
+        Dim pCursor As IFeatureCursor = c.SelectedFCursor(pBasins, intCount)
+        Assert.Equal(1, intCount)
+        Assert.Equal(1, pCursor.NextFeature().Value(pBasins.FeatureClass.FindField("GRIDCODE")))
+        Assert.Null(pCursor.NextFeature())
+        Assert.Null(c.SelectedFCursor(pStreams, intCount))
+        Assert.Equal(0, intCount)
+
+        c.MakeAllSelectable(pApp)
+        Assert.True(pStreams.Selectable AndAlso pBasins.Selectable AndAlso pWells.Selectable)
+        CType(pApp, IMxApplication).SelectionEnvironment.CombinationMethod = esriSelectionResultEnum.esriSelectionResultAdd
+        pMap.SelectByShape(Square(2, 2, 10), CType(pApp, IMxApplication).SelectionEnvironment, False)
+        Assert.Equal(2, CType(pStreams, IFeatureSelection).SelectionSet.Count)
+        Assert.Equal(6.0, c.SelectedFeaturesCount(pApp, "basins"))
     End Sub
 
 End Class
