@@ -350,6 +350,34 @@ Public Class GdbTests
         Assert.Equal({"ROADS", "CURBS"}, TestData.ReadDbf(Path.Combine(m_dir, "fromcad.dbf")).Select(Function(r) CStr(r("Layer"))).ToArray())
     End Sub
 
+    <Fact>
+    Public Sub SelectedFeaturesToShapefileAndDeleteWithTheMapLayers()
+        WriteSquares("parcels", 4)
+        Dim pApp As New ESRI.ArcGIS.Framework.MxApplication()
+        Dim pMap As ESRI.ArcGIS.Carto.IMap = CType(pApp.Document, ESRI.ArcGIS.ArcMapUI.IMxDocument).FocusMap
+        Dim pLayer As ESRI.ArcGIS.Carto.IFeatureLayer = New ESRI.ArcGIS.Carto.FeatureLayer
+        pLayer.Name = "parcels"
+        pLayer.FeatureClass = m_gdb.OpenFClassFromShapefile(m_dir, "parcels")
+        pMap.AddLayer(pLayer)
+        Dim pFilter As IQueryFilter = New QueryFilter
+        pFilter.WhereClause = "ID IN(2,4)"
+        CType(pLayer, ESRI.ArcGIS.Carto.IFeatureSelection).SelectionSet = pLayer.FeatureClass.Select(pFilter, _
+            esriSelectionType.esriSelectionTypeHybrid, esriSelectionOption.esriSelectionOptionNormal, Nothing)
+
+        Dim pOut As IFeatureClass = m_gdb.SelectedFeaturesToShapefile(pApp, pLayer, "chosen", m_dir)
+        Assert.Equal(2, pOut.FeatureCount(Nothing))
+        Assert.Equal({"n2", "n4"}, TestData.ReadDbf(Path.Combine(m_dir, "chosen.dbf")).Select(Function(r) CStr(r("NAME"))).ToArray())
+
+        ' Deleting the shapefile takes the map layer of that name with it.
+        Dim pChosen As ESRI.ArcGIS.Carto.IFeatureLayer = New ESRI.ArcGIS.Carto.FeatureLayer
+        pChosen.Name = "chosen"
+        pChosen.FeatureClass = pOut
+        pMap.AddLayer(pChosen)
+        m_gdb.DeleteShapefile(pApp, m_dir, "CHOSEN")
+        Assert.False(File.Exists(Path.Combine(m_dir, "chosen.shp")))
+        Assert.Equal({"parcels"}, Enumerable.Range(0, pMap.LayerCount).Select(Function(i) pMap.Layer(i).Name).ToArray())
+    End Sub
+
     '---------------------------------------------------------------- 6. one geometry into a class
 
     <Fact>
