@@ -409,6 +409,11 @@ Public Class GdbTests
         Assert.Equal({"n1", "n3"}, TestData.ReadDbf(Path.Combine(m_dir, "dirty.dbf")).Select(Function(r) CStr(r("NAME"))).ToArray())
         Assert.Equal({5, 5}, cleaned.Select(Function(g) g.NumPoints).ToArray())
         Assert.Equal({100.0, 100.0}, cleaned.Select(Function(g) Math.Round(g.Area, 6)).ToArray())
+
+        ' A line of no length is removed too.
+        WriteShapes("lines", {TestData.Line(5, 5, 5, 5), TestData.Line(0, 0, 3, 4)})
+        m_gdb.CleanShapes(m_gdb.OpenFClassFromShapefile(m_dir, "lines"))
+        Assert.Equal({5.0}, Shapes("lines").Select(Function(g) Math.Round(g.Length, 6)).ToArray())
     End Sub
 
     <Fact>

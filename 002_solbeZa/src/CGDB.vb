@@ -160,6 +160,7 @@ Public Class CGDB
             Dim pFeature As IFeature
             Dim pFeatureCursor As IFeatureCursor
             Dim pGeom As IGeometry
+            Dim blnEmpty As Boolean
 
             'Create a cursor for updating
             pFeatureCursor = pFeatureClass.Update(Nothing, False)
@@ -182,11 +183,11 @@ Public Class CGDB
                     m_CLogMessage.LogMessageNew("Geometry is empty, deleting the feature")
                 Else
                     'clean up the geometry
-                    pGeomDef.SimplifyNorbelor(pGeom, False, False, False)
+                    pGeomDef.SimplifyNorbelor(pGeom, False, False, blnEmpty)
 
                     ' A geometry that simplification left empty is deleted as well. Unlike the two
                     ' cases above, this deletion is not logged.
-                    If pGeom.IsEmpty = True Then
+                    If pGeom.IsEmpty = True Or blnEmpty Then
                         pFeatureCursor.DeleteFeature()
                     Else
                         ' The cleaned copy replaces the shape, and UpdateFeature writes it through
