@@ -464,11 +464,15 @@ Public Class GdbTests
         m_gdb.CreateGeodatabase(Nothing, m_dir, "g")
         m_gdb.GDBFClassToShape(Nothing, m_dir & "\g", "none", m_dir, "out", esriGeometryType.esriGeometryPolygon, Nothing, Nothing)
         Assert.False(File.Exists(Path.Combine(m_dir, "out.shp")))
+        ' A new dataset that cannot be made (a class holds the name) is logged, not thrown.
+        m_gdb.CreateGDBFClass(Nothing, m_dir, "g", "", "taken", PolygonFields("sq"))
+        m_gdb.CreateGDBFDataset(Nothing, m_dir, "g", "taken", SpatialRef("sq"))
+        Assert.Equal({"taken"}, GdbContents("g"))
         Dim lines As String() = NewLogLines()
         Assert.Contains(lines, Function(l) l.EndsWith("solbeZa.CGDB.CreateShapefile: Error: Folder named " & m_dir & "\nofolder does not exist"))
-        Assert.Contains(lines, Function(l) l.EndsWith("solbeZa.CGDB.CreateGDBFClass: Error: " & m_dir & "\nogdb.mdb does not exist"))
-        Assert.Contains(lines, Function(l) l.EndsWith("solbeZa.CreateGDBFClass: Error: " & m_dir & "\nogdb.mdb does not exist"))
+        Assert.Equal(2, lines.Count(Function(l) l.EndsWith(": Error: " & m_dir & "\nogdb.mdb does not exist")))
         Assert.Contains(lines, Function(l) l.EndsWith("solbeZa.CGDB.GDBFClassToShape: Error: Featureclass none not found."))
+        Assert.Contains(lines, Function(l) l.EndsWith("solbeZa.CGDB.CreateGDBFDataset: Error: The name is already in use: taken"))
     End Sub
 
 End Class

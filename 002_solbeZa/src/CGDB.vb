@@ -486,6 +486,8 @@ Public Class CGDB
 ' This is reached both after the delete pass and directly from a failed open. The dataset always
 ' gets pSpatialRef.
 LogDSNotFound:
+        On Error GoTo -1
+        On Error GoTo LogError
         'create new feature dataset
         pFDS = pFWksp.CreateFeatureDataset(strDatasetName, pSpatialRef)
 
