@@ -461,7 +461,6 @@ Namespace Geodatabase
 
     Public Interface IFieldError
         ReadOnly Property FieldError As esriFieldNameErrorType
-        ReadOnly Property FieldIndex As Integer
     End Interface
 
     Public Interface IFeatureDataConverter
@@ -758,7 +757,7 @@ Namespace Geodatabase
                     Loop While colNames.Contains(strName)
                 End If
                 colNames.Add(strName)
-                If errorType <> esriFieldNameErrorType.esriNoFieldError Then colErrors.Add(New FieldError(errorType, i))
+                If errorType <> esriFieldNameErrorType.esriNoFieldError Then colErrors.Add(New FieldError(errorType))
                 CType(pOut, IFieldsEdit).AddField(CopyField(pField, strName))
             Next
             Errors = New EnumFieldError(colErrors)
@@ -793,22 +792,14 @@ Namespace Geodatabase
         Implements IFieldError
 
         Private ReadOnly m_type As esriFieldNameErrorType
-        Private ReadOnly m_index As Integer
 
-        Public Sub New(ByVal errorType As esriFieldNameErrorType, ByVal index As Integer)
+        Public Sub New(ByVal errorType As esriFieldNameErrorType)
             m_type = errorType
-            m_index = index
         End Sub
 
         Public ReadOnly Property FieldError As esriFieldNameErrorType Implements IFieldError.FieldError
             Get
                 Return m_type
-            End Get
-        End Property
-
-        Public ReadOnly Property FieldIndex As Integer Implements IFieldError.FieldIndex
-            Get
-                Return m_index
             End Get
         End Property
     End Class
