@@ -3,7 +3,8 @@
 ' A personal geodatabase <folder>\<name>.mdb keeps its data in a plain form: the .mdb file is a text
 ' catalogue (one line per feature dataset, feature class and table: kind, name, its dataset), and the
 ' folder <name>.mdb.data beside it holds each class as a shapefile, each table as a .dbf file and each
-' feature dataset's spatial reference as <dataset>.prj. A CAD drawing <folder>\<drawing>.dwg stands as a
+' feature dataset's spatial reference as <dataset>.prj (a folder left by a deleted .mdb is cleared when
+' one of that name is created again). A CAD drawing <folder>\<drawing>.dwg stands as a
 ' folder holding one shapefile per CAD feature class (Point, Polyline, Polygon ...); it is read only.
 
 Imports System.IO
