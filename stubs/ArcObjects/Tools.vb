@@ -97,16 +97,20 @@ Namespace Display
 
         Public Sub Start(ByVal pPoint As IPoint)
             m_Vertices.Clear()
-            Throw New NotImplementedException()
+            m_pSpatialReference = pPoint.SpatialReference
+            m_Vertices.Add(New NTS.Coordinate(pPoint.X, pPoint.Y))
+            m_Tracking = Nothing
             m_blnStarted = True
         End Sub
 
         Public Sub AddPoint(ByVal pPoint As IPoint)
             If Not m_blnStarted Then Throw New InvalidOperationException("AddPoint before Start")
+            m_Vertices.Add(New NTS.Coordinate(pPoint.X, pPoint.Y))
         End Sub
 
         Public Sub MoveTo(ByVal pPoint As IPoint)
             If Not m_blnStarted Then Throw New InvalidOperationException("MoveTo before Start")
+            m_Tracking = New NTS.Coordinate(pPoint.X, pPoint.Y)
         End Sub
 
         ''' <summary>Ends the sketch; the vertices stay readable for Stop's shape.</summary>
@@ -148,7 +152,17 @@ Namespace Display
         Public Function [Stop]() As IEnvelope Implements INewEnvelopeFeedback.Stop
             Dim a As NTS.Coordinate = Finish()(0)
             Dim b As NTS.Coordinate = If(m_Tracking, a)
-            Throw New NotImplementedException()
+            Dim pLowerLeft As IPoint = New PointClass
+            pLowerLeft.X = Math.Min(a.X, b.X)
+            pLowerLeft.Y = Math.Min(a.Y, b.Y)
+            Dim pUpperRight As IPoint = New PointClass
+            pUpperRight.X = Math.Max(a.X, b.X)
+            pUpperRight.Y = Math.Max(a.Y, b.Y)
+            Dim pEnvelope As IEnvelope = New EnvelopeClass
+            pEnvelope.LowerLeft = pLowerLeft
+            pEnvelope.UpperRight = pUpperRight
+            pEnvelope.SpatialReference = m_pSpatialReference
+            Return pEnvelope
         End Function
     End Class
 
