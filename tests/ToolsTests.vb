@@ -17,7 +17,7 @@ Imports Xunit
 Public Class ToolsTests
 
     Private Const Cat As norbelorLogCategory = norbelorLogCategory.norbelorHydrology
-    Private Const LogPath As norbelorLogPath = norbelorLogPath.norbelorTempPath
+    Private Const LogPath As norbelorLogPath = norbelorLogPath.norbelorLogPath
 
     Private ReadOnly m_App As MxApplication
     Private ReadOnly m_Doc As IMxDocument
@@ -194,6 +194,17 @@ Public Class ToolsTests
             CType(tool, ITool).OnDblClick()
             Assert.Equal({"The shape drawn is not a polygon." & vbNewLine & "Please try again."}, box.Texts)
         End Using
+        Assert.Equal("A", Selected(m_Layer))
+
+        ' A layer that is no feature layer: the failure is logged under this tool's name.
+        Dim pLog As New CLogMessage("ToolsTests", Cat, LogPath)
+        Dim pRaster As ILayer = New RasterLayer
+        Dim rasterTool As New CToolDrawSelectionPolygon(pLog, pRaster)
+        Load(rasterTool)
+        Clicks(rasterTool, -5, -5, 25, -5, 25, 15)
+        CType(rasterTool, ITool).OnDblClick()
+        Dim lines As String() = File.ReadAllLines(pLog.LogFolderPath().Replace("\", "/") & "/Hydrology.txt")
+        Assert.Matches("  solbeZa\.CToolDrawSelectionPolygon\.OnDblClick: System exception: .*: intErrTracker = 6$", lines.Last())
         Assert.Equal("A", Selected(m_Layer))
     End Sub
 

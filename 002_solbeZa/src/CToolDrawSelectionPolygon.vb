@@ -248,10 +248,10 @@ Public Class CToolDrawSelectionPolygon
         Catch exc As COMException
             ' This sets CallingFunction on the CLogMessage object passed to the constructor, so
             ' the caller sees the new value on later logging too.
-            m_CLogMessage.CallingFunction = "norbelorGeneralTools.CToolDrawPolygon.ITool_OnDblClick"
+            m_CLogMessage.CallingFunction = "solbeZa.CToolDrawSelectionPolygon.OnDblClick"
             m_CLogMessage.LogMessageNew("COM exception: " & exc.ErrorCode.ToString & ", " & exc.Message & ": intErrTracker = " & intErrTracker)
         Catch exc As Exception
-            m_CLogMessage.CallingFunction = "norbelorGeneralTools.CToolDrawPolygon.ITool_OnDblClick"
+            m_CLogMessage.CallingFunction = "solbeZa.CToolDrawSelectionPolygon.OnDblClick"
             m_CLogMessage.LogMessageNew("System exception: " & exc.Message & ": intErrTracker = " & CStr(intErrTracker))
         End Try
     End Sub
