@@ -433,6 +433,16 @@ Public Class GdbTests
         WriteShapes("roads", {NG.GeometryFactory.Default.CreateMultiLineString({TestData.Line(0, 0, 1, 0), TestData.Line(5, 5, 5, 8)})})
         m_gdb.Explode(Nothing, m_gdb.OpenFClassFromShapefile(m_dir, "roads"), "roadparts")
         Assert.Equal({1.0, 3.0}, Shapes("roadparts").Select(Function(g) Math.Round(g.Length, 6)).ToArray())
+
+        ' Multipoints: one-point multipoints.
+        Dim pAttributes As New NetTopologySuite.Features.AttributesTable()
+        pAttributes.Add("NAME", "wells")
+        Dim wells As New NetTopologySuite.Features.Feature(NG.GeometryFactory.Default.CreateMultiPointFromCoords(
+            {New NG.Coordinate(1, 2), New NG.Coordinate(3, 4), New NG.Coordinate(5, 6)}), pAttributes)
+        NetTopologySuite.IO.Esri.Shapefile.WriteAllFeatures({wells}, Path.Combine(m_dir, "wells.shp"), TestData.PrjFeet)
+        m_gdb.Explode(Nothing, m_gdb.OpenFClassFromShapefile(m_dir, "wells"), "wellparts")
+        Assert.Equal({"MULTIPOINT ((1 2))", "MULTIPOINT ((3 4))", "MULTIPOINT ((5 6))"}, Shapes("wellparts").Select(Function(g) g.AsText()).ToArray())
+        Assert.Equal({"wells", "wells", "wells"}, TestData.ReadDbf(Path.Combine(m_dir, "wellparts.dbf")).Select(Function(r) CStr(r("NAME"))).ToArray())
     End Sub
 
     <Fact>
