@@ -102,6 +102,7 @@ static int load(const char *file, Lines *ls)
     fseek(f, 0, SEEK_END);
     size = ftell(f);
     fseek(f, 0, SEEK_SET);
+    if (size < 0) size = 0; /* not a plain file */
     buf = malloc(size + 1);
     size = (long)fread(buf, 1, size, f);
     fclose(f);
