@@ -1,5 +1,5 @@
-' Stand-in for part of ESRI ArcObjects (see stubs/README.md): H7 system, licences, catalog,
-' and the Windows Script Host shell.
+' Stand-in for part of ESRI ArcObjects (see README.md): licences (always refused), extensions,
+' UIDs, catalog objects and filters, and the Windows Script Host shell.
 ' Declares only what the project's code calls, written from its callers.
 
 Namespace esriSystem
@@ -42,46 +42,18 @@ Namespace esriSystem
         End Function
     End Class
 
-    ' Keeps the extensions added to it, but no extension licence is available here: an added
-    ' extension stays unavailable and refuses to be enabled.
+    ' No extension licence is to be had here, so the manager refuses every extension: none is
+    ' loaded by AddExtension, and FindExtension finds none. It refuses by answering, never by
+    ' throwing.
     Public Class ExtensionManagerClass
         Implements IExtensionManager, IExtensionManagerAdmin
 
-        Private ReadOnly m_extensions As New Dictionary(Of String, LicensedExtension)(StringComparer.OrdinalIgnoreCase)
-
         Public Sub AddExtension(ByVal extensionCLSID As UID, ByRef initializationData As Object) Implements IExtensionManagerAdmin.AddExtension
-            Dim id As String = CStr(extensionCLSID.Value)
-            If Not m_extensions.ContainsKey(id) Then m_extensions.Add(id, New LicensedExtension(id))
         End Sub
 
         Public Function FindExtension(ByVal nameOrID As Object) As IExtension Implements IExtensionManager.FindExtension
-            Dim id As String = If(TypeOf nameOrID Is IUID, CStr(CType(nameOrID, IUID).Value), CStr(nameOrID))
-            Dim found As LicensedExtension = Nothing
-            If id IsNot Nothing AndAlso m_extensions.TryGetValue(id, found) Then Return found
             Return Nothing
         End Function
-    End Class
-
-    ' An extension that needs a licence; with none to be had it can only be left unavailable.
-    Friend Class LicensedExtension
-        Implements IExtension, IExtensionConfig
-
-        Private ReadOnly m_id As String
-
-        Friend Sub New(ByVal id As String)
-            m_id = id
-        End Sub
-
-        Public Property State() As esriExtensionState Implements IExtensionConfig.State
-            Get
-                Return esriExtensionState.esriESUnavailable
-            End Get
-            Set(ByVal value As esriExtensionState)
-                If value = esriExtensionState.esriESEnabled Then
-                    Throw New System.Runtime.InteropServices.COMException("No licence is available for the extension " & m_id & ".")
-                End If
-            End Set
-        End Property
     End Class
 
     ' A class or ProgID identifier, as text.
