@@ -4,6 +4,11 @@ Imports ESRI.ArcGIS.Geometry
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.DataSourcesRaster
 Imports solbeZa
+Imports ESRI.ArcGIS.ArcMapUI
+Imports ESRI.ArcGIS.Carto
+Imports ESRI.ArcGIS.Framework
+Imports NF = NetTopologySuite.Features
+Imports NTS = NetTopologySuite.Geometries
 Imports Xunit
 
 ''' <summary>
@@ -60,8 +65,39 @@ Public Class SpatialRefRasterTests
             New Double() {9, 10, 11, 12}})
     End Sub
 
-    Private Function Folder() As String
-        Return m_strDir
+    ''' <summary>Writes shapefile strName with a NAME and a LEN field and strWkt as its .prj.</summary>
+    Private Sub WriteShapefile(ByVal strName As String, ByVal strWkt As String, ByVal ParamArray geoms As NTS.Geometry())
+        Dim feats As New List(Of NF.IFeature)
+        For i As Integer = 0 To geoms.Length - 1
+            feats.Add(New NF.Feature(geoms(i), New NF.AttributesTable From {{"NAME", "f" & i}, {"LEN", i + 0.5}}))
+        Next
+        NetTopologySuite.IO.Esri.Shapefile.WriteAllFeatures(feats, Path.Combine(m_strDir, strName & ".shp"), strWkt)
+    End Sub
+
+    Private Shared Function Line(ByVal ParamArray xy As Double()) As NTS.Geometry
+        Dim pts As New List(Of NTS.Coordinate)
+        For i As Integer = 0 To xy.Length - 1 Step 2
+            pts.Add(New NTS.Coordinate(xy(i), xy(i + 1)))
+        Next
+        Return New NTS.LineString(pts.ToArray())
+    End Function
+
+    Private Function NewGdb() As CGDB
+        Return New CGDB("SpatialRefRasterTests", norbelorLogCategory.norbelorUtilities, norbelorLogPath.norbelorLogPath)
+    End Function
+
+    ''' <summary>(x, y) from NAD83 into UTM zone 13N, through ProjNET.</summary>
+    Private Function ToUtm13(ByVal x As Double, ByVal y As Double) As Double()
+        SpatialReferenceBridge.ProjectXY(x, y, m_SR.GeographicProjection(), m_SR.UTMProjectionByZoneNorth(13))
+        Return {x, y}
+    End Function
+
+    Private Shared Function Pt(ByVal x As Double, ByVal y As Double, ByVal pSR As ISpatialReference) As IPoint
+        Dim p As IPoint = New PointClass()
+        p.X = x
+        p.Y = y
+        p.SpatialReference = pSR
+        Return p
     End Function
 
     ' ---- Job 1: build spatial references -------------------------------------------------
@@ -149,12 +185,270 @@ Public Class SpatialRefRasterTests
         Assert.False(m_SR.AreSPRefsTheSame(m_SR.UTMProjectionByZoneNorth(13), pFiner))
         Assert.False(m_SR.AreSPRefsTheSame(New UnknownCoordinateSystemClass(), New UnknownCoordinateSystemClass()))
 
+        ' The XY units of a geometry's reference; none without a reference.
+        Dim pCoarse As ISpatialReference = m_SR.UTMProjectionByZoneNorth(13)
+        pCoarse.SetFalseOriginAndUnits(0, 0, 1000)
+        Assert.Equal(1000, m_SR.ReturnPrecision(Pt(1, 2, pCoarse)))
+        Assert.Equal(0, m_SR.ReturnPrecision(New PointClass()))
+
+        ' Feet per unit of a map layer in meters; a geographic layer has none.
+        WriteShapefile("roads", Utm13, Line(500000, 4400000, 500100, 4400100))
+        WriteShapefile("pts", Nad83, Line(-105, 40, -104, 41))
+        Dim pApp As IApplication = New MxApplication()
+        For Each strName As String In {"roads", "pts"}
+            Dim pLayer As New FeatureLayer()
+            pLayer.Name = strName
+            pLayer.FeatureClass = NewGdb().OpenFClassFromShapefile(m_strDir, strName)
+            CType(pApp.Document, IMxDocument).FocusMap.AddLayer(pLayer)
+        Next
+        Assert.Equal(3.28, m_SR.FeetPerUnit(pApp, "roads", ""), 9)
+        Assert.Equal(0, m_SR.FeetPerUnit(pApp, "pts", ""))
+        Assert.Equal("GCS_North_American_1983", m_SR.GetSPRefofShapefile(m_strDir, "pts").Name)
+
         ' A raster in meters: 1 meter per unit.
         WriteDem()
         Assert.Equal(1, m_SR.MetersPerUnit(Nothing, m_strDir, "dem"))
         ' An arc second at the DEM's latitude (39.7503) is about 23.77 m east-west.
         Dim pDem As IGeoDataset = m_Raster.OpenRasterDataset(m_strDir, "dem")
         Assert.Equal(6378137 * Math.Cos(39.7503 * Math.PI / 180) * Math.PI / 648000, m_SR.ArcSecInMeters(pDem), 2)
+    End Sub
+
+    ' ---- Job 2: pick the UTM zone of a dataset ---------------------------------------------
+
+    <Fact>
+    Public Sub PicksTheUtmZoneOfADataset()
+        ' A projected raster: its corners are taken to NAD83 first.
+        WriteDem()
+        Dim pDem As IGeoDataset = m_Raster.OpenRasterDataset(m_strDir, "dem")
+        Assert.Equal(32613, m_SR.UTMProjection(pDem).FactoryCode)
+        ' A geographic shapefile around (16 E, 29.5 S): zone 33 south.
+        WriteShapefile("pts", Nad83, Line(15.5, -30, 16.5, -29))
+        Dim pShp As IGeoDataset = NewGdb().OpenFClassFromShapefile(m_strDir, "pts")
+        Assert.Equal(32733, m_SR.UTMProjection(pShp).FactoryCode)
+
+        ' The precision variants read the reference back from a temporary shapefile they delete.
+        Dim pUtm As ISpatialReference = m_SR.UTMProjectionWithPrecision(Nothing, pShp, m_strDir, "tmp1")
+        Assert.Equal(32733, pUtm.FactoryCode)
+        Assert.True(pUtm.HasXYPrecision())
+        Assert.Equal(32613, m_SR.GetRasterProjectionWithPrecision(Nothing, pDem, m_strDir, "tmp2").FactoryCode)
+        Assert.Empty(Directory.GetFiles(m_strDir, "tmp*"))
+    End Sub
+
+    ' ---- Job 4: focus map projection -----------------------------------------------------
+
+    <Fact>
+    Public Sub SetsTheFocusMapProjectionFromTheFirstFeatureLayer()
+        WriteShapefile("pts", Nad83, Line(15.5, -30, 16.5, -29))
+        Dim pApp As IApplication = New MxApplication()
+        Dim pMap As IMap = CType(pApp.Document, IMxDocument).FocusMap
+        Dim pLayer As New FeatureLayer()
+        pLayer.FeatureClass = NewGdb().OpenFClassFromShapefile(m_strDir, "pts")
+        pMap.AddLayer(pLayer)
+        m_SR.SetFocusMapProjection(pApp)
+        Assert.Equal(32733, m_SR.GetFocusMapProjection(pApp).FactoryCode)
+    End Sub
+
+    <Fact>
+    Public Sub FocusMapWithoutFeatureLayersKeepsItsProjection()
+        Dim pApp As IApplication = New MxApplication()
+        Dim pMap As IMap = CType(pApp.Document, IMxDocument).FocusMap
+        pMap.SpatialReference = m_SR.AlbersProjection()
+        Using box As New MsgBoxAnswer()
+            m_SR.SetFocusMapProjection(pApp)
+            Assert.Equal({"No feature classes in the map!"}, box.Texts)
+        End Using
+        Assert.Equal(102003, m_SR.GetFocusMapProjection(pApp).FactoryCode)
+        Assert.Null(m_SR.GetFocusMapProjection(Nothing))
+    End Sub
+
+    ' ---- Job 5: reproject vectors --------------------------------------------------------
+
+    <Fact>
+    Public Sub ReprojectsVectors()
+        ' A point moves into UTM 13N in place: (-105, 40) is (500000, 4427757.22).
+        Dim pGeom As IGeometry = Pt(-105, 40, m_SR.GeographicProjection())
+        m_SR.ProjectVector(pGeom, m_SR.UTMProjectionByZoneNorth(13))
+        Assert.Equal(32613, pGeom.SpatialReference.FactoryCode)
+        Assert.Equal(500000, CType(pGeom, IPoint).X, 2)
+        Assert.Equal(4427757.22, CType(pGeom, IPoint).Y, 2)
+
+        ' A shapefile into a new shapefile: every feature projected, attributes copied, .prj written.
+        WriteShapefile("roads", Nad83, Line(-105, 39, -105, 40), Line(-105, 40, -104.9, 40.1))
+        Dim pOutSR As ISpatialReference = m_SR.UTMProjectionByZoneNorth(13)
+        m_SR.ProjectFClass(Nothing, pOutSR, New Specialized.StringCollection From {m_strDir, "", "roads", m_strDir, "", "", "roads_utm"}, False, False)
+        Dim feats = NetTopologySuite.IO.Esri.Shapefile.ReadAllFeatures(Path.Combine(m_strDir, "roads_utm.shp"))
+        Assert.Equal(2, feats.Length)
+        Assert.Equal("f1", feats(1).Attributes("NAME"))
+        Assert.Equal(1.5, CDbl(feats(1).Attributes("LEN")))
+        Dim c As NTS.Coordinate() = feats(0).Geometry.Coordinates
+        Assert.Equal({500000, 4316776.59, 500000, 4427757.22}, {Math.Round(c(0).X, 2), Math.Round(c(0).Y, 2), Math.Round(c(1).X, 2), Math.Round(c(1).Y, 2)})
+        Assert.Equal(508523.51, feats(1).Geometry.Coordinates(1).X, 2)
+        Assert.Equal(32613, m_SR.GetSPRefofShapefile(m_strDir, "roads_utm").FactoryCode)
+
+        ' One geometry into a one-feature shapefile in the geometry's reference.
+        Dim pClass As IFeatureClass = m_SR.GeometryToFClassSPREF(Nothing, Pt(500000, 4427757, pOutSR), m_strDir, "one")
+        Assert.Equal(1, pClass.FeatureCount(Nothing))
+        pClass = Nothing
+        Assert.Equal("WGS_1984_UTM_Zone_13N", m_SR.GetSPRefofShapefile(m_strDir, "one").Name)
+    End Sub
+
+    <Fact>
+    Public Sub ReprojectsGeodatabaseClasses()
+        WriteShapefile("roads", Nad83, Line(-105, 39, -105, 40), Line(-105, 40, -104.9, 40.1))
+        Dim gdb As CGDB = NewGdb()
+        gdb.CreateGeodatabase(Nothing, m_strDir, "hydro")
+        gdb.CreateGDBFDataset(Nothing, m_strDir, "hydro", "utm", m_SR.UTMProjectionByZoneNorth(13))
+        ' Into a dataset: the dataset's reference replaces the caller's.
+        Dim pOutSR As ISpatialReference = m_SR.AlbersProjection()
+        m_SR.ProjectFClass(Nothing, pOutSR, New Specialized.StringCollection From {m_strDir, "", "roads", m_strDir, "hydro", "utm", "roads"}, False, True)
+        Assert.Equal(32613, pOutSR.FactoryCode)
+        Assert.Equal(2, gdb.OpenGDBFClass(m_strDir & "\hydro", "roads").FeatureCount(Nothing))
+
+        ' A geodatabase class as input, back into a geographic shapefile.
+        m_SR.ProjectFClass(Nothing, m_SR.GeographicProjection(), New Specialized.StringCollection From {m_strDir, "hydro", "roads", m_strDir, "", "", "back"}, True, False)
+        Dim feats = NetTopologySuite.IO.Esri.Shapefile.ReadAllFeatures(Path.Combine(m_strDir, "back.shp"))
+        Assert.Equal(2, feats.Length)
+        Assert.Equal(-104.9, feats(1).Geometry.Coordinates(1).X, 6)
+        Assert.Equal(40.1, feats(1).Geometry.Coordinates(1).Y, 6)
+
+        ' The same class as input and output is left as it is.
+        m_SR.ProjectFClass(Nothing, Nothing, New Specialized.StringCollection From {m_strDir, "hydro", "roads", m_strDir, "hydro", "utm", "roads"}, True, True)
+        Assert.Equal(2, gdb.OpenGDBFClass(m_strDir & "\hydro", "roads").FeatureCount(Nothing))
+    End Sub
+
+    ' ---- Job 6 and 8: reproject a raster, save it as a grid ------------------------------
+
+    <Fact>
+    Public Sub ReprojectsARasterAndSavesItAsAGrid()
+        WriteDem()
+        Dim pDem As IRaster = m_Raster.OpenRasterDataset(m_strDir, "dem").CreateDefaultRaster()
+        Dim dblCell As Double = 0.0001
+        Dim pGeo As IRaster = m_SR.ProjectRaster(pDem, m_SR.GeographicProjection(), 0, True, dblCell)
+        ' The DEM spans -105 .. -104.9986 by 39.7499 .. 39.7507: 14 by 8 whole cells.
+        Dim pProps As IRasterProps = pGeo
+        Assert.Equal(4269, pProps.SpatialReference.FactoryCode)
+        Assert.Equal({14, 8}, {pProps.Width, pProps.Height})
+        Assert.Equal(0.0001, m_Raster.GetCellSizeFromRaster(pGeo), 12)
+        Assert.Equal(-105, pProps.Extent.XMin, 6)
+        Assert.Equal(39.749908, pProps.Extent.YMin, 6)
+
+        Dim blnSaved As Boolean
+        m_Raster.MakePermanent(pGeo, m_strDir, "demgeo", blnSaved)
+        Assert.True(blnSaved)
+        Assert.Equal(0.0001, m_Raster.GetCellSizeFromDisk(m_strDir, "demgeo"), 12)
+        ' The saved cells hold the DEM's values: the centre of its lower-left cell is 9 there,
+        ' its NoData cell stays NoData.
+        Dim pLayer As IRasterLayer = New RasterLayer()
+        pLayer.CreateFromRaster(m_Raster.OpenRasterDataset(m_strDir, "demgeo").CreateDefaultRaster())
+        Dim pGeoSR As ISpatialReference = m_SR.GeographicProjection()
+        Assert.Equal(9, m_Raster.RasterElev(pLayer, Pt(-104.99982491, 39.75004271, pGeoSR), 0, 1))
+        Assert.Equal(0, m_Raster.RasterElev(pLayer, Pt(-104.99912455, 39.75031302, pGeoSR), 0, 1))
+
+        ' Saving again over it replaces it.
+        m_Raster.MakePermanent(pGeo, m_strDir, "demgeo", blnSaved)
+        Assert.True(blnSaved)
+    End Sub
+
+    <Fact>
+    Public Sub ProjectRasterDerivesTheCellSizeOrRefuses()
+        ' Unspecified: the input's cell in meters, written back to the caller.
+        WriteDem()
+        Dim pDem As IRaster = m_Raster.OpenRasterDataset(m_strDir, "dem").CreateDefaultRaster()
+        Dim dblCell As Double = 0
+        Dim pUtm14 As IRaster = m_SR.ProjectRaster(pDem, m_SR.UTMProjectionByZoneNorth(14), 1, False, dblCell)
+        Assert.Equal(30, dblCell)
+        Assert.Equal(30, m_Raster.GetCellSizeFromRaster(pUtm14), 9)
+
+        ' A cell size of zero, and a raster of unknown reference, are refused with a message.
+        WriteGrid("plain", "", 0, 0, 1, {New Double() {1, 2}})
+        Dim pPlain As IRaster = m_Raster.OpenRasterDataset(m_strDir, "plain").CreateDefaultRaster()
+        Using box As New MsgBoxAnswer()
+            Assert.Null(m_SR.ProjectRaster(pDem, m_SR.GeographicProjection(), 0, True, 0))
+            Assert.Null(m_SR.ProjectRaster(pPlain, m_SR.GeographicProjection(), 0, False, dblCell))
+            Assert.Equal({"Cellsize must be greater than zero", "Can not determine coordinate system of input raster"}, box.Texts)
+        End Using
+    End Sub
+
+    ' ---- Job 7: open rasters and read their properties -----------------------------------
+
+    <Fact>
+    Public Sub OpensRastersAndReadsTheirProperties()
+        WriteDem()
+        Assert.NotNull(m_Raster.SetRasterWorkspace(m_strDir))
+        Dim pDataset As IRasterDataset = m_Raster.OpenRasterDataset(m_strDir, "dem")
+        Assert.Equal(30, m_Raster.GetCellSizeFromRasterDataset(pDataset))
+        Assert.Equal(30, m_Raster.GetCellSizeFromDisk(m_strDir, "dem"))
+        Assert.Equal(30, m_Raster.GetCellSizeFromRaster(pDataset.CreateDefaultRaster()))
+        Dim pExtent As IEnvelope = m_Raster.GetGridExtent(pDataset)
+        Assert.Equal({500000.0, 4400000.0, 500120.0, 4400090.0}, {pExtent.XMin, pExtent.YMin, pExtent.XMax, pExtent.YMax})
+
+        ' The dataset behind a raster layer, and the layer's folder.
+        Dim pLayer As ILayer = New RasterLayer()
+        CType(pLayer, IRasterLayer).CreateFromRaster(pDataset.CreateDefaultRaster())
+        Dim strFolder As String = ""
+        Assert.Equal(30, m_Raster.GetCellSizeFromRasterDataset(m_Raster.GetRasterDataset(pLayer, strFolder)))
+        Assert.Equal(m_strDir, strFolder)
+
+        ' A raster named with an extension is a single file.
+        File.WriteAllLines(Path.Combine(m_strDir, "flat.asc"), {"ncols 2", "nrows 1", "xllcorner 0", "yllcorner 0", "cellsize 5", "0 1"})
+        Assert.Equal(5, m_Raster.GetCellSizeFromDisk(m_strDir, "flat.asc"))
+    End Sub
+
+    <Fact>
+    Public Sub MissingRastersGiveNothingOrZero()
+        WriteDem()
+        Dim strMissing As String = Path.Combine(m_strDir, "none")
+        Assert.Null(m_Raster.SetRasterWorkspace(strMissing))
+        Assert.Null(m_Raster.OpenRasterDataset(strMissing, "dem"))
+        Assert.Null(m_Raster.OpenRasterDataset(m_strDir, "nodem"))
+        Assert.Equal(0, m_Raster.GetCellSizeFromDisk(m_strDir, "nodem"))
+        Assert.Null(m_Raster.GetGridExtent(Nothing))
+        Assert.Equal(0, m_SR.MetersPerUnit(Nothing, m_strDir, "nodem"))
+        ' A feature layer has no raster dataset.
+        Dim strFolder As String = "unchanged"
+        Assert.Null(m_Raster.GetRasterDataset(New FeatureLayer(), strFolder))
+        Assert.Equal("unchanged", strFolder)
+        ' Saving needs an existing folder and a raster.
+        Dim blnSaved As Boolean = True
+        m_Raster.MakePermanent(m_Raster.OpenRasterDataset(m_strDir, "dem").CreateDefaultRaster(), strMissing, "x", blnSaved)
+        Assert.False(blnSaved)
+        blnSaved = True
+        m_Raster.MakePermanent(Nothing, m_strDir, "x", blnSaved)
+        Assert.False(blnSaved)
+        Assert.False(Directory.Exists(Path.Combine(m_strDir, "x")))
+    End Sub
+
+    ' ---- Job 8: delete a grid ------------------------------------------------------------
+
+    <Fact>
+    Public Sub DeletesAGridItsSideFilesAndItsLayer()
+        WriteDem()
+        File.WriteAllText(Path.Combine(m_strDir, "dem.aux"), "")
+        File.WriteAllText(Path.Combine(m_strDir, "dem.rrd"), "")
+        Dim pApp As IApplication = New MxApplication()
+        Dim pMap As IMap = CType(pApp.Document, IMxDocument).FocusMap
+        Dim pLayer As IRasterLayer = New RasterLayer()
+        pLayer.CreateFromRaster(m_Raster.OpenRasterDataset(m_strDir, "dem").CreateDefaultRaster())
+        pMap.AddLayer(pLayer)
+        Dim blnCanDelete As Boolean
+        m_Raster.DeleteGrid(m_strDir, "dem", blnCanDelete, pApp)
+        Assert.True(blnCanDelete)
+        Assert.Empty(Directory.GetFileSystemEntries(m_strDir))
+        Assert.Equal(0, pMap.LayerCount)
+    End Sub
+
+    ' ---- Job 9: cell value under a point -------------------------------------------------
+
+    <Fact>
+    Public Sub ReadsTheCellValueUnderAPoint()
+        WriteDem()
+        Dim pLayer As IRasterLayer = New RasterLayer()
+        pLayer.CreateFromRaster(m_Raster.OpenRasterDataset(m_strDir, "dem").CreateDefaultRaster())
+        Dim pUtm As ISpatialReference = m_SR.UTMProjectionByZoneNorth(13)
+        ' (value + 2) * 2: 6 in the middle row, NoData and outside count as 0.
+        Assert.Equal(16, m_Raster.RasterElev(pLayer, Pt(500045, 4400045, pUtm), 2, 2))
+        Assert.Equal(4, m_Raster.RasterElev(pLayer, Pt(500075, 4400045, pUtm), 2, 2))
+        Assert.Equal(4, m_Raster.RasterElev(pLayer, Pt(600000, 4400045, pUtm), 2, 2))
     End Sub
 
 End Class
