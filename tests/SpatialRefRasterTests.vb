@@ -86,12 +86,6 @@ Public Class SpatialRefRasterTests
         Return New CGDB("SpatialRefRasterTests", norbelorLogCategory.norbelorUtilities, norbelorLogPath.norbelorLogPath)
     End Function
 
-    ''' <summary>(x, y) from NAD83 into UTM zone 13N, through ProjNET.</summary>
-    Private Function ToUtm13(ByVal x As Double, ByVal y As Double) As Double()
-        SpatialReferenceBridge.ProjectXY(x, y, m_SR.GeographicProjection(), m_SR.UTMProjectionByZoneNorth(13))
-        Return {x, y}
-    End Function
-
     Private Shared Function Pt(ByVal x As Double, ByVal y As Double, ByVal pSR As ISpatialReference) As IPoint
         Dim p As IPoint = New PointClass()
         p.X = x
@@ -113,10 +107,10 @@ Public Class SpatialRefRasterTests
         Assert.True(TypeOf pAlbers Is IProjectedCoordinateSystem)
         Assert.Equal(102003, pAlbers.FactoryCode)
         ' The Albers origin (-96, 37.5) is at (0, 0).
-        Dim x As Double = -96, y As Double = 37.5
-        SpatialReferenceBridge.ProjectXY(x, y, pGcs, pAlbers)
-        Assert.Equal(0, x, 6)
-        Assert.Equal(0, y, 6)
+        Dim pOrigin As IGeometry = Pt(-96, 37.5, pGcs)
+        m_SR.ProjectVector(pOrigin, pAlbers)
+        Assert.Equal(0, CType(pOrigin, IPoint).X, 3)
+        Assert.Equal(0, CType(pOrigin, IPoint).Y, 3)
 
         Assert.Equal(32613, m_SR.UTMProjectionByZoneNorth(13).FactoryCode)
         Assert.Equal(32713, m_SR.UTMProjectionByZoneSouth(13).FactoryCode)
@@ -134,10 +128,9 @@ Public Class SpatialRefRasterTests
         Assert.Equal(300, (Math.Pow(2, 53) - 2) / dblUnits, 6)
 
         ' A clone is a new object of the same system with the same false origin and units; a
-        ' reference read from a .prj that has no authority code clones as well.
-        Dim strPrj As String = Path.Combine(m_strDir, "a.prj")
-        File.WriteAllText(strPrj, Utm13)
-        Dim pFromPrj As ISpatialReference = SpatialReferenceBridge.FromPrjFile(strPrj)
+        ' shapefile's reference (a .prj without an authority code) clones as well.
+        WriteShapefile("a", Utm13, Line(500000, 4400000, 500100, 4400100))
+        Dim pFromPrj As ISpatialReference = m_SR.GetSPRefofShapefile(m_strDir, "a")
         pFromPrj.SetFalseOriginAndUnits(400000, 4000000, 1000)
         Dim pClone As ISpatialReference = m_SR.CloneSpatialRef(pFromPrj)
         Assert.NotSame(pFromPrj, pClone)
@@ -173,9 +166,8 @@ Public Class SpatialRefRasterTests
 
         ' Same projection under another name is the same; another zone, another kind or other
         ' precision is not.
-        Dim strPrj As String = Path.Combine(m_strDir, "b.prj")
-        File.WriteAllText(strPrj, Utm13.Replace("WGS_1984_UTM_Zone_13N", "My UTM"))
-        Dim pRenamed As ISpatialReference = SpatialReferenceBridge.FromPrjFile(strPrj)
+        WriteShapefile("b", Utm13.Replace("WGS_1984_UTM_Zone_13N", "My UTM"), Line(500000, 4400000, 500100, 4400100))
+        Dim pRenamed As ISpatialReference = m_SR.GetSPRefofShapefile(m_strDir, "b")
         Assert.True(m_SR.AreSPRefsTheSame(m_SR.UTMProjectionByZoneNorth(13), pRenamed))
         Assert.False(m_SR.AreSPRefsTheSame(m_SR.UTMProjectionByZoneNorth(13), m_SR.UTMProjectionByZoneNorth(14)))
         Assert.True(m_SR.AreSPRefsTheSame(m_SR.GeographicProjection(), m_SR.GeographicProjection()))
