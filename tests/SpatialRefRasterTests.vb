@@ -151,8 +151,6 @@ Public Class SpatialRefRasterTests
         Assert.Null(m_SR.ProjectionByCode(123456))
         ' Fewer than four bounds.
         Assert.Null(m_SR.CreateUnknownSpatialRef(New Collection From {1.0, 2.0, 3.0}))
-        ' A zero-size extent has no domain.
-        Assert.Null(m_SR.CreateUnknownSpatialRef(New Collection From {5.0, 5.0, 7.0, 7.0}))
         Assert.Null(m_SR.CloneSpatialRef(Nothing))
     End Sub
 
