@@ -194,6 +194,9 @@ Public Class SpatialRefRasterTests
         Assert.Equal(3.28, m_SR.FeetPerUnit(pApp, "roads", ""), 9)
         Assert.Equal(0, m_SR.FeetPerUnit(pApp, "pts", ""))
         Assert.Equal("GCS_North_American_1983", m_SR.GetSPRefofShapefile(m_strDir, "pts").Name)
+        ' An arc second at a geographic dataset's mid latitude (40.5).
+        Assert.Equal(6378137 * Math.Cos(40.5 * Math.PI / 180) * Math.PI / 648000, _
+                     m_SR.ArcSecInMeters(NewGdb().OpenFClassFromShapefile(m_strDir, "pts")), 6)
 
         ' A raster in meters: 1 meter per unit.
         WriteDem()
@@ -243,10 +246,11 @@ Public Class SpatialRefRasterTests
         Dim pApp As IApplication = New MxApplication()
         Dim pMap As IMap = CType(pApp.Document, IMxDocument).FocusMap
         pMap.SpatialReference = m_SR.AlbersProjection()
-        Using box As New MsgBoxAnswer()
+        Dim box As New MsgBoxAnswer()
+        Using box
             m_SR.SetFocusMapProjection(pApp)
-            Assert.Equal({"No feature classes in the map!"}, box.Texts)
         End Using
+        Assert.Equal({"No feature classes in the map!"}, box.Texts)
         Assert.Equal(102003, m_SR.GetFocusMapProjection(pApp).FactoryCode)
         Assert.Null(m_SR.GetFocusMapProjection(Nothing))
     End Sub
@@ -348,15 +352,20 @@ Public Class SpatialRefRasterTests
         Dim pUtm14 As IRaster = m_SR.ProjectRaster(pDem, m_SR.UTMProjectionByZoneNorth(14), 1, False, dblCell)
         Assert.Equal(30, dblCell)
         Assert.Equal(30, m_Raster.GetCellSizeFromRaster(pUtm14), 9)
+        ' A geographic input: one arc second cells at latitude 45 are about 21.87 m.
+        WriteGrid("geo", Nad83, -105, 45 - 1 / 3600.0, 1 / 3600.0, {New Double() {1, 2}, New Double() {3, 4}})
+        m_SR.ProjectRaster(m_Raster.OpenRasterDataset(m_strDir, "geo").CreateDefaultRaster(), m_SR.UTMProjectionByZoneNorth(13), 0, False, dblCell)
+        Assert.Equal(6378137 * Math.Cos(45 * Math.PI / 180) * Math.PI / 648000, dblCell, 6)
 
         ' A cell size of zero, and a raster of unknown reference, are refused with a message.
         WriteGrid("plain", "", 0, 0, 1, {New Double() {1, 2}})
         Dim pPlain As IRaster = m_Raster.OpenRasterDataset(m_strDir, "plain").CreateDefaultRaster()
-        Using box As New MsgBoxAnswer()
+        Dim box As New MsgBoxAnswer()
+        Using box
             Assert.Null(m_SR.ProjectRaster(pDem, m_SR.GeographicProjection(), 0, True, 0))
             Assert.Null(m_SR.ProjectRaster(pPlain, m_SR.GeographicProjection(), 0, False, dblCell))
-            Assert.Equal({"Cellsize must be greater than zero", "Can not determine coordinate system of input raster"}, box.Texts)
         End Using
+        Assert.Equal({"Cellsize must be greater than zero", "Can not determine coordinate system of input raster"}, box.Texts)
     End Sub
 
     ' ---- Job 7: open rasters and read their properties -----------------------------------
