@@ -186,10 +186,10 @@ Public Class UpdateHydroTests
                       "references.  Please remedy this error and begin again."}, box.Texts)
     End Sub
 
-    ''' <summary>An Integer code field and a missing code field are refused with their message,
-    ''' and the step reports the failure.</summary>
+    ''' <summary>An Integer code field and a missing code field are refused with their message
+    ''' naming the field, and the step reports the failure.</summary>
     <Fact>
-    Public Sub UpdateLandUseRefusesWrongOrMissingCodeField()
+    Public Sub UpdateStepsRefuseWrongOrMissingCodeField()
         Dim p = Setup("LU_CODE:I")
         Dim box As New MsgBoxAnswer()
         Using box
@@ -209,6 +209,17 @@ Public Class UpdateHydroTests
         Assert.Single(box.Texts)
         Assert.StartsWith("The land use shapefile is missing the 'LANDUSE' field.", box.Texts(0))
         Assert.Contains("Path: " & m_folder, box.Texts(0))
+        Assert.False(modUpdateHydro.g_blnNoErrors)
+
+        modUpdateHydro.g_blnNoErrors = True
+        TestData.WriteShapefile(Path.Combine(m_folder, "soils.shp"), CodeShapes, {"SOIL_CODE:I"},
+            {New Object() {1}, New Object() {2}, New Object() {2}, New Object() {3}}, TestData.PrjFeet)
+        box = New MsgBoxAnswer()
+        Using box
+            modUpdateHydro.UpdateSoils(p, m_bar)
+        End Using
+        Assert.Single(box.Texts)
+        Assert.StartsWith("The type of the 'SOIL_CODE' field in the soil shapefile" & vbCrLf & "should be character or decimal.", box.Texts(0))
         Assert.False(modUpdateHydro.g_blnNoErrors)
     End Sub
 

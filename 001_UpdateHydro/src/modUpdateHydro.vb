@@ -1956,7 +1956,7 @@ Module modUpdateHydro
                 Case esriFieldType.esriFieldTypeString
                     m_blnSoilsFieldIsNumeric = False
                 Case Else
-                    MsgBox("The type of the 'SoilCode' field in the soil shapefile" & vbCrLf & _
+                    MsgBox("The type of the '" & InputParams.SoilsField & "' field in the soil shapefile" & vbCrLf & _
                         "should be character or decimal.  Please remedy this error and begin again." & vbCrLf & vbCrLf & _
                         "Filename: " & pSoilFClass.AliasName & vbCrLf & _
                         "Path: " & pDataset.Workspace.PathName & vbCrLf & _
