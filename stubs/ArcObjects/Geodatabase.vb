@@ -584,10 +584,11 @@ Namespace Geodatabase
         ''' <summary>The row list of the table that holds this row; Nothing once deleted.</summary>
         Friend Owner As List(Of RowData)
 
+        ''' <summary>A copy of the values sharing the shape, which is never changed in place.</summary>
         Friend Function Copy() As RowData
             Dim r As New RowData
             r.Values = DirectCast(Values.Clone(), Object())
-            r.Geometry = If(Geometry Is Nothing, Nothing, Geometry.Copy())
+            r.Geometry = Geometry
             r.Oid = Oid
             Return r
         End Function
@@ -761,6 +762,7 @@ Namespace Geodatabase
 
         Private ReadOnly m_table As ShapefileTable
         Private ReadOnly m_ids As New List(Of Integer)
+        Private ReadOnly m_set As New HashSet(Of Integer)
 
         Public Sub New(ByVal pTable As Object)
             m_table = DirectCast(pTable, ShapefileTable)
@@ -772,19 +774,20 @@ Namespace Geodatabase
             End Get
         End Property
 
+        ''' <summary>The selected object ids in the order they were added (a copy).</summary>
         Public ReadOnly Property IDs As List(Of Integer)
             Get
-                Return m_ids
+                Return New List(Of Integer)(m_ids)
             End Get
         End Property
 
         Public Sub Add(ByVal OID As Integer) Implements ISelectionSet.Add
-            If Not m_ids.Contains(OID) Then m_ids.Add(OID)
+            If m_set.Add(OID) Then m_ids.Add(OID)
         End Sub
 
         ''' <summary>A cursor (row and feature) over the selected rows that pass the filter.</summary>
         Public Sub Search(ByVal QueryFilter As IQueryFilter, ByVal Recycling As Boolean, ByRef pCursor As ICursor) Implements ISelectionSet.Search
-            pCursor = m_table.OpenCursor(QueryFilter, False, m_ids)
+            pCursor = m_table.OpenCursor(QueryFilter, False, m_set)
         End Sub
     End Class
 
@@ -1049,7 +1052,8 @@ Namespace Geodatabase
             Return r IsNot Nothing AndAlso r.Owner IsNot Nothing AndAlso r.Owner Is m_rows
         End Function
 
-        Friend Function OpenCursor(ByVal pFilter As IQueryFilter, ByVal blnUpdate As Boolean, ByVal ids As List(Of Integer)) As Cursor
+        ''' <summary>The stored rows that pass the filter (and are among ids when given).</summary>
+        Friend Function MatchingRows(ByVal pFilter As IQueryFilter, ByVal ids As ICollection(Of Integer)) As List(Of RowData)
             FlushPending()
             Load()
             Dim filter As New RowFilter(pFilter, m_fields)
@@ -1057,7 +1061,11 @@ Namespace Geodatabase
             For Each r In m_rows
                 If (ids Is Nothing OrElse ids.Contains(r.Oid)) AndAlso filter.Matches(r) Then rows.Add(r)
             Next
-            Return New Cursor(Me, rows, blnUpdate, False)
+            Return rows
+        End Function
+
+        Friend Function OpenCursor(ByVal pFilter As IQueryFilter, ByVal blnUpdate As Boolean, ByVal ids As ICollection(Of Integer)) As Cursor
+            Return New Cursor(Me, MatchingRows(pFilter, ids), blnUpdate, False)
         End Function
 
         Friend Function InsertData(ByVal pBuffer As Row, ByVal blnBuffered As Boolean) As Object
@@ -1143,23 +1151,15 @@ Namespace Geodatabase
         End Function
 
         Public Function RowCount(ByVal QueryFilter As IQueryFilter) As Integer Implements ITable.RowCount
-            Dim c As Cursor = OpenCursor(QueryFilter, False, Nothing)
-            Dim n As Integer = 0
-            While c.NextRow() IsNot Nothing
-                n += 1
-            End While
-            Return n
+            Return MatchingRows(QueryFilter, Nothing).Count
         End Function
 
         Public Function [Select](ByVal QueryFilter As IQueryFilter, ByVal selType As esriSelectionType, _
                 ByVal selOption As esriSelectionOption, ByVal selectionContainer As IWorkspace) As ISelectionSet
             Dim sel As New SelectionSet(Me)
-            Dim c As Cursor = OpenCursor(QueryFilter, False, Nothing)
-            Dim pRow As Row = DirectCast(c.NextRow(), Row)
-            While pRow IsNot Nothing
-                sel.Add(pRow.OID)
-                pRow = DirectCast(c.NextRow(), Row)
-            End While
+            For Each r In MatchingRows(QueryFilter, Nothing)
+                sel.Add(r.Oid)
+            Next
             Return sel
         End Function
 
