@@ -1,0 +1,480 @@
+Imports System.IO
+Imports ESRI.ArcGIS.ArcMapUI
+Imports ESRI.ArcGIS.Carto
+Imports ESRI.ArcGIS.Display
+Imports ESRI.ArcGIS.esriSystem
+Imports ESRI.ArcGIS.Framework
+Imports ESRI.ArcGIS.Geometry
+Imports ESRI.ArcGIS.Geodatabase
+Imports solbeZa
+Imports Xunit
+
+''' <summary>
+''' CGraphics and CLayer on the stand-in map application: the layers, graphics, names, symbols and
+''' counts they leave in the document.
+''' </summary>
+Public Class LayerGraphicsTests
+
+    Private Shared ReadOnly s_LogFile As String = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(GetType(CLayer).Assembly.Location), _
+                                                                               "..", "Data", "Log", "Hydraulics.txt"))
+
+    Private Shared Function NewGraphics() As CGraphics
+        Return New CGraphics("LayerGraphicsTests", norbelorLogCategory.norbelorHydraulics, norbelorLogPath.norbelorLogPath)
+    End Function
+
+    Private Shared Function NewLayer() As CLayer
+        Return New CLayer("LayerGraphicsTests", norbelorLogCategory.norbelorHydraulics, norbelorLogPath.norbelorLogPath)
+    End Function
+
+    ''' <summary>The log entries ("function: message", first line only) written from now on, read
+    ''' when the returned function is called.</summary>
+    Private Shared Function LogFromNow() As Func(Of String())
+        Dim n As Integer = If(File.Exists(s_LogFile), File.ReadAllLines(s_LogFile).Length, 0)
+        Return Function() If(File.Exists(s_LogFile), File.ReadAllLines(s_LogFile).Skip(n), New String() {}) _
+            .Where(Function(l) l.Contains("  solbeZa.")).Select(Function(l) l.Substring(l.IndexOf("  solbeZa.") + 2)).ToArray()
+    End Function
+
+    Private Shared Function Pt(ByVal x As Double, ByVal y As Double) As IPoint
+        Dim p As IPoint = New ESRI.ArcGIS.Geometry.Point
+        p.X = x
+        p.Y = y
+        Return p
+    End Function
+
+    Private Shared Function Line(ByVal ParamArray xy As Double()) As IPolyline
+        Dim pColl As IPointCollection = New Polyline
+        For i As Integer = 0 To xy.Length - 1 Step 2
+            pColl.AddPoint(Pt(xy(i), xy(i + 1)))
+        Next
+        Return CType(pColl, IPolyline)
+    End Function
+
+    Private Shared Function Square(ByVal x As Double, ByVal y As Double, ByVal size As Double) As IPolygon
+        Dim pColl As IPointCollection = New Polygon
+        For Each c As Double() In {New Double() {x, y}, New Double() {x, y + size}, New Double() {x + size, y + size}, New Double() {x + size, y}, New Double() {x, y}}
+            pColl.AddPoint(Pt(c(0), c(1)))
+        Next
+        Return CType(pColl, IPolygon)
+    End Function
+
+    Private Shared Function Elements(ByVal doc As IMxDocument, ByVal name As String) As List(Of IElement)
+        Dim pLayer As IGraphicsContainer = CType(NewGraphics().GetExistingGraphicsLayer(doc, name), IGraphicsContainer)
+        Dim all As New List(Of IElement)
+        pLayer.Reset()
+        Dim pElement As IElement = pLayer.Next
+        Do Until pElement Is Nothing
+            all.Add(pElement)
+            pElement = pLayer.Next
+        Loop
+        Return all
+    End Function
+
+    Private Shared Function SubLayerNames(ByVal doc As IMxDocument) As String()
+        Dim pComposite As ICompositeLayer = CType(doc.FocusMap.BasicGraphicsLayer, ICompositeLayer)
+        Return Enumerable.Range(0, pComposite.Count).Select(Function(i) pComposite.Layer(i).Name).ToArray()
+    End Function
+
+    Private Shared Function Rgb(ByVal pColor As IColor) As String
+        Dim c As IRgbColor = CType(pColor, IRgbColor)
+        Return c.Red & "," & c.Green & "," & c.Blue
+    End Function
+
+    <Fact>
+    Public Sub AddCreateLinePointPolygonMakeNamedHiddenGraphics()
+        Dim doc As IMxDocument = CType(New MxApplication().Document, IMxDocument)
+        Dim g As CGraphics = NewGraphics()
+        g.AddCreateLine(Line(0, 0, 10, 10), doc, "Selection")
+        g.AddCreateLine(Line(0, 0, 5, 0), doc, "Selection")
+        g.AddCreateLine(Line(1, 1, 2, 2), doc, "EndLines")
+        g.AddCreateLine(Line(1, 1, 3, 3), doc, "NewTransect")
+        g.AddCreatePoint(Pt(4, 5), doc, "OnTheFlyPointUp")
+        g.AddCreatePoint(Pt(6, 7), doc, "Point")
+        g.AddCreatePolygon(Square(0, 0, 10), doc, "OnTheFlyPolygon")
+        g.AddCreatePolygon(Square(5, 5, 1), doc, "Polygon")
+
+        Assert.Equal({"Selection", "EndLines", "NewTransect", "OnTheFlyPointUp", "Point", "OnTheFlyPolygon", "Polygon"}, SubLayerNames(doc))
+        For Each strName As String In SubLayerNames(doc)
+            Assert.False(CType(g.GetExistingGraphicsLayer(doc, strName), ILayer).Visible)
+        Next
+
+        Dim sel = Elements(doc, "Selection")
+        Assert.Equal(2, sel.Count)
+        Assert.True(sel.All(Function(e) e.Locked))
+        Dim pSelSym As ISimpleLineSymbol = CType(CType(sel(1), ILineElement).Symbol, ISimpleLineSymbol)
+        Assert.Equal("0,255,255", Rgb(pSelSym.Color))
+        Assert.Equal(4.0, pSelSym.Width)
+        Assert.Equal(5.0, CType(sel(1).Geometry, IPolyline).Length)
+
+        Dim pArrow As ILineSymbol = CType(Elements(doc, "EndLines")(0), ILineElement).Symbol
+        Assert.Equal(2.0, pArrow.Width)
+        Assert.Equal("0,0,0", Rgb(pArrow.Color))
+        Dim pTransect As IElement = Elements(doc, "NewTransect").Single()
+        Assert.False(pTransect.Locked)
+        Assert.Equal(1.0, CType(pTransect, ILineElement).Symbol.Width)
+
+        Assert.Equal("0,200,0", Rgb(CType(Elements(doc, "OnTheFlyPointUp")(0), IMarkerElement).Symbol.Color))
+        Assert.Equal("0,0,0", Rgb(CType(Elements(doc, "Point")(0), IMarkerElement).Symbol.Color))
+        Assert.Equal(6.0, CType(Elements(doc, "Point")(0).Geometry, IPoint).X)
+
+        Dim pFly As ISimpleFillSymbol = CType(CType(Elements(doc, "OnTheFlyPolygon")(0), IFillShapeElement).Symbol, ISimpleFillSymbol)
+        Assert.Equal(esriSimpleFillStyle.esriSFSSolid, pFly.Style)
+        Assert.Equal("143,188,143", Rgb(pFly.Color))
+        Assert.Equal("0,0,0", Rgb(pFly.Outline.Color))
+        Dim pOther As ISimpleFillSymbol = CType(CType(Elements(doc, "Polygon")(0), IFillShapeElement).Symbol, ISimpleFillSymbol)
+        Assert.Equal(esriSimpleFillStyle.esriSFSHollow, pOther.Style)
+        Assert.Equal("255,0,0", Rgb(pOther.Outline.Color))
+        Assert.Equal(2.0, pOther.Outline.Width)
+    End Sub
+
+    <Fact>
+    Public Sub AddCreateTextKeepsOneLabelExceptOnAxisLabels()
+        Dim doc As IMxDocument = CType(New MxApplication().Document, IMxDocument)
+        Dim g As CGraphics = NewGraphics()
+        g.AddCreateText(Pt(0, 0), "depth", doc, "Y-Axis Label")
+        g.AddCreateText(Pt(1, 2), "depth (ft)", doc, "Y-Axis Label")
+        g.AddCreateText(Pt(0, 0), "0", doc, "Axis Labels")
+        g.AddCreateText(Pt(10, 0), "10", doc, "Axis Labels")
+
+        Dim pLabel As ITextElement = CType(Elements(doc, "Y-Axis Label").Single(), ITextElement)
+        Assert.Equal("depth (ft)", pLabel.Text)
+        Assert.False(pLabel.ScaleText)
+        Assert.Equal(16.0, pLabel.Symbol.Size)
+        Assert.Equal(90.0, pLabel.Symbol.Angle)
+        Assert.Equal(2.0, CType(CType(pLabel, IElement).Geometry, IPoint).Y)
+        Assert.Equal({"0", "10"}, Elements(doc, "Axis Labels").Select(Function(e) CType(e, ITextElement).Text).ToArray())
+        Assert.True(CType(NewGraphics().GetExistingGraphicsLayer(doc, "Axis Labels"), ILayer).Visible)
+    End Sub
+
+    <Fact>
+    Public Sub ToggleGraphicsVisibilityShowsTheLayerAndRedrawsGraphics()
+        Dim doc As IMxDocument = CType(New MxApplication().Document, IMxDocument)
+        Dim g As CGraphics = NewGraphics()
+        g.AddCreatePoint(Pt(1, 1), doc, "Point")
+        g.ToggleGraphicsVisibility(doc, "Point", True)
+        Assert.True(CType(g.GetExistingGraphicsLayer(doc, "Point"), ILayer).Visible)
+        Assert.Equal({"esriViewGraphics"}, CType(doc.FocusMap, Map).Refreshes)
+    End Sub
+
+    <Fact>
+    Public Sub QueriesFindTheLayerCountItsElementsAndCloneTheirGeometry()
+        Dim doc As IMxDocument = CType(New MxApplication().Document, IMxDocument)
+        Dim g As CGraphics = NewGraphics()
+        g.AddCreateLine(Line(0, 0, 3, 4), doc, "Shoreline")
+        g.AddCreateLine(Line(0, 0, 6, 8), doc, "Shoreline")
+        Assert.Equal("Shoreline", CType(g.GetExistingGraphicsLayer(doc, "Shoreline"), ILayer).Name)
+        Assert.Equal(2, g.GraphicsLayerElementCount(doc, "Shoreline"))
+
+        Dim pCopy As IPolyline = CType(g.GetGraphicsGeometry(doc, "Shoreline", 1), IPolyline)
+        Assert.Equal(10.0, pCopy.Length)
+        Assert.NotSame(Elements(doc, "Shoreline")(1).Geometry, pCopy)
+    End Sub
+
+    <Fact>
+    Public Sub RemovingGraphicsClearsElementsAndLayers()
+        Dim doc As IMxDocument = CType(New MxApplication().Document, IMxDocument)
+        Dim g As CGraphics = NewGraphics()
+        For Each strName As String In {"Shoreline", "EndLines", "Segments", "Point"}
+            g.AddCreateLine(Line(0, 0, 1, 1), doc, strName)
+            g.AddCreateLine(Line(0, 0, 2, 2), doc, strName)
+            g.AddCreateLine(Line(0, 0, 3, 3), doc, strName)
+        Next
+
+        g.DeleteGraphicsElement(doc, "Segments", 1)
+        Assert.Equal({Math.Sqrt(2), Math.Sqrt(18)}, Elements(doc, "Segments").Select(Function(e) CType(e.Geometry, IPolyline).Length).ToArray())
+        g.ClearGraphicsLayer(doc, "Point")
+        Assert.Equal(0, g.GraphicsLayerElementCount(doc, "Point"))
+        Assert.NotNull(g.GetExistingGraphicsLayer(doc, "Point"))
+        g.DeleteGraphicsLayer(doc, "Shoreline", CType(doc.FocusMap.BasicGraphicsLayer, ICompositeGraphicsLayer))
+        Assert.Equal({"EndLines", "Segments", "Point"}, SubLayerNames(doc))
+
+        g.DeleteAllGraphics(doc, "Coastal")
+        Assert.Equal({"Point"}, SubLayerNames(doc))
+        Assert.Equal({"Refresh"}, CType(doc.FocusMap, Map).Refreshes)
+    End Sub
+
+    <Fact>
+    Public Sub BuildRGBMakesADitheredColour()
+        Dim c As IRgbColor = NewGraphics().BuildRGB(12, 34, 56)
+        Assert.Equal("12,34,56", Rgb(c))
+        Assert.True(c.UseWindowsDithering)
+    End Sub
+
+    ''' <summary>Missing layers and bad values: each call logs its error and leaves the map as it was.</summary>
+    <Fact>
+    Public Sub GraphicsErrorsAreLoggedAndChangeNothing()
+        Dim doc As IMxDocument = CType(New MxApplication().Document, IMxDocument)
+        Dim g As CGraphics = NewGraphics()
+        g.AddCreateLine(Line(0, 0, 1, 1), doc, "Shoreline")
+        Dim log = LogFromNow()
+
+        g.ToggleGraphicsVisibility(doc, "Missing", True)
+        g.DeleteGraphicsElement(doc, "Missing", 0)
+        g.DeleteGraphicsElement(doc, "Shoreline", 1)
+        g.DeleteAllGraphics(doc, "Riverine")
+        Assert.Null(g.GetGraphicsGeometry(doc, "Shoreline", 1))
+        Assert.Null(g.GetGraphicsGeometry(doc, "Missing", 0))
+        Assert.Equal(0, g.GraphicsLayerElementCount(doc, "Missing"))
+        Assert.Null(g.GetExistingGraphicsLayer(doc, "shoreline"))
+        Assert.Null(g.BuildRGB(0, 256, 0))
+
+        Assert.Equal(1, g.GraphicsLayerElementCount(doc, "Shoreline"))
+        Assert.Equal({"Shoreline"}, SubLayerNames(doc))
+        Assert.Equal({"Refresh"}, CType(doc.FocusMap, Map).Refreshes)
+        Dim lines = log()
+        Assert.Equal(3, lines.Length)
+        Assert.StartsWith("solbeZa.ToggleGraphicsVisibility: Error: ", lines(0))
+        Assert.StartsWith("solbeZa.DeleteGraphicsElement: Error: ", lines(1))
+        Assert.StartsWith("solbeZa.BuildRGB: Error: ", lines(2))
+    End Sub
+
+    '---------------------------------------------------------------- CLayer
+
+    ''' <summary>A folder with basins.shp (polygons, GRIDCODE 1, 2, 1), streams.shp (two lines),
+    ''' wells.shp (a point) and the one-band grid dem, as the project's data would come.</summary>
+    Private Shared Function DataFolder() As String
+        Dim strFolder As String = NewTempFolder()
+        WriteShapefile(Path.Combine(strFolder, "basins.shp"), {Rect(0, 0, 10, 10), Rect(10, 0, 20, 10), Rect(0, 10, 10, 20)},
+                       {"GRIDCODE:I"}, {New Object() {1}, New Object() {2}, New Object() {1}})
+        WriteShapefile(Path.Combine(strFolder, "streams.shp"), {TestData.Line(0, 5, 20, 5), TestData.Line(5, 0, 5, 20)},
+                       {"NAME:C10"}, {New Object() {"main"}, New Object() {"fork"}})
+        WriteShapefile(Path.Combine(strFolder, "wells.shp"), {New NetTopologySuite.Geometries.Point(3, 3)}, {"ID:I"}, {New Object() {7}})
+        Directory.CreateDirectory(Path.Combine(strFolder, "dem"))
+        File.WriteAllText(Path.Combine(strFolder, "dem", "dem.asc"),
+                          "ncols 2" & vbLf & "nrows 2" & vbLf & "xllcorner 0" & vbLf & "yllcorner 0" & vbLf & "cellsize 10" & vbLf &
+                          "NODATA_value -9999" & vbLf & "1 2" & vbLf & "3 4" & vbLf)
+        Return strFolder
+    End Function
+
+    Private Shared Function FClass(ByVal strFolder As String, ByVal strName As String) As IFeatureClass
+        Return New CGDB("LayerGraphicsTests", norbelorLogCategory.norbelorHydraulics, norbelorLogPath.norbelorLogPath).OpenFClassFromShapefile(strFolder, strName)
+    End Function
+
+    Private Shared Function Grid(ByVal strFolder As String, ByVal strName As String) As IRaster
+        Return New CRaster("LayerGraphicsTests", norbelorLogCategory.norbelorHydraulics, norbelorLogPath.norbelorLogPath).OpenRasterDataset(strFolder, strName).CreateDefaultRaster
+    End Function
+
+    Private Shared Function Doc(ByVal pApp As IApplication) As IMxDocument
+        Return CType(pApp.Document, IMxDocument)
+    End Function
+
+    ''' <summary>The names of all layers of the focus map, groups before their children.</summary>
+    Private Shared Function Names(ByVal pApp As IApplication) As String()
+        Dim pEnum As IEnumLayer = Doc(pApp).FocusMap.Layers(Nothing, True)
+        Dim all As New List(Of String)
+        Dim pLayer As ILayer = pEnum.Next
+        Do Until pLayer Is Nothing
+            all.Add(pLayer.Name)
+            pLayer = pEnum.Next
+        Loop
+        Return all.ToArray()
+    End Function
+
+    Private Shared Function Named(ByVal pApp As IApplication, ByVal strName As String) As ILayer
+        Dim pEnum As IEnumLayer = Doc(pApp).FocusMap.Layers(Nothing, True)
+        Dim pLayer As ILayer = pEnum.Next
+        Do Until pLayer Is Nothing OrElse pLayer.Name = strName
+            pLayer = pEnum.Next
+        Loop
+        Return pLayer
+    End Function
+
+    Private Shared Function NewFeatureLayer(ByVal pClass As IFeatureClass, ByVal strName As String) As FeatureLayer
+        Dim pLayer As New FeatureLayer
+        pLayer.FeatureClass = pClass
+        pLayer.Name = strName
+        Return pLayer
+    End Function
+
+    Private Shared Function NewGroup(ByVal strName As String, ByVal ParamArray layers As ILayer()) As GroupLayer
+        Dim pGroup As New GroupLayer
+        pGroup.Name = strName
+        For Each pLayer As ILayer In layers
+            pGroup.Add(pLayer)
+        Next
+        Return pGroup
+    End Function
+
+    <Fact>
+    Public Sub AddFeatureLayerReplacesSameNamedLayersAndAddRasterLayerAddsAGrid()
+        Dim strFolder As String = DataFolder()
+        Dim pApp As IApplication = New MxApplication()
+        Dim pBasins As IFeatureClass = FClass(strFolder, "basins")
+        Doc(pApp).FocusMap.AddLayer(NewGroup("Hydro", NewFeatureLayer(pBasins, "BASINS"), NewFeatureLayer(FClass(strFolder, "wells"), "wells")))
+        Dim c As CLayer = NewLayer()
+
+        c.AddFeatureLayer(pApp, pBasins)
+        Dim pLayer As IFeatureLayer = c.AddFeatureLayer(pApp, pBasins)
+        Assert.Same(Doc(pApp).FocusMap.Layer(0), pLayer)
+        Assert.Same(pBasins, pLayer.FeatureClass)
+        Assert.Equal({"basins", "Hydro", "wells"}, Names(pApp))
+
+        c.AddRasterLayer(pApp, Grid(strFolder, "dem"), "Elevation")
+        Dim pGrid As IRasterLayer = CType(Doc(pApp).FocusMap.Layer(0), IRasterLayer)
+        Assert.Equal("Elevation", pGrid.Name)
+        Assert.Equal(strFolder & "\dem", pGrid.FilePath)
+        Assert.Equal(3, CType(Doc(pApp), MxDocument).ContentsUpdates)
+        Assert.Equal({"esriViewGeography", "esriViewGeography", "esriViewGeography"}, CType(Doc(pApp).FocusMap, Map).Refreshes)
+    End Sub
+
+    Private Shared Function Rgb(ByVal pSymbol As ISymbol) As String
+        If TypeOf pSymbol Is IFillSymbol Then Return Rgb(CType(pSymbol, IFillSymbol).Color)
+        Return Rgb(CType(pSymbol, ILineSymbol).Color)
+    End Function
+
+    Private Shared Function RendererSymbol(ByVal pLayer As ILayer) As ISymbol
+        Return CType(CType(pLayer, IGeoFeatureLayer).Renderer, ISimpleRenderer).Symbol
+    End Function
+
+    <Fact>
+    Public Sub DisplayFeatureLayersGiveEachItsNameAndRenderer()
+        Dim strFolder As String = DataFolder()
+        Dim pApp As IApplication = New MxApplication()
+        Dim pStreams As IFeatureClass = FClass(strFolder, "streams")
+        Dim c As CLayer = NewLayer()
+
+        c.DisplayBasins(pApp, FClass(strFolder, "basins"), "Basins")
+        c.DisplayBasins(pApp, FClass(strFolder, "basins"), "Basins")
+        c.DisplayFITLayer(pApp, FClass(strFolder, "basins"), "FIT")
+        c.DisplaySelectedFLayer(pApp, pStreams, "ChosenReaches")
+        c.DisplaySelectedFLayer(pApp, pStreams, "FITRiv")
+        c.DisplayShorelines(pApp, pStreams, "Shore")
+        c.DisplayShorelines(pApp, pStreams, "Shore")
+        c.DisplayStreamNetwork(pApp, pStreams, "Net")
+        Assert.Equal({"Net", "Shore", "streams", "streams", "FIT", "Basins"}, Names(pApp))
+
+        Dim pUnique As IUniqueValueRenderer = CType(CType(Named(pApp, "Basins"), IGeoFeatureLayer).Renderer, IUniqueValueRenderer)
+        Assert.Equal("GRIDCODE", pUnique.Field(0))
+        Assert.Equal("Muted Pastels", pUnique.ColorScheme)
+        Assert.Equal({"1", "2"}, Enumerable.Range(0, pUnique.ValueCount).Select(Function(i) pUnique.Value(i)).ToArray())
+        Assert.NotEqual(Rgb(pUnique.Symbol("1")), Rgb(pUnique.Symbol("2")))
+
+        Dim pFit As ISimpleFillSymbol = CType(RendererSymbol(Named(pApp, "FIT")), ISimpleFillSymbol)
+        Assert.Equal("225,0,255", Rgb(pFit.Color))
+        Assert.Equal(1.0, pFit.Outline.Width)
+        Dim pReach As ILineSymbol = CType(RendererSymbol(Doc(pApp).FocusMap.Layer(3)), ILineSymbol)
+        Assert.Equal("255,0,0", Rgb(pReach.Color))
+        Dim pRiv As ISimpleFillSymbol = CType(RendererSymbol(Doc(pApp).FocusMap.Layer(2)), ISimpleFillSymbol)
+        Assert.Equal(esriSimpleFillStyle.esriSFSBackwardDiagonal, pRiv.Style)
+        Assert.Equal("255,255,0", Rgb(pRiv.Color))
+        Dim pShore As ILineSymbol = CType(RendererSymbol(Named(pApp, "Shore")), ILineSymbol)
+        Assert.Equal("0,0,0", Rgb(pShore.Color))
+        Assert.Equal(2.0, pShore.Width)
+        Assert.Equal("0,0,205", Rgb(RendererSymbol(Named(pApp, "Net"))))
+    End Sub
+
+    <Fact>
+    Public Sub DisplayDEMAndDepthGridAddStretchedGrids()
+        Dim strFolder As String = DataFolder()
+        Dim pApp As IApplication = New MxApplication()
+        Dim c As CLayer = NewLayer()
+        c.DisplayDEM(Doc(pApp), strFolder, "dem")
+        c.DisplayDepthGrid(Doc(pApp), strFolder, "dem")
+        Assert.Equal({"dem", "RegionDEM"}, Names(pApp))
+
+        Dim pDem As RasterLayer = CType(Named(pApp, "RegionDEM"), RasterLayer)
+        Assert.Equal(50S, pDem.Transparency)
+        Dim pStretch As IRasterStretchColorRampRenderer = CType(pDem.Renderer, IRasterStretchColorRampRenderer)
+        Assert.Equal(0, pStretch.BandIndex)
+        Assert.Equal("Elevation #1", pStretch.ColorRamp.Name)
+        Dim pDepth As RasterLayer = CType(Named(pApp, "dem"), RasterLayer)
+        Assert.Equal(0S, pDepth.Transparency)
+        Assert.Equal("Cyan-Light to Blue-Dark", CType(pDepth.Renderer, IRasterStretchColorRampRenderer).ColorRamp.Name)
+        Assert.Equal(strFolder & "\dem", pDepth.FilePath)
+    End Sub
+
+    <Fact>
+    Public Sub DeleteLayersByNamePathAndPrefix()
+        Dim strFolder As String = DataFolder()
+        Dim pApp As IApplication = New MxApplication()
+        Dim c As CLayer = NewLayer()
+        Dim pMap As IMap = Doc(pApp).FocusMap
+        Dim pBasins As IFeatureClass = FClass(strFolder, "basins")
+        Dim pInGroup As FeatureLayer = NewFeatureLayer(pBasins, "Basins")
+        pMap.AddLayer(NewGroup("Group", pInGroup, NewFeatureLayer(FClass(strFolder, "wells"), "FLOOD_2")))
+        pMap.AddLayer(NewFeatureLayer(pBasins, "basins"))
+        pMap.AddLayer(NewFeatureLayer(pBasins, "FloodPlain"))
+        pMap.AddLayer(NewFeatureLayer(pBasins, "Flo"))
+        c.AddRasterLayer(pApp, Grid(strFolder, "dem"), "Depth")
+
+        c.DeleteLayer(pApp, "BASINS", "")
+        Assert.False(pInGroup.Connected)
+        c.DeleteLayer(pApp, "", strFolder & "\DEM")
+        Assert.Equal({"Flo", "FloodPlain", "Group", "FLOOD_2"}, Names(pApp))
+        c.DeleteLayerByWildCard(pApp, "flood", 5)
+        Assert.Equal({"Flo", "Group"}, Names(pApp))
+
+        c.DisplayShorelines(pApp, FClass(strFolder, "streams"), "Shore")
+        c.AddRasterLayer(pApp, Grid(strFolder, "dem"), "Depth")
+        Dim t As Task = Task.Run(Sub() c.DeleteLayerByPath(pApp, strFolder))
+        Assert.True(t.Wait(20000))
+        Assert.Equal({"Group"}, Names(pApp))
+    End Sub
+
+    <Fact>
+    Public Sub FindLayersAndListTheirNames()
+        Dim strFolder As String = DataFolder()
+        Dim pApp As IApplication = New MxApplication()
+        Dim c As CLayer = NewLayer()
+        Dim pMap As IMap = Doc(pApp).FocusMap
+        Dim pWells As FeatureLayer = NewFeatureLayer(FClass(strFolder, "wells"), "Wells")
+        Dim pInner As GroupLayer = NewGroup("Inner", pWells)
+        pMap.AddLayer(NewGroup("Outer", NewFeatureLayer(FClass(strFolder, "streams"), "Streams"), pInner))
+        c.AddFeatureLayer(pApp, FClass(strFolder, "basins"))
+        c.AddRasterLayer(pApp, Grid(strFolder, "dem"), "dem")
+
+        Assert.Same(pWells, c.FindLayerByName(pApp, "WELLS"))
+        Assert.Null(c.FindLayerByName(pApp, "Inner"))
+        Dim pFound As ILayer = Nothing
+        c.FindLayerInGroup(CType(pMap.Layer(2), ICompositeLayer), "wells", pFound)
+        Assert.Same(pWells, pFound)
+        Assert.Same(pMap.Layer(0), c.FindLayerByPath(pApp, strFolder))
+        Dim blnOpened As Boolean = False
+        Assert.Same(pMap.Layer(0), c.SelectionLayerByName(pApp, "DEM", blnOpened))
+        Assert.True(blnOpened)
+        blnOpened = False
+        Assert.Null(c.SelectionLayerByName(pApp, "Wells", blnOpened))
+        Assert.False(blnOpened)
+
+        Dim sc As New System.Collections.Specialized.StringCollection()
+        c.LayerNames(pApp, sc, CLayer.LayerType.All, CLayer.FeatureGeometry.All)
+        Assert.Equal({"dem", "basins", "Streams", "Wells"}, sc.Cast(Of String)().ToArray())
+        sc.Clear()
+        c.LayerNames(pApp, sc, CLayer.LayerType.FeatureLayer, CLayer.FeatureGeometry.Polyline)
+        c.LayerNames(pApp, sc, CLayer.LayerType.RasterLayer, CLayer.FeatureGeometry.All)
+        Assert.Equal({"Streams", "dem"}, sc.Cast(Of String)().ToArray())
+        sc.Clear()
+        c.GroupLayerNames(sc, pInner, CLayer.LayerType.FeatureLayer, esriGeometryType.esriGeometryPoint)
+        Assert.Equal({"Wells"}, sc.Cast(Of String)().ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub SelectabilityAndSelectedFeatures()
+        Dim strFolder As String = DataFolder()
+        Dim pApp As IApplication = New MxApplication()
+        Dim c As CLayer = NewLayer()
+        Dim pMap As IMap = Doc(pApp).FocusMap
+        Dim pWells As FeatureLayer = NewFeatureLayer(FClass(strFolder, "wells"), "wells")
+        pMap.AddLayer(NewGroup("Group", pWells))
+        Dim pBasins As IFeatureLayer = c.AddFeatureLayer(pApp, FClass(strFolder, "basins"))
+        Dim pStreams As IFeatureLayer = c.AddFeatureLayer(pApp, FClass(strFolder, "streams"))
+
+        c.SetSelectableFeatureLayer(pApp, "Basins", False)
+        Assert.Equal({False, True, False}, {pStreams.Selectable, pBasins.Selectable, pWells.Selectable})
+        pMap.SelectByShape(Square(1, 1, 2), CType(pApp, IMxApplication).SelectionEnvironment, False)
+        Dim intCount As Integer = -1
+        Dim pCursor As IFeatureCursor = c.SelectedFCursor(pBasins, intCount)
+        Assert.Equal(1, intCount)
+        Assert.Equal(1, pCursor.NextFeature().Value(pBasins.FeatureClass.FindField("GRIDCODE")))
+        Assert.Null(pCursor.NextFeature())
+        Assert.Null(c.SelectedFCursor(pStreams, intCount))
+        Assert.Equal(0, intCount)
+
+        c.MakeAllSelectable(pApp)
+        Assert.True(pStreams.Selectable AndAlso pBasins.Selectable AndAlso pWells.Selectable)
+        CType(pApp, IMxApplication).SelectionEnvironment.CombinationMethod = esriSelectionResultEnum.esriSelectionResultAdd
+        pMap.SelectByShape(Square(2, 2, 10), CType(pApp, IMxApplication).SelectionEnvironment, False)
+        Assert.Equal(2, CType(pStreams, IFeatureSelection).SelectionSet.Count)
+        Assert.Equal(6.0, c.SelectedFeaturesCount(pApp, "basins"))
+    End Sub
+
+End Class
