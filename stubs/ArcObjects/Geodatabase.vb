@@ -1641,9 +1641,13 @@ Namespace DataSourcesFile
             Return ws
         End Function
 
+        ''' <summary>Makes the folder Name in WorkspaceDirectory and names it as a workspace.</summary>
         Public Function Create(ByVal WorkspaceDirectory As String, ByVal Name As String, _
                 ByVal ConnectionProperties As Object, ByVal hWnd As Integer) As Geodatabase.IWorkspaceName Implements Geodatabase.IWorkspaceFactory.Create
-            Throw New NotImplementedException()
+            Dim strFolder As String = System.IO.Path.Combine(Geodatabase.ShapefileWorkspace.LocalPath(WorkspaceDirectory), Name)
+            System.IO.Directory.CreateDirectory(strFolder)
+            Return New Geodatabase.WorkspaceName With {.PathName = strFolder, _
+                .WorkspaceFactoryProgID = "esriDataSourcesFile.ShapefileWorkspaceFactory.1"}
         End Function
     End Class
 
