@@ -64,22 +64,25 @@ Public Class UpdateHydroTests
                 If(blnSupplement, " " & CStr(r("Supplement")), "")).OrderBy(Function(s) s, StringComparer.Ordinal).ToArray()
     End Function
 
-    Private Sub WriteMapsPath(ByVal lines As String())
+    ''' <summary>Writes MapsPath.txt beside the program, runs LoadData on it, and removes it (a
+    ''' failed read leaves it open).</summary>
+    Private Function LoadMapsPath(ByVal lines As String()) As CInputParams
         Dim strFile As String = Path.Combine(Path.GetDirectoryName(GetType(frmUpdateHydro).Assembly.Location), "MapsPath.txt")
-        ' A file left open by an earlier failed read is replaced, not overwritten.
         If File.Exists(strFile) Then File.Delete(strFile)
         File.WriteAllLines(strFile, lines)
-    End Sub
+        Dim p As New CInputParams
+        modUpdateHydro.LoadData(p)
+        File.Delete(strFile)
+        Return p
+    End Function
 
     <Fact>
     Public Sub LoadDataReadsTheSettingsFile()
         Setup()
         ' Value 4 is read with LineInput, so the comma in its folder stays.
-        WriteMapsPath({"01", "/srv/hydro/out\", "/srv/hydro/data\project.prj", "/srv/hydro/lu, 2020\landuse.shp",
+        Dim p = LoadMapsPath({"01", "/srv/hydro/out\", "/srv/hydro/data\project.prj", "/srv/hydro/lu, 2020\landuse.shp",
             "/srv/hydro/data\soils.shp", "/srv/hydro/data\tc.shp", "/srv/hydro/data\subbasins.shp", "/srv/rain data\rainfall.shp",
             "LU_CODE", "SOIL_CODE", "TC_SUBID", "SUB_ID", "RAIN_CODE", "True", "false", "1", "0", "TRUE", "120", "80"})
-        Dim p As New CInputParams
-        modUpdateHydro.LoadData(p)
 
         Assert.True(modUpdateHydro.g_blnNoErrors)
         Assert.Equal({"01", "/srv/hydro/out", "/srv/hydro/data", "project.prj", "/srv/hydro/lu, 2020", "landuse",
@@ -226,10 +229,8 @@ Public Class UpdateHydroTests
     <Fact>
     Public Sub LoadDataFailsOnAnUpdateFlagThatIsNotBoolean()
         Setup()
-        WriteMapsPath({"01", "/o", "/d\p.prj", "/d\landuse.shp", "/d\soils.shp", "/d\tc.shp", "/d\subbasins.shp", "/d\rainfall.shp",
+        Dim p = LoadMapsPath({"01", "/o", "/d\p.prj", "/d\landuse.shp", "/d\soils.shp", "/d\tc.shp", "/d\subbasins.shp", "/d\rainfall.shp",
             "LU_CODE", "SOIL_CODE", "TC_SUBID", "SUB_ID", "RAIN_CODE", "Yes", "True", "True", "True", "True", "100", "100"})
-        Dim p As New CInputParams
-        modUpdateHydro.LoadData(p)
 
         Assert.False(modUpdateHydro.g_blnNoErrors)
         Assert.Equal("RAIN_CODE", p.RainField)
