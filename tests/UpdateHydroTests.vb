@@ -32,7 +32,7 @@ Public Class UpdateHydroTests
         TestData.WriteShapefile(Path.Combine(m_folder, "soils.shp"), CodeShapes, {"SOIL_CODE:D"},
             {New Object() {1.5}, New Object() {2.0}, New Object() {2.0}, New Object() {3.0}}, TestData.PrjFeet)
         TestData.WriteShapefile(Path.Combine(m_folder, "rainfall.shp"), CodeShapes, {"RAIN_CODE:C10", "Supplement:D"},
-            {New Object() {"A'1", 1.25}, New Object() {"B", 2.0}, New Object() {"B", 2.0}, New Object() {"C", 3.0}}, TestData.PrjFeet)
+            {New Object() {"A", 1.25}, New Object() {"B'1", 2.0}, New Object() {"B'1", 2.0}, New Object() {"C", 3.0}}, TestData.PrjFeet)
         TestData.WriteShapefile(Path.Combine(m_folder, "tc.shp"),
             {TestData.Line(10, 10, 40, 40), TestData.Line(90, 50, 110, 50), TestData.Line(10, 110, 10, 190)},
             {"TC_SUBID:C10", "BasinId:C2", "Length:D"},
@@ -131,10 +131,10 @@ Public Class UpdateHydroTests
         modUpdateHydro.UpdateRainfall(p, m_bar)
 
         Assert.True(modUpdateHydro.g_blnNoErrors)
-        ' B1 of basin 02 is taken too; it only touches R, the upper B and (at a corner) C. The code
-        ' with a quote goes through the merge's where clause.
-        Assert.Equal({"01 A1 A'1 5000 1.25", "01 A1 B 5000 2", "01 A1 C 0 3", "01 A2 B 0 2", "01 A2 C 10000 3",
-                      "02 B1 A'1 0 1.25", "02 B1 B 0 2", "02 B1 C 0 3"}, Rows("TempRainData", "RainCode", True))
+        ' B1 of basin 02 is taken too; it only touches A, the upper B'1 and (at a corner) C. The
+        ' two B'1 parts of A1 merge through a where clause with the quote doubled.
+        Assert.Equal({"01 A1 A 5000 1.25", "01 A1 B'1 5000 2", "01 A1 C 0 3", "01 A2 B'1 0 2", "01 A2 C 10000 3",
+                      "02 B1 A 0 1.25", "02 B1 B'1 0 2", "02 B1 C 0 3"}, Rows("TempRainData", "RainCode", True))
     End Sub
 
     <Fact>
