@@ -581,6 +581,8 @@ Namespace Geodatabase
         Public Values As Object()
         Public Geometry As Nts.Geometry
         Public Oid As Integer
+        ''' <summary>The record's place in the .dbf file, deleted records counted.</summary>
+        Friend RecordNo As Integer = -1
         ''' <summary>The row list of the table that holds this row; Nothing once deleted.</summary>
         Friend Owner As List(Of RowData)
 
@@ -674,6 +676,13 @@ Namespace Geodatabase
         End Property
 
         ''' <summary>The shape as NTS: the one set through Shape, else the stored one.</summary>
+        ''' <summary>True once the shape was read or set through Shape (and so may have changed).</summary>
+        Friend ReadOnly Property ShapeTouched As Boolean
+            Get
+                Return m_shapeRead
+            End Get
+        End Property
+
         Friend Function CurrentGeometry() As Nts.Geometry
             If m_shapeRead Then
                 If m_shape Is Nothing Then Return Nothing
@@ -804,6 +813,7 @@ Namespace Geodatabase
         Protected m_fields As Fields
         Protected m_rows As List(Of RowData)
         Private m_stamp As String = ""
+        Protected m_encoding As System.Text.Encoding
         Private ReadOnly m_pending As New List(Of RowData)
         Friend ShapeIndex As Integer = -1
         Friend OidIndex As Integer = 0
@@ -877,21 +887,72 @@ Namespace Geodatabase
 
         Protected Overridable Sub ReadFile()
             Using reader As New DbfReader(m_path, Nothing)
+                m_encoding = reader.Encoding
                 SetFields(reader.Fields, False, esriGeometryType.esriGeometryAny)
                 Dim deleted As Boolean
+                Dim intRecord As Integer = 0
                 While reader.Read(deleted)
-                    If Not deleted Then m_rows.Add(ReadValues(reader.Fields, Nothing))
+                    If Not deleted Then
+                        m_rows.Add(ReadValues(reader.Fields, Nothing))
+                        m_rows(m_rows.Count - 1).RecordNo = intRecord
+                    End If
+                    intRecord += 1
                 End While
             End Using
         End Sub
 
         Protected Sub Save()
             WriteFile()
+            For i As Integer = 0 To m_rows.Count - 1
+                m_rows(i).RecordNo = i
+            Next
             m_stamp = Stamp()
         End Sub
 
+        Protected Overridable ReadOnly Property DbfPath As String
+            Get
+                Return m_path
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' Writes one row's record over its place in the .dbf (or marks it deleted), the record
+        ''' formatted by the dBASE writer. False, with nothing written, when the file's columns are
+        ''' not the ones these fields give.
+        ''' </summary>
+        Private Function PatchRecord(ByVal r As RowData, ByVal blnDelete As Boolean) As Boolean
+            If r.RecordNo < 0 Then Return False
+            Dim record As Byte()
+            Using ms As New MemoryStream()
+                Using writer As New DbfWriter(ms, DbfFieldsFor(m_fields), m_encoding)
+                    SetDbfValues(writer.Fields, r)
+                    writer.Write()
+                End Using
+                record = ms.ToArray()
+            End Using
+            Dim intHeader As Integer = record(8) + 256 * record(9)
+            Dim intSize As Integer = record(10) + 256 * record(11)
+            Using fs As New FileStream(DbfPath, FileMode.Open, FileAccess.ReadWrite)
+                Dim head(intHeader - 1) As Byte
+                If fs.Read(head, 0, intHeader) <> intHeader Then Return False
+                If head(8) + 256 * head(9) <> intHeader OrElse head(10) + 256 * head(11) <> intSize Then Return False
+                If BitConverter.ToInt32(head, 4) <= r.RecordNo Then Return False
+                ' each column: name (11 bytes), type, then length and decimals at 16 and 17
+                For i As Integer = 32 To intHeader - 33 Step 32
+                    For j As Integer = 0 To 17
+                        If (j < 12 OrElse j >= 16) AndAlso head(i + j) <> record(i + j) Then Return False
+                    Next
+                Next
+                If blnDelete Then record(intHeader) = &H2A
+                fs.Seek(intHeader + CLng(r.RecordNo) * intSize, SeekOrigin.Begin)
+                fs.Write(record, intHeader, intSize)
+            End Using
+            m_stamp = Stamp()
+            Return True
+        End Function
+
         Protected Overridable Sub WriteFile()
-            Using writer As New DbfWriter(m_path, DbfFieldsFor(m_fields), Nothing)
+            Using writer As New DbfWriter(m_path, DbfFieldsFor(m_fields), m_encoding)
                 For Each r In m_rows
                     SetDbfValues(writer.Fields, r)
                     writer.Write()
@@ -1106,6 +1167,8 @@ Namespace Geodatabase
             Dim target As RowData = pRow.Source
             If Not Holds(target) Then Throw New COMException("The row is not stored in this table.")
             target.Values = DirectCast(pRow.Data.Values.Clone(), Object())
+            ' Values alone go into their .dbf record; a shape that may have changed rewrites all.
+            If Not pRow.ShapeTouched AndAlso PatchRecord(target, False) Then Exit Sub
             Dim g As Nts.Geometry = pRow.CurrentGeometry()
             target.Geometry = If(g Is Nothing, Nothing, g.Copy())
             Save()
@@ -1116,6 +1179,9 @@ Namespace Geodatabase
             If Not Holds(r) Then Throw New COMException("The row is not stored in this table.")
             m_rows.Remove(r)
             r.Owner = Nothing
+            ' A standalone table marks the record deleted; a shapefile, whose records pair with
+            ' its shapes, is written again.
+            If ShapeIndex < 0 AndAlso PatchRecord(r, True) Then Exit Sub
             Save()
         End Sub
 
@@ -1249,26 +1315,37 @@ Namespace Geodatabase
             End Property
         End Class
 
+        Protected Overrides ReadOnly Property DbfPath As String
+            Get
+                Return Path.ChangeExtension(m_path, ".dbf")
+            End Get
+        End Property
+
         Protected Overrides Function StampFiles() As String()
             Return New String() {m_path, Path.ChangeExtension(m_path, ".dbf")}
         End Function
 
         Protected Overrides Sub ReadFile()
             Using reader = Shapefile.OpenRead(m_path)
+                m_encoding = reader.Encoding
                 m_shapeType = EsriType(reader.ShapeType)
                 SetFields(reader.Fields, True, m_shapeType)
                 Dim deleted As Boolean
+                Dim intRecord As Integer = -1
                 While reader.Read(deleted)
+                    intRecord += 1
                     If deleted Then Continue While
                     Dim g As Nts.Geometry = reader.Geometry
                     If g IsNot Nothing AndAlso g.IsEmpty Then g = Nothing
                     m_rows.Add(ReadValues(reader.Fields, g))
+                    m_rows(m_rows.Count - 1).RecordNo = intRecord
                 End While
             End Using
         End Sub
 
         Protected Overrides Sub WriteFile()
             Dim options As New Shapefiles.Writers.ShapefileWriterOptions(NtsType(m_shapeType), DbfFieldsFor(m_fields))
+            If m_encoding IsNot Nothing Then options.Encoding = m_encoding
             Using writer = Shapefile.OpenWrite(m_path, options)
                 For Each r In m_rows
                     SetDbfValues(writer.Fields, r)
