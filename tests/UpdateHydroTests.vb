@@ -32,7 +32,7 @@ Public Class UpdateHydroTests
         TestData.WriteShapefile(Path.Combine(m_folder, "soils.shp"), CodeShapes, {"SOIL_CODE:D"},
             {New Object() {1.5}, New Object() {2.0}, New Object() {2.0}, New Object() {3.0}}, TestData.PrjFeet)
         TestData.WriteShapefile(Path.Combine(m_folder, "rainfall.shp"), CodeShapes, {"RAIN_CODE:C10", "Supplement:D"},
-            {New Object() {"A'1", 1.25}, New Object() {"B", 2.0}, New Object() {"B", 2.0}, New Object() {"C", 3.0}}, TestData.PrjFeet)
+            {New Object() {"A", 1.25}, New Object() {"B'1", 2.0}, New Object() {"B'1", 2.0}, New Object() {"C", 3.0}}, TestData.PrjFeet)
         TestData.WriteShapefile(Path.Combine(m_folder, "tc.shp"),
             {TestData.Line(10, 10, 40, 40), TestData.Line(90, 50, 110, 50), TestData.Line(10, 110, 10, 190)},
             {"TC_SUBID:C10", "BasinId:C2", "Length:D"},
@@ -64,22 +64,25 @@ Public Class UpdateHydroTests
                 If(blnSupplement, " " & CStr(r("Supplement")), "")).OrderBy(Function(s) s, StringComparer.Ordinal).ToArray()
     End Function
 
-    Private Sub WriteMapsPath(ByVal lines As String())
+    ''' <summary>Writes MapsPath.txt beside the program, runs LoadData on it, and removes it (a
+    ''' failed read leaves it open).</summary>
+    Private Function LoadMapsPath(ByVal lines As String()) As CInputParams
         Dim strFile As String = Path.Combine(Path.GetDirectoryName(GetType(frmUpdateHydro).Assembly.Location), "MapsPath.txt")
-        ' A file left open by an earlier failed read is replaced, not overwritten.
         If File.Exists(strFile) Then File.Delete(strFile)
         File.WriteAllLines(strFile, lines)
-    End Sub
+        Dim p As New CInputParams
+        modUpdateHydro.LoadData(p)
+        File.Delete(strFile)
+        Return p
+    End Function
 
     <Fact>
     Public Sub LoadDataReadsTheSettingsFile()
         Setup()
         ' Value 4 is read with LineInput, so the comma in its folder stays.
-        WriteMapsPath({"01", "/srv/hydro/out\", "/srv/hydro/data\project.prj", "/srv/hydro/lu, 2020\landuse.shp",
+        Dim p = LoadMapsPath({"01", "/srv/hydro/out\", "/srv/hydro/data\project.prj", "/srv/hydro/lu, 2020\landuse.shp",
             "/srv/hydro/data\soils.shp", "/srv/hydro/data\tc.shp", "/srv/hydro/data\subbasins.shp", "/srv/rain data\rainfall.shp",
             "LU_CODE", "SOIL_CODE", "TC_SUBID", "SUB_ID", "RAIN_CODE", "True", "false", "1", "0", "TRUE", "120", "80"})
-        Dim p As New CInputParams
-        modUpdateHydro.LoadData(p)
 
         Assert.True(modUpdateHydro.g_blnNoErrors)
         Assert.Equal({"01", "/srv/hydro/out", "/srv/hydro/data", "project.prj", "/srv/hydro/lu, 2020", "landuse",
@@ -128,10 +131,10 @@ Public Class UpdateHydroTests
         modUpdateHydro.UpdateRainfall(p, m_bar)
 
         Assert.True(modUpdateHydro.g_blnNoErrors)
-        ' B1 of basin 02 is taken too; it only touches R, the upper B and (at a corner) C. The code
-        ' with a quote goes through the merge's where clause.
-        Assert.Equal({"01 A1 A'1 5000 1.25", "01 A1 B 5000 2", "01 A1 C 0 3", "01 A2 B 0 2", "01 A2 C 10000 3",
-                      "02 B1 A'1 0 1.25", "02 B1 B 0 2", "02 B1 C 0 3"}, Rows("TempRainData", "RainCode", True))
+        ' B1 of basin 02 is taken too; it only touches A, the upper B'1 and (at a corner) C. The
+        ' two B'1 parts of A1 merge through a where clause with the quote doubled.
+        Assert.Equal({"01 A1 A 5000 1.25", "01 A1 B'1 5000 2", "01 A1 C 0 3", "01 A2 B'1 0 2", "01 A2 C 10000 3",
+                      "02 B1 A 0 1.25", "02 B1 B'1 0 2", "02 B1 C 0 3"}, Rows("TempRainData", "RainCode", True))
     End Sub
 
     <Fact>
@@ -186,10 +189,10 @@ Public Class UpdateHydroTests
                       "references.  Please remedy this error and begin again."}, box.Texts)
     End Sub
 
-    ''' <summary>An Integer code field and a missing code field are refused with their message,
-    ''' and the step reports the failure.</summary>
+    ''' <summary>An Integer code field and a missing code field are refused with their message
+    ''' naming the field, and the step reports the failure.</summary>
     <Fact>
-    Public Sub UpdateLandUseRefusesWrongOrMissingCodeField()
+    Public Sub UpdateStepsRefuseWrongOrMissingCodeField()
         Dim p = Setup("LU_CODE:I")
         Dim box As New MsgBoxAnswer()
         Using box
@@ -210,15 +213,24 @@ Public Class UpdateHydroTests
         Assert.StartsWith("The land use shapefile is missing the 'LANDUSE' field.", box.Texts(0))
         Assert.Contains("Path: " & m_folder, box.Texts(0))
         Assert.False(modUpdateHydro.g_blnNoErrors)
+
+        modUpdateHydro.g_blnNoErrors = True
+        TestData.WriteShapefile(Path.Combine(m_folder, "soils.shp"), CodeShapes, {"SOIL_CODE:I"},
+            {New Object() {1}, New Object() {2}, New Object() {2}, New Object() {3}}, TestData.PrjFeet)
+        box = New MsgBoxAnswer()
+        Using box
+            modUpdateHydro.UpdateSoils(p, m_bar)
+        End Using
+        Assert.Single(box.Texts)
+        Assert.StartsWith("The type of the 'SOIL_CODE' field in the soil shapefile" & vbCrLf & "should be character or decimal.", box.Texts(0))
+        Assert.False(modUpdateHydro.g_blnNoErrors)
     End Sub
 
     <Fact>
     Public Sub LoadDataFailsOnAnUpdateFlagThatIsNotBoolean()
         Setup()
-        WriteMapsPath({"01", "/o", "/d\p.prj", "/d\landuse.shp", "/d\soils.shp", "/d\tc.shp", "/d\subbasins.shp", "/d\rainfall.shp",
+        Dim p = LoadMapsPath({"01", "/o", "/d\p.prj", "/d\landuse.shp", "/d\soils.shp", "/d\tc.shp", "/d\subbasins.shp", "/d\rainfall.shp",
             "LU_CODE", "SOIL_CODE", "TC_SUBID", "SUB_ID", "RAIN_CODE", "Yes", "True", "True", "True", "True", "100", "100"})
-        Dim p As New CInputParams
-        modUpdateHydro.LoadData(p)
 
         Assert.False(modUpdateHydro.g_blnNoErrors)
         Assert.Equal("RAIN_CODE", p.RainField)
