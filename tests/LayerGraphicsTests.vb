@@ -477,4 +477,42 @@ Public Class LayerGraphicsTests
         Assert.Equal(6.0, c.SelectedFeaturesCount(pApp, "basins"))
     End Sub
 
+    ''' <summary>Faults the layer jobs rest on: a class without GRIDCODE, a missing grid or
+    ''' geodatabase, a raster named as the exempt layer are logged (or end the job early) and leave
+    ''' the map as it was; a group layer on top of the map stops neither a search by path nor a
+    ''' deletion by name.</summary>
+    <Fact>
+    Public Sub LayerErrorsLeaveTheMapAndGroupsDoNotStopSweeps()
+        Dim strFolder As String = DataFolder()
+        Dim pApp As IApplication = New MxApplication()
+        Dim c As CLayer = NewLayer()
+        Dim pMap As IMap = Doc(pApp).FocusMap
+        c.DisplayBasins(pApp, FClass(strFolder, "basins"), "Basins")
+        c.AddRasterLayer(pApp, Grid(strFolder, "dem"), "dem")
+        Dim pDem As ILayer = pMap.Layer(0)
+        Dim log = LogFromNow()
+
+        c.DisplayBasins(pApp, FClass(strFolder, "wells"), "Basins")
+        c.DisplayDEM(Doc(pApp), strFolder, "nogrid")
+        c.DisplayFloodplain(pApp, "Floodplain", Path.Combine(strFolder, "none"))
+        Assert.Null(c.FindLayerByPath(pApp, Path.Combine(strFolder, "none")))
+        c.SetSelectableFeatureLayer(pApp, "DEM", False)
+        Assert.Equal({"dem", "Basins"}, Names(pApp))
+        Assert.Equal("basins", CType(CType(Named(pApp, "Basins"), IFeatureLayer).FeatureClass, IDataset).Name)
+        Assert.False(CType(Named(pApp, "Basins"), IFeatureLayer).Selectable)
+
+        pMap.AddLayer(NewGroup("Group", NewFeatureLayer(FClass(strFolder, "basins"), "basins"), NewFeatureLayer(FClass(strFolder, "wells"), "wells")))
+        Assert.Same(pDem, c.FindLayerByPath(pApp, strFolder))
+        c.DeleteLayer(pApp, "BASINS", "")
+        Assert.Equal({"Group", "wells", "dem"}, Names(pApp))
+
+        Dim lines = log()
+        Assert.Equal(5, lines.Length)
+        Assert.Equal("solbeZa.CLayer.DisplayBasins: Entering", lines(0))
+        Assert.Matches("^solbeZa\.CLayer\.DisplayBasins: System exception: .*: intErrTracker = 7$", lines(1))
+        Assert.Equal("solbeZa.CLayer.DisplayDEM: Entering", lines(2))
+        Assert.Matches("^solbeZa\.CLayer\.DisplayDEM: System exception: .* DepthGRID Name : nogrid, ", lines(3))
+        Assert.Matches("^solbeZa\.CLayer\.SetSelectableFeatureLayer: System exception: .*: intErrTracker = 9$", lines(4))
+    End Sub
+
 End Class
