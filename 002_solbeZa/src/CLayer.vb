@@ -211,7 +211,7 @@ Public Class CLayer
                         pGroupLayer = CType(pCurrLayer, ICompositeLayer)
 
                         'Go through each of the layers in the composite layer
-                        For intIndex3 = 0 To pGroupLayer.Count - 1
+                        For intIndex3 = pGroupLayer.Count - 1 To 0 Step -1
                             intErrTracker = 7
                             pLayer = pGroupLayer.Layer(intIndex3)
                             If TypeOf pLayer Is IRasterLayer Then
@@ -323,9 +323,9 @@ Public Class CLayer
                         Dim pFeatureLyr As IFeatureLayer = CType(pCurrentLayer, IFeatureLayer)
                         Dim pFClass As IFeatureClass = pFeatureLyr.FeatureClass
                         Dim pFClassDS As IDataset = CType(pFClass, IDataset)
-                        ' Feature layers are removed by dataset name, which DeleteLayer compares
-                        ' with layer names. Raster layers are removed by file path.
-                        DeleteLayer(pApp, pFClassDS.Name, "")
+                        ' Feature layers are removed by layer name, which DeleteLayer compares.
+                        ' Raster layers are removed by file path.
+                        DeleteLayer(pApp, pCurrentLayer.Name, "")
                     ElseIf TypeOf pCurrentLayer Is IRasterLayer Then
                         Dim pRasterLayer As IRasterLayer = CType(pCurrentLayer, IRasterLayer)
                         DeleteLayer(pApp, "", pRasterLayer.FilePath)
@@ -1127,8 +1127,7 @@ Public Class CLayer
                         'This is a work around to avoid a problem with
                         'invalid files. Do not know of a better way 
                     Else
-                        Dim pGeods As IGeoDataset = CType(pCurrentLayer, IGeoDataset)
-                        Dim pDataset As IDataset = CType(pGeods, IDataset)
+                        Dim pDataset As IDataset = TryCast(pCurrentLayer, IDataset)
                         If TypeOf pCurrentLayer Is IFeatureLayer Then
                             Dim pWSF As IWorkspaceFactory
                             If blnGDBFile = True Then
