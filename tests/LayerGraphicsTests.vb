@@ -507,6 +507,8 @@ Public Class LayerGraphicsTests
         c.DisplayFloodplain(pApp, "Floodplain", Path.Combine(strFolder, "none"))
         Assert.Null(c.FindLayerByPath(pApp, Path.Combine(strFolder, "none")))
         c.SetSelectableFeatureLayer(pApp, "DEM", False)
+        Assert.Null(c.SelectedFCursor(CType(Named(pApp, "Basins"), IFeatureLayer), 0))
+        Assert.Null(c.SelectedFCursor(Nothing, 0))
         Assert.Equal({"dem", "Basins"}, Names(pApp))
         Assert.Equal("basins", CType(CType(Named(pApp, "Basins"), IFeatureLayer).FeatureClass, IDataset).Name)
         Assert.False(CType(Named(pApp, "Basins"), IFeatureLayer).Selectable)
@@ -517,12 +519,13 @@ Public Class LayerGraphicsTests
         Assert.Equal({"Group", "wells", "dem"}, Names(pApp))
 
         Dim lines = log()
-        Assert.Equal(5, lines.Length)
+        Assert.Equal(6, lines.Length)
         Assert.Equal("solbeZa.CLayer.DisplayBasins: Entering", lines(0))
         Assert.Matches("^solbeZa\.CLayer\.DisplayBasins: System exception: .*: intErrTracker = 7$", lines(1))
         Assert.Equal("solbeZa.CLayer.DisplayDEM: Entering", lines(2))
         Assert.Matches("^solbeZa\.CLayer\.DisplayDEM: System exception: .* DepthGRID Name : nogrid, ", lines(3))
         Assert.Matches("^solbeZa\.CLayer\.SetSelectableFeatureLayer: System exception: .*: intErrTracker = 9$", lines(4))
+        Assert.StartsWith("solbeZa.CLayer.SelectedFCursor: System exception: ", lines(5))
     End Sub
 
 End Class

@@ -1510,12 +1510,12 @@ Public Class CLayer
             Return CType(pCursor, IFeatureCursor)
 
         Catch COMExc As COMException
-            m_CLogMessage.CallingFunction = "solbeZa.CLayer.SelectedFeaturesCount"
+            m_CLogMessage.CallingFunction = "solbeZa.CLayer.SelectedFCursor"
             m_CLogMessage.LogMessageNew("COM exception: " & COMExc.ErrorCode.ToString _
               & ", " & COMExc.Message)
             Return Nothing
         Catch exc As Exception
-            m_CLogMessage.CallingFunction = "solbeZa.CLayer.SelectedFeaturesCount"
+            m_CLogMessage.CallingFunction = "solbeZa.CLayer.SelectedFCursor"
             m_CLogMessage.LogMessageNew("System exception: " & exc.Message)
             Return Nothing
         End Try
