@@ -347,7 +347,7 @@ Public Class LayerGraphicsTests
         c.DisplayFloodplain(pApp, "basins", strFolder & "\flood")
         Assert.Equal({"BoundaryPolygon", "Net", "Shore", "streams", "streams", "FIT", "Basins"}, Names(pApp))
 
-        Dim pUnique As IUniqueValueRenderer = CType(CType(Named(pApp, "Basins"), IGeoFeatureLayer).Renderer, IUniqueValueRenderer)
+        Dim pUnique As UniqueValueRenderer = CType(CType(Named(pApp, "Basins"), IGeoFeatureLayer).Renderer, UniqueValueRenderer)
         Assert.Equal("GRIDCODE", pUnique.Field(0))
         Assert.Equal("Muted Pastels", pUnique.ColorScheme)
         Assert.Equal({"1", "2"}, Enumerable.Range(0, pUnique.ValueCount).Select(Function(i) pUnique.Value(i)).ToArray())
@@ -385,10 +385,10 @@ Public Class LayerGraphicsTests
         Assert.Equal(50S, pDem.Transparency)
         Dim pStretch As IRasterStretchColorRampRenderer = CType(pDem.Renderer, IRasterStretchColorRampRenderer)
         Assert.Equal(0, pStretch.BandIndex)
-        Assert.Equal("Elevation #1", pStretch.ColorRamp.Name)
+        Assert.Equal("Elevation #1", CType(pStretch.ColorRamp, MultiPartColorRamp).Name)
         Dim pDepth As RasterLayer = CType(Named(pApp, "dem"), RasterLayer)
         Assert.Equal(0S, pDepth.Transparency)
-        Assert.Equal("Cyan-Light to Blue-Dark", CType(pDepth.Renderer, IRasterStretchColorRampRenderer).ColorRamp.Name)
+        Assert.Equal("Cyan-Light to Blue-Dark", CType(CType(pDepth.Renderer, IRasterStretchColorRampRenderer).ColorRamp, MultiPartColorRamp).Name)
         Assert.Equal(strFolder & "\dem", pDepth.FilePath)
     End Sub
 

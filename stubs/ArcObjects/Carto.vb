@@ -74,12 +74,10 @@ Namespace Carto
     End Interface
 
     Public Interface IEnumLayer
-        Sub Reset()
         Function [Next]() As ILayer
     End Interface
 
     Public Interface IMap
-        Property Name() As String
         ReadOnly Property LayerCount() As Integer
         ReadOnly Property Layer(ByVal index As Integer) As ILayer
         ReadOnly Property Layers(Optional ByVal uid As IUID = Nothing, Optional ByVal recursive As Boolean = False) As IEnumLayer
@@ -146,9 +144,6 @@ Namespace Carto
         Property Field(ByVal index As Integer) As String
         Property FieldType(ByVal index As Integer) As Boolean
         Sub AddValue(ByVal value As String, ByVal heading As String, ByVal pSymbol As ISymbol)
-        ReadOnly Property ValueCount() As Integer
-        ReadOnly Property Value(ByVal index As Integer) As String
-        ReadOnly Property Symbol(ByVal strValue As String) As ISymbol
     End Interface
 
     Public Interface ITinLayer
@@ -185,20 +180,10 @@ Namespace Carto
         Private ReadOnly m_Layers As New List(Of ILayer)
         Private ReadOnly m_Graphics As New CompositeGraphicsLayer()
         Private ReadOnly m_Display As New ScreenDisplay()
-        Private m_Name As String = "Layers"
         Private m_SpatialReference As ISpatialReference
 
         ''' <summary>Refresh and PartialRefresh calls, in order ("Refresh" or the phase name).</summary>
         Public ReadOnly Refreshes As New List(Of String)
-
-        Public Property Name() As String Implements IMap.Name
-            Get
-                Return m_Name
-            End Get
-            Set(ByVal value As String)
-                m_Name = value
-            End Set
-        End Property
 
         Public ReadOnly Property LayerCount() As Integer Implements IMap.LayerCount
             Get
@@ -355,10 +340,6 @@ Namespace Carto
 
         Public Sub New(ByVal layers As List(Of ILayer))
             m_Layers = layers
-        End Sub
-
-        Public Sub Reset() Implements IEnumLayer.Reset
-            m_Index = 0
         End Sub
 
         Public Function [Next]() As ILayer Implements IEnumLayer.Next
@@ -847,7 +828,7 @@ Namespace Carto
             Dim pPoint As IPoint = CType(pGeom, IPoint)
             Dim strValue As String = RasterBridge.ValueText(m_Raster, pPoint.X, pPoint.Y)
             If strValue Is Nothing Then Return Nothing
-            Dim pArray As IArray = New ArrayClass()
+            Dim pArray As New ArrayClass()
             pArray.Add(New RasterIdentifyObj(strValue))
             Return pArray
         End Function
@@ -980,19 +961,19 @@ Namespace Carto
             m_Symbols(value) = pSymbol
         End Sub
 
-        Public ReadOnly Property ValueCount() As Integer Implements IUniqueValueRenderer.ValueCount
+        Public ReadOnly Property ValueCount() As Integer
             Get
                 Return m_Values.Count
             End Get
         End Property
 
-        Public ReadOnly Property Value(ByVal index As Integer) As String Implements IUniqueValueRenderer.Value
+        Public ReadOnly Property Value(ByVal index As Integer) As String
             Get
                 Return m_Values(index)
             End Get
         End Property
 
-        Public ReadOnly Property Symbol(ByVal strValue As String) As ISymbol Implements IUniqueValueRenderer.Symbol
+        Public ReadOnly Property Symbol(ByVal strValue As String) As ISymbol
             Get
                 Dim pSymbol As ISymbol = Nothing
                 m_Symbols.TryGetValue(strValue, pSymbol)
@@ -1120,7 +1101,6 @@ Namespace Display
     End Interface
 
     Public Interface IColorRamp
-        Property Name() As String
         Property Size() As Integer
         Sub CreateRamp(ByRef ok As Boolean)
         ReadOnly Property Colors() As IEnumColors
@@ -1141,7 +1121,6 @@ Namespace Display
 
     Public Interface IStyleGalleryItem
         Property Name() As String
-        Property Category() As String
         Property Item() As Object
     End Interface
 
@@ -1381,7 +1360,7 @@ Namespace Display
         Private m_Size As Integer
         Private ReadOnly m_Colors As New List(Of IColor)
 
-        Public Property Name() As String Implements IColorRamp.Name
+        Public Property Name() As String
             Get
                 Return m_Name
             End Get
@@ -1439,7 +1418,7 @@ Namespace Display
             End Get
         End Property
 
-        Public Property Name() As String Implements IColorRamp.Name
+        Public Property Name() As String
             Get
                 Return m_Name
             End Get
@@ -1498,7 +1477,7 @@ Namespace Display
             End Set
         End Property
 
-        Public Property Category() As String Implements IStyleGalleryItem.Category
+        Public Property Category() As String
             Get
                 Return m_Category
             End Get
@@ -1546,7 +1525,7 @@ Namespace Display
 
         Public ReadOnly Property Items(ByVal className As String, ByVal styleSet As Object, ByVal category As String) As IEnumStyleGalleryItem Implements IStyleGallery.Items
             Get
-                Dim all As New List(Of IStyleGalleryItem)
+                Dim all As New List(Of StyleGalleryItem)
                 Dim pArrow As New SimpleLineSymbol()
                 all.Add(NewItem("Line Symbols", "ArrowEnd", "Arrow at End", pArrow))
                 Dim pPastels As New RandomColorRamp()
@@ -1557,12 +1536,12 @@ Namespace Display
                 all.Add(NewItem("Color Ramps", "Default Ramps", "Cyan-Light to Blue-Dark", New MultiPartColorRamp("Cyan-Light to Blue-Dark", _
                     New Integer() {190, 255, 255}, New Integer() {0, 38, 115})))
                 Dim strCategory As String = Trim(category)
-                Return New EnumStyleGalleryItem(all.Where(Function(i) _
-                    CType(i, StyleGalleryItem).ClassName = className AndAlso (strCategory = "" OrElse i.Category = strCategory)).ToList())
+                Return New EnumStyleGalleryItem(all.Where(Function(i) i.ClassName = className AndAlso (strCategory = "" OrElse i.Category = strCategory)) _
+                                                   .Cast(Of IStyleGalleryItem)().ToList())
             End Get
         End Property
 
-        Private Shared Function NewItem(ByVal className As String, ByVal category As String, ByVal name As String, ByVal item As Object) As IStyleGalleryItem
+        Private Shared Function NewItem(ByVal className As String, ByVal category As String, ByVal name As String, ByVal item As Object) As StyleGalleryItem
             Dim pItem As New StyleGalleryItem()
             pItem.ClassName = className
             pItem.Category = category
@@ -1949,9 +1928,7 @@ Namespace esriSystem
     End Interface
 
     Public Interface IArray
-        ReadOnly Property Count() As Integer
         ReadOnly Property Element(ByVal index As Integer) As Object
-        Sub Add(ByVal unk As Object)
     End Interface
 
     Public Class ArrayClass
@@ -1959,7 +1936,7 @@ Namespace esriSystem
 
         Private ReadOnly m_Items As New List(Of Object)
 
-        Public ReadOnly Property Count() As Integer Implements IArray.Count
+        Public ReadOnly Property Count() As Integer
             Get
                 Return m_Items.Count
             End Get
@@ -1971,7 +1948,7 @@ Namespace esriSystem
             End Get
         End Property
 
-        Public Sub Add(ByVal unk As Object) Implements IArray.Add
+        Public Sub Add(ByVal unk As Object)
             m_Items.Add(unk)
         End Sub
     End Class
