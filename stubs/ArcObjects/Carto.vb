@@ -258,7 +258,8 @@ Namespace Carto
 
         ''' <summary>Selects in every valid, selectable feature layer the features the shape
         ''' intersects (only the first with justOne), combined with the layer's selection by the
-        ''' environment's combination method.</summary>
+        ''' environment's combination method. A shape in another known reference than the layer's
+        ''' is projected (as a copy) first.</summary>
         Public Sub SelectByShape(ByVal pShape As IGeometry, ByVal pEnv As ISelectionEnvironment, ByVal justOne As Boolean) Implements IMap.SelectByShape
             Dim pEnum As IEnumLayer = Layers(Nothing, True)
             Dim pLayer As ILayer = pEnum.Next
@@ -267,6 +268,13 @@ Namespace Carto
                 If pFLayer IsNot Nothing AndAlso pFLayer.Valid AndAlso pFLayer.Selectable Then
                     Dim pFilter As ISpatialFilter = New SpatialFilter
                     pFilter.Geometry = pShape
+                    Dim pLayerSR As ISpatialReference = CType(pFLayer.FeatureClass, IGeoDataset).SpatialReference
+                    Dim strLayerWkt As String = SpatialReferenceBridge.ToWkt(pLayerSR)
+                    Dim strShapeWkt As String = SpatialReferenceBridge.ToWkt(pShape.SpatialReference)
+                    If strLayerWkt <> "" AndAlso strShapeWkt <> "" AndAlso strLayerWkt <> strShapeWkt Then
+                        pFilter.Geometry = CType(CType(pShape, IClone).Clone(), IGeometry)
+                        pFilter.Geometry.Project(pLayerSR)
+                    End If
                     pFilter.SpatialRel = esriSpatialRelEnum.esriSpatialRelIntersects
                     Dim pHits As SelectionSet = CType(pFLayer.FeatureClass.Select(pFilter, esriSelectionType.esriSelectionTypeHybrid, _
                                                                              esriSelectionOption.esriSelectionOptionNormal, Nothing), SelectionSet)
@@ -792,7 +800,7 @@ Namespace Carto
         Public ReadOnly Property Workspace() As IWorkspace Implements IDataset.Workspace
             Get
                 If m_FilePath.LastIndexOf("\"c) < 0 Then Return Nothing
-                Dim pFactory As Object = New RasterWorkspaceFactory()
+                Dim pFactory As IWorkspaceFactory = New RasterWorkspaceFactory()
                 Return CType(pFactory.OpenFromFile(m_FilePath.Substring(0, m_FilePath.LastIndexOf("\"c)), 0), IWorkspace)
             End Get
         End Property
@@ -1761,8 +1769,7 @@ Namespace Framework
 
         ''' <summary>The editor extension is loaded; no other extension is.</summary>
         Public Function FindExtensionByCLSID(ByVal extensionCLSID As IUID) As Object Implements IApplication.FindExtensionByCLSID
-            Dim pUID As Object = extensionCLSID
-            If pUID IsNot Nothing AndAlso UCase(CStr(pUID.Value)) = "ESRIEDITOR.EDITOR" Then Return m_Editor
+            If extensionCLSID IsNot Nothing AndAlso UCase(CStr(extensionCLSID.Value)) = "ESRIEDITOR.EDITOR" Then Return m_Editor
             Return Nothing
         End Function
 
