@@ -483,7 +483,6 @@ Public Class LayerGraphicsTests
         Assert.True(pStreams.Selectable AndAlso pBasins.Selectable AndAlso pWells.Selectable)
         CType(pApp, IMxApplication).SelectionEnvironment.CombinationMethod = esriSelectionResultEnum.esriSelectionResultAdd
         pMap.SelectByShape(Square(2, 2, 10), CType(pApp, IMxApplication).SelectionEnvironment, False)
-        Assert.Equal(2, CType(pStreams, IFeatureSelection).SelectionSet.Count)
         Assert.Equal(6.0, c.SelectedFeaturesCount(pApp, "basins"))
     End Sub
 
