@@ -180,7 +180,6 @@ Namespace Carto
         Private ReadOnly m_Layers As New List(Of ILayer)
         Private ReadOnly m_Graphics As New CompositeGraphicsLayer()
         Private ReadOnly m_Display As New ScreenDisplay()
-        Private m_SpatialReference As ISpatialReference
 
         ''' <summary>Refresh and PartialRefresh calls, in order ("Refresh" or the phase name).</summary>
         Public ReadOnly Refreshes As New List(Of String)
@@ -247,14 +246,7 @@ Namespace Carto
             End Get
         End Property
 
-        Public Property SpatialReference() As ISpatialReference Implements IMap.SpatialReference
-            Get
-                Return m_SpatialReference
-            End Get
-            Set(ByVal value As ISpatialReference)
-                m_SpatialReference = value
-            End Set
-        End Property
+        Public Property SpatialReference As ISpatialReference Implements IMap.SpatialReference
 
         ''' <summary>Selects in every valid, selectable feature layer the features the shape
         ''' intersects (only the first with justOne), combined with the layer's selection by the
@@ -362,8 +354,6 @@ Namespace Carto
         Implements ILayer, ICompositeLayer
 
         Private ReadOnly m_Layers As New List(Of ILayer)
-        Private m_Name As String = "New Group Layer"
-        Private m_Visible As Boolean = True
 
         Public Sub Add(ByVal pLayer As ILayer)
             m_Layers.Add(pLayer)
@@ -384,23 +374,9 @@ Namespace Carto
             Return False
         End Function
 
-        Public Property Name() As String Implements ILayer.Name
-            Get
-                Return m_Name
-            End Get
-            Set(ByVal value As String)
-                m_Name = value
-            End Set
-        End Property
+        Public Property Name As String = "New Group Layer" Implements ILayer.Name
 
-        Public Property Visible() As Boolean Implements ILayer.Visible
-            Get
-                Return m_Visible
-            End Get
-            Set(ByVal value As Boolean)
-                m_Visible = value
-            End Set
-        End Property
+        Public Property Visible As Boolean = True Implements ILayer.Visible
 
         Public ReadOnly Property Valid() As Boolean Implements ILayer.Valid
             Get
@@ -464,30 +440,14 @@ Namespace Carto
 
         Private ReadOnly m_Elements As New List(Of IElement)
         Private m_Index As Integer
-        Private m_Name As String
-        Private m_Visible As Boolean = True
 
         Public Sub New(ByVal name As String)
-            m_Name = name
+            Me.Name = name
         End Sub
 
-        Public Property Name() As String Implements ILayer.Name
-            Get
-                Return m_Name
-            End Get
-            Set(ByVal value As String)
-                m_Name = value
-            End Set
-        End Property
+        Public Property Name As String Implements ILayer.Name
 
-        Public Property Visible() As Boolean Implements ILayer.Visible
-            Get
-                Return m_Visible
-            End Get
-            Set(ByVal value As Boolean)
-                m_Visible = value
-            End Set
-        End Property
+        Public Property Visible As Boolean = True Implements ILayer.Visible
 
         Public ReadOnly Property Valid() As Boolean Implements ILayer.Valid
             Get
@@ -526,74 +486,30 @@ Namespace Carto
     Public MustInherit Class ElementBase
         Implements IElement
 
-        Private m_Geometry As IGeometry
-        Private m_Locked As Boolean
+        Public Property Geometry As IGeometry Implements IElement.Geometry
 
-        Public Property Geometry() As IGeometry Implements IElement.Geometry
-            Get
-                Return m_Geometry
-            End Get
-            Set(ByVal value As IGeometry)
-                m_Geometry = value
-            End Set
-        End Property
-
-        Public Property Locked() As Boolean Implements IElement.Locked
-            Get
-                Return m_Locked
-            End Get
-            Set(ByVal value As Boolean)
-                m_Locked = value
-            End Set
-        End Property
+        Public Property Locked As Boolean Implements IElement.Locked
     End Class
 
     Public Class LineElement
         Inherits ElementBase
         Implements ILineElement
 
-        Private m_Symbol As ILineSymbol = New SimpleLineSymbol()
-
-        Public Property Symbol() As ILineSymbol Implements ILineElement.Symbol
-            Get
-                Return m_Symbol
-            End Get
-            Set(ByVal value As ILineSymbol)
-                m_Symbol = value
-            End Set
-        End Property
+        Public Property Symbol As ILineSymbol = New SimpleLineSymbol() Implements ILineElement.Symbol
     End Class
 
     Public Class MarkerElement
         Inherits ElementBase
         Implements IMarkerElement
 
-        Private m_Symbol As IMarkerSymbol = New SimpleMarkerSymbol()
-
-        Public Property Symbol() As IMarkerSymbol Implements IMarkerElement.Symbol
-            Get
-                Return m_Symbol
-            End Get
-            Set(ByVal value As IMarkerSymbol)
-                m_Symbol = value
-            End Set
-        End Property
+        Public Property Symbol As IMarkerSymbol = New SimpleMarkerSymbol() Implements IMarkerElement.Symbol
     End Class
 
     Public Class PolygonElement
         Inherits ElementBase
         Implements IFillShapeElement
 
-        Private m_Symbol As IFillSymbol = New SimpleFillSymbol()
-
-        Public Property Symbol() As IFillSymbol Implements IFillShapeElement.Symbol
-            Get
-                Return m_Symbol
-            End Get
-            Set(ByVal value As IFillSymbol)
-                m_Symbol = value
-            End Set
-        End Property
+        Public Property Symbol As IFillSymbol = New SimpleFillSymbol() Implements IFillShapeElement.Symbol
     End Class
 
     Public Class TextElement
@@ -609,36 +525,11 @@ Namespace Carto
             p.Y = Origin.Y + dx * Math.Sin(rotationAngle) + dy * Math.Cos(rotationAngle)
         End Sub
 
-        Private m_ScaleText As Boolean = True
-        Private m_Text As String = ""
-        Private m_Symbol As ITextSymbol = New TextSymbol()
+        Public Property ScaleText As Boolean = True Implements ITextElement.ScaleText
 
-        Public Property ScaleText() As Boolean Implements ITextElement.ScaleText
-            Get
-                Return m_ScaleText
-            End Get
-            Set(ByVal value As Boolean)
-                m_ScaleText = value
-            End Set
-        End Property
+        Public Property Text As String = "" Implements ITextElement.Text
 
-        Public Property Text() As String Implements ITextElement.Text
-            Get
-                Return m_Text
-            End Get
-            Set(ByVal value As String)
-                m_Text = value
-            End Set
-        End Property
-
-        Public Property Symbol() As ITextSymbol Implements ITextElement.Symbol
-            Get
-                Return m_Symbol
-            End Get
-            Set(ByVal value As ITextSymbol)
-                m_Symbol = value
-            End Set
-        End Property
+        Public Property Symbol As ITextSymbol = New TextSymbol() Implements ITextElement.Symbol
     End Class
 
     ''' <summary>A layer over a feature class, with its renderer, selectability and selection.</summary>
@@ -646,30 +537,12 @@ Namespace Carto
         Implements IGeoFeatureLayer, IFeatureSelection, IDataLayer2, IDataset, IGeoDataset
 
         Private m_FeatureClass As IFeatureClass
-        Private m_Name As String = ""
-        Private m_Visible As Boolean = True
-        Private m_Selectable As Boolean = True
-        Private m_Renderer As IFeatureRenderer
         Private m_SelectionSet As ISelectionSet
         Private m_Connected As Boolean = True
 
-        Public Property Name() As String Implements ILayer.Name
-            Get
-                Return m_Name
-            End Get
-            Set(ByVal value As String)
-                m_Name = value
-            End Set
-        End Property
+        Public Property Name As String = "" Implements ILayer.Name
 
-        Public Property Visible() As Boolean Implements ILayer.Visible
-            Get
-                Return m_Visible
-            End Get
-            Set(ByVal value As Boolean)
-                m_Visible = value
-            End Set
-        End Property
+        Public Property Visible As Boolean = True Implements ILayer.Visible
 
         ''' <summary>A layer is valid while it has its feature class and is connected.</summary>
         Public ReadOnly Property Valid() As Boolean Implements ILayer.Valid
@@ -688,23 +561,9 @@ Namespace Carto
             End Set
         End Property
 
-        Public Property Selectable() As Boolean Implements IFeatureLayer.Selectable
-            Get
-                Return m_Selectable
-            End Get
-            Set(ByVal value As Boolean)
-                m_Selectable = value
-            End Set
-        End Property
+        Public Property Selectable As Boolean = True Implements IFeatureLayer.Selectable
 
-        Public Property Renderer() As IFeatureRenderer Implements IGeoFeatureLayer.Renderer
-            Get
-                Return m_Renderer
-            End Get
-            Set(ByVal value As IFeatureRenderer)
-                m_Renderer = value
-            End Set
-        End Property
+        Public Property Renderer As IFeatureRenderer Implements IGeoFeatureLayer.Renderer
 
         ''' <summary>An empty selection until one is set.</summary>
         Public Property SelectionSet() As ISelectionSet Implements IFeatureSelection.SelectionSet
@@ -777,17 +636,13 @@ Namespace Carto
 
         Private m_Raster As IRaster
         Private m_FilePath As String = ""
-        Private m_Name As String = ""
-        Private m_Visible As Boolean = True
-        Private m_Renderer As IRasterRenderer
-        Private m_Transparency As Short
         Private m_Connected As Boolean = True
 
         Public Sub CreateFromRaster(ByVal pRaster As IRaster) Implements IRasterLayer.CreateFromRaster
             If pRaster Is Nothing Then Throw New ArgumentNullException("pRaster")
             m_Raster = pRaster
             m_FilePath = RasterBridge.FilePathOf(pRaster)
-            m_Name = DatasetName
+            Name = DatasetName
         End Sub
 
         ' The layer's dataset is the raster file at FilePath ("folder\name").
@@ -841,23 +696,9 @@ Namespace Carto
             Return pArray
         End Function
 
-        Public Property Name() As String Implements ILayer.Name
-            Get
-                Return m_Name
-            End Get
-            Set(ByVal value As String)
-                m_Name = value
-            End Set
-        End Property
+        Public Property Name As String = "" Implements ILayer.Name
 
-        Public Property Visible() As Boolean Implements ILayer.Visible
-            Get
-                Return m_Visible
-            End Get
-            Set(ByVal value As Boolean)
-                m_Visible = value
-            End Set
-        End Property
+        Public Property Visible As Boolean = True Implements ILayer.Visible
 
         Public ReadOnly Property Valid() As Boolean Implements ILayer.Valid
             Get
@@ -865,14 +706,7 @@ Namespace Carto
             End Get
         End Property
 
-        Public Property Renderer() As IRasterRenderer Implements IRasterLayer.Renderer
-            Get
-                Return m_Renderer
-            End Get
-            Set(ByVal value As IRasterRenderer)
-                m_Renderer = value
-            End Set
-        End Property
+        Public Property Renderer As IRasterRenderer Implements IRasterLayer.Renderer
 
         Public ReadOnly Property FilePath() As String Implements IRasterLayer.FilePath
             Get
@@ -880,14 +714,7 @@ Namespace Carto
             End Get
         End Property
 
-        Public Property Transparency() As Short Implements ILayerEffects.Transparency
-            Get
-                Return m_Transparency
-            End Get
-            Set(ByVal value As Short)
-                m_Transparency = value
-            End Set
-        End Property
+        Public Property Transparency As Short Implements ILayerEffects.Transparency
 
         Public Sub Disconnect() Implements IDataLayer2.Disconnect
             m_Connected = False
@@ -904,36 +731,19 @@ Namespace Carto
     Public Class SimpleRenderer
         Implements ISimpleRenderer, IFeatureRenderer
 
-        Private m_Symbol As ISymbol
-
-        Public Property Symbol() As ISymbol Implements ISimpleRenderer.Symbol
-            Get
-                Return m_Symbol
-            End Get
-            Set(ByVal value As ISymbol)
-                m_Symbol = value
-            End Set
-        End Property
+        Public Property Symbol As ISymbol Implements ISimpleRenderer.Symbol
     End Class
 
     ''' <summary>Keeps its fields and one symbol per value; a value added again keeps its first symbol.</summary>
     Public Class UniqueValueRenderer
         Implements IUniqueValueRenderer, IFeatureRenderer
 
-        Private m_ColorScheme As String = ""
         Private m_Fields As String() = New String(0) {}
         Private m_FieldTypes As Boolean() = New Boolean(0) {}
         Private ReadOnly m_Values As New List(Of String)
         Private ReadOnly m_Symbols As New Dictionary(Of String, ISymbol)
 
-        Public Property ColorScheme() As String Implements IUniqueValueRenderer.ColorScheme
-            Get
-                Return m_ColorScheme
-            End Get
-            Set(ByVal value As String)
-                m_ColorScheme = value
-            End Set
-        End Property
+        Public Property ColorScheme As String = "" Implements IUniqueValueRenderer.ColorScheme
 
         Public Property FieldCount() As Integer Implements IUniqueValueRenderer.FieldCount
             Get
@@ -993,42 +803,17 @@ Namespace Carto
     Public Class RasterStretchColorRampRenderer
         Implements IRasterStretchColorRampRenderer, IRasterRenderer
 
-        Private m_BandIndex As Integer
-        Private m_ColorRamp As IColorRamp
-        Private m_Raster As IRaster
-
         ''' <summary>How many times Update ran.</summary>
         Public Updates As Integer
 
-        Public Property BandIndex() As Integer Implements IRasterStretchColorRampRenderer.BandIndex
-            Get
-                Return m_BandIndex
-            End Get
-            Set(ByVal value As Integer)
-                m_BandIndex = value
-            End Set
-        End Property
+        Public Property BandIndex As Integer Implements IRasterStretchColorRampRenderer.BandIndex
 
-        Public Property ColorRamp() As IColorRamp Implements IRasterStretchColorRampRenderer.ColorRamp
-            Get
-                Return m_ColorRamp
-            End Get
-            Set(ByVal value As IColorRamp)
-                m_ColorRamp = value
-            End Set
-        End Property
+        Public Property ColorRamp As IColorRamp Implements IRasterStretchColorRampRenderer.ColorRamp
 
-        Public Property Raster() As IRaster Implements IRasterRenderer.Raster
-            Get
-                Return m_Raster
-            End Get
-            Set(ByVal value As IRaster)
-                m_Raster = value
-            End Set
-        End Property
+        Public Property Raster As IRaster Implements IRasterRenderer.Raster
 
         Public Sub Update() Implements IRasterRenderer.Update
-            If m_Raster Is Nothing Then Throw New InvalidOperationException("The renderer has no raster")
+            If Raster Is Nothing Then Throw New InvalidOperationException("The renderer has no raster")
             Updates += 1
         End Sub
     End Class
@@ -1036,16 +821,7 @@ Namespace Carto
     Public Class SelectionEnvironment
         Implements ISelectionEnvironment
 
-        Private m_Method As esriSelectionResultEnum = esriSelectionResultEnum.esriSelectionResultNew
-
-        Public Property CombinationMethod() As esriSelectionResultEnum Implements ISelectionEnvironment.CombinationMethod
-            Get
-                Return m_Method
-            End Get
-            Set(ByVal value As esriSelectionResultEnum)
-                m_Method = value
-            End Set
-        End Property
+        Public Property CombinationMethod As esriSelectionResultEnum = esriSelectionResultEnum.esriSelectionResultNew Implements ISelectionEnvironment.CombinationMethod
     End Class
 
 End Namespace
@@ -1166,7 +942,6 @@ Namespace Display
         Implements IRgbColor
 
         Private m_Red, m_Green, m_Blue As Integer
-        Private m_Dithering As Boolean
 
         Public Property Red() As Integer Implements IRgbColor.Red
             Get
@@ -1195,14 +970,7 @@ Namespace Display
             End Set
         End Property
 
-        Public Property UseWindowsDithering() As Boolean Implements IRgbColor.UseWindowsDithering
-            Get
-                Return m_Dithering
-            End Get
-            Set(ByVal value As Boolean)
-                m_Dithering = value
-            End Set
-        End Property
+        Public Property UseWindowsDithering As Boolean Implements IRgbColor.UseWindowsDithering
 
         Private Shared Function CheckComponent(ByVal value As Integer) As Integer
             If value < 0 OrElse value > 255 Then Throw New ArgumentOutOfRangeException("value", "A colour component lies between 0 and 255")
@@ -1213,126 +981,41 @@ Namespace Display
     Public Class SimpleLineSymbol
         Implements ISimpleLineSymbol
 
-        Private m_Color As IColor
-        Private m_Width As Double = 1
-        Private m_Style As esriSimpleLineStyle = esriSimpleLineStyle.esriSLSSolid
+        Public Property Color As IColor Implements ILineSymbol.Color
 
-        Public Property Color() As IColor Implements ILineSymbol.Color
-            Get
-                Return m_Color
-            End Get
-            Set(ByVal value As IColor)
-                m_Color = value
-            End Set
-        End Property
+        Public Property Width As Double = 1 Implements ILineSymbol.Width
 
-        Public Property Width() As Double Implements ILineSymbol.Width
-            Get
-                Return m_Width
-            End Get
-            Set(ByVal value As Double)
-                m_Width = value
-            End Set
-        End Property
-
-        Public Property Style() As esriSimpleLineStyle Implements ISimpleLineSymbol.Style
-            Get
-                Return m_Style
-            End Get
-            Set(ByVal value As esriSimpleLineStyle)
-                m_Style = value
-            End Set
-        End Property
+        Public Property Style As esriSimpleLineStyle = esriSimpleLineStyle.esriSLSSolid Implements ISimpleLineSymbol.Style
     End Class
 
     Public Class SimpleMarkerSymbol
         Implements ISimpleMarkerSymbol
 
-        Private m_Color As IColor
-
-        Public Property Color() As IColor Implements IMarkerSymbol.Color
-            Get
-                Return m_Color
-            End Get
-            Set(ByVal value As IColor)
-                m_Color = value
-            End Set
-        End Property
+        Public Property Color As IColor Implements IMarkerSymbol.Color
     End Class
 
     Public Class SimpleFillSymbol
         Implements ISimpleFillSymbol
 
-        Private m_Color As IColor
-        Private m_Outline As ILineSymbol = New SimpleLineSymbol()
-        Private m_Style As esriSimpleFillStyle = esriSimpleFillStyle.esriSFSSolid
+        Public Property Color As IColor Implements IFillSymbol.Color
 
-        Public Property Color() As IColor Implements IFillSymbol.Color
-            Get
-                Return m_Color
-            End Get
-            Set(ByVal value As IColor)
-                m_Color = value
-            End Set
-        End Property
+        Public Property Outline As ILineSymbol = New SimpleLineSymbol() Implements IFillSymbol.Outline
 
-        Public Property Outline() As ILineSymbol Implements IFillSymbol.Outline
-            Get
-                Return m_Outline
-            End Get
-            Set(ByVal value As ILineSymbol)
-                m_Outline = value
-            End Set
-        End Property
-
-        Public Property Style() As esriSimpleFillStyle Implements ISimpleFillSymbol.Style
-            Get
-                Return m_Style
-            End Get
-            Set(ByVal value As esriSimpleFillStyle)
-                m_Style = value
-            End Set
-        End Property
+        Public Property Style As esriSimpleFillStyle = esriSimpleFillStyle.esriSFSSolid Implements ISimpleFillSymbol.Style
     End Class
 
     Public Class TextSymbol
         Implements ITextSymbol
 
-        Private m_Size As Double = 8
-        Private m_Angle As Double
+        Public Property Size As Double = 8 Implements ITextSymbol.Size
 
-        Public Property Size() As Double Implements ITextSymbol.Size
-            Get
-                Return m_Size
-            End Get
-            Set(ByVal value As Double)
-                m_Size = value
-            End Set
-        End Property
-
-        Public Property Angle() As Double Implements ITextSymbol.Angle
-            Get
-                Return m_Angle
-            End Get
-            Set(ByVal value As Double)
-                m_Angle = value
-            End Set
-        End Property
+        Public Property Angle As Double Implements ITextSymbol.Angle
     End Class
 
     Public Class ColorRampSymbol
         Implements IColorRampSymbol
 
-        Private m_ColorRamp As IColorRamp
-
-        Public Property ColorRamp() As IColorRamp Implements IColorRampSymbol.ColorRamp
-            Get
-                Return m_ColorRamp
-            End Get
-            Set(ByVal value As IColorRamp)
-                m_ColorRamp = value
-            End Set
-        End Property
+        Public Property ColorRamp As IColorRamp Implements IColorRampSymbol.ColorRamp
     End Class
 
     Public Class EnumColors
@@ -1365,7 +1048,6 @@ Namespace Display
         Implements IRandomColorRamp
 
         Private m_Name As String = ""
-        Private m_Size As Integer
         Private ReadOnly m_Colors As New List(Of IColor)
 
         Public Property Name() As String
@@ -1377,20 +1059,13 @@ Namespace Display
             End Set
         End Property
 
-        Public Property Size() As Integer Implements IColorRamp.Size
-            Get
-                Return m_Size
-            End Get
-            Set(ByVal value As Integer)
-                m_Size = value
-            End Set
-        End Property
+        Public Property Size As Integer Implements IColorRamp.Size
 
         Public Sub CreateRamp(ByRef ok As Boolean) Implements IColorRamp.CreateRamp
             m_Colors.Clear()
-            ok = m_Size > 0
-            Dim rnd As New Random(m_Size)
-            For i As Integer = 1 To m_Size
+            ok = Size > 0
+            Dim rnd As New Random(Size)
+            For i As Integer = 1 To Size
                 Dim pColor As New RgbColor()
                 pColor.Red = rnd.Next(150, 236)
                 pColor.Green = rnd.Next(150, 236)
@@ -1411,7 +1086,6 @@ Namespace Display
         Implements IColorRamp
 
         Private m_Name As String = ""
-        Private m_Size As Integer
         Private ReadOnly m_Stops As Integer()()
         Private ReadOnly m_Colors As New List(Of IColor)
 
@@ -1435,20 +1109,13 @@ Namespace Display
             End Set
         End Property
 
-        Public Property Size() As Integer Implements IColorRamp.Size
-            Get
-                Return m_Size
-            End Get
-            Set(ByVal value As Integer)
-                m_Size = value
-            End Set
-        End Property
+        Public Property Size As Integer Implements IColorRamp.Size
 
         Public Sub CreateRamp(ByRef ok As Boolean) Implements IColorRamp.CreateRamp
             m_Colors.Clear()
-            ok = m_Size > 0
-            For i As Integer = 0 To m_Size - 1
-                Dim t As Double = If(m_Size = 1, 0, i / (m_Size - 1)) * (m_Stops.Length - 1)
+            ok = Size > 0
+            For i As Integer = 0 To Size - 1
+                Dim t As Double = If(Size = 1, 0, i / (Size - 1)) * (m_Stops.Length - 1)
                 Dim k As Integer = Math.Min(CInt(Math.Floor(t)), m_Stops.Length - 2)
                 Dim f As Double = t - k
                 Dim pColor As New RgbColor()
@@ -1469,21 +1136,12 @@ Namespace Display
     Public Class StyleGalleryItem
         Implements IStyleGalleryItem
 
-        Private m_Name As String = ""
         Private m_Category As String = ""
-        Private m_Item As Object
 
         ''' <summary>The style class the item belongs to, e.g. "Color Ramps".</summary>
         Public ClassName As String = ""
 
-        Public Property Name() As String Implements IStyleGalleryItem.Name
-            Get
-                Return m_Name
-            End Get
-            Set(ByVal value As String)
-                m_Name = value
-            End Set
-        End Property
+        Public Property Name As String = "" Implements IStyleGalleryItem.Name
 
         Public Property Category() As String
             Get
@@ -1494,14 +1152,7 @@ Namespace Display
             End Set
         End Property
 
-        Public Property Item() As Object Implements IStyleGalleryItem.Item
-            Get
-                Return m_Item
-            End Get
-            Set(ByVal value As Object)
-                m_Item = value
-            End Set
-        End Property
+        Public Property Item As Object Implements IStyleGalleryItem.Item
     End Class
 
     Public Class EnumStyleGalleryItem
@@ -1583,8 +1234,6 @@ Namespace ArcMapUI
         Implements IMxDocument, Framework.IDocument
 
         Private ReadOnly m_Maps As New Carto.Maps()
-        Private m_FocusMap As Carto.IMap
-        Private m_CurrentLocation As IPoint
         Private ReadOnly m_CommandBars As New Framework.CommandBars()
         Private ReadOnly m_StyleGallery As New StyleGallery()
 
@@ -1594,17 +1243,10 @@ Namespace ArcMapUI
         Public Sub New()
             Dim pMap As New Carto.Map()
             m_Maps.Add(pMap)
-            m_FocusMap = pMap
+            FocusMap = pMap
         End Sub
 
-        Public Property FocusMap() As Carto.IMap Implements IMxDocument.FocusMap
-            Get
-                Return m_FocusMap
-            End Get
-            Set(ByVal value As Carto.IMap)
-                m_FocusMap = value
-            End Set
-        End Property
+        Public Property FocusMap As Carto.IMap Implements IMxDocument.FocusMap
 
         Public ReadOnly Property Maps() As Carto.IMaps Implements IMxDocument.Maps
             Get
@@ -1614,7 +1256,7 @@ Namespace ArcMapUI
 
         Public ReadOnly Property ActiveView() As Carto.IActiveView Implements IMxDocument.ActiveView
             Get
-                Return CType(m_FocusMap, Carto.IActiveView)
+                Return CType(FocusMap, Carto.IActiveView)
             End Get
         End Property
 
@@ -1628,14 +1270,7 @@ Namespace ArcMapUI
             ContentsUpdates += 1
         End Sub
 
-        Public Property CurrentLocation() As IPoint Implements IMxDocument.CurrentLocation
-            Get
-                Return m_CurrentLocation
-            End Get
-            Set(ByVal value As IPoint)
-                m_CurrentLocation = value
-            End Set
-        End Property
+        Public Property CurrentLocation As IPoint Implements IMxDocument.CurrentLocation
 
         Public ReadOnly Property CommandBars() As Framework.ICommandBars Implements Framework.IDocument.CommandBars
             Get
@@ -1723,7 +1358,6 @@ Namespace Framework
         Private ReadOnly m_StatusBar As New AppStatusBar()
         Private ReadOnly m_Templates As New Templates()
         Private ReadOnly m_SelectionEnvironment As New Carto.SelectionEnvironment()
-        Private m_CurrentTool As ICommandItem
         Private ReadOnly m_Editor As New Editor.Editor()
 
         ''' <summary>Starts an application with an empty document; mxdPath, if given, is the open
@@ -1758,14 +1392,7 @@ Namespace Framework
             End Get
         End Property
 
-        Public Property CurrentTool() As ICommandItem Implements IApplication.CurrentTool
-            Get
-                Return m_CurrentTool
-            End Get
-            Set(ByVal value As ICommandItem)
-                m_CurrentTool = value
-            End Set
-        End Property
+        Public Property CurrentTool As ICommandItem Implements IApplication.CurrentTool
 
         ''' <summary>The editor extension is loaded; no other extension is.</summary>
         Public Function FindExtensionByCLSID(ByVal extensionCLSID As IUID) As Object Implements IApplication.FindExtensionByCLSID
@@ -1903,22 +1530,13 @@ Namespace Framework
     Public Class AppStepProgressor
         Implements IStepProgressor
 
-        Private m_Position As Integer
-
         Public Message As String = ""
         Public MinRange As Integer
         Public MaxRange As Integer = 100
         Public StepValue As Integer = 1
         Public Visible As Boolean
 
-        Public Property Position() As Integer Implements IStepProgressor.Position
-            Get
-                Return m_Position
-            End Get
-            Set(ByVal value As Integer)
-                m_Position = value
-            End Set
-        End Property
+        Public Property Position As Integer Implements IStepProgressor.Position
     End Class
 
 End Namespace
