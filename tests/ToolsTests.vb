@@ -135,6 +135,27 @@ Public Class ToolsTests
     End Sub
 
     ''' <summary>
+    ''' The selection tool projects the click and the box into the reference it was made with
+    ''' (here geographic, the layer being in state plane feet) before it selects, so the shape
+    ''' reaches the map in another reference than the layer's and must still find its squares.
+    ''' </summary>
+    <Fact>
+    Public Sub SelectFeaturesInAnotherReference()
+        Dim tool As New CSelectFeatures("ToolsTests", Cat, LogPath, New CSpatialRef("ToolsTests", Cat, LogPath).GeographicProjection())
+        Load(tool)
+        m_Doc.CurrentLocation = Pt(45, 5)
+        CType(tool, ITool).OnMouseDown(1, 0, 0, 0)
+        CType(tool, ITool).OnMouseUp(1, 0, 0, 0)
+        Assert.Equal("C", Selected(m_Layer))
+        m_Doc.CurrentLocation = Pt(5, 5)
+        CType(tool, ITool).OnMouseDown(1, 0, 0, 0)
+        m_Doc.CurrentLocation = Pt(25, 8)
+        CType(tool, ITool).OnMouseMove(1, 0, 0, 0)
+        CType(tool, ITool).OnMouseUp(1, 0, 0, 0)
+        Assert.Equal("A,B", Selected(m_Layer))
+    End Sub
+
+    ''' <summary>
     ''' Sketch a polygon: four clicks and a double-click leave one polygon graphic "Polygon", shown,
     ''' and release the tool; a sketch of one point only shows its message and adds nothing.
     ''' </summary>
