@@ -1236,6 +1236,7 @@ Namespace ArcMapUI
         Private ReadOnly m_Maps As New Carto.Maps()
         Private ReadOnly m_CommandBars As New Framework.CommandBars()
         Private ReadOnly m_StyleGallery As New StyleGallery()
+        Private m_CurrentLocation As IPoint
 
         ''' <summary>How many times UpdateContents ran.</summary>
         Public ContentsUpdates As Integer
@@ -1270,7 +1271,16 @@ Namespace ArcMapUI
             ContentsUpdates += 1
         End Sub
 
-        Public Property CurrentLocation As IPoint Implements IMxDocument.CurrentLocation
+        ''' <summary>Each read gives a new copy of the point last set, as the mouse position is.</summary>
+        Public Property CurrentLocation() As IPoint Implements IMxDocument.CurrentLocation
+            Get
+                If m_CurrentLocation Is Nothing Then Return Nothing
+                Return CType(CType(m_CurrentLocation, IClone).Clone(), IPoint)
+            End Get
+            Set(ByVal value As IPoint)
+                m_CurrentLocation = value
+            End Set
+        End Property
 
         Public ReadOnly Property CommandBars() As Framework.ICommandBars Implements Framework.IDocument.CommandBars
             Get
