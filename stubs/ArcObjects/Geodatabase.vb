@@ -616,7 +616,7 @@ Namespace Geodatabase
             End If
         End Sub
 
-        ''' <summary>The object id: the 0-based record number in the file (FID).</summary>
+        ''' <summary>The object id: the 0-based number of the row as read from the file (FID).</summary>
         Public ReadOnly Property OID As Integer
             Get
                 Return Data.Oid
@@ -675,7 +675,6 @@ Namespace Geodatabase
             End Get
         End Property
 
-        ''' <summary>The shape as NTS: the one set through Shape, else the stored one.</summary>
         ''' <summary>True once the shape was read or set through Shape (and so may have changed).</summary>
         Friend ReadOnly Property ShapeTouched As Boolean
             Get
@@ -683,6 +682,7 @@ Namespace Geodatabase
             End Get
         End Property
 
+        ''' <summary>The shape as NTS: the one set through Shape, else the stored one.</summary>
         Friend Function CurrentGeometry() As Nts.Geometry
             If m_shapeRead Then
                 If m_shape Is Nothing Then Return Nothing
