@@ -803,8 +803,9 @@ Namespace Geodatabase
     '================================================================ tables and feature classes
 
     ''' <summary>
-    ''' A standalone dBASE table (Fields: OID, then the .dbf columns), read whole and written whole
-    ''' again on each change. ShapefileFeatureClass extends it to a shapefile.
+    ''' A standalone dBASE table (Fields: OID, then the .dbf columns), read whole when the file
+    ''' changed and written on each change: whole, or only the changed record when values alone
+    ''' changed. ShapefileFeatureClass extends it to a shapefile.
     ''' </summary>
     Public Class ShapefileTable
         Implements ITable, IDataset
