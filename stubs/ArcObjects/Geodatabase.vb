@@ -1,7 +1,7 @@
 ' Stand-in for part of ESRI ArcObjects (see stubs/README.md): H3 shapefiles and tables.
 ' Declares only what the project's code calls, written from its callers. Shapefiles and standalone
-' .dbf tables are read whole and written whole again through NetTopologySuite.IO.Esri.Shapefile;
-' geometry goes through GeometryBridge, spatial references through SpatialReferenceBridge.
+' .dbf tables are read and written through NetTopologySuite.IO.Esri.Shapefile (whole files, or one
+' .dbf record); geometry goes through GeometryBridge, spatial references through SpatialReferenceBridge.
 
 Imports System.IO
 Imports System.Globalization
