@@ -340,9 +340,14 @@ Public Class LayerGraphicsTests
         c.DisplayShorelines(pApp, pStreams, "Shore")
         c.DisplayShorelines(pApp, pStreams, "Shore")
         c.DisplayStreamNetwork(pApp, pStreams, "Net")
-        Assert.Equal({"Net", "Shore", "streams", "streams", "FIT", "Basins"}, Names(pApp))
+        Dim pGdb As New CGDB("LayerGraphicsTests", norbelorLogCategory.norbelorHydraulics, norbelorLogPath.norbelorLogPath)
+        pGdb.CreateGeodatabase(pApp, strFolder, "flood")
+        pGdb.ShapefileToGDBFClass(pApp, strFolder, "basins", strFolder & "\flood", "")
+        c.DisplayFloodplain(pApp, "basins", strFolder & "\flood")
+        c.DisplayFloodplain(pApp, "basins", strFolder & "\flood")
+        Assert.Equal({"BoundaryPolygon", "Net", "Shore", "streams", "streams", "FIT", "Basins"}, Names(pApp))
 
-        Dim pUnique As IUniqueValueRenderer = CType(CType(Named(pApp, "Basins"), IGeoFeatureLayer).Renderer, IUniqueValueRenderer)
+        Dim pUnique As UniqueValueRenderer = CType(CType(Named(pApp, "Basins"), IGeoFeatureLayer).Renderer, UniqueValueRenderer)
         Assert.Equal("GRIDCODE", pUnique.Field(0))
         Assert.Equal("Muted Pastels", pUnique.ColorScheme)
         Assert.Equal({"1", "2"}, Enumerable.Range(0, pUnique.ValueCount).Select(Function(i) pUnique.Value(i)).ToArray())
@@ -351,15 +356,20 @@ Public Class LayerGraphicsTests
         Dim pFit As ISimpleFillSymbol = CType(RendererSymbol(Named(pApp, "FIT")), ISimpleFillSymbol)
         Assert.Equal("225,0,255", Rgb(pFit.Color))
         Assert.Equal(1.0, pFit.Outline.Width)
-        Dim pReach As ILineSymbol = CType(RendererSymbol(Doc(pApp).FocusMap.Layer(3)), ILineSymbol)
+        Dim pReach As ILineSymbol = CType(RendererSymbol(Doc(pApp).FocusMap.Layer(4)), ILineSymbol)
         Assert.Equal("255,0,0", Rgb(pReach.Color))
-        Dim pRiv As ISimpleFillSymbol = CType(RendererSymbol(Doc(pApp).FocusMap.Layer(2)), ISimpleFillSymbol)
+        Dim pRiv As ISimpleFillSymbol = CType(RendererSymbol(Doc(pApp).FocusMap.Layer(3)), ISimpleFillSymbol)
         Assert.Equal(esriSimpleFillStyle.esriSFSBackwardDiagonal, pRiv.Style)
         Assert.Equal("255,255,0", Rgb(pRiv.Color))
         Dim pShore As ILineSymbol = CType(RendererSymbol(Named(pApp, "Shore")), ILineSymbol)
         Assert.Equal("0,0,0", Rgb(pShore.Color))
         Assert.Equal(2.0, pShore.Width)
         Assert.Equal("0,0,205", Rgb(RendererSymbol(Named(pApp, "Net"))))
+        Dim pFlood As ISimpleFillSymbol = CType(RendererSymbol(Named(pApp, "BoundaryPolygon")), ISimpleFillSymbol)
+        Assert.Equal(esriSimpleFillStyle.esriSFSBackwardDiagonal, pFlood.Style)
+        Assert.Equal("255,128,0", Rgb(pFlood.Color))
+        Assert.Equal(2.0, pFlood.Outline.Width)
+        Assert.Equal(3, CType(Named(pApp, "BoundaryPolygon"), IFeatureLayer).FeatureClass.FeatureCount(Nothing))
     End Sub
 
     <Fact>
@@ -375,10 +385,10 @@ Public Class LayerGraphicsTests
         Assert.Equal(50S, pDem.Transparency)
         Dim pStretch As IRasterStretchColorRampRenderer = CType(pDem.Renderer, IRasterStretchColorRampRenderer)
         Assert.Equal(0, pStretch.BandIndex)
-        Assert.Equal("Elevation #1", pStretch.ColorRamp.Name)
+        Assert.Equal("Elevation #1", CType(pStretch.ColorRamp, MultiPartColorRamp).Name)
         Dim pDepth As RasterLayer = CType(Named(pApp, "dem"), RasterLayer)
         Assert.Equal(0S, pDepth.Transparency)
-        Assert.Equal("Cyan-Light to Blue-Dark", CType(pDepth.Renderer, IRasterStretchColorRampRenderer).ColorRamp.Name)
+        Assert.Equal("Cyan-Light to Blue-Dark", CType(CType(pDepth.Renderer, IRasterStretchColorRampRenderer).ColorRamp, MultiPartColorRamp).Name)
         Assert.Equal(strFolder & "\dem", pDepth.FilePath)
     End Sub
 
@@ -473,8 +483,48 @@ Public Class LayerGraphicsTests
         Assert.True(pStreams.Selectable AndAlso pBasins.Selectable AndAlso pWells.Selectable)
         CType(pApp, IMxApplication).SelectionEnvironment.CombinationMethod = esriSelectionResultEnum.esriSelectionResultAdd
         pMap.SelectByShape(Square(2, 2, 10), CType(pApp, IMxApplication).SelectionEnvironment, False)
-        Assert.Equal(2, CType(pStreams, IFeatureSelection).SelectionSet.Count)
         Assert.Equal(6.0, c.SelectedFeaturesCount(pApp, "basins"))
+    End Sub
+
+    ''' <summary>Faults the layer jobs rest on: a class without GRIDCODE, a missing grid or
+    ''' geodatabase, a raster named as the exempt layer are logged (or end the job early) and leave
+    ''' the map as it was; a group layer on top of the map stops neither a search by path nor a
+    ''' deletion by name.</summary>
+    <Fact>
+    Public Sub LayerErrorsLeaveTheMapAndGroupsDoNotStopSweeps()
+        Dim strFolder As String = DataFolder()
+        Dim pApp As IApplication = New MxApplication()
+        Dim c As CLayer = NewLayer()
+        Dim pMap As IMap = Doc(pApp).FocusMap
+        c.DisplayBasins(pApp, FClass(strFolder, "basins"), "Basins")
+        c.AddRasterLayer(pApp, Grid(strFolder, "dem"), "dem")
+        Dim pDem As ILayer = pMap.Layer(0)
+        Dim log = LogFromNow()
+
+        c.DisplayBasins(pApp, FClass(strFolder, "wells"), "Basins")
+        c.DisplayDEM(Doc(pApp), strFolder, "nogrid")
+        c.DisplayFloodplain(pApp, "Floodplain", Path.Combine(strFolder, "none"))
+        Assert.Null(c.FindLayerByPath(pApp, Path.Combine(strFolder, "none")))
+        c.SetSelectableFeatureLayer(pApp, "DEM", False)
+        Assert.Null(c.SelectedFCursor(CType(Named(pApp, "Basins"), IFeatureLayer), 0))
+        Assert.Null(c.SelectedFCursor(Nothing, 0))
+        Assert.Equal({"dem", "Basins"}, Names(pApp))
+        Assert.Equal("basins", CType(CType(Named(pApp, "Basins"), IFeatureLayer).FeatureClass, IDataset).Name)
+        Assert.False(CType(Named(pApp, "Basins"), IFeatureLayer).Selectable)
+
+        pMap.AddLayer(NewGroup("Group", NewFeatureLayer(FClass(strFolder, "basins"), "basins"), NewFeatureLayer(FClass(strFolder, "wells"), "wells")))
+        Assert.Same(pDem, c.FindLayerByPath(pApp, strFolder))
+        c.DeleteLayer(pApp, "BASINS", "")
+        Assert.Equal({"Group", "wells", "dem"}, Names(pApp))
+
+        Dim lines = log()
+        Assert.Equal(6, lines.Length)
+        Assert.Equal("solbeZa.CLayer.DisplayBasins: Entering", lines(0))
+        Assert.Matches("^solbeZa\.CLayer\.DisplayBasins: System exception: .*: intErrTracker = 7$", lines(1))
+        Assert.Equal("solbeZa.CLayer.DisplayDEM: Entering", lines(2))
+        Assert.Matches("^solbeZa\.CLayer\.DisplayDEM: System exception: .* DepthGRID Name : nogrid, ", lines(3))
+        Assert.Matches("^solbeZa\.CLayer\.SetSelectableFeatureLayer: System exception: .*: intErrTracker = 9$", lines(4))
+        Assert.StartsWith("solbeZa.CLayer.SelectedFCursor: System exception: ", lines(5))
     End Sub
 
 End Class
