@@ -1,7 +1,7 @@
 ' Stand-in for part of ESRI ArcObjects (see stubs/README.md): H3 shapefiles and tables.
 ' Declares only what the project's code calls, written from its callers. Shapefiles and standalone
-' .dbf tables are read whole and written whole again through NetTopologySuite.IO.Esri.Shapefile;
-' geometry goes through GeometryBridge, spatial references through SpatialReferenceBridge.
+' .dbf tables are read and written through NetTopologySuite.IO.Esri.Shapefile (whole files, or one
+' .dbf record); geometry goes through GeometryBridge, spatial references through SpatialReferenceBridge.
 
 Imports System.IO
 Imports System.Globalization
@@ -616,7 +616,7 @@ Namespace Geodatabase
             End If
         End Sub
 
-        ''' <summary>The object id: the 0-based record number in the file (FID).</summary>
+        ''' <summary>The object id: the 0-based number of the row as read from the file (FID).</summary>
         Public ReadOnly Property OID As Integer
             Get
                 Return Data.Oid
@@ -675,7 +675,6 @@ Namespace Geodatabase
             End Get
         End Property
 
-        ''' <summary>The shape as NTS: the one set through Shape, else the stored one.</summary>
         ''' <summary>True once the shape was read or set through Shape (and so may have changed).</summary>
         Friend ReadOnly Property ShapeTouched As Boolean
             Get
@@ -683,6 +682,7 @@ Namespace Geodatabase
             End Get
         End Property
 
+        ''' <summary>The shape as NTS: the one set through Shape, else the stored one.</summary>
         Friend Function CurrentGeometry() As Nts.Geometry
             If m_shapeRead Then
                 If m_shape Is Nothing Then Return Nothing
@@ -803,8 +803,9 @@ Namespace Geodatabase
     '================================================================ tables and feature classes
 
     ''' <summary>
-    ''' A standalone dBASE table (Fields: OID, then the .dbf columns), read whole and written whole
-    ''' again on each change. ShapefileFeatureClass extends it to a shapefile.
+    ''' A standalone dBASE table (Fields: OID, then the .dbf columns), read whole when the file
+    ''' changed and written on each change: whole, or only the changed record when values alone
+    ''' changed. ShapefileFeatureClass extends it to a shapefile.
     ''' </summary>
     Public Class ShapefileTable
         Implements ITable, IDataset
