@@ -9,6 +9,7 @@ Public NotInheritable Class MsgBoxAnswer
     Implements IDisposable
 
     Private ReadOnly m_texts As New List(Of String)
+    Private ReadOnly m_answered As New HashSet(Of Form)
     Private ReadOnly m_answer As DialogResult
     Private m_running As Boolean = True
     Private ReadOnly m_thread As Thread
@@ -33,12 +34,13 @@ Public NotInheritable Class MsgBoxAnswer
             Try
                 For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
                     If f.GetType().FullName = "System.Windows.Forms.MessageBox+MessageBoxForm" AndAlso f.Visible Then
-                        Dim fi = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
-                        Dim text = CStr(fi.GetValue(f))
-                        f.Invoke(New MethodInvoker(Sub() f.DialogResult = m_answer))
-                        SyncLock m_texts
-                            m_texts.Add(text)
-                        End SyncLock
+                        If m_answered.Add(f) Then
+                            Dim fi = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+                            SyncLock m_texts
+                                m_texts.Add(CStr(fi.GetValue(f)))
+                            End SyncLock
+                            f.Invoke(New MethodInvoker(Sub() f.DialogResult = m_answer))
+                        End If
                     End If
                 Next
             Catch ex As Exception

@@ -15,10 +15,11 @@ Public Class StartTests
                                                    "..", "Data", "Log", "UpdateHydroLog.txt"))
         File.WriteAllText(strLog, "an earlier run" & vbCrLf)
         Dim frm As frmUpdateHydro
-        Using box As New MsgBoxAnswer()
+        Dim box As New MsgBoxAnswer()
+        Using box
             frm = New frmUpdateHydro()
-            Assert.Equal({"There are insufient licenses to run"}, box.Texts)
         End Using
+        Assert.Equal({"There are insufient licenses to run"}, box.Texts)
         Assert.True(frm.IsDisposed)
         Dim lines = File.ReadAllLines(strLog)
         Assert.Single(lines)
