@@ -1938,53 +1938,22 @@ Namespace Geometry
 
         ''' <summary>XY units (cells per map unit) and false origin; 0 when there is no precision.</summary>
         Function Units(ByVal sr As ISpatialReference, ByRef x0 As Double, ByRef y0 As Double) As Double
-            If sr Is Nothing Then Return 0
-            Try
-                Dim o As Object = sr
-                If Not CBool(o.HasXYPrecision) Then Return 0
-                Dim u As Double
-                o.GetFalseOriginAndUnits(x0, y0, u)
-                Return u
-            Catch ex As Exception
-                Return 0
-            End Try
+            If sr Is Nothing OrElse Not sr.HasXYPrecision() Then Return 0
+            Dim u As Double
+            sr.GetFalseOriginAndUnits(x0, y0, u)
+            Return u
         End Function
 
-        ''' <summary>The XY tolerance: the reference's own, else ten grid cells, else a hair.</summary>
+        ''' <summary>The XY tolerance of the reference, else a hair.</summary>
         Function Tolerance(ByVal sr As ISpatialReference) As Double
-            If Not sr Is Nothing Then
-                Try
-                    Dim o As Object = sr
-                    Dim t As Double = CDbl(o.XYTolerance)
-                    If t > 0 Then Return t
-                Catch ex As Exception
-                End Try
-            End If
-            Dim x0, y0 As Double
-            Dim u As Double = Units(sr, x0, y0)
-            If u > 0 Then Return 10 / u
+            Dim t As Double = SpatialReferenceBridge.XYTolerance(sr)
+            If t > 0 Then Return t
             Return 0.000000001
         End Function
 
-        ''' <summary>Moves coordinates between two coordinate systems through ProjNET; unknown systems leave them.</summary>
+        ''' <summary>Moves coordinates between two coordinate systems; unknown or equal systems leave them.</summary>
         Sub Transform(ByVal srFrom As ISpatialReference, ByVal srTo As ISpatialReference, ByVal coords As IEnumerable(Of NG.Coordinate))
-            Dim wktFrom, wktTo As String
-            Try
-                wktFrom = SpatialReferenceBridge.ToWkt(srFrom)
-                wktTo = SpatialReferenceBridge.ToWkt(srTo)
-            Catch ex As NotImplementedException
-                Exit Sub
-            End Try
-            If wktFrom = "" OrElse wktTo = "" OrElse wktFrom = wktTo Then Exit Sub
-            Dim csf As New ProjNet.CoordinateSystems.CoordinateSystemFactory()
-            Dim ctf As New ProjNet.CoordinateSystems.Transformations.CoordinateTransformationFactory()
-            Dim mt As ProjNet.CoordinateSystems.Transformations.MathTransform = ctf.CreateFromCoordinateSystems( _
-                csf.CreateFromWkt(wktFrom), csf.CreateFromWkt(wktTo)).MathTransform
-            For Each c As NG.Coordinate In coords
-                Dim xy As Double() = mt.Transform(New Double() {c.X, c.Y})
-                c.X = xy(0)
-                c.Y = xy(1)
-            Next
+            SpatialReferenceBridge.TransformCoordinates(srFrom, srTo, coords)
         End Sub
     End Module
 
