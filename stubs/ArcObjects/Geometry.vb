@@ -1650,7 +1650,7 @@ Namespace Geometry
             Dim x0, y0 As Double
             Dim units As Double = SrGrid.Units(sr, x0, y0)
             If units <= 0 Then Exit Sub
-            Const cells As Double = 9007199254740992.0R
+            Const cells As Double = 9007199254740992.0R * 1.000001 ' 2^53, with room for rounding at the domain edge
             For Each c As NG.Coordinate In g.Coordinates()
                 If Math.Abs(c.X - x0) * units > cells OrElse Math.Abs(c.Y - y0) * units > cells Then
                     Throw New COMException(GeoErr.Internal)
