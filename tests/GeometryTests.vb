@@ -473,6 +473,16 @@ Public Class GeometryTests
         pOut = m_Geo.VertexIntersectNorbelor(Nothing, Shape(New Polyline, pSR, 0, 0, 10, 0), Shape(New Polyline, pSR, 3, 0.008, 3, 10), pSR)
         Assert.Equal(3, pOut.X, 6)
         Assert.Equal(0.008, pOut.Y, 6)
+
+        ' Lines in degrees are projected into the master reference first: an X centred on the
+        ' central meridian of UTM zone 13 meets at its false easting.
+        Dim pSRs As New CSpatialRef("GeometryTests", norbelorLogCategory.norbelorUtilities, norbelorLogPath.norbelorLogPath)
+        Dim pDeg As ISpatialReference = pSRs.GeographicProjection()
+        pOut = m_Geo.VertexIntersectNorbelor(Nothing, Shape(New Polyline, pDeg, -105.1, 39.9, -104.9, 40.1), _
+                                             Shape(New Polyline, pDeg, -105.1, 40.1, -104.9, 39.9), pSRs.UTMProjectionByZoneNorth(13))
+        Assert.Equal(500000, pOut.X, 2)
+        Assert.InRange(pOut.Y, 4420000, 4440000)
+        Assert.Equal(32613, pOut.SpatialReference.FactoryCode)
     End Sub
 
 End Class
