@@ -1916,15 +1916,11 @@ Namespace Geometry
                 Dim a As NG.Coordinate = segs(i)(0)
                 Dim b As NG.Coordinate = segs(i)(1)
                 Dim len As Double = a.Distance(b)
-                Dim first As Boolean = i = 0
-                Dim last As Boolean = i = segs.Count - 1
-                If (d <= walked + len OrElse last) Then
+                If d <= walked + len OrElse i = segs.Count - 1 Then
+                    ' Only the first segment can be passed a negative t, and only the last one a t above 1.
                     Dim t As Double = (d - walked) / len
-                    If Not extend Then t = Math.Max(If(first, 0, t), Math.Min(1, t))
-                    If Not first AndAlso t < 0 Then t = 0
-                    If extend AndAlso Not first AndAlso Not last Then t = Math.Max(0, Math.Min(1, t))
-                    If t < 0 AndAlso Not (extend AndAlso first) Then t = 0
-                    If t > 1 AndAlso Not (extend AndAlso last) Then t = 1
+                    If t < 0 AndAlso Not (extend AndAlso i = 0) Then t = 0
+                    If t > 1 AndAlso Not extend Then t = 1
                     Return New NG.Coordinate(a.X + t * (b.X - a.X), a.Y + t * (b.Y - a.Y))
                 End If
                 walked += len
