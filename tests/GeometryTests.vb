@@ -308,6 +308,12 @@ Public Class GeometryTests
         ' A square, four 100 x 10 strips and four rounded corners.
         Assert.InRange(Area(pOut), 14300, 10000 + 4000 + Math.PI * 100)
         Assert.Equal(-10, pOut.Envelope.XMin, 3)
+
+        ' A negative buffer shrinks the square and is verified to lie inside it.
+        dblDist = -10
+        blnVerified = False
+        Assert.Equal(6400, Area(m_Geo.BufferNorbelor(pSq, dblDist, True, blnVerified)), 6)
+        Assert.True(blnVerified)
     End Sub
 
     <Fact>
