@@ -1,4 +1,4 @@
-' Stand-in for part of ESRI ArcObjects (see stubs/README.md): H5 map application stand-in.
+' Stand-in for part of ESRI ArcObjects (see README.md): map application stand-in.
 ' Declares only what the project's code calls, written from its callers.
 ' The map application is not rebuilt: it is a plain in-memory stand-in that keeps the state the code
 ' reads back; nothing is drawn, refreshes only count. To start one: New ESRI.ArcGIS.Framework.MxApplication

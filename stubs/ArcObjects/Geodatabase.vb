@@ -1,4 +1,4 @@
-' Stand-in for part of ESRI ArcObjects (see stubs/README.md): H3 shapefiles and tables.
+' Stand-in for part of ESRI ArcObjects (see README.md): shapefiles and tables.
 ' Declares only what the project's code calls, written from its callers. Shapefiles and standalone
 ' .dbf tables are read and written through NetTopologySuite.IO.Esri.Shapefile (whole files, or one
 ' .dbf record); geometry goes through GeometryBridge, spatial references through SpatialReferenceBridge.
@@ -241,6 +241,7 @@ Namespace Geodatabase
 
     Public Enum esriWorkspaceType
         esriFileSystemWorkspace
+        esriLocalDatabaseWorkspace
     End Enum
 
     Public Enum esriSelectionType

@@ -1,4 +1,4 @@
-' Stand-in for part of ESRI ArcObjects (see stubs/README.md): H1 geometry.
+' Stand-in for part of ESRI ArcObjects (see README.md): geometry.
 ' Declares only what the project's code calls, written from its callers. The shapes keep their own
 ' vertices and spatial reference; the topology work (overlay, simplify, buffer, relations,
 ' distances) is handed to NetTopologySuite.

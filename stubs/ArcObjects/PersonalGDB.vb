@@ -1,4 +1,4 @@
-' Stand-in for part of ESRI ArcObjects (see stubs/README.md): H4 personal geodatabase, names, converters.
+' Stand-in for part of ESRI ArcObjects (see README.md): personal geodatabase, names, converters.
 ' Declares only what the project's code calls, written from its callers.
 ' A personal geodatabase <folder>\<name>.mdb keeps its data in a plain form: the .mdb file is a text
 ' catalogue (one line per feature dataset, feature class and table: kind, name, its dataset), and the
@@ -59,8 +59,6 @@ Namespace DataSourcesGDB
 
         Friend Const DataSuffix As String = ".data"
         Private Const Header As String = "Personal geodatabase stand-in catalogue: kind, name, feature dataset"
-        ' The ArcObjects number of esriLocalDatabaseWorkspace.
-        Private Const LocalDatabaseWorkspace As Integer = 1
 
         Friend Class Entry
             Public Kind As esriDatasetType
@@ -167,7 +165,7 @@ Namespace DataSourcesGDB
 
         Public ReadOnly Property Type As esriWorkspaceType Implements IWorkspace.Type
             Get
-                Return CType(LocalDatabaseWorkspace, esriWorkspaceType)
+                Return esriWorkspaceType.esriLocalDatabaseWorkspace
             End Get
         End Property
 

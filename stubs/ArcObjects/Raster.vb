@@ -1,4 +1,4 @@
-' Stand-in for part of ESRI ArcObjects (see stubs/README.md): H2 rasters.
+' Stand-in for part of ESRI ArcObjects (see README.md): rasters.
 ' Declares only what the project's code calls, written from its callers.
 ' File format (the GRID format cannot be had here): in a workspace folder, a raster named without
 ' an extension ("dem") is the folder dem/ holding dem.asc and dem.prj; a name with an extension

@@ -1,4 +1,4 @@
-' Stand-in for part of ESRI ArcObjects (see stubs/README.md): H2 spatial references.
+' Stand-in for part of ESRI ArcObjects (see README.md): spatial references.
 ' Declares only what the project's code calls, written from its callers. Coordinate systems are
 ' ProjNET objects built from WKT (the factory holds the WKT of the codes it knows: 4269, 4326,
 ' 32601-32660, 32701-32760, 26901-26923 and 102003). The XY precision of a reference is a false

@@ -1,4 +1,4 @@
-' Stand-in for part of ESRI ArcObjects (see stubs/README.md): H6 tool hosting.
+' Stand-in for part of ESRI ArcObjects (see README.md): tool hosting.
 ' Declares only what the project's code calls, written from its callers.
 ' The feedbacks draw nothing: they collect the map points given and Stop builds the shape from them.
 
