@@ -178,9 +178,14 @@ Namespace Geodatabase
         ReadOnly Property SubsetNames As IEnumDatasetName
     End Interface
 
-    Public Interface IEnumDatasetName
-        Function [Next]() As IDatasetName
+    ''' <summary>What the enumerators here share: the next item (Nothing after the last) and a restart.</summary>
+    Public Interface IEnumItems(Of T)
+        Function [Next]() As T
         Sub Reset()
+    End Interface
+
+    Public Interface IEnumDatasetName
+        Inherits IEnumItems(Of IDatasetName)
     End Interface
 
     Public Interface IWorkspace
@@ -254,6 +259,18 @@ Namespace Geodatabase
 
     '================================================================ fields
 
+    Friend Module ListSize
+        ''' <summary>Pads the list with empty items, or cuts it, to n items (FieldCount, GridCount).</summary>
+        Public Sub SetCount(Of T)(ByVal list As List(Of T), ByVal n As Integer)
+            While list.Count < n
+                list.Add(Nothing)
+            End While
+            While list.Count > n
+                list.RemoveAt(list.Count - 1)
+            End While
+        End Sub
+    End Module
+
     Public Class Field
         Implements IField, IFieldEdit
 
@@ -316,12 +333,7 @@ Namespace Geodatabase
                 Return m_list.Count
             End Get
             Set(ByVal value As Integer)
-                While m_list.Count < value
-                    m_list.Add(Nothing)
-                End While
-                While m_list.Count > value
-                    m_list.RemoveAt(m_list.Count - 1)
-                End While
+                SetCount(m_list, value)
             End Set
         End Property
 
@@ -368,12 +380,7 @@ Namespace Geodatabase
                 Return m_grid.Count
             End Get
             Set(ByVal value As Integer)
-                While m_grid.Count < value
-                    m_grid.Add(0)
-                End While
-                While m_grid.Count > value
-                    m_grid.RemoveAt(m_grid.Count - 1)
-                End While
+                SetCount(m_grid, value)
             End Set
         End Property
         Public Property GridSize(ByVal Index As Integer) As Double Implements IGeometryDef.GridSize, IGeometryDefEdit.GridSize
@@ -1551,25 +1558,34 @@ Namespace Geodatabase
         End Property
     End Class
 
-    ''' <summary>A snapshot list of dataset names.</summary>
-    Public Class EnumDatasetName
-        Implements IEnumDatasetName
+    ''' <summary>A snapshot list handed out one item at a time.</summary>
+    Public Class EnumItems(Of T)
+        Implements IEnumItems(Of T)
 
-        Private ReadOnly m_names As List(Of IDatasetName)
+        Private ReadOnly m_items As List(Of T)
         Private m_pos As Integer
 
-        Public Sub New(ByVal names As List(Of IDatasetName))
-            m_names = names
+        Public Sub New(ByVal items As List(Of T))
+            m_items = items
         End Sub
 
-        Public Function [Next]() As IDatasetName Implements IEnumDatasetName.Next
-            If m_pos >= m_names.Count Then Return Nothing
+        Public Function [Next]() As T Implements IEnumItems(Of T).Next
+            If m_pos >= m_items.Count Then Return Nothing
             m_pos += 1
-            Return m_names(m_pos - 1)
+            Return m_items(m_pos - 1)
         End Function
 
-        Public Sub Reset() Implements IEnumDatasetName.Reset
+        Public Sub Reset() Implements IEnumItems(Of T).Reset
             m_pos = 0
+        End Sub
+    End Class
+
+    Public Class EnumDatasetName
+        Inherits EnumItems(Of IDatasetName)
+        Implements IEnumDatasetName
+
+        Public Sub New(ByVal names As List(Of IDatasetName))
+            MyBase.New(names)
         End Sub
     End Class
 

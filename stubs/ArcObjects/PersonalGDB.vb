@@ -454,8 +454,7 @@ Namespace Geodatabase
     End Interface
 
     Public Interface IEnumFieldError
-        Sub Reset()
-        Function [Next]() As IFieldError
+        Inherits IEnumItems(Of IFieldError)
     End Interface
 
     Public Interface IFieldError
@@ -804,23 +803,11 @@ Namespace Geodatabase
     End Class
 
     Public Class EnumFieldError
+        Inherits EnumItems(Of IFieldError)
         Implements IEnumFieldError
 
-        Private ReadOnly m_errors As List(Of IFieldError)
-        Private m_pos As Integer
-
         Public Sub New(ByVal errors As List(Of IFieldError))
-            m_errors = errors
-        End Sub
-
-        Public Function [Next]() As IFieldError Implements IEnumFieldError.Next
-            If m_pos >= m_errors.Count Then Return Nothing
-            m_pos += 1
-            Return m_errors(m_pos - 1)
-        End Function
-
-        Public Sub Reset() Implements IEnumFieldError.Reset
-            m_pos = 0
+            MyBase.New(errors)
         End Sub
     End Class
 
