@@ -826,7 +826,7 @@ Namespace Geodatabase
         Private ReadOnly m_pending As New List(Of RowData)
         Friend ShapeIndex As Integer = -1
         Friend OidIndex As Integer = 0
-        Private m_workspace As IWorkspace
+        Private m_workspace As WorkspaceBase
 
         ''' <summary>Writes an empty .dbf with these fields (object id and shape fields left out).</summary>
         Public Shared Function Create(ByVal strDbfPath As String, ByVal pFields As IFields) As ShapefileTable
@@ -849,12 +849,12 @@ Namespace Geodatabase
         End Property
 
         ''' <summary>The workspace that IDataset.Workspace gives; by default the file's folder.</summary>
-        Public Property OwnerWorkspace As IWorkspace
+        Friend Property OwnerWorkspace As WorkspaceBase
             Get
                 If m_workspace Is Nothing Then m_workspace = New ShapefileWorkspace(Path.GetDirectoryName(m_path))
                 Return m_workspace
             End Get
-            Set(ByVal value As IWorkspace)
+            Set(ByVal value As WorkspaceBase)
                 m_workspace = value
             End Set
         End Property
@@ -1496,19 +1496,12 @@ Namespace Geodatabase
             m_rows = Nothing
         End Sub
 
-        ''' <summary>A FeatureClassName for this shapefile in its folder's workspace name.</summary>
+        ''' <summary>A FeatureClassName in its workspace (and feature dataset, when in one).</summary>
         Public Overrides ReadOnly Property FullName As IName
             Get
-                Dim pName As New FeatureClassName
+                Dim pName As FeatureClassName = OwnerWorkspace.NameFor(New FeatureClassName, Name)
                 pName.ShapeType = ShapeType
-                pName.FeatureType = esriFeatureType.esriFTSimple
-                pName.ShapeFieldName = "Shape"
-                Dim pWsName As New WorkspaceName
-                pWsName.PathName = OwnerWorkspace.PathName
-                pWsName.WorkspaceFactoryProgID = "esriDataSourcesFile.ShapefileWorkspaceFactory.1"
-                Dim pDsName As IDatasetName = pName
-                pDsName.Name = Name
-                pDsName.WorkspaceName = pWsName
+                If FeatureDataset IsNot Nothing Then pName.FeatureDatasetName = CType(CType(FeatureDataset, IDataset).FullName, IDatasetName)
                 Return pName
             End Get
         End Property
@@ -1534,29 +1527,6 @@ Namespace Geodatabase
     End Class
 
     '================================================================ workspace and names
-
-    ''' <summary>The name of a shapefile or a standalone .dbf table in a ShapefileWorkspace.</summary>
-    Public Class ShapefileDatasetName
-        Implements IDatasetName
-
-        Public ReadOnly Property DatasetType As esriDatasetType
-        Public ReadOnly Property FolderPath As String
-
-        Public Sub New(ByVal strFolder As String, ByVal strName As String, ByVal dsType As esriDatasetType)
-            FolderPath = strFolder
-            Name = strName
-            DatasetType = dsType
-        End Sub
-
-        Public Property Name As String Implements IDatasetName.Name
-        Public Property WorkspaceName As IWorkspaceName Implements IDatasetName.WorkspaceName
-
-        Public ReadOnly Property SubsetNames As IEnumDatasetName Implements IDatasetName.SubsetNames
-            Get
-                Return New EnumDatasetName(New List(Of IDatasetName))
-            End Get
-        End Property
-    End Class
 
     ''' <summary>A snapshot list handed out one item at a time.</summary>
     Public Class EnumItems(Of T)
@@ -1589,17 +1559,69 @@ Namespace Geodatabase
         End Sub
     End Class
 
+    ''' <summary>
+    ''' What the workspaces here share: a path, a kind, a workspace name that opens them again
+    ''' through their factory's ProgID, and names of their datasets.
+    ''' </summary>
+    Public MustInherit Class WorkspaceBase
+        Implements IWorkspace
+
+        Private ReadOnly m_path As String
+        Private ReadOnly m_type As esriWorkspaceType
+        Private ReadOnly m_progID As String
+
+        Protected Sub New(ByVal strPath As String, ByVal wsType As esriWorkspaceType, ByVal strProgID As String)
+            m_path = strPath
+            m_type = wsType
+            m_progID = strProgID
+        End Sub
+
+        Public ReadOnly Property PathName As String Implements IWorkspace.PathName
+            Get
+                Return m_path
+            End Get
+        End Property
+
+        Public ReadOnly Property Type As esriWorkspaceType Implements IWorkspace.Type
+            Get
+                Return m_type
+            End Get
+        End Property
+
+        Public MustOverride ReadOnly Property DatasetNames(ByVal DatasetType As esriDatasetType) As IEnumDatasetName Implements IWorkspace.DatasetNames
+
+        Friend Function MakeWorkspaceName() As IWorkspaceName
+            Return New WorkspaceName With {.PathName = m_path, .WorkspaceFactoryProgID = m_progID}
+        End Function
+
+        ''' <summary>The name object given, named strName in this workspace.</summary>
+        Friend Function NameFor(Of TName As DatasetNameBase)(ByVal pName As TName, ByVal strName As String) As TName
+            pName.Name = strName
+            pName.WorkspaceName = MakeWorkspaceName()
+            Return pName
+        End Function
+
+        ''' <summary>The names of the classes in a feature dataset, as a list taken now.</summary>
+        Friend Overridable Function ClassNamesIn(ByVal strDataset As String) As IEnumDatasetName
+            Throw New COMException("This workspace holds no feature datasets: " & strDataset)
+        End Function
+    End Class
+
     ''' <summary>A folder of shapefiles and standalone .dbf tables.</summary>
     Public Class ShapefileWorkspace
-        Implements IWorkspace, IFeatureWorkspace, IFeatureWorkspaceManage
-
-        Private ReadOnly m_folder As String
+        Inherits WorkspaceBase
+        Implements IFeatureWorkspace, IFeatureWorkspaceManage
 
         ''' <summary>Opens the folder (which may be written with "\").</summary>
         Public Sub New(ByVal strFolder As String)
-            m_folder = LocalPath(strFolder)
-            If m_folder.Length > 1 Then m_folder = m_folder.TrimEnd(Path.DirectorySeparatorChar)
+            MyBase.New(FolderPath(strFolder), esriWorkspaceType.esriFileSystemWorkspace, DataSourcesFile.ShapefileWorkspaceFactory.ProgID)
         End Sub
+
+        Private Shared Function FolderPath(ByVal strFolder As String) As String
+            strFolder = LocalPath(strFolder)
+            If strFolder.Length > 1 Then strFolder = strFolder.TrimEnd(Path.DirectorySeparatorChar)
+            Return strFolder
+        End Function
 
         ''' <summary>A path with "\" turned into this system's separator.</summary>
         Public Shared Function LocalPath(ByVal strPath As String) As String
@@ -1610,8 +1632,8 @@ Namespace Geodatabase
 
         ''' <summary>The file in the folder with that name and extension, matched ignoring case, or "".</summary>
         Public Function FindFile(ByVal strName As String, ByVal strExt As String) As String
-            If Not Directory.Exists(m_folder) Then Return ""
-            For Each f In Directory.GetFiles(m_folder)
+            If Not Directory.Exists(PathName) Then Return ""
+            For Each f In Directory.GetFiles(PathName)
                 If String.Equals(Path.GetFileName(f), strName & strExt, StringComparison.OrdinalIgnoreCase) Then Return f
             Next
             Return ""
@@ -1636,25 +1658,13 @@ Namespace Geodatabase
             Next
         End Sub
 
-        Public ReadOnly Property PathName As String Implements IWorkspace.PathName
-            Get
-                Return m_folder
-            End Get
-        End Property
-
-        Public ReadOnly Property Type As esriWorkspaceType Implements IWorkspace.Type
-            Get
-                Return esriWorkspaceType.esriFileSystemWorkspace
-            End Get
-        End Property
-
         ''' <summary>Shapefiles (esriDTFeatureClass) or .dbf files that are no shapefile's own
         ''' (esriDTTable), by name without extension; no feature datasets.</summary>
-        Public ReadOnly Property DatasetNames(ByVal DatasetType As esriDatasetType) As IEnumDatasetName Implements IWorkspace.DatasetNames
+        Public Overrides ReadOnly Property DatasetNames(ByVal DatasetType As esriDatasetType) As IEnumDatasetName
             Get
                 Dim names As New List(Of IDatasetName)
-                If Directory.Exists(m_folder) Then
-                    Dim files As String() = Directory.GetFiles(m_folder)
+                If Directory.Exists(PathName) Then
+                    Dim files As String() = Directory.GetFiles(PathName)
                     Array.Sort(files, StringComparer.OrdinalIgnoreCase)
                     Dim shps As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
                     For Each f In files
@@ -1664,9 +1674,9 @@ Namespace Geodatabase
                         Dim strExt As String = Path.GetExtension(f).ToLowerInvariant()
                         Dim strName As String = Path.GetFileNameWithoutExtension(f)
                         If DatasetType = esriDatasetType.esriDTFeatureClass AndAlso strExt = ".shp" Then
-                            names.Add(New ShapefileDatasetName(m_folder, strName, DatasetType))
+                            names.Add(NameFor(New FeatureClassName, strName))
                         ElseIf DatasetType = esriDatasetType.esriDTTable AndAlso strExt = ".dbf" AndAlso Not shps.Contains(strName) Then
-                            names.Add(New ShapefileDatasetName(m_folder, strName, DatasetType))
+                            names.Add(NameFor(New TableName, strName))
                         End If
                     Next
                 End If
@@ -1693,29 +1703,23 @@ Namespace Geodatabase
         ''' <summary>Writes an empty .dbf with the given fields (object id and shape fields left out).</summary>
         Public Function CreateTable(ByVal Name As String, ByVal pFields As IFields, ByVal CLSID As UID, _
                 ByVal EXTCLSID As UID, ByVal ConfigKeyword As String) As ITable Implements IFeatureWorkspace.CreateTable
-            Return ShapefileTable.Create(Path.Combine(m_folder, StripExt(Name, ".dbf") & ".dbf"), pFields)
+            Return ShapefileTable.Create(Path.Combine(PathName, StripExt(Name, ".dbf") & ".dbf"), pFields)
         End Function
 
         Public Function CreateFeatureClass(ByVal Name As String, ByVal pFields As IFields, ByVal CLSID As UID, _
                 ByVal EXTCLSID As UID, ByVal FeatureType As esriFeatureType, ByVal ShapeFieldName As String, _
                 ByVal ConfigKeyword As String) As IFeatureClass Implements IFeatureWorkspace.CreateFeatureClass
-            Return ShapefileFeatureClass.Create(Path.Combine(m_folder, StripExt(Name, ".shp") & ".shp"), pFields)
+            Return ShapefileFeatureClass.Create(Path.Combine(PathName, StripExt(Name, ".shp") & ".shp"), pFields)
         End Function
 
         Public Function CreateFeatureDataset(ByVal Name As String, ByVal pSR As ISpatialReference) As IFeatureDataset Implements IFeatureWorkspace.CreateFeatureDataset
             Throw New COMException("A shapefile folder cannot hold feature datasets: " & Name)
         End Function
 
-        ''' <summary>Deletes the named shapefile or table (by a name from DatasetNames, or by name alone:
-        ''' a shapefile when one of that name exists, else a table).</summary>
+        ''' <summary>Deletes the named table (a TableName), or else the shapefile of that name when
+        ''' there is one, else the table.</summary>
         Public Sub DeleteByName(ByVal aName As IDatasetName) Implements IFeatureWorkspaceManage.DeleteByName
-            Dim blnShape As Boolean
-            Dim pName As ShapefileDatasetName = TryCast(aName, ShapefileDatasetName)
-            If pName IsNot Nothing Then
-                blnShape = pName.DatasetType = esriDatasetType.esriDTFeatureClass
-            Else
-                blnShape = FindFile(aName.Name, ".shp") <> ""
-            End If
+            Dim blnShape As Boolean = Not TypeOf aName Is TableName AndAlso FindFile(aName.Name, ".shp") <> ""
             Dim f As String = FindFile(aName.Name, If(blnShape, ".shp", ".dbf"))
             If f = "" Then Throw New COMException("The dataset cannot be found: " & aName.Name)
             DeleteFiles(f, blnShape)
@@ -1729,6 +1733,8 @@ Namespace DataSourcesFile
     Public Class ShapefileWorkspaceFactory
         Implements Geodatabase.IWorkspaceFactory
 
+        Public Const ProgID As String = "esriDataSourcesFile.ShapefileWorkspaceFactory"
+
         ''' <summary>The folder as a ShapefileWorkspace; an error when the folder is missing.</summary>
         Public Function OpenFromFile(ByVal FileName As String, ByVal hWnd As Integer) As Geodatabase.IWorkspace Implements Geodatabase.IWorkspaceFactory.OpenFromFile
             Dim ws As New Geodatabase.ShapefileWorkspace(FileName)
@@ -1741,8 +1747,7 @@ Namespace DataSourcesFile
                 ByVal ConnectionProperties As Object, ByVal hWnd As Integer) As Geodatabase.IWorkspaceName Implements Geodatabase.IWorkspaceFactory.Create
             Dim strFolder As String = System.IO.Path.Combine(Geodatabase.ShapefileWorkspace.LocalPath(WorkspaceDirectory), Name)
             System.IO.Directory.CreateDirectory(strFolder)
-            Return New Geodatabase.WorkspaceName With {.PathName = strFolder, _
-                .WorkspaceFactoryProgID = "esriDataSourcesFile.ShapefileWorkspaceFactory.1"}
+            Return New Geodatabase.ShapefileWorkspace(strFolder).MakeWorkspaceName()
         End Function
     End Class
 

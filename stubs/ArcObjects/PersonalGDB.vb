@@ -39,10 +39,7 @@ Namespace DataSourcesGDB
             If Directory.Exists(strData) Then Directory.Delete(strData, True)
             Directory.CreateDirectory(strData)
             AccessWorkspace.WriteCatalogue(strFile, New List(Of AccessWorkspace.Entry))
-            Dim pName As New WorkspaceName
-            pName.PathName = strFile
-            pName.WorkspaceFactoryProgID = ProgID
-            Return pName
+            Return New AccessWorkspace(strFile).MakeWorkspaceName()
         End Function
     End Class
 
@@ -55,7 +52,8 @@ Namespace DataSourcesGDB
     ''' catalogue, the data going to shapefiles and .dbf files in its data folder.
     ''' </summary>
     Public Class AccessWorkspace
-        Implements IWorkspace, IFeatureWorkspace, IFeatureWorkspaceManage, IDatabaseCompact
+        Inherits WorkspaceBase
+        Implements IFeatureWorkspace, IFeatureWorkspaceManage, IDatabaseCompact
 
         Friend Const DataSuffix As String = ".data"
         Private Const Header As String = "Personal geodatabase stand-in catalogue: kind, name, feature dataset"
@@ -66,18 +64,16 @@ Namespace DataSourcesGDB
             Public Dataset As String = ""
         End Class
 
-        Private ReadOnly m_path As String
-
         ''' <summary>The geodatabase at that .mdb path (which may use "\"), kept as given.</summary>
         Public Sub New(ByVal strMdbPath As String)
-            m_path = strMdbPath
+            MyBase.New(strMdbPath, esriWorkspaceType.esriLocalDatabaseWorkspace, AccessWorkspaceFactory.ProgID)
         End Sub
 
         '---------------------------------------------------------- catalogue
 
         Private ReadOnly Property CatalogueFile As String
             Get
-                Return ShapefileWorkspace.LocalPath(m_path)
+                Return ShapefileWorkspace.LocalPath(PathName)
             End Get
         End Property
 
@@ -130,47 +126,23 @@ Namespace DataSourcesGDB
             Return Path.Combine(DataFolder, pEntry.Name & strExt)
         End Function
 
-        Friend Function MakeWorkspaceName() As IWorkspaceName
-            Dim pName As New WorkspaceName
-            pName.PathName = m_path
-            pName.WorkspaceFactoryProgID = AccessWorkspaceFactory.ProgID
-            Return pName
-        End Function
-
         Private Function MakeName(ByVal pEntry As Entry) As IDatasetName
-            Dim pName As IDatasetName
             Select Case pEntry.Kind
-                Case esriDatasetType.esriDTFeatureDataset : pName = New FeatureDatasetName
-                Case esriDatasetType.esriDTFeatureClass : pName = New FeatureClassName
-                Case Else : pName = New TableName
+                Case esriDatasetType.esriDTFeatureDataset : Return NameFor(New FeatureDatasetName, pEntry.Name)
+                Case esriDatasetType.esriDTFeatureClass : Return NameFor(New FeatureClassName, pEntry.Name)
             End Select
-            pName.Name = pEntry.Name
-            pName.WorkspaceName = MakeWorkspaceName()
-            Return pName
+            Return NameFor(New TableName, pEntry.Name)
         End Function
 
-        ''' <summary>The names of the classes in a feature dataset, as a list taken now.</summary>
-        Friend Function ClassNamesIn(ByVal strDataset As String) As IEnumDatasetName
+        Friend Overrides Function ClassNamesIn(ByVal strDataset As String) As IEnumDatasetName
             Return New EnumDatasetName(Entries().Where(Function(e) e.Kind = esriDatasetType.esriDTFeatureClass AndAlso _
                 String.Equals(e.Dataset, strDataset, StringComparison.OrdinalIgnoreCase)).Select(Function(e) MakeName(e)).ToList())
         End Function
 
         '---------------------------------------------------------- IWorkspace
 
-        Public ReadOnly Property PathName As String Implements IWorkspace.PathName
-            Get
-                Return m_path
-            End Get
-        End Property
-
-        Public ReadOnly Property Type As esriWorkspaceType Implements IWorkspace.Type
-            Get
-                Return esriWorkspaceType.esriLocalDatabaseWorkspace
-            End Get
-        End Property
-
         ''' <summary>Standalone classes, feature datasets or tables, as a list taken now.</summary>
-        Public ReadOnly Property DatasetNames(ByVal DatasetType As esriDatasetType) As IEnumDatasetName Implements IWorkspace.DatasetNames
+        Public Overrides ReadOnly Property DatasetNames(ByVal DatasetType As esriDatasetType) As IEnumDatasetName
             Get
                 Return New EnumDatasetName(Entries().Where(Function(e) e.Kind = DatasetType AndAlso e.Dataset = "").Select(Function(e) MakeName(e)).ToList())
             End Get
@@ -183,7 +155,7 @@ Namespace DataSourcesGDB
             If pEntry Is Nothing Then Throw New COMException("The feature class cannot be found: " & Name)
             Dim pDataset As IFeatureDataset = Nothing
             If pEntry.Dataset <> "" Then pDataset = OpenFeatureDataset(pEntry.Dataset)
-            Return New ContainedFeatureClass(FileOf(pEntry), Me, MakeWorkspaceName(), pDataset)
+            Return New ContainedFeatureClass(FileOf(pEntry), Me, pDataset)
         End Function
 
         Public Function OpenTable(ByVal Name As String) As ITable Implements IFeatureWorkspace.OpenTable
@@ -236,7 +208,7 @@ Namespace DataSourcesGDB
             AddEntry(esriDatasetType.esriDTFeatureClass, strName, If(pDataset Is Nothing, "", pDataset.Name))
             Dim strFile As String = Path.Combine(DataFolder, strName & ".shp")
             ShapefileFeatureClass.Create(strFile, pFields)
-            Return New ContainedFeatureClass(strFile, Me, MakeWorkspaceName(), pDataset)
+            Return New ContainedFeatureClass(strFile, Me, pDataset)
         End Function
 
         Public Function CreateFeatureDataset(ByVal Name As String, ByVal SpatialReference As ISpatialReference) As IFeatureDataset Implements IFeatureWorkspace.CreateFeatureDataset
@@ -311,26 +283,18 @@ Namespace DataSourcesFile
     ''' "drawing:class" (or by the class name alone when only one drawing holds it).
     ''' </summary>
     Public Class CadWorkspace
-        Implements IWorkspace, IFeatureWorkspace
-
-        Private ReadOnly m_path As String
+        Inherits WorkspaceBase
+        Implements IFeatureWorkspace
 
         Public Sub New(ByVal strFolder As String)
-            m_path = strFolder
+            MyBase.New(strFolder, esriWorkspaceType.esriFileSystemWorkspace, CadWorkspaceFactory.ProgID)
         End Sub
 
         Private ReadOnly Property Folder As String
             Get
-                Return ShapefileWorkspace.LocalPath(m_path)
+                Return ShapefileWorkspace.LocalPath(PathName)
             End Get
         End Property
-
-        Friend Function MakeWorkspaceName() As IWorkspaceName
-            Dim pName As New WorkspaceName
-            pName.PathName = m_path
-            pName.WorkspaceFactoryProgID = CadWorkspaceFactory.ProgID
-            Return pName
-        End Function
 
         Private Function Drawings() As String()
             Return Directory.GetDirectories(Folder).Where(Function(d) {".dwg", ".dxf", ".dgn"}.Contains(Path.GetExtension(d).ToLowerInvariant())).ToArray()
@@ -342,40 +306,17 @@ Namespace DataSourcesFile
             Return strFound
         End Function
 
-        Friend Function ClassNamesIn(ByVal strDrawing As String) As IEnumDatasetName
-            Dim names As New List(Of IDatasetName)
-            For Each strShp As String In Directory.GetFiles(DrawingFolder(strDrawing), "*.shp")
-                Dim pName As IDatasetName = New FeatureClassName
-                pName.Name = Path.GetFileNameWithoutExtension(strShp)
-                pName.WorkspaceName = MakeWorkspaceName()
-                names.Add(pName)
-            Next
-            Return New EnumDatasetName(names)
+        Friend Overrides Function ClassNamesIn(ByVal strDrawing As String) As IEnumDatasetName
+            Return New EnumDatasetName(Directory.GetFiles(DrawingFolder(strDrawing), "*.shp").Select(Function(f) _
+                CType(NameFor(New FeatureClassName, Path.GetFileNameWithoutExtension(f)), IDatasetName)).ToList())
         End Function
 
-        Public ReadOnly Property PathName As String Implements IWorkspace.PathName
-            Get
-                Return m_path
-            End Get
-        End Property
-
-        Public ReadOnly Property Type As esriWorkspaceType Implements IWorkspace.Type
-            Get
-                Return esriWorkspaceType.esriFileSystemWorkspace
-            End Get
-        End Property
-
         ''' <summary>The drawings (esriDTFeatureDataset); a CAD folder has no standalone classes or tables.</summary>
-        Public ReadOnly Property DatasetNames(ByVal DatasetType As esriDatasetType) As IEnumDatasetName Implements IWorkspace.DatasetNames
+        Public Overrides ReadOnly Property DatasetNames(ByVal DatasetType As esriDatasetType) As IEnumDatasetName
             Get
                 Dim names As New List(Of IDatasetName)
                 If DatasetType = esriDatasetType.esriDTFeatureDataset Then
-                    For Each d As String In Drawings()
-                        Dim pName As IDatasetName = New FeatureDatasetName
-                        pName.Name = Path.GetFileName(d)
-                        pName.WorkspaceName = MakeWorkspaceName()
-                        names.Add(pName)
-                    Next
+                    names.AddRange(Drawings().Select(Function(d) CType(NameFor(New FeatureDatasetName, Path.GetFileName(d)), IDatasetName)))
                 End If
                 Return New EnumDatasetName(names)
             End Get
@@ -395,7 +336,7 @@ Namespace DataSourcesFile
             End If
             Dim strShp As String = New ShapefileWorkspace(DrawingFolder(strDrawing)).FindFile(strClass, ".shp")
             If strShp = "" Then Throw New COMException("The CAD feature class cannot be found: " & Name)
-            Return New ContainedFeatureClass(strShp, Me, MakeWorkspaceName(), OpenFeatureDataset(strDrawing))
+            Return New ContainedFeatureClass(strShp, Me, OpenFeatureDataset(strDrawing))
         End Function
 
         Public Function OpenFeatureDataset(ByVal Name As String) As IFeatureDataset Implements IFeatureWorkspace.OpenFeatureDataset
@@ -486,7 +427,7 @@ Namespace Geodatabase
             Dim pFactory As IWorkspaceFactory
             If strProgID.Equals(DataSourcesGDB.AccessWorkspaceFactory.ProgID, StringComparison.OrdinalIgnoreCase) Then
                 pFactory = New DataSourcesGDB.AccessWorkspaceFactoryClass
-            ElseIf strProgID.Equals("esriDataSourcesFile.ShapefileWorkspaceFactory", StringComparison.OrdinalIgnoreCase) Then
+            ElseIf strProgID.Equals(DataSourcesFile.ShapefileWorkspaceFactory.ProgID, StringComparison.OrdinalIgnoreCase) Then
                 pFactory = New DataSourcesFile.ShapefileWorkspaceFactoryClass
             ElseIf strProgID.Equals(DataSourcesFile.CadWorkspaceFactory.ProgID, StringComparison.OrdinalIgnoreCase) Then
                 pFactory = New DataSourcesFile.CadWorkspaceFactory
@@ -549,11 +490,7 @@ Namespace Geodatabase
         ''' <summary>The names of the classes in the dataset, as a list taken now.</summary>
         Public Overrides ReadOnly Property SubsetNames As IEnumDatasetName
             Get
-                Dim pWorkspace As IFeatureWorkspace = OpenWorkspace()
-                If TypeOf pWorkspace Is DataSourcesFile.CadWorkspace Then
-                    Return CType(pWorkspace, DataSourcesFile.CadWorkspace).ClassNamesIn(Name)
-                End If
-                Return CType(pWorkspace, DataSourcesGDB.AccessWorkspace).ClassNamesIn(Name)
+                Return CType(OpenWorkspace(), WorkspaceBase).ClassNamesIn(Name)
             End Get
         End Property
 
@@ -562,7 +499,7 @@ Namespace Geodatabase
         End Function
     End Class
 
-    ''' <summary>The name of a table in a personal geodatabase.</summary>
+    ''' <summary>The name of a table in a personal geodatabase or a folder of .dbf tables.</summary>
     Public Class TableName
         Inherits DatasetNameBase
 
@@ -580,35 +517,16 @@ Namespace Geodatabase
     Public Class ContainedFeatureClass
         Inherits ShapefileFeatureClass
 
-        Private ReadOnly m_workspaceName As IWorkspaceName
-
-        Public Sub New(ByVal strShpPath As String, ByVal pWorkspace As IWorkspace, ByVal pWorkspaceName As IWorkspaceName, ByVal pDataset As IFeatureDataset)
+        Public Sub New(ByVal strShpPath As String, ByVal pWorkspace As WorkspaceBase, ByVal pDataset As IFeatureDataset)
             MyBase.New(strShpPath)
             OwnerWorkspace = pWorkspace
             FeatureDataset = pDataset
-            m_workspaceName = pWorkspaceName
         End Sub
 
         Protected Overrides Sub ReadFile()
             MyBase.ReadFile()
             If TypeOf OwnerWorkspace Is DataSourcesGDB.AccessWorkspace Then CType(m_fields.Field(OidIndex), IFieldEdit).Name = "OBJECTID"
         End Sub
-
-        Public Overrides ReadOnly Property FullName As IName
-            Get
-                Dim pName As New FeatureClassName
-                pName.Name = Name
-                pName.WorkspaceName = m_workspaceName
-                pName.ShapeType = ShapeType
-                If FeatureDataset IsNot Nothing Then
-                    Dim pDSName As IDatasetName = New FeatureDatasetName
-                    pDSName.Name = FeatureDataset.Name
-                    pDSName.WorkspaceName = m_workspaceName
-                    pName.FeatureDatasetName = pDSName
-                End If
-                Return pName
-            End Get
-        End Property
 
         ''' <summary>Deletes the class and, in a geodatabase, its catalogue line.</summary>
         Public Overrides Sub Delete()
@@ -625,11 +543,11 @@ Namespace Geodatabase
     Public Class ContainedFeatureDataset
         Implements IFeatureDataset, IDataset, IGeoDataset
 
-        Private ReadOnly m_workspace As IWorkspace
+        Private ReadOnly m_workspace As WorkspaceBase
         Private ReadOnly m_name As String
         Private ReadOnly m_sr As ISpatialReference
 
-        Public Sub New(ByVal pWorkspace As IWorkspace, ByVal strName As String, ByVal pSR As ISpatialReference)
+        Public Sub New(ByVal pWorkspace As WorkspaceBase, ByVal strName As String, ByVal pSR As ISpatialReference)
             m_workspace = pWorkspace
             m_name = strName
             m_sr = pSR
@@ -649,12 +567,7 @@ Namespace Geodatabase
 
         Public ReadOnly Property FullName As IName Implements IDataset.FullName
             Get
-                Dim pName As IDatasetName = New FeatureDatasetName
-                pName.Name = m_name
-                pName.WorkspaceName = If(TypeOf m_workspace Is DataSourcesGDB.AccessWorkspace, _
-                    CType(m_workspace, DataSourcesGDB.AccessWorkspace).MakeWorkspaceName(), _
-                    CType(m_workspace, DataSourcesFile.CadWorkspace).MakeWorkspaceName())
-                Return CType(pName, IName)
+                Return m_workspace.NameFor(New FeatureDatasetName, m_name)
             End Get
         End Property
 
