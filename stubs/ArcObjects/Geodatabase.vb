@@ -96,8 +96,6 @@ Namespace Geodatabase
         ReadOnly Property SpatialReference As ISpatialReference
         ReadOnly Property HasM As Boolean
         ReadOnly Property HasZ As Boolean
-        ReadOnly Property GridCount As Integer
-        ReadOnly Property GridSize(ByVal Index As Integer) As Double
     End Interface
 
     Public Interface IGeometryDefEdit
@@ -122,7 +120,6 @@ Namespace Geodatabase
 
     Public Interface ISelectionSet
         ReadOnly Property Count As Integer
-        Sub Add(ByVal OID As Integer)
         Sub Search(ByVal QueryFilter As IQueryFilter, ByVal Recycling As Boolean, ByRef Cursor As ICursor)
     End Interface
 
@@ -375,7 +372,7 @@ Namespace Geodatabase
         Public Overridable Property SpatialReference As ISpatialReference Implements IGeometryDef.SpatialReference, IGeometryDefEdit.SpatialReference
         Public Property HasM As Boolean Implements IGeometryDef.HasM, IGeometryDefEdit.HasM
         Public Property HasZ As Boolean Implements IGeometryDef.HasZ, IGeometryDefEdit.HasZ
-        Public Property GridCount As Integer Implements IGeometryDef.GridCount, IGeometryDefEdit.GridCount
+        Public Property GridCount As Integer Implements IGeometryDefEdit.GridCount
             Get
                 Return m_grid.Count
             End Get
@@ -383,7 +380,7 @@ Namespace Geodatabase
                 SetCount(m_grid, value)
             End Set
         End Property
-        Public Property GridSize(ByVal Index As Integer) As Double Implements IGeometryDef.GridSize, IGeometryDefEdit.GridSize
+        Public Property GridSize(ByVal Index As Integer) As Double Implements IGeometryDefEdit.GridSize
             Get
                 Return m_grid(Index)
             End Get
@@ -798,7 +795,7 @@ Namespace Geodatabase
             End Get
         End Property
 
-        Public Sub Add(ByVal OID As Integer) Implements ISelectionSet.Add
+        Public Sub Add(ByVal OID As Integer)
             If m_set.Add(OID) Then m_ids.Add(OID)
         End Sub
 
