@@ -585,6 +585,7 @@ Namespace Geodatabase
     Public NotInheritable Class RowData
         Public Values As Object()
         Public Geometry As Nts.Geometry
+        ''' <summary>The object id (FID): the row's 0-based number when read, the next free one when inserted.</summary>
         Public Oid As Integer
         ''' <summary>The record's place in the .dbf file, deleted records counted.</summary>
         Friend RecordNo As Integer = -1
@@ -620,13 +621,6 @@ Namespace Geodatabase
                 Data = pSource.Copy()
             End If
         End Sub
-
-        ''' <summary>The object id: the 0-based number of the row as read from the file (FID).</summary>
-        Public ReadOnly Property OID As Integer
-            Get
-                Return Data.Oid
-            End Get
-        End Property
 
         Public Property Value(ByVal Index As Integer) As Object Implements IRowBuffer.Value
             Get
@@ -837,13 +831,6 @@ Namespace Geodatabase
         Public Sub New(ByVal strPath As String)
             m_path = ShapefileWorkspace.LocalPath(strPath)
         End Sub
-
-        ''' <summary>The file that holds the rows.</summary>
-        Public ReadOnly Property FilePath As String
-            Get
-                Return m_path
-            End Get
-        End Property
 
         ''' <summary>The workspace that IDataset.Workspace gives; by default the file's folder.</summary>
         Friend Property OwnerWorkspace As WorkspaceBase
