@@ -737,7 +737,7 @@ Namespace Geodatabase
         End Function
 
         Public Function InsertFeature(ByVal Buffer As IFeatureBuffer) As Object Implements IFeatureCursor.InsertFeature
-            Return m_table.InsertData(DirectCast(Buffer, Row), m_buffered)
+            Return InsertRow(Buffer)
         End Function
 
         Public Sub UpdateRow(ByVal pRow As IRow) Implements ICursor.UpdateRow
@@ -883,13 +883,10 @@ Namespace Geodatabase
                 m_encoding = reader.Encoding
                 SetFields(reader.Fields, False, esriGeometryType.esriGeometryAny)
                 Dim deleted As Boolean
-                Dim intRecord As Integer = 0
+                Dim intRecord As Integer = -1
                 While reader.Read(deleted)
-                    If Not deleted Then
-                        m_rows.Add(ReadValues(reader.Fields, Nothing))
-                        m_rows(m_rows.Count - 1).RecordNo = intRecord
-                    End If
                     intRecord += 1
+                    If Not deleted Then AddRow(reader.Fields, Nothing, intRecord)
                 End While
             End Using
         End Sub
@@ -1037,7 +1034,8 @@ Namespace Geodatabase
             Return r
         End Function
 
-        Protected Function ReadValues(ByVal dbfFields As DbfFieldCollection, ByVal g As Nts.Geometry) As RowData
+        ''' <summary>Adds the record just read (values, shape and its place in the file) to the rows.</summary>
+        Protected Sub AddRow(ByVal dbfFields As DbfFieldCollection, ByVal g As Nts.Geometry, ByVal intRecord As Integer)
             Dim r As RowData = NewRowData()
             Dim intFirst As Integer = If(ShapeIndex >= 0, 2, 1)
             For i As Integer = 0 To dbfFields.Count - 1
@@ -1048,8 +1046,9 @@ Namespace Geodatabase
             r.Geometry = g
             r.Oid = m_rows.Count
             r.Owner = m_rows
-            Return r
-        End Function
+            r.RecordNo = intRecord
+            m_rows.Add(r)
+        End Sub
 
         Protected Sub SetDbfValues(ByVal dbfFields As DbfFieldCollection, ByVal r As RowData)
             Dim intFirst As Integer = If(ShapeIndex >= 0, 2, 1)
@@ -1250,7 +1249,7 @@ Namespace Geodatabase
 
         ''' <summary>Deletes the file and its companion files.</summary>
         Public Overridable Sub Delete() Implements IDataset.Delete
-            ShapefileWorkspace.DeleteFiles(m_path, False)
+            ShapefileWorkspace.DeleteFiles(m_path)
             m_rows = Nothing
         End Sub
 
@@ -1330,8 +1329,7 @@ Namespace Geodatabase
                     If deleted Then Continue While
                     Dim g As Nts.Geometry = reader.Geometry
                     If g IsNot Nothing AndAlso g.IsEmpty Then g = Nothing
-                    m_rows.Add(ReadValues(reader.Fields, g))
-                    m_rows(m_rows.Count - 1).RecordNo = intRecord
+                    AddRow(reader.Fields, g, intRecord)
                 End While
             End Using
         End Sub
@@ -1474,11 +1472,6 @@ Namespace Geodatabase
                 Return EnvelopeOf(env, SpatialReferenceOrNothing)
             End Get
         End Property
-
-        Public Overrides Sub Delete()
-            ShapefileWorkspace.DeleteFiles(m_path, True)
-            m_rows = Nothing
-        End Sub
 
         ''' <summary>A FeatureClassName in its workspace (and feature dataset, when in one).</summary>
         Public Overrides ReadOnly Property FullName As IName
@@ -1628,11 +1621,11 @@ Namespace Geodatabase
             Return strName
         End Function
 
-        ''' <summary>Deletes a .dbf table, or a shapefile with all its companion files.</summary>
-        Friend Shared Sub DeleteFiles(ByVal strPath As String, ByVal blnShapefile As Boolean)
+        ''' <summary>Deletes a .dbf table, or a .shp shapefile with all its companion files.</summary>
+        Friend Shared Sub DeleteFiles(ByVal strPath As String)
             Dim strFolder As String = Path.GetDirectoryName(strPath)
             Dim strBase As String = Path.GetFileNameWithoutExtension(strPath)
-            Dim exts As String() = If(blnShapefile, _
+            Dim exts As String() = If(String.Equals(Path.GetExtension(strPath), ".shp", StringComparison.OrdinalIgnoreCase), _
                 New String() {".shp", ".shx", ".dbf", ".prj", ".cpg", ".sbn", ".sbx", ".shp.xml"}, _
                 New String() {".dbf", ".cpg", ".dbf.xml"})
             For Each f In Directory.GetFiles(strFolder)
@@ -1706,7 +1699,7 @@ Namespace Geodatabase
             Dim blnShape As Boolean = Not TypeOf aName Is TableName AndAlso FindFile(aName.Name, ".shp") <> ""
             Dim f As String = FindFile(aName.Name, If(blnShape, ".shp", ".dbf"))
             If f = "" Then Throw New COMException("The dataset cannot be found: " & aName.Name)
-            DeleteFiles(f, blnShape)
+            DeleteFiles(f)
         End Sub
     End Class
 

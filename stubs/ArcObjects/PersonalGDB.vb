@@ -116,8 +116,11 @@ Namespace DataSourcesGDB
             Return ReadCatalogue(CatalogueFile)
         End Function
 
-        Private Shared Function Find(ByVal colEntries As List(Of Entry), ByVal kind As esriDatasetType, ByVal strName As String) As Entry
-            Return colEntries.FirstOrDefault(Function(e) e.Kind = kind AndAlso String.Equals(e.Name, strName, StringComparison.OrdinalIgnoreCase))
+        ''' <summary>The line of that kind and name (ignoring case); an error naming strWhat when there is none.</summary>
+        Private Function FindEntry(ByVal kind As esriDatasetType, ByVal strName As String, ByVal strWhat As String) As Entry
+            Dim pEntry As Entry = Entries().FirstOrDefault(Function(e) e.Kind = kind AndAlso String.Equals(e.Name, strName, StringComparison.OrdinalIgnoreCase))
+            If pEntry Is Nothing Then Throw New COMException("The " & strWhat & " cannot be found: " & strName)
+            Return pEntry
         End Function
 
         Private Function FileOf(ByVal pEntry As Entry) As String
@@ -134,9 +137,14 @@ Namespace DataSourcesGDB
             Return NameFor(New TableName, pEntry.Name)
         End Function
 
+        ''' <summary>The names of the lines that pass the test, as a list taken now.</summary>
+        Private Function NamesWhere(ByVal test As Func(Of Entry, Boolean)) As IEnumDatasetName
+            Return New EnumDatasetName(Entries().Where(test).Select(Function(e) MakeName(e)).ToList())
+        End Function
+
         Friend Overrides Function ClassNamesIn(ByVal strDataset As String) As IEnumDatasetName
-            Return New EnumDatasetName(Entries().Where(Function(e) e.Kind = esriDatasetType.esriDTFeatureClass AndAlso _
-                String.Equals(e.Dataset, strDataset, StringComparison.OrdinalIgnoreCase)).Select(Function(e) MakeName(e)).ToList())
+            Return NamesWhere(Function(e) e.Kind = esriDatasetType.esriDTFeatureClass AndAlso _
+                String.Equals(e.Dataset, strDataset, StringComparison.OrdinalIgnoreCase))
         End Function
 
         '---------------------------------------------------------- IWorkspace
@@ -144,30 +152,27 @@ Namespace DataSourcesGDB
         ''' <summary>Standalone classes, feature datasets or tables, as a list taken now.</summary>
         Public Overrides ReadOnly Property DatasetNames(ByVal DatasetType As esriDatasetType) As IEnumDatasetName
             Get
-                Return New EnumDatasetName(Entries().Where(Function(e) e.Kind = DatasetType AndAlso e.Dataset = "").Select(Function(e) MakeName(e)).ToList())
+                Return NamesWhere(Function(e) e.Kind = DatasetType AndAlso e.Dataset = "")
             End Get
         End Property
 
         '---------------------------------------------------------- IFeatureWorkspace
 
         Public Function OpenFeatureClass(ByVal Name As String) As IFeatureClass Implements IFeatureWorkspace.OpenFeatureClass
-            Dim pEntry As Entry = Find(Entries(), esriDatasetType.esriDTFeatureClass, Name)
-            If pEntry Is Nothing Then Throw New COMException("The feature class cannot be found: " & Name)
+            Dim pEntry As Entry = FindEntry(esriDatasetType.esriDTFeatureClass, Name, "feature class")
             Dim pDataset As IFeatureDataset = Nothing
             If pEntry.Dataset <> "" Then pDataset = OpenFeatureDataset(pEntry.Dataset)
             Return New ContainedFeatureClass(FileOf(pEntry), Me, pDataset)
         End Function
 
         Public Function OpenTable(ByVal Name As String) As ITable Implements IFeatureWorkspace.OpenTable
-            Dim pEntry As Entry = Find(Entries(), esriDatasetType.esriDTTable, Name)
-            If pEntry Is Nothing Then Throw New COMException("The table cannot be found: " & Name)
+            Dim pEntry As Entry = FindEntry(esriDatasetType.esriDTTable, Name, "table")
             Return New ShapefileTable(FileOf(pEntry)) With {.OwnerWorkspace = Me}
         End Function
 
         ''' <summary>The named feature dataset; an error when there is none (names ignore case).</summary>
         Public Function OpenFeatureDataset(ByVal Name As String) As IFeatureDataset Implements IFeatureWorkspace.OpenFeatureDataset
-            Dim pEntry As Entry = Find(Entries(), esriDatasetType.esriDTFeatureDataset, Name)
-            If pEntry Is Nothing Then Throw New COMException("The feature dataset cannot be found: " & Name)
+            Dim pEntry As Entry = FindEntry(esriDatasetType.esriDTFeatureDataset, Name, "feature dataset")
             Return New ContainedFeatureDataset(Me, pEntry.Name, SpatialReferenceBridge.FromPrjFile(FileOf(pEntry)))
         End Function
 
@@ -232,7 +237,7 @@ Namespace DataSourcesGDB
                 If pGone.Kind = esriDatasetType.esriDTFeatureDataset Then
                     File.Delete(FileOf(pGone))
                 Else
-                    ShapefileWorkspace.DeleteFiles(FileOf(pGone), pGone.Kind = esriDatasetType.esriDTFeatureClass)
+                    ShapefileWorkspace.DeleteFiles(FileOf(pGone))
                 End If
                 colEntries.Remove(pGone)
             Next
@@ -274,7 +279,7 @@ Namespace DataSourcesFile
 
         Public Function Create(ByVal WorkspaceDirectory As String, ByVal Name As String, _
                 ByVal ConnectionProperties As Object, ByVal hWnd As Integer) As IWorkspaceName Implements IWorkspaceFactory.Create
-            Throw New COMException("CAD drawings are read only.")
+            Throw New COMException(CadWorkspace.ReadOnlyText)
         End Function
     End Class
 
@@ -285,6 +290,8 @@ Namespace DataSourcesFile
     Public Class CadWorkspace
         Inherits WorkspaceBase
         Implements IFeatureWorkspace
+
+        Friend Const ReadOnlyText As String = "CAD drawings are read only."
 
         Public Sub New(ByVal strFolder As String)
             MyBase.New(strFolder, esriWorkspaceType.esriFileSystemWorkspace, CadWorkspaceFactory.ProgID)
@@ -351,17 +358,17 @@ Namespace DataSourcesFile
 
         Public Function CreateTable(ByVal Name As String, ByVal Fields As IFields, ByVal CLSID As UID, _
                 ByVal EXTCLSID As UID, ByVal ConfigKeyword As String) As ITable Implements IFeatureWorkspace.CreateTable
-            Throw New COMException("CAD drawings are read only.")
+            Throw New COMException(ReadOnlyText)
         End Function
 
         Public Function CreateFeatureClass(ByVal Name As String, ByVal Fields As IFields, ByVal CLSID As UID, _
                 ByVal EXTCLSID As UID, ByVal FeatureType As esriFeatureType, ByVal ShapeFieldName As String, _
                 ByVal ConfigKeyword As String) As IFeatureClass Implements IFeatureWorkspace.CreateFeatureClass
-            Throw New COMException("CAD drawings are read only.")
+            Throw New COMException(ReadOnlyText)
         End Function
 
         Public Function CreateFeatureDataset(ByVal Name As String, ByVal SpatialReference As ISpatialReference) As IFeatureDataset Implements IFeatureWorkspace.CreateFeatureDataset
-            Throw New COMException("CAD drawings are read only.")
+            Throw New COMException(ReadOnlyText)
         End Function
     End Class
 
@@ -534,7 +541,7 @@ Namespace Geodatabase
                 Dim pName As IDatasetName = FullName
                 CType(OwnerWorkspace, IFeatureWorkspaceManage).DeleteByName(pName)
             Else
-                Throw New COMException("CAD drawings are read only.")
+                Throw New COMException(DataSourcesFile.CadWorkspace.ReadOnlyText)
             End If
         End Sub
     End Class
@@ -577,7 +584,7 @@ Namespace Geodatabase
 
         ''' <summary>Deletes the dataset with its classes.</summary>
         Public Sub Delete() Implements IDataset.Delete
-            If Not CanDelete() Then Throw New COMException("CAD drawings are read only.")
+            If Not CanDelete() Then Throw New COMException(DataSourcesFile.CadWorkspace.ReadOnlyText)
             CType(m_workspace, IFeatureWorkspaceManage).DeleteByName(CType(FullName, IDatasetName))
         End Sub
 
@@ -590,32 +597,22 @@ Namespace Geodatabase
         ''' <summary>The extent of all its classes together.</summary>
         Public ReadOnly Property Extent As IEnvelope Implements IGeoDataset.Extent
             Get
-                Dim pEnv As IEnvelope = New EnvelopeClass
-                Dim blnFirst As Boolean = True
+                Dim env As New NetTopologySuite.Geometries.Envelope()
                 Dim pNames As IEnumDatasetName = CType(FullName, IDatasetName).SubsetNames
                 Dim pName As IDatasetName = pNames.Next
                 Do Until pName Is Nothing
                     Dim pClassEnv As IEnvelope = CType(CType(pName, IName).Open(), IGeoDataset).Extent
-                    If Not pClassEnv.IsEmpty Then
-                        If blnFirst Then
-                            pEnv.PutCoords(pClassEnv.XMin, pClassEnv.YMin, pClassEnv.XMax, pClassEnv.YMax)
-                            blnFirst = False
-                        Else
-                            pEnv.PutCoords(Math.Min(pEnv.XMin, pClassEnv.XMin), Math.Min(pEnv.YMin, pClassEnv.YMin), _
-                                           Math.Max(pEnv.XMax, pClassEnv.XMax), Math.Max(pEnv.YMax, pClassEnv.YMax))
-                        End If
-                    End If
+                    If Not pClassEnv.IsEmpty Then env.ExpandToInclude(New NetTopologySuite.Geometries.Envelope(pClassEnv.XMin, pClassEnv.XMax, pClassEnv.YMin, pClassEnv.YMax))
                     pName = pNames.Next
                 Loop
-                pEnv.SpatialReference = m_sr
-                Return pEnv
+                Return ShapefileTable.EnvelopeOf(env, m_sr)
             End Get
         End Property
 
         Public Function CreateFeatureClass(ByVal Name As String, ByVal Fields As IFields, ByVal CLSID As UID, _
                 ByVal EXTCLSID As UID, ByVal FeatureType As esriFeatureType, ByVal ShapeFieldName As String, _
                 ByVal ConfigKeyword As String) As IFeatureClass Implements IFeatureDataset.CreateFeatureClass
-            If Not CanDelete() Then Throw New COMException("CAD drawings are read only.")
+            If Not CanDelete() Then Throw New COMException(DataSourcesFile.CadWorkspace.ReadOnlyText)
             Return CType(m_workspace, DataSourcesGDB.AccessWorkspace).CreateClassIn(Name, Fields, m_name)
         End Function
     End Class
