@@ -1476,10 +1476,9 @@ Namespace Geodatabase
         ''' <summary>A FeatureClassName in its workspace (and feature dataset, when in one).</summary>
         Public Overrides ReadOnly Property FullName As IName
             Get
-                Dim pName As FeatureClassName = OwnerWorkspace.NameFor(New FeatureClassName, Name)
-                pName.ShapeType = ShapeType
+                Dim pName As New FeatureClassName With {.ShapeType = ShapeType}
                 If FeatureDataset IsNot Nothing Then pName.FeatureDatasetName = CType(CType(FeatureDataset, IDataset).FullName, IDatasetName)
-                Return pName
+                Return OwnerWorkspace.NameFor(pName, Name)
             End Get
         End Property
 
@@ -1505,15 +1504,15 @@ Namespace Geodatabase
 
     '================================================================ workspace and names
 
-    ''' <summary>A snapshot list handed out one item at a time.</summary>
+    ''' <summary>A list taken of the items given, handed out one at a time.</summary>
     Public Class EnumItems(Of T)
         Implements IEnumItems(Of T)
 
         Private ReadOnly m_items As List(Of T)
         Private m_pos As Integer
 
-        Public Sub New(ByVal items As List(Of T))
-            m_items = items
+        Public Sub New(ByVal items As IEnumerable(Of T))
+            m_items = items.ToList()
         End Sub
 
         Public Function [Next]() As T Implements IEnumItems(Of T).Next
@@ -1531,7 +1530,7 @@ Namespace Geodatabase
         Inherits EnumItems(Of IDatasetName)
         Implements IEnumDatasetName
 
-        Public Sub New(ByVal names As List(Of IDatasetName))
+        Public Sub New(ByVal names As IEnumerable(Of IDatasetName))
             MyBase.New(names)
         End Sub
     End Class
@@ -1572,7 +1571,7 @@ Namespace Geodatabase
         End Function
 
         ''' <summary>The name object given, named strName in this workspace.</summary>
-        Friend Function NameFor(Of TName As DatasetNameBase)(ByVal pName As TName, ByVal strName As String) As TName
+        Friend Function NameFor(ByVal pName As DatasetNameBase, ByVal strName As String) As DatasetNameBase
             pName.Name = strName
             pName.WorkspaceName = MakeWorkspaceName()
             Return pName

@@ -139,7 +139,7 @@ Namespace DataSourcesGDB
 
         ''' <summary>The names of the lines that pass the test, as a list taken now.</summary>
         Private Function NamesWhere(ByVal test As Func(Of Entry, Boolean)) As IEnumDatasetName
-            Return New EnumDatasetName(Entries().Where(test).Select(Function(e) MakeName(e)).ToList())
+            Return New EnumDatasetName(Entries().Where(test).Select(Function(e) MakeName(e)))
         End Function
 
         Friend Overrides Function ClassNamesIn(ByVal strDataset As String) As IEnumDatasetName
@@ -315,7 +315,7 @@ Namespace DataSourcesFile
 
         Friend Overrides Function ClassNamesIn(ByVal strDrawing As String) As IEnumDatasetName
             Return New EnumDatasetName(Directory.GetFiles(DrawingFolder(strDrawing), "*.shp").Select(Function(f) _
-                CType(NameFor(New FeatureClassName, Path.GetFileNameWithoutExtension(f)), IDatasetName)).ToList())
+                NameFor(New FeatureClassName, Path.GetFileNameWithoutExtension(f))))
         End Function
 
         ''' <summary>The drawings (esriDTFeatureDataset); a CAD folder has no standalone classes or tables.</summary>
@@ -323,7 +323,7 @@ Namespace DataSourcesFile
             Get
                 Dim names As New List(Of IDatasetName)
                 If DatasetType = esriDatasetType.esriDTFeatureDataset Then
-                    names.AddRange(Drawings().Select(Function(d) CType(NameFor(New FeatureDatasetName, Path.GetFileName(d)), IDatasetName)))
+                    names.AddRange(Drawings().Select(Function(d) NameFor(New FeatureDatasetName, Path.GetFileName(d))))
                 End If
                 Return New EnumDatasetName(names)
             End Get
