@@ -74,7 +74,7 @@ Namespace Carto
     End Interface
 
     Public Interface IEnumLayer
-        Function [Next]() As ILayer
+        Inherits IEnumItems(Of ILayer)
     End Interface
 
     Public Interface IMap
@@ -90,8 +90,7 @@ Namespace Carto
     End Interface
 
     Public Interface IMaps
-        ReadOnly Property Count() As Integer
-        ReadOnly Property Item(ByVal index As Integer) As IMap
+        Inherits IItems(Of IMap)
     End Interface
 
     Public Interface IFeatureLayer
@@ -154,21 +153,14 @@ Namespace Carto
     End Interface
 
     Public Enum esriViewDrawPhase
-        esriViewNone = 0
-        esriViewBackground = 1
-        esriViewGeography = 2
-        esriViewGeoSelection = 4
-        esriViewGraphics = 8
-        esriViewGraphicSelection = 16
-        esriViewLabels = 32
-        esriViewForeground = 64
+        esriViewGeography
+        esriViewGeoSelection
+        esriViewGraphics
     End Enum
 
     Public Enum esriSelectionResultEnum
         esriSelectionResultNew
         esriSelectionResultAdd
-        esriSelectionResultSubtract
-        esriSelectionResultAnd
         esriSelectionResultXOR
     End Enum
 
@@ -200,14 +192,16 @@ Namespace Carto
         ''' change the map while they walk it.</summary>
         Public ReadOnly Property Layers(Optional ByVal uid As IUID = Nothing, Optional ByVal recursive As Boolean = False) As IEnumLayer Implements IMap.Layers
             Get
-                Dim all As New List(Of ILayer)
-                For Each pLayer As ILayer In m_Layers
-                    all.Add(pLayer)
-                    If recursive AndAlso TypeOf pLayer Is GroupLayer Then CType(pLayer, GroupLayer).AddDescendants(all)
-                Next
-                Return New EnumLayer(all)
+                Return New EnumLayer(If(recursive, AllLayers(), New List(Of ILayer)(m_Layers)))
             End Get
         End Property
+
+        ''' <summary>Every layer, group layers before their children.</summary>
+        Private Function AllLayers() As List(Of ILayer)
+            Dim all As New List(Of ILayer)
+            GroupLayer.AddTree(m_Layers, all)
+            Return all
+        End Function
 
         Public Sub AddLayer(ByVal pLayer As ILayer) Implements IMap.AddLayer
             If pLayer Is Nothing Then Throw New ArgumentNullException("pLayer")
@@ -217,10 +211,7 @@ Namespace Carto
         ''' <summary>Removes the layer wherever it is, inside group layers too; a layer that is not
         ''' in the map is ignored.</summary>
         Public Sub DeleteLayer(ByVal pLayer As ILayer) Implements IMap.DeleteLayer
-            If m_Layers.Remove(pLayer) Then Return
-            For Each pGroup As GroupLayer In m_Layers.OfType(Of GroupLayer)()
-                If pGroup.RemoveDescendant(pLayer) Then Return
-            Next
+            GroupLayer.RemoveFromTree(m_Layers, pLayer)
         End Sub
 
         Public ReadOnly Property BasicGraphicsLayer() As IGraphicsLayer Implements IMap.BasicGraphicsLayer
@@ -233,15 +224,9 @@ Namespace Carto
         Public ReadOnly Property SelectionCount() As Integer Implements IMap.SelectionCount
             Get
                 Dim n As Integer = 0
-                Dim pEnum As IEnumLayer = Layers(Nothing, True)
-                Dim pLayer As ILayer = pEnum.Next
-                Do Until pLayer Is Nothing
-                    If TypeOf pLayer Is FeatureLayer Then
-                        Dim pSet As ISelectionSet = CType(pLayer, IFeatureSelection).SelectionSet
-                        If pSet IsNot Nothing Then n += pSet.Count
-                    End If
-                    pLayer = pEnum.Next
-                Loop
+                For Each pFLayer As FeatureLayer In AllLayers().OfType(Of FeatureLayer)()
+                    If pFLayer.SelectionSet IsNot Nothing Then n += pFLayer.SelectionSet.Count
+                Next
                 Return n
             End Get
         End Property
@@ -253,11 +238,8 @@ Namespace Carto
         ''' environment's combination method. A shape in another known reference than the layer's
         ''' is projected (as a copy) first.</summary>
         Public Sub SelectByShape(ByVal pShape As IGeometry, ByVal pEnv As ISelectionEnvironment, ByVal justOne As Boolean) Implements IMap.SelectByShape
-            Dim pEnum As IEnumLayer = Layers(Nothing, True)
-            Dim pLayer As ILayer = pEnum.Next
-            Do Until pLayer Is Nothing
-                Dim pFLayer As FeatureLayer = TryCast(pLayer, FeatureLayer)
-                If pFLayer IsNot Nothing AndAlso pFLayer.Valid AndAlso pFLayer.Selectable Then
+            For Each pFLayer As FeatureLayer In AllLayers().OfType(Of FeatureLayer)()
+                If pFLayer.Valid AndAlso pFLayer.Selectable Then
                     Dim pFilter As ISpatialFilter = New SpatialFilter
                     pFilter.Geometry = pShape
                     Dim pLayerSR As ISpatialReference = CType(pFLayer.FeatureClass, IGeoDataset).SpatialReference
@@ -276,10 +258,6 @@ Namespace Carto
                     Select Case If(pEnv Is Nothing, esriSelectionResultEnum.esriSelectionResultNew, pEnv.CombinationMethod)
                         Case esriSelectionResultEnum.esriSelectionResultAdd
                             result = old.Union(hits)
-                        Case esriSelectionResultEnum.esriSelectionResultSubtract
-                            result = old.Except(hits)
-                        Case esriSelectionResultEnum.esriSelectionResultAnd
-                            result = old.Intersect(hits)
                         Case esriSelectionResultEnum.esriSelectionResultXOR
                             result = old.Except(hits).Union(hits.Except(old))
                         Case Else
@@ -291,8 +269,7 @@ Namespace Carto
                     Next
                     pFLayer.SelectionSet = pNew
                 End If
-                pLayer = pEnum.Next
-            Loop
+            Next
         End Sub
 
         Public Sub Refresh() Implements IActiveView.Refresh
@@ -311,78 +288,64 @@ Namespace Carto
     End Class
 
     Public Class Maps
+        Inherits ItemList(Of IMap)
         Implements IMaps
-
-        Private ReadOnly m_Maps As New List(Of IMap)
-
-        Public Sub Add(ByVal pMap As IMap)
-            m_Maps.Add(pMap)
-        End Sub
-
-        Public ReadOnly Property Count() As Integer Implements IMaps.Count
-            Get
-                Return m_Maps.Count
-            End Get
-        End Property
-
-        Public ReadOnly Property Item(ByVal index As Integer) As IMap Implements IMaps.Item
-            Get
-                Return m_Maps(index)
-            End Get
-        End Property
     End Class
 
     Public Class EnumLayer
+        Inherits EnumItems(Of ILayer)
         Implements IEnumLayer
 
-        Private ReadOnly m_Layers As List(Of ILayer)
-        Private m_Index As Integer
-
         Public Sub New(ByVal layers As List(Of ILayer))
-            m_Layers = layers
+            MyBase.New(layers)
         End Sub
+    End Class
 
-        Public Function [Next]() As ILayer Implements IEnumLayer.Next
-            If m_Index >= m_Layers.Count Then Return Nothing
-            m_Index += 1
-            Return m_Layers(m_Index - 1)
-        End Function
+    ''' <summary>What every layer shares: a name, visibility, and validity (always valid
+    ''' unless a subclass says otherwise).</summary>
+    Public MustInherit Class LayerBase
+        Implements ILayer
+
+        Public Property Name As String = "" Implements ILayer.Name
+
+        Public Property Visible As Boolean = True Implements ILayer.Visible
+
+        Public Overridable ReadOnly Property Valid() As Boolean Implements ILayer.Valid
+            Get
+                Return True
+            End Get
+        End Property
     End Class
 
     ''' <summary>A group layer: child layers in order, index 0 on top.</summary>
     Public Class GroupLayer
-        Implements ILayer, ICompositeLayer
+        Inherits LayerBase
+        Implements ICompositeLayer
 
         Private ReadOnly m_Layers As New List(Of ILayer)
+
+        Public Sub New()
+            Name = "New Group Layer"
+        End Sub
 
         Public Sub Add(ByVal pLayer As ILayer)
             m_Layers.Add(pLayer)
         End Sub
 
-        Friend Sub AddDescendants(ByVal all As List(Of ILayer))
-            For Each pLayer As ILayer In m_Layers
+        ''' <summary>Adds the layers to all, each group layer followed by its descendants.</summary>
+        Friend Shared Sub AddTree(ByVal layers As List(Of ILayer), ByVal all As List(Of ILayer))
+            For Each pLayer As ILayer In layers
                 all.Add(pLayer)
-                If TypeOf pLayer Is GroupLayer Then CType(pLayer, GroupLayer).AddDescendants(all)
+                If TypeOf pLayer Is GroupLayer Then AddTree(CType(pLayer, GroupLayer).m_Layers, all)
             Next
         End Sub
 
-        Friend Function RemoveDescendant(ByVal pLayer As ILayer) As Boolean
-            If m_Layers.Remove(pLayer) Then Return True
-            For Each pGroup As GroupLayer In m_Layers.OfType(Of GroupLayer)()
-                If pGroup.RemoveDescendant(pLayer) Then Return True
-            Next
-            Return False
+        ''' <summary>Removes the layer from the list, or else from the first group layer below
+        ''' it that holds it; False if none does.</summary>
+        Friend Shared Function RemoveFromTree(ByVal layers As List(Of ILayer), ByVal pLayer As ILayer) As Boolean
+            If layers.Remove(pLayer) Then Return True
+            Return layers.OfType(Of GroupLayer)().Any(Function(g) RemoveFromTree(g.m_Layers, pLayer))
         End Function
-
-        Public Property Name As String = "New Group Layer" Implements ILayer.Name
-
-        Public Property Visible As Boolean = True Implements ILayer.Visible
-
-        Public ReadOnly Property Valid() As Boolean Implements ILayer.Valid
-            Get
-                Return True
-            End Get
-        End Property
 
         Public ReadOnly Property Count() As Integer Implements ICompositeLayer.Count
             Get
@@ -434,9 +397,11 @@ Namespace Carto
         End Property
     End Class
 
-    ''' <summary>A named graphics layer holding elements in the order they were added.</summary>
+    ''' <summary>A named graphics layer holding elements in the order they were added; Reset and
+    ''' Next walk the live list, so deleting an element does not skip the one after it.</summary>
     Public Class GraphicsSubLayer
-        Implements ILayer, IGraphicsLayer, IGraphicsContainer
+        Inherits LayerBase
+        Implements IGraphicsLayer, IGraphicsContainer
 
         Private ReadOnly m_Elements As New List(Of IElement)
         Private m_Index As Integer
@@ -444,16 +409,6 @@ Namespace Carto
         Public Sub New(ByVal name As String)
             Me.Name = name
         End Sub
-
-        Public Property Name As String Implements ILayer.Name
-
-        Public Property Visible As Boolean = True Implements ILayer.Visible
-
-        Public ReadOnly Property Valid() As Boolean Implements ILayer.Valid
-            Get
-                Return True
-            End Get
-        End Property
 
         Public Sub AddElement(ByVal pElement As IElement, ByVal zorder As Integer) Implements IGraphicsContainer.AddElement
             If pElement Is Nothing Then Throw New ArgumentNullException("pElement")
@@ -532,22 +487,74 @@ Namespace Carto
         Public Property Symbol As ITextSymbol = New TextSymbol() Implements ITextElement.Symbol
     End Class
 
-    ''' <summary>A layer over a feature class, with its renderer, selectability and selection.</summary>
+    ''' <summary>What the feature and raster layers share: valid while the layer has its data and
+    ''' its data source is connected; as a dataset it stands for its data (with the data's reference
+    ''' and extent) and is not deleted.</summary>
+    Public MustInherit Class DataLayer
+        Inherits LayerBase
+        Implements IDataLayer2, IDataset, IGeoDataset
+
+        Private m_Connected As Boolean = True
+
+        ''' <summary>The feature class or raster shown, Nothing until there is one.</summary>
+        Protected MustOverride ReadOnly Property Data() As Object
+
+        Public Overrides ReadOnly Property Valid() As Boolean
+            Get
+                Return Data IsNot Nothing AndAlso m_Connected
+            End Get
+        End Property
+
+        Public ReadOnly Property SpatialReference() As ISpatialReference Implements IGeoDataset.SpatialReference
+            Get
+                Return CType(Data, IGeoDataset).SpatialReference
+            End Get
+        End Property
+
+        Public ReadOnly Property Extent() As IEnvelope Implements IGeoDataset.Extent
+            Get
+                Return CType(Data, IGeoDataset).Extent
+            End Get
+        End Property
+
+        Public Sub Disconnect() Implements IDataLayer2.Disconnect
+            m_Connected = False
+        End Sub
+
+        ''' <summary>False once the data source was disconnected.</summary>
+        Public ReadOnly Property Connected() As Boolean
+            Get
+                Return m_Connected
+            End Get
+        End Property
+
+        Public MustOverride ReadOnly Property DatasetName() As String Implements IDataset.Name
+
+        Public MustOverride ReadOnly Property Workspace() As IWorkspace Implements IDataset.Workspace
+
+        Public MustOverride ReadOnly Property FullName() As IName Implements IDataset.FullName
+
+        Public Function CanDelete() As Boolean Implements IDataset.CanDelete
+            Return False
+        End Function
+
+        Public Sub Delete() Implements IDataset.Delete
+            Throw New NotSupportedException("A layer is not deleted through its dataset")
+        End Sub
+    End Class
+
+    ''' <summary>A layer over a feature class, with its renderer, selectability and selection;
+    ''' its dataset is the feature class.</summary>
     Public Class FeatureLayer
-        Implements IGeoFeatureLayer, IFeatureSelection, IDataLayer2, IDataset, IGeoDataset
+        Inherits DataLayer
+        Implements IGeoFeatureLayer, IFeatureSelection
 
         Private m_FeatureClass As IFeatureClass
         Private m_SelectionSet As ISelectionSet
-        Private m_Connected As Boolean = True
 
-        Public Property Name As String = "" Implements ILayer.Name
-
-        Public Property Visible As Boolean = True Implements ILayer.Visible
-
-        ''' <summary>A layer is valid while it has its feature class and is connected.</summary>
-        Public ReadOnly Property Valid() As Boolean Implements ILayer.Valid
+        Protected Overrides ReadOnly Property Data() As Object
             Get
-                Return m_FeatureClass IsNot Nothing AndAlso m_Connected
+                Return m_FeatureClass
             End Get
         End Property
 
@@ -579,64 +586,39 @@ Namespace Carto
         Public Sub SelectionChanged() Implements IFeatureSelection.SelectionChanged
         End Sub
 
-        ' The layer's dataset is its feature class.
-        Public ReadOnly Property DatasetName() As String Implements IDataset.Name
+        Public Overrides ReadOnly Property DatasetName() As String
             Get
                 Return CType(m_FeatureClass, IDataset).Name
             End Get
         End Property
 
-        Public ReadOnly Property Workspace() As IWorkspace Implements IDataset.Workspace
+        Public Overrides ReadOnly Property Workspace() As IWorkspace
             Get
                 Return CType(m_FeatureClass, IDataset).Workspace
             End Get
         End Property
 
-        Public ReadOnly Property FullName() As IName Implements IDataset.FullName
+        Public Overrides ReadOnly Property FullName() As IName
             Get
                 Return CType(m_FeatureClass, IDataset).FullName
             End Get
         End Property
-
-        Public Function CanDelete() As Boolean Implements IDataset.CanDelete
-            Return False
-        End Function
-
-        Public Sub Delete() Implements IDataset.Delete
-            Throw New NotSupportedException("A layer is not deleted through its dataset")
-        End Sub
-
-        Public ReadOnly Property SpatialReference() As ISpatialReference Implements IGeoDataset.SpatialReference
-            Get
-                Return CType(m_FeatureClass, IGeoDataset).SpatialReference
-            End Get
-        End Property
-
-        Public ReadOnly Property Extent() As IEnvelope Implements IGeoDataset.Extent
-            Get
-                Return CType(m_FeatureClass, IGeoDataset).Extent
-            End Get
-        End Property
-
-        Public Sub Disconnect() Implements IDataLayer2.Disconnect
-            m_Connected = False
-        End Sub
-
-        ''' <summary>False once the data source was disconnected.</summary>
-        Public ReadOnly Property Connected() As Boolean
-            Get
-                Return m_Connected
-            End Get
-        End Property
     End Class
 
-    ''' <summary>A layer over a raster, with its renderer and transparency.</summary>
+    ''' <summary>A layer over a raster, with its renderer and transparency; its dataset is the
+    ''' raster file at FilePath ("folder\name").</summary>
     Public Class RasterLayer
-        Implements IRasterLayer, IDataLayer2, ILayerEffects, IDataset, IGeoDataset, IIdentify
+        Inherits DataLayer
+        Implements IRasterLayer, ILayerEffects, IIdentify
 
         Private m_Raster As IRaster
         Private m_FilePath As String = ""
-        Private m_Connected As Boolean = True
+
+        Protected Overrides ReadOnly Property Data() As Object
+            Get
+                Return m_Raster
+            End Get
+        End Property
 
         Public Sub CreateFromRaster(ByVal pRaster As IRaster) Implements IRasterLayer.CreateFromRaster
             If pRaster Is Nothing Then Throw New ArgumentNullException("pRaster")
@@ -645,14 +627,13 @@ Namespace Carto
             Name = DatasetName
         End Sub
 
-        ' The layer's dataset is the raster file at FilePath ("folder\name").
-        Public ReadOnly Property DatasetName() As String Implements IDataset.Name
+        Public Overrides ReadOnly Property DatasetName() As String
             Get
                 Return m_FilePath.Substring(m_FilePath.LastIndexOf("\"c) + 1)
             End Get
         End Property
 
-        Public ReadOnly Property Workspace() As IWorkspace Implements IDataset.Workspace
+        Public Overrides ReadOnly Property Workspace() As IWorkspace
             Get
                 If m_FilePath.LastIndexOf("\"c) < 0 Then Return Nothing
                 Dim pFactory As IWorkspaceFactory = New RasterWorkspaceFactory()
@@ -660,29 +641,9 @@ Namespace Carto
             End Get
         End Property
 
-        Public ReadOnly Property FullName() As IName Implements IDataset.FullName
+        Public Overrides ReadOnly Property FullName() As IName
             Get
                 Throw New NotSupportedException("A raster layer has no name object")
-            End Get
-        End Property
-
-        Public Function CanDelete() As Boolean Implements IDataset.CanDelete
-            Return False
-        End Function
-
-        Public Sub Delete() Implements IDataset.Delete
-            Throw New NotSupportedException("A layer is not deleted through its dataset")
-        End Sub
-
-        Public ReadOnly Property SpatialReference() As ISpatialReference Implements IGeoDataset.SpatialReference
-            Get
-                Return CType(m_Raster, IRasterProps).SpatialReference
-            End Get
-        End Property
-
-        Public ReadOnly Property Extent() As IEnvelope Implements IGeoDataset.Extent
-            Get
-                Return CType(m_Raster, IRasterProps).Extent
             End Get
         End Property
 
@@ -696,16 +657,6 @@ Namespace Carto
             Return pArray
         End Function
 
-        Public Property Name As String = "" Implements ILayer.Name
-
-        Public Property Visible As Boolean = True Implements ILayer.Visible
-
-        Public ReadOnly Property Valid() As Boolean Implements ILayer.Valid
-            Get
-                Return m_Raster IsNot Nothing AndAlso m_Connected
-            End Get
-        End Property
-
         Public Property Renderer As IRasterRenderer Implements IRasterLayer.Renderer
 
         Public ReadOnly Property FilePath() As String Implements IRasterLayer.FilePath
@@ -715,17 +666,6 @@ Namespace Carto
         End Property
 
         Public Property Transparency As Short Implements ILayerEffects.Transparency
-
-        Public Sub Disconnect() Implements IDataLayer2.Disconnect
-            m_Connected = False
-        End Sub
-
-        ''' <summary>False once the data source was disconnected.</summary>
-        Public ReadOnly Property Connected() As Boolean
-            Get
-                Return m_Connected
-            End Get
-        End Property
     End Class
 
     Public Class SimpleRenderer
@@ -803,9 +743,6 @@ Namespace Carto
     Public Class RasterStretchColorRampRenderer
         Implements IRasterStretchColorRampRenderer, IRasterRenderer
 
-        ''' <summary>How many times Update ran.</summary>
-        Public Updates As Integer
-
         Public Property BandIndex As Integer Implements IRasterStretchColorRampRenderer.BandIndex
 
         Public Property ColorRamp As IColorRamp Implements IRasterStretchColorRampRenderer.ColorRamp
@@ -814,7 +751,6 @@ Namespace Carto
 
         Public Sub Update() Implements IRasterRenderer.Update
             If Raster Is Nothing Then Throw New InvalidOperationException("The renderer has no raster")
-            Updates += 1
         End Sub
     End Class
 
@@ -880,8 +816,7 @@ Namespace Display
     End Interface
 
     Public Interface IEnumColors
-        Sub Reset()
-        Function [Next]() As IColor
+        Inherits IEnumItems(Of IColor)
     End Interface
 
     Public Interface IColorRamp
@@ -909,33 +844,20 @@ Namespace Display
     End Interface
 
     Public Interface IEnumStyleGalleryItem
-        Sub Reset()
-        Function [Next]() As IStyleGalleryItem
+        Inherits IEnumItems(Of IStyleGalleryItem)
     End Interface
 
     Public Interface IScreenDisplay
     End Interface
 
     Public Enum esriSimpleFillStyle
-        esriSFSSolid = 0
-        esriSFSNull = 1
-        esriSFSHollow = 1
-        esriSFSHorizontal = 2
-        esriSFSVertical = 3
-        esriSFSForwardDiagonal = 4
-        esriSFSBackwardDiagonal = 5
-        esriSFSCross = 6
-        esriSFSDiagonalCross = 7
+        esriSFSSolid
+        esriSFSHollow
+        esriSFSBackwardDiagonal
     End Enum
 
     Public Enum esriSimpleLineStyle
-        esriSLSSolid = 0
-        esriSLSDash = 1
-        esriSLSDot = 2
-        esriSLSDashDot = 3
-        esriSLSDashDotDot = 4
-        esriSLSNull = 5
-        esriSLSInsideFrame = 6
+        esriSLSSolid
     End Enum
 
     Public Class RgbColor
@@ -1019,161 +941,108 @@ Namespace Display
     End Class
 
     Public Class EnumColors
+        Inherits EnumItems(Of IColor)
         Implements IEnumColors
 
-        Private ReadOnly m_Colors As List(Of IColor)
-        Private m_Index As Integer
-
         Public Sub New(ByVal colors As List(Of IColor))
-            m_Colors = colors
+            MyBase.New(colors)
         End Sub
-
-        Public Sub Reset() Implements IEnumColors.Reset
-            m_Index = 0
-        End Sub
-
-        Public Function [Next]() As IColor Implements IEnumColors.Next
-            If m_Index >= m_Colors.Count Then Return Nothing
-            m_Index += 1
-            Return m_Colors(m_Index - 1)
-        End Function
     End Class
 
     Public Class ScreenDisplay
         Implements IScreenDisplay
     End Class
 
-    ''' <summary>A ramp of Size colours picked at random, with fixed seed, in a pastel range.</summary>
-    Public Class RandomColorRamp
-        Implements IRandomColorRamp
+    ''' <summary>What the colour ramps share: a name, and CreateRamp making the Size colours
+    ''' (ok when Size > 0) that Colors hands out.</summary>
+    Public MustInherit Class ColorRampBase
+        Implements IColorRamp
 
-        Private m_Name As String = ""
-        Private ReadOnly m_Colors As New List(Of IColor)
+        Private m_Colors As New List(Of IColor)
 
-        Public Property Name() As String
-            Get
-                Return m_Name
-            End Get
-            Set(ByVal value As String)
-                m_Name = value
-            End Set
-        End Property
+        Public Property Name As String = ""
 
         Public Property Size As Integer Implements IColorRamp.Size
 
         Public Sub CreateRamp(ByRef ok As Boolean) Implements IColorRamp.CreateRamp
-            m_Colors.Clear()
             ok = Size > 0
-            Dim rnd As New Random(Size)
-            For i As Integer = 1 To Size
-                Dim pColor As New RgbColor()
-                pColor.Red = rnd.Next(150, 236)
-                pColor.Green = rnd.Next(150, 236)
-                pColor.Blue = rnd.Next(150, 236)
-                m_Colors.Add(pColor)
-            Next
+            m_Colors = NewColors().ToList()
         End Sub
+
+        ''' <summary>The ramp's Size colours, in order.</summary>
+        Protected MustOverride Function NewColors() As IEnumerable(Of IColor)
 
         Public ReadOnly Property Colors() As IEnumColors Implements IColorRamp.Colors
             Get
                 Return New EnumColors(New List(Of IColor)(m_Colors))
             End Get
         End Property
+
+        Protected Shared Function NewRgb(ByVal red As Integer, ByVal green As Integer, ByVal blue As Integer) As IColor
+            Dim pColor As New RgbColor()
+            pColor.Red = red
+            pColor.Green = green
+            pColor.Blue = blue
+            Return pColor
+        End Function
+    End Class
+
+    ''' <summary>A ramp of colours picked at random, seeded by Size, in a pastel range.</summary>
+    Public Class RandomColorRamp
+        Inherits ColorRampBase
+        Implements IRandomColorRamp
+
+        Protected Overrides Iterator Function NewColors() As IEnumerable(Of IColor)
+            Dim rnd As New Random(Size)
+            For i As Integer = 1 To Size
+                Yield NewRgb(rnd.Next(150, 236), rnd.Next(150, 236), rnd.Next(150, 236))
+            Next
+        End Function
     End Class
 
     ''' <summary>A ramp running through fixed colour stops; CreateRamp spreads Size colours along it.</summary>
     Public Class MultiPartColorRamp
-        Implements IColorRamp
+        Inherits ColorRampBase
 
-        Private m_Name As String = ""
         Private ReadOnly m_Stops As Integer()()
-        Private ReadOnly m_Colors As New List(Of IColor)
 
         Public Sub New(ByVal name As String, ByVal ParamArray stops As Integer()())
-            m_Name = name
+            Me.Name = name
             m_Stops = stops
         End Sub
 
-        Public ReadOnly Property Stops() As Integer()()
-            Get
-                Return m_Stops
-            End Get
-        End Property
-
-        Public Property Name() As String
-            Get
-                Return m_Name
-            End Get
-            Set(ByVal value As String)
-                m_Name = value
-            End Set
-        End Property
-
-        Public Property Size As Integer Implements IColorRamp.Size
-
-        Public Sub CreateRamp(ByRef ok As Boolean) Implements IColorRamp.CreateRamp
-            m_Colors.Clear()
-            ok = Size > 0
+        Protected Overrides Iterator Function NewColors() As IEnumerable(Of IColor)
             For i As Integer = 0 To Size - 1
                 Dim t As Double = If(Size = 1, 0, i / (Size - 1)) * (m_Stops.Length - 1)
                 Dim k As Integer = Math.Min(CInt(Math.Floor(t)), m_Stops.Length - 2)
                 Dim f As Double = t - k
-                Dim pColor As New RgbColor()
-                pColor.Red = CInt(m_Stops(k)(0) + f * (m_Stops(k + 1)(0) - m_Stops(k)(0)))
-                pColor.Green = CInt(m_Stops(k)(1) + f * (m_Stops(k + 1)(1) - m_Stops(k)(1)))
-                pColor.Blue = CInt(m_Stops(k)(2) + f * (m_Stops(k + 1)(2) - m_Stops(k)(2)))
-                m_Colors.Add(pColor)
+                Yield NewRgb(CInt(m_Stops(k)(0) + f * (m_Stops(k + 1)(0) - m_Stops(k)(0))), _
+                             CInt(m_Stops(k)(1) + f * (m_Stops(k + 1)(1) - m_Stops(k)(1))), _
+                             CInt(m_Stops(k)(2) + f * (m_Stops(k + 1)(2) - m_Stops(k)(2))))
             Next
-        End Sub
-
-        Public ReadOnly Property Colors() As IEnumColors Implements IColorRamp.Colors
-            Get
-                Return New EnumColors(New List(Of IColor)(m_Colors))
-            End Get
-        End Property
+        End Function
     End Class
 
     Public Class StyleGalleryItem
         Implements IStyleGalleryItem
 
-        Private m_Category As String = ""
-
         ''' <summary>The style class the item belongs to, e.g. "Color Ramps".</summary>
         Public ClassName As String = ""
 
-        Public Property Name As String = "" Implements IStyleGalleryItem.Name
+        Public Category As String = ""
 
-        Public Property Category() As String
-            Get
-                Return m_Category
-            End Get
-            Set(ByVal value As String)
-                m_Category = value
-            End Set
-        End Property
+        Public Property Name As String = "" Implements IStyleGalleryItem.Name
 
         Public Property Item As Object Implements IStyleGalleryItem.Item
     End Class
 
     Public Class EnumStyleGalleryItem
+        Inherits EnumItems(Of IStyleGalleryItem)
         Implements IEnumStyleGalleryItem
 
-        Private ReadOnly m_Items As List(Of IStyleGalleryItem)
-        Private m_Index As Integer
-
         Public Sub New(ByVal items As List(Of IStyleGalleryItem))
-            m_Items = items
+            MyBase.New(items)
         End Sub
-
-        Public Sub Reset() Implements IEnumStyleGalleryItem.Reset
-            m_Index = 0
-        End Sub
-
-        Public Function [Next]() As IStyleGalleryItem Implements IEnumStyleGalleryItem.Next
-            If m_Index >= m_Items.Count Then Return Nothing
-            m_Index += 1
-            Return m_Items(m_Index - 1)
-        End Function
     End Class
 
     ''' <summary>The style gallery of the stand-in: a few named symbols and colour ramps of the
@@ -1338,8 +1207,7 @@ Namespace Framework
     End Interface
 
     Public Interface ITemplates
-        ReadOnly Property Count() As Integer
-        ReadOnly Property Item(ByVal index As Integer) As String
+        Inherits IItems(Of String)
     End Interface
 
     Public Interface IAppROT
@@ -1348,27 +1216,69 @@ Namespace Framework
     End Interface
 
     Public Enum esriCommandTypes
-        esriCmdTypeCommand = 0
-        esriCmdTypeMenu = 1
-        esriCmdTypeToolbar = 2
-        esriCmdTypeTool = 3
-        esriCmdTypeToolControl = 4
-        esriCmdTypeMultiItem = 5
-        esriCmdTypeUIControl = 6
-        esriCmdTypeExtensionSubMenu = 7
+        esriCmdTypeCommand
     End Enum
+
+    ''' <summary>What the application and a reference to it share: every member works on the
+    ''' state of App.</summary>
+    Public MustInherit Class ApplicationBase
+        Implements IApplication, ArcMapUI.IMxApplication
+
+        ''' <summary>The application whose state the members read and change.</summary>
+        Protected MustOverride ReadOnly Property App() As MxApplication
+
+        Public ReadOnly Property Document() As IDocument Implements IApplication.Document
+            Get
+                Return App.m_Document
+            End Get
+        End Property
+
+        Public ReadOnly Property StatusBar() As IStatusBar Implements IApplication.StatusBar
+            Get
+                Return App.m_StatusBar
+            End Get
+        End Property
+
+        Public ReadOnly Property Templates() As ITemplates Implements IApplication.Templates
+            Get
+                Return App.m_Templates
+            End Get
+        End Property
+
+        Public Property CurrentTool() As ICommandItem Implements IApplication.CurrentTool
+            Get
+                Return App.m_CurrentTool
+            End Get
+            Set(ByVal value As ICommandItem)
+                App.m_CurrentTool = value
+            End Set
+        End Property
+
+        ''' <summary>The editor extension is loaded; no other extension is.</summary>
+        Public Function FindExtensionByCLSID(ByVal extensionCLSID As IUID) As Object Implements IApplication.FindExtensionByCLSID
+            If extensionCLSID IsNot Nothing AndAlso UCase(CStr(extensionCLSID.Value)) = "ESRIEDITOR.EDITOR" Then Return App.m_Editor
+            Return Nothing
+        End Function
+
+        Public ReadOnly Property SelectionEnvironment() As Carto.ISelectionEnvironment Implements ArcMapUI.IMxApplication.SelectionEnvironment
+            Get
+                Return App.m_SelectionEnvironment
+            End Get
+        End Property
+    End Class
 
     ''' <summary>The stand-in map application. Each New one becomes the running application.</summary>
     Public Class MxApplication
-        Implements IApplication, ArcMapUI.IMxApplication
+        Inherits ApplicationBase
 
         Private Shared s_Running As MxApplication
 
-        Private ReadOnly m_Document As New ArcMapUI.MxDocument()
-        Private ReadOnly m_StatusBar As New AppStatusBar()
-        Private ReadOnly m_Templates As New Templates()
-        Private ReadOnly m_SelectionEnvironment As New Carto.SelectionEnvironment()
-        Private ReadOnly m_Editor As New Editor.Editor()
+        Friend ReadOnly m_Document As New ArcMapUI.MxDocument()
+        Friend ReadOnly m_StatusBar As New AppStatusBar()
+        Friend ReadOnly m_Templates As New Templates()
+        Friend ReadOnly m_SelectionEnvironment As New Carto.SelectionEnvironment()
+        Friend ReadOnly m_Editor As New Editor.Editor()
+        Friend m_CurrentTool As ICommandItem
 
         ''' <summary>Starts an application with an empty document; mxdPath, if given, is the open
         ''' document's file, listed last in Templates.</summary>
@@ -1384,83 +1294,22 @@ Namespace Framework
             End Get
         End Property
 
-        Public ReadOnly Property Document() As IDocument Implements IApplication.Document
+        Protected Overrides ReadOnly Property App() As MxApplication
             Get
-                Return m_Document
-            End Get
-        End Property
-
-        Public ReadOnly Property StatusBar() As IStatusBar Implements IApplication.StatusBar
-            Get
-                Return m_StatusBar
-            End Get
-        End Property
-
-        Public ReadOnly Property Templates() As ITemplates Implements IApplication.Templates
-            Get
-                Return m_Templates
-            End Get
-        End Property
-
-        Public Property CurrentTool As ICommandItem Implements IApplication.CurrentTool
-
-        ''' <summary>The editor extension is loaded; no other extension is.</summary>
-        Public Function FindExtensionByCLSID(ByVal extensionCLSID As IUID) As Object Implements IApplication.FindExtensionByCLSID
-            If extensionCLSID IsNot Nothing AndAlso UCase(CStr(extensionCLSID.Value)) = "ESRIEDITOR.EDITOR" Then Return m_Editor
-            Return Nothing
-        End Function
-
-        Public ReadOnly Property SelectionEnvironment() As Carto.ISelectionEnvironment Implements ArcMapUI.IMxApplication.SelectionEnvironment
-            Get
-                Return m_SelectionEnvironment
+                Return Me
             End Get
         End Property
     End Class
 
     ''' <summary>A reference to the running application (one is started if none runs).</summary>
     Public Class AppRef
-        Implements IApplication, ArcMapUI.IMxApplication
+        Inherits ApplicationBase
 
-        Private ReadOnly m_App As MxApplication
+        Private ReadOnly m_App As MxApplication = If(MxApplication.Running, New MxApplication())
 
-        Public Sub New()
-            m_App = If(MxApplication.Running, New MxApplication())
-        End Sub
-
-        Public ReadOnly Property Document() As IDocument Implements IApplication.Document
+        Protected Overrides ReadOnly Property App() As MxApplication
             Get
-                Return m_App.Document
-            End Get
-        End Property
-
-        Public ReadOnly Property StatusBar() As IStatusBar Implements IApplication.StatusBar
-            Get
-                Return m_App.StatusBar
-            End Get
-        End Property
-
-        Public ReadOnly Property Templates() As ITemplates Implements IApplication.Templates
-            Get
-                Return m_App.Templates
-            End Get
-        End Property
-
-        Public Property CurrentTool() As ICommandItem Implements IApplication.CurrentTool
-            Get
-                Return m_App.CurrentTool
-            End Get
-            Set(ByVal value As ICommandItem)
-                m_App.CurrentTool = value
-            End Set
-        End Property
-
-        Public Function FindExtensionByCLSID(ByVal extensionCLSID As IUID) As Object Implements IApplication.FindExtensionByCLSID
-            Return m_App.FindExtensionByCLSID(extensionCLSID)
-        End Function
-
-        Public ReadOnly Property SelectionEnvironment() As Carto.ISelectionEnvironment Implements ArcMapUI.IMxApplication.SelectionEnvironment
-            Get
-                Return m_App.SelectionEnvironment
+                Return m_App
             End Get
         End Property
     End Class
@@ -1485,25 +1334,8 @@ Namespace Framework
     End Class
 
     Public Class Templates
+        Inherits ItemList(Of String)
         Implements ITemplates
-
-        Private ReadOnly m_Paths As New List(Of String)
-
-        Public Sub Add(ByVal path As String)
-            m_Paths.Add(path)
-        End Sub
-
-        Public ReadOnly Property Count() As Integer Implements ITemplates.Count
-            Get
-                Return m_Paths.Count
-            End Get
-        End Property
-
-        Public ReadOnly Property Item(ByVal index As Integer) As String Implements ITemplates.Item
-            Get
-                Return m_Paths(index)
-            End Get
-        End Property
     End Class
 
     ''' <summary>The document's command bars; the stand-in has no commands on them.</summary>
@@ -1571,12 +1403,6 @@ Namespace esriSystem
 
         Private ReadOnly m_Items As New List(Of Object)
 
-        Public ReadOnly Property Count() As Integer
-            Get
-                Return m_Items.Count
-            End Get
-        End Property
-
         Public ReadOnly Property Element(ByVal index As Integer) As Object Implements IArray.Element
             Get
                 Return m_Items(index)
@@ -1586,6 +1412,65 @@ Namespace esriSystem
         Public Sub Add(ByVal unk As Object)
             m_Items.Add(unk)
         End Sub
+    End Class
+
+    ''' <summary>What the enumerators share: Next gives the items in order, then Nothing; Reset
+    ''' starts again.</summary>
+    Public Interface IEnumItems(Of T)
+        Sub Reset()
+        Function [Next]() As T
+    End Interface
+
+    ''' <summary>The enumerator over a list; IEnumLayer, IEnumColors and IEnumStyleGalleryItem
+    ''' are served by subclasses of it.</summary>
+    Public Class EnumItems(Of T)
+        Implements IEnumItems(Of T)
+
+        Private ReadOnly m_Items As List(Of T)
+        Private m_Index As Integer
+
+        Public Sub New(ByVal items As List(Of T))
+            m_Items = items
+        End Sub
+
+        Public Sub Reset() Implements IEnumItems(Of T).Reset
+            m_Index = 0
+        End Sub
+
+        Public Function [Next]() As T Implements IEnumItems(Of T).Next
+            If m_Index >= m_Items.Count Then Return Nothing
+            m_Index += 1
+            Return m_Items(m_Index - 1)
+        End Function
+    End Class
+
+    ''' <summary>What the numbered lists share: Count and Item(index).</summary>
+    Public Interface IItems(Of T)
+        ReadOnly Property Count() As Integer
+        ReadOnly Property Item(ByVal index As Integer) As T
+    End Interface
+
+    ''' <summary>A list filled with Add; IMaps and ITemplates are served by subclasses of it.</summary>
+    Public Class ItemList(Of T)
+        Implements IItems(Of T)
+
+        Private ReadOnly m_Items As New List(Of T)
+
+        Public Sub Add(ByVal item As T)
+            m_Items.Add(item)
+        End Sub
+
+        Public ReadOnly Property Count() As Integer Implements IItems(Of T).Count
+            Get
+                Return m_Items.Count
+            End Get
+        End Property
+
+        Public ReadOnly Property Item(ByVal index As Integer) As T Implements IItems(Of T).Item
+            Get
+                Return m_Items(index)
+            End Get
+        End Property
     End Class
 
 End Namespace
