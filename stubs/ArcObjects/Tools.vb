@@ -45,57 +45,51 @@ End Namespace
 
 Namespace Display
 
-    Public Interface INewEnvelopeFeedback
+    ''' <summary>What the three feedbacks share.</summary>
+    Public Interface ISketchFeedback
         Property Display() As IScreenDisplay
         Sub Start(ByVal pPoint As IPoint)
         Sub MoveTo(ByVal pPoint As IPoint)
+    End Interface
+
+    ''' <summary>What the line and polygon feedbacks add.</summary>
+    Public Interface IVertexFeedback
+        Inherits ISketchFeedback
+        ReadOnly Property Symbol() As ISymbol
+        Sub AddPoint(ByVal pPoint As IPoint)
+    End Interface
+
+    Public Interface INewEnvelopeFeedback
+        Inherits ISketchFeedback
         Function [Stop]() As IEnvelope
     End Interface
 
     Public Interface INewLineFeedback
-        Property Display() As IScreenDisplay
-        ReadOnly Property Symbol() As ISymbol
-        Sub Start(ByVal pPoint As IPoint)
-        Sub AddPoint(ByVal pPoint As IPoint)
-        Sub MoveTo(ByVal pPoint As IPoint)
+        Inherits IVertexFeedback
         Function [Stop]() As IPolyline
     End Interface
 
     Public Interface INewPolygonFeedback
-        Property Display() As IScreenDisplay
-        ReadOnly Property Symbol() As ISymbol
-        Sub Start(ByVal pPoint As IPoint)
-        Sub AddPoint(ByVal pPoint As IPoint)
-        Sub MoveTo(ByVal pPoint As IPoint)
+        Inherits IVertexFeedback
         Function [Stop]() As IPolygon
     End Interface
 
-    ' Named in a comment of the tools only; nothing calls it.
-    Public Interface IRubberband
-    End Interface
-
     ''' <summary>
-    ''' What the three feedbacks share: the display they were given, the vertices (Start and each
-    ''' AddPoint, copied, so later changes to the caller's point do not move them), the last MoveTo
-    ''' position and the spatial reference the points carried.
+    ''' What the three feedbacks keep: the display they were given, the vertices (Start's point and,
+    ''' for lines and polygons, each AddPoint; copied, so later changes to the caller's point do not
+    ''' move them), the last MoveTo position and the spatial reference of Start's point.
     ''' </summary>
     Public MustInherit Class SketchFeedback
-        Private m_pDisplay As IScreenDisplay
+        Implements ISketchFeedback
+
         Protected m_Vertices As New List(Of NTS.Coordinate)
         Protected m_Tracking As NTS.Coordinate
         Protected m_pSpatialReference As ISpatialReference
         Protected m_blnStarted As Boolean
 
-        Public Property Display() As IScreenDisplay
-            Get
-                Return m_pDisplay
-            End Get
-            Set(ByVal value As IScreenDisplay)
-                m_pDisplay = value
-            End Set
-        End Property
+        Public Property Display As IScreenDisplay Implements ISketchFeedback.Display
 
-        Public Sub Start(ByVal pPoint As IPoint)
+        Public Sub Start(ByVal pPoint As IPoint) Implements ISketchFeedback.Start
             m_Vertices.Clear()
             m_pSpatialReference = pPoint.SpatialReference
             m_Vertices.Add(New NTS.Coordinate(pPoint.X, pPoint.Y))
@@ -103,12 +97,7 @@ Namespace Display
             m_blnStarted = True
         End Sub
 
-        Public Sub AddPoint(ByVal pPoint As IPoint)
-            If Not m_blnStarted Then Throw New InvalidOperationException("AddPoint before Start")
-            m_Vertices.Add(New NTS.Coordinate(pPoint.X, pPoint.Y))
-        End Sub
-
-        Public Sub MoveTo(ByVal pPoint As IPoint)
+        Public Sub MoveTo(ByVal pPoint As IPoint) Implements ISketchFeedback.MoveTo
             If Not m_blnStarted Then Throw New InvalidOperationException("MoveTo before Start")
             m_Tracking = New NTS.Coordinate(pPoint.X, pPoint.Y)
         End Sub
@@ -126,27 +115,23 @@ Namespace Display
         End Function
     End Class
 
+    ''' <summary>A sketch that also takes vertices with AddPoint (copied as Start's point is).</summary>
+    Public MustInherit Class VertexFeedback
+        Inherits SketchFeedback
+        Implements IVertexFeedback
+
+        Public ReadOnly Property Symbol As ISymbol = New SimpleLineSymbol Implements IVertexFeedback.Symbol
+
+        Public Sub AddPoint(ByVal pPoint As IPoint) Implements IVertexFeedback.AddPoint
+            If Not m_blnStarted Then Throw New InvalidOperationException("AddPoint before Start")
+            m_Vertices.Add(New NTS.Coordinate(pPoint.X, pPoint.Y))
+        End Sub
+    End Class
+
     ''' <summary>A box from the Start point to the last MoveTo point.</summary>
     Public Class NewEnvelopeFeedback
         Inherits SketchFeedback
         Implements INewEnvelopeFeedback
-
-        Private Property INewEnvelopeFeedback_Display() As IScreenDisplay Implements INewEnvelopeFeedback.Display
-            Get
-                Return Display
-            End Get
-            Set(ByVal value As IScreenDisplay)
-                Display = value
-            End Set
-        End Property
-
-        Private Sub INewEnvelopeFeedback_Start(ByVal pPoint As IPoint) Implements INewEnvelopeFeedback.Start
-            Start(pPoint)
-        End Sub
-
-        Private Sub INewEnvelopeFeedback_MoveTo(ByVal pPoint As IPoint) Implements INewEnvelopeFeedback.MoveTo
-            MoveTo(pPoint)
-        End Sub
 
         ''' <summary>The box from Start to the last MoveTo (a point-sized box if it never moved).</summary>
         Public Function [Stop]() As IEnvelope Implements INewEnvelopeFeedback.Stop
@@ -168,37 +153,8 @@ Namespace Display
 
     ''' <summary>A polyline through the vertices; Nothing with fewer than 2 distinct vertices.</summary>
     Public Class NewLineFeedback
-        Inherits SketchFeedback
+        Inherits VertexFeedback
         Implements INewLineFeedback
-
-        Private ReadOnly m_pSymbol As ISymbol = New SimpleLineSymbol
-
-        Private Property INewLineFeedback_Display() As IScreenDisplay Implements INewLineFeedback.Display
-            Get
-                Return Display
-            End Get
-            Set(ByVal value As IScreenDisplay)
-                Display = value
-            End Set
-        End Property
-
-        Public ReadOnly Property Symbol() As ISymbol Implements INewLineFeedback.Symbol
-            Get
-                Return m_pSymbol
-            End Get
-        End Property
-
-        Private Sub INewLineFeedback_Start(ByVal pPoint As IPoint) Implements INewLineFeedback.Start
-            Start(pPoint)
-        End Sub
-
-        Private Sub INewLineFeedback_AddPoint(ByVal pPoint As IPoint) Implements INewLineFeedback.AddPoint
-            AddPoint(pPoint)
-        End Sub
-
-        Private Sub INewLineFeedback_MoveTo(ByVal pPoint As IPoint) Implements INewLineFeedback.MoveTo
-            MoveTo(pPoint)
-        End Sub
 
         Public Function [Stop]() As IPolyline Implements INewLineFeedback.Stop
             Dim vertices As List(Of NTS.Coordinate) = Finish()
@@ -210,37 +166,8 @@ Namespace Display
 
     ''' <summary>A closed polygon through the vertices; Nothing with fewer than 3 distinct vertices.</summary>
     Public Class NewPolygonFeedback
-        Inherits SketchFeedback
+        Inherits VertexFeedback
         Implements INewPolygonFeedback
-
-        Private ReadOnly m_pSymbol As ISymbol = New SimpleLineSymbol
-
-        Private Property INewPolygonFeedback_Display() As IScreenDisplay Implements INewPolygonFeedback.Display
-            Get
-                Return Display
-            End Get
-            Set(ByVal value As IScreenDisplay)
-                Display = value
-            End Set
-        End Property
-
-        Public ReadOnly Property Symbol() As ISymbol Implements INewPolygonFeedback.Symbol
-            Get
-                Return m_pSymbol
-            End Get
-        End Property
-
-        Private Sub INewPolygonFeedback_Start(ByVal pPoint As IPoint) Implements INewPolygonFeedback.Start
-            Start(pPoint)
-        End Sub
-
-        Private Sub INewPolygonFeedback_AddPoint(ByVal pPoint As IPoint) Implements INewPolygonFeedback.AddPoint
-            AddPoint(pPoint)
-        End Sub
-
-        Private Sub INewPolygonFeedback_MoveTo(ByVal pPoint As IPoint) Implements INewPolygonFeedback.MoveTo
-            MoveTo(pPoint)
-        End Sub
 
         Public Function [Stop]() As IPolygon Implements INewPolygonFeedback.Stop
             Dim vertices As List(Of NTS.Coordinate) = Finish()
@@ -262,14 +189,11 @@ Namespace esriSystem
         Sub SetCursor(ByVal cursorID As Object)
     End Interface
 
-    ''' <summary>Keeps the cursor asked for (2 is the hourglass); nothing is shown.</summary>
+    ''' <summary>No cursor is shown, so SetCursor does nothing.</summary>
     Public Class MouseCursor
         Implements IMouseCursor
 
-        Private m_CursorID As Object
-
         Public Sub SetCursor(ByVal cursorID As Object) Implements IMouseCursor.SetCursor
-            m_CursorID = cursorID
         End Sub
     End Class
 
@@ -277,23 +201,13 @@ End Namespace
 
 Namespace Utility.CATIDs
 
-    ''' <summary>
-    ''' The map application's command category. Registration runs only under regasm; here it keeps
-    ''' the registered class keys.
-    ''' </summary>
+    ''' <summary>The map application's command category. Registration runs only under regasm, so
+    ''' here nothing is registered.</summary>
     Public Class MxCommands
-        Private Shared ReadOnly s_Keys As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
-
         Public Shared Sub Register(ByVal regKey As String)
-            SyncLock s_Keys
-                s_Keys.Add(regKey)
-            End SyncLock
         End Sub
 
         Public Shared Sub Unregister(ByVal regKey As String)
-            SyncLock s_Keys
-                s_Keys.Remove(regKey)
-            End SyncLock
         End Sub
     End Class
 
