@@ -137,15 +137,8 @@ Namespace Display
         Public Function [Stop]() As IEnvelope Implements INewEnvelopeFeedback.Stop
             Dim a As NTS.Coordinate = Finish()(0)
             Dim b As NTS.Coordinate = If(m_Tracking, a)
-            Dim pLowerLeft As IPoint = New PointClass
-            pLowerLeft.X = Math.Min(a.X, b.X)
-            pLowerLeft.Y = Math.Min(a.Y, b.Y)
-            Dim pUpperRight As IPoint = New PointClass
-            pUpperRight.X = Math.Max(a.X, b.X)
-            pUpperRight.Y = Math.Max(a.Y, b.Y)
             Dim pEnvelope As IEnvelope = New EnvelopeClass
-            pEnvelope.LowerLeft = pLowerLeft
-            pEnvelope.UpperRight = pUpperRight
+            pEnvelope.PutCoords(a.X, a.Y, b.X, b.Y)
             pEnvelope.SpatialReference = m_pSpatialReference
             Return pEnvelope
         End Function
