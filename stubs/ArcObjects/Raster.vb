@@ -288,8 +288,7 @@ Namespace DataSourcesRaster
                 Return m_intHeight
             End Get
             Set(value As Integer)
-                If value <= 0 Then Throw New ArgumentException("Height must be greater than zero")
-                m_intHeight = value
+                m_intHeight = Positive(value, "Height")
             End Set
         End Property
 
@@ -298,10 +297,14 @@ Namespace DataSourcesRaster
                 Return m_intWidth
             End Get
             Set(value As Integer)
-                If value <= 0 Then Throw New ArgumentException("Width must be greater than zero")
-                m_intWidth = value
+                m_intWidth = Positive(value, "Width")
             End Set
         End Property
+
+        Private Shared Function Positive(ByVal value As Integer, ByVal strName As String) As Integer
+            If value <= 0 Then Throw New ArgumentException(strName & " must be greater than zero")
+            Return value
+        End Function
 
         ''' <summary>The one band of the given raster becomes this raster's band, with its grid.</summary>
         Public Sub AppendBands(ByVal bands As IRasterBandCollection) Implements IRasterBandCollection.AppendBands

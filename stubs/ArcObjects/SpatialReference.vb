@@ -249,15 +249,17 @@ Namespace Geometry
 
         Public Function CreateGeographicCoordinateSystem(ByVal gcsType As Integer) As IGeographicCoordinateSystem _
             Implements ISpatialReferenceFactory.CreateGeographicCoordinateSystem
-            Dim pSR As IGeographicCoordinateSystem = TryCast(SpatialReferenceBridge.FromCode(gcsType), IGeographicCoordinateSystem)
-            If pSR Is Nothing Then Throw New ArgumentException("No geographic coordinate system has the code " & gcsType)
-            Return pSR
+            Return Create(Of IGeographicCoordinateSystem)(gcsType, "geographic")
         End Function
 
         Public Function CreateProjectedCoordinateSystem(ByVal pcsType As Integer) As IProjectedCoordinateSystem _
             Implements ISpatialReferenceFactory.CreateProjectedCoordinateSystem
-            Dim pSR As IProjectedCoordinateSystem = TryCast(SpatialReferenceBridge.FromCode(pcsType), IProjectedCoordinateSystem)
-            If pSR Is Nothing Then Throw New ArgumentException("No projected coordinate system has the code " & pcsType)
+            Return Create(Of IProjectedCoordinateSystem)(pcsType, "projected")
+        End Function
+
+        Private Shared Function Create(Of T As Class)(ByVal intCode As Integer, ByVal strKind As String) As T
+            Dim pSR As T = TryCast(SpatialReferenceBridge.FromCode(intCode), T)
+            If pSR Is Nothing Then Throw New ArgumentException("No " & strKind & " coordinate system has the code " & intCode)
             Return pSR
         End Function
     End Class
@@ -289,7 +291,7 @@ Namespace Geometry
         Private ReadOnly m_pLock As New Object
 
         ''' <summary>The WKT the factory holds for a code, or "" for a code it does not know.</summary>
-        Public Function WktOfCode(ByVal intCode As Integer) As String
+        Private Function WktOfCode(ByVal intCode As Integer) As String
             Select Case intCode
                 Case 4269 : Return GcsNad83
                 Case 4326 : Return GcsWgs84
@@ -402,7 +404,7 @@ Namespace Geometry
         End Function
 
         ''' <summary>The ProjNET system behind a reference, or Nothing for an unknown one.</summary>
-        Public Function ToProjNet(ByVal pSpatialReference As ISpatialReference) As CoordinateSystem
+        Private Function ToProjNet(ByVal pSpatialReference As ISpatialReference) As CoordinateSystem
             Dim pSR As SpatialReferenceBase = TryCast(pSpatialReference, SpatialReferenceBase)
             If pSR Is Nothing Then Return Nothing
             Return pSR.m_pCS
@@ -428,59 +430,6 @@ Namespace Geometry
             Return pTransform
         End Function
 
-        ''' <summary>Moves one coordinate pair from one reference into another (ProjNET).</summary>
-        Public Sub ProjectXY(ByRef x As Double, ByRef y As Double, ByVal pFrom As ISpatialReference, ByVal pTo As ISpatialReference)
-            Dim pTransform As MathTransform = TransformBetween(pFrom, pTo)
-            If pTransform Is Nothing Then Exit Sub
-            Dim xy As Double() = pTransform.Transform(New Double() {x, y})
-            x = xy(0)
-            y = xy(1)
-        End Sub
-
-        ''' <summary>
-        ''' A copy of an NTS geometry with every vertex moved from one reference into another
-        ''' (ProjNET); the geometries' Project goes through this.
-        ''' </summary>
-        Public Function ProjectGeometry(ByVal geom As NetTopologySuite.Geometries.Geometry, _
-                                        ByVal pFrom As ISpatialReference, ByVal pTo As ISpatialReference) As NetTopologySuite.Geometries.Geometry
-            If geom Is Nothing Then Return Nothing
-            Dim pCopy As NetTopologySuite.Geometries.Geometry = geom.Copy()
-            Dim pTransform As MathTransform = TransformBetween(pFrom, pTo)
-            If pTransform Is Nothing Then Return pCopy
-            pCopy.Apply(New TransformFilter(pTransform))
-            pCopy.GeometryChanged()
-            Return pCopy
-        End Function
-
-        Private Class TransformFilter
-            Implements NetTopologySuite.Geometries.ICoordinateSequenceFilter
-
-            Private ReadOnly m_pTransform As MathTransform
-
-            Public Sub New(ByVal pTransform As MathTransform)
-                m_pTransform = pTransform
-            End Sub
-
-            Public Sub Filter(ByVal seq As NetTopologySuite.Geometries.CoordinateSequence, ByVal i As Integer) _
-                Implements NetTopologySuite.Geometries.ICoordinateSequenceFilter.Filter
-                Dim xy As Double() = m_pTransform.Transform(New Double() {seq.GetX(i), seq.GetY(i)})
-                seq.SetX(i, xy(0))
-                seq.SetY(i, xy(1))
-            End Sub
-
-            Public ReadOnly Property Done As Boolean Implements NetTopologySuite.Geometries.ICoordinateSequenceFilter.Done
-                Get
-                    Return False
-                End Get
-            End Property
-
-            Public ReadOnly Property GeometryChanged As Boolean Implements NetTopologySuite.Geometries.ICoordinateSequenceFilter.GeometryChanged
-                Get
-                    Return True
-                End Get
-            End Property
-        End Class
-
         ''' <summary>Moves NTS coordinates in place from one reference into another (ProjNET).</summary>
         Public Sub TransformCoordinates(ByVal pFrom As ISpatialReference, ByVal pTo As ISpatialReference, _
                                         ByVal coords As IEnumerable(Of NetTopologySuite.Geometries.Coordinate))
@@ -500,15 +449,6 @@ Namespace Geometry
             pSpatialReference.GetFalseOriginAndUnits(x0, y0, dblUnits)
             Return 10 / dblUnits
         End Function
-
-        ''' <summary>A coordinate moved to the nearest point of the reference's XY grid.</summary>
-        Public Sub SnapXY(ByVal pSpatialReference As ISpatialReference, ByRef x As Double, ByRef y As Double)
-            If pSpatialReference Is Nothing OrElse Not pSpatialReference.HasXYPrecision() Then Exit Sub
-            Dim x0, y0, dblUnits As Double
-            pSpatialReference.GetFalseOriginAndUnits(x0, y0, dblUnits)
-            x = x0 + Math.Round((x - x0) * dblUnits) / dblUnits
-            y = y0 + Math.Round((y - y0) * dblUnits) / dblUnits
-        End Sub
     End Module
 
 End Namespace

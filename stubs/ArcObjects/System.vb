@@ -86,15 +86,11 @@ Namespace esriSystem
         esriLicenseUnavailable = 30
         esriLicenseFailure = 40
         esriLicenseAlreadyInitialized = 50
-        esriLicenseNotInitialized = 60
         esriLicenseCheckedOut = 70
-        esriLicenseCheckedIn = 80
     End Enum
 
     Public Enum esriExtensionState
         esriESEnabled
-        esriESDisabled
-        esriESUnavailable
     End Enum
 
 End Namespace

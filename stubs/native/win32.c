@@ -198,6 +198,31 @@ static int find_key(Lines *ls, int header, const char *key)
     return -1;
 }
 
+/* "key=value" as a new string. */
+static char *key_value(const char *key, const char *value)
+{
+    char *s = malloc(strlen(key) + strlen(value) + 2);
+    sprintf(s, "%s=%s", key, value);
+    return s;
+}
+
+/* The value of a key=value line, trimmed, as a new string. */
+static char *value_of(const char *line)
+{
+    const char *eq = strchr(line, '=');
+    return trimmed(eq + 1, eq + 1 + strlen(eq + 1));
+}
+
+/* Adds a header "[section]" at the end of the file; returns its line. */
+static int add_section(Lines *ls, const char *section)
+{
+    char *header = malloc(strlen(section) + 3);
+    sprintf(header, "[%s]", section);
+    add_line(ls, ls->n, header, strlen(header));
+    free(header);
+    return ls->n - 1;
+}
+
 /* Copies text into buf (size bytes), cut to fit; returns the characters copied. */
 static unsigned copy_text(char *buf, unsigned size, const char *text)
 {
@@ -267,8 +292,7 @@ unsigned GetPrivateProfileStringA(const char *section, const char *key, const ch
     }
     i = h >= 0 ? find_key(&ls, h, key) : -1;
     if (i >= 0) {
-        const char *eq = strchr(ls.v[i], '=');
-        char *value = trimmed(eq + 1, eq + 1 + strlen(eq + 1));
+        char *value = value_of(ls.v[i]);
         size_t len = strlen(value);
         if (len >= 2 && (value[0] == '"' || value[0] == '\'') && value[len - 1] == value[0]) {
             value[len - 1] = 0;
@@ -309,10 +333,8 @@ unsigned GetPrivateProfileSectionA(const char *section, char *buf, unsigned size
             char *k = key_of(ls.v[i]);
             if (k) {
                 /* key=value, each side trimmed */
-                const char *eq = strchr(ls.v[i], '=');
-                char *value = trimmed(eq + 1, eq + 1 + strlen(eq + 1));
-                char *entry = malloc(strlen(k) + strlen(value) + 2);
-                sprintf(entry, "%s=%s", k, value);
+                char *value = value_of(ls.v[i]);
+                char *entry = key_value(k, value);
                 complete = list_add(buf, size, &used, entry);
                 free(entry);
                 free(value);
@@ -348,28 +370,18 @@ int WritePrivateProfileStringA(const char *section, const char *key, const char 
             /* a null value deletes the key */
             if (i >= 0) remove_lines(&ls, i, i + 1);
         } else {
-            line = malloc(strlen(key) + strlen(value) + 2);
-            sprintf(line, "%s=%s", key, value);
             if (i >= 0) {
                 /* the key keeps its spelling in the file; only the value changes */
                 char *k = key_of(ls.v[i]);
-                free(line);
-                line = malloc(strlen(k) + strlen(value) + 2);
-                sprintf(line, "%s=%s", k, value);
-                free(k);
                 free(ls.v[i]);
-                ls.v[i] = line;
+                ls.v[i] = key_value(k, value);
+                free(k);
             } else {
-                if (h < 0) {
-                    char *header = malloc(strlen(section) + 3);
-                    sprintf(header, "[%s]", section);
-                    add_line(&ls, ls.n, header, strlen(header));
-                    free(header);
-                    h = ls.n - 1;
-                }
+                if (h < 0) h = add_section(&ls, section);
                 /* after the section's last key, before any blank lines that end it */
                 i = section_end(&ls, h);
                 while (i > h + 1 && ls.v[i - 1][strspn(ls.v[i - 1], " \t")] == 0) i--;
+                line = key_value(key, value);
                 add_line(&ls, i, line, strlen(line));
                 free(line);
             }
@@ -389,15 +401,10 @@ int WritePrivateProfileSectionA(const char *section, const char *data, const cha
     if (section == NULL || file == NULL) return 0;
     load(file, &ls);
     h = find_section(&ls, section);
-    if (h < 0) {
-        char *header = malloc(strlen(section) + 3);
-        sprintf(header, "[%s]", section);
-        add_line(&ls, ls.n, header, strlen(header));
-        free(header);
-        h = ls.n - 1;
-    } else {
+    if (h < 0)
+        h = add_section(&ls, section);
+    else
         remove_lines(&ls, h + 1, section_end(&ls, h));
-    }
     at = h + 1;
     for (p = data; p && *p; p += strlen(p) + 1) add_line(&ls, at++, p, strlen(p));
     ok = save(file, &ls);
