@@ -54,8 +54,17 @@ Public Class GdbTests
         Return TestData.ReadGeometries(Path.Combine(m_dir, strName & ".shp"))
     End Function
 
+    ''' <summary>The values of one text field of <name>.dbf, in record order.</summary>
+    Private Function Column(ByVal strName As String, ByVal strField As String) As String()
+        Return TestData.ReadDbf(Path.Combine(m_dir, strName & ".dbf")).Select(Function(r) CStr(r(strField))).ToArray()
+    End Function
+
+    Private Function FClass(ByVal strName As String) As IFeatureClass
+        Return m_gdb.OpenFClassFromShapefile(m_dir, strName)
+    End Function
+
     Private Function Fields(ByVal strName As String) As IFields
-        Return m_gdb.OpenFClassFromShapefile(m_dir, strName).Fields
+        Return FClass(strName).Fields
     End Function
 
     Private Shared Function FieldNames(ByVal pFields As IFields) As String()
@@ -63,7 +72,7 @@ Public Class GdbTests
     End Function
 
     Private Function SpatialRef(ByVal strShapefile As String) As ISpatialReference
-        Return CType(m_gdb.OpenFClassFromShapefile(m_dir, strShapefile), IGeoDataset).SpatialReference
+        Return CType(FClass(strShapefile), IGeoDataset).SpatialReference
     End Function
 
     ''' <summary>Geodatabase g.mdb: dataset "ds" holding class "inds" (2 squares), class "alone" (3).</summary>
@@ -117,6 +126,13 @@ Public Class GdbTests
         Return pField
     End Function
 
+    ''' <summary>Table strName (one text field NOTE) in g.mdb.</summary>
+    Private Sub NotesTable(ByVal strName As String)
+        Dim pFields As IFieldsEdit = New Fields
+        pFields.AddField(TextField("NOTE", 20))
+        m_gdb.CreateGDBTable(Nothing, m_dir, "g", strName, pFields)
+    End Sub
+
     Private Function PolygonFields(Optional ByVal strLike As String = "alone") As IFields
         Return m_gdb.SetupFieldsNoAttributes(Nothing, SpatialRef(strLike), esriGeometryType.esriGeometryPolygon, False, False)
     End Function
@@ -128,9 +144,7 @@ Public Class GdbTests
         WriteSquares("sub", 3)
         WriteTable("tbl")
         MakeGeodatabase()
-        Dim pGtbl As IFieldsEdit = New Fields
-        pGtbl.AddField(TextField("NOTE", 20))
-        m_gdb.CreateGDBTable(Nothing, m_dir, "g", "gtbl", pGtbl)
+        NotesTable("gtbl")
 
         Assert.Equal(3, m_gdb.OpenFClassFromShapefile(m_dir, "SUB").FeatureCount(Nothing))
         Assert.Equal(1, m_gdb.OpenDBFTable(m_dir, "TBL").RowCount(Nothing))
@@ -195,7 +209,7 @@ Public Class GdbTests
         ' A shapefile holding only Shape; a second call replaces the first (with its features).
         Dim pShp As IFeatureClass = m_gdb.CreateShapefile(Nothing, m_dir, "made", PolygonFields())
         Dim pFeature As IFeature = pShp.CreateFeature()
-        pFeature.Shape = m_gdb.OpenFClassFromShapefile(m_dir, "alone").Search(Nothing, False).NextFeature.ShapeCopy
+        pFeature.Shape = FClass("alone").Search(Nothing, False).NextFeature.ShapeCopy
         pFeature.Store()
         Assert.Single(Shapes("made"))
         pShp = m_gdb.CreateShapefile(Nothing, m_dir, "made", PolygonFields())
@@ -225,9 +239,7 @@ Public Class GdbTests
             m_gdb.SetupFieldsNoAttributes(Nothing, Nothing, esriGeometryType.esriGeometryPolyline, False, False))
         Assert.Equal("ds", pInDS.FeatureDataset.Name)
         m_gdb.CreateGDBFClass(Nothing, m_dir, "g", "", "polys", PolygonFields())
-        Dim pTableFields As IFieldsEdit = New Fields
-        pTableFields.AddField(TextField("NOTE", 20))
-        m_gdb.CreateGDBTable(Nothing, m_dir, "g", "notes", pTableFields)
+        NotesTable("notes")
         Assert.Equal({"polys", "notes", "ds:lines"}, GdbContents("g"))
         Assert.Equal({"OBJECTID", "Shape"}, FieldNames(m_gdb.OpenGDBFClass(m_dir & "\g", "polys").Fields).Take(2))
         Assert.Equal(esriGeometryType.esriGeometryPolyline, m_gdb.OpenGDBFClass(m_dir & "\g", "lines").ShapeType)
@@ -252,9 +264,7 @@ Public Class GdbTests
         Assert.Equal({"kept"}, Directory.GetFiles(m_dir).Select(Function(f) Path.GetFileNameWithoutExtension(f)).Distinct().ToArray())
 
         MakeGeodatabase()
-        Dim pNotes As IFieldsEdit = New Fields
-        pNotes.AddField(TextField("NOTE", 20))
-        m_gdb.CreateGDBTable(Nothing, m_dir, "g", "notes", pNotes)
+        NotesTable("notes")
         m_gdb.CreateGDBFDataset(Nothing, m_dir, "g", "ds2", SpatialRef("kept"))
         m_gdb.CreateGDBFClass(Nothing, m_dir, "g", "ds2", "lines", PolygonFields())
         Dim strMdb As String = m_dir & "\g.mdb"
@@ -315,13 +325,13 @@ Public Class GdbTests
         ' A query filter picks the features written to the new shapefile.
         Dim pFilter As IQueryFilter = New QueryFilter
         pFilter.WhereClause = "ID IN(1,3)"
-        Dim pOut As IFeatureClass = m_gdb.QueryFilterToShapefile(Nothing, m_gdb.OpenFClassFromShapefile(m_dir, "alone"), pFilter, "picked", m_dir)
+        Dim pOut As IFeatureClass = m_gdb.QueryFilterToShapefile(Nothing, FClass("alone"), pFilter, "picked", m_dir)
         Assert.Equal(2, pOut.FeatureCount(Nothing))
-        Assert.Equal({"n1", "n3"}, TestData.ReadDbf(Path.Combine(m_dir, "picked.dbf")).Select(Function(r) CStr(r("NAME"))).ToArray())
+        Assert.Equal({"n1", "n3"}, Column("picked", "NAME"))
 
         m_gdb.GDBFClassToShape(Nothing, m_dir & "\g", "inds", m_dir, "fromgdb", esriGeometryType.esriGeometryPolygon, Nothing, Nothing)
         Assert.Equal(2, Shapes("fromgdb").Count)
-        Assert.Equal({"n1", "n2"}, TestData.ReadDbf(Path.Combine(m_dir, "fromgdb.dbf")).Select(Function(r) CStr(r("NAME"))).ToArray())
+        Assert.Equal({"n1", "n2"}, Column("fromgdb", "NAME"))
 
         m_gdb.CreateGeodatabase(Nothing, m_dir, "g2")
         m_gdb.CreateGDBFDataset(Nothing, m_dir, "g2", "target", SpatialRef("alone"))
@@ -347,7 +357,7 @@ Public Class GdbTests
         Dim lines As List(Of NG.Geometry) = Shapes("fromcad")
         Assert.Equal(2, lines.Count)
         Assert.Equal(10.0, lines(0).Length, 6)
-        Assert.Equal({"ROADS", "CURBS"}, TestData.ReadDbf(Path.Combine(m_dir, "fromcad.dbf")).Select(Function(r) CStr(r("Layer"))).ToArray())
+        Assert.Equal({"ROADS", "CURBS"}, Column("fromcad", "Layer"))
     End Sub
 
     <Fact>
@@ -357,7 +367,7 @@ Public Class GdbTests
         Dim pMap As ESRI.ArcGIS.Carto.IMap = CType(pApp.Document, ESRI.ArcGIS.ArcMapUI.IMxDocument).FocusMap
         Dim pLayer As ESRI.ArcGIS.Carto.IFeatureLayer = New ESRI.ArcGIS.Carto.FeatureLayer
         pLayer.Name = "parcels"
-        pLayer.FeatureClass = m_gdb.OpenFClassFromShapefile(m_dir, "parcels")
+        pLayer.FeatureClass = FClass("parcels")
         pMap.AddLayer(pLayer)
         Dim pFilter As IQueryFilter = New QueryFilter
         pFilter.WhereClause = "ID IN(2,4)"
@@ -366,7 +376,7 @@ Public Class GdbTests
 
         Dim pOut As IFeatureClass = m_gdb.SelectedFeaturesToShapefile(pApp, pLayer, "chosen", m_dir)
         Assert.Equal(2, pOut.FeatureCount(Nothing))
-        Assert.Equal({"n2", "n4"}, TestData.ReadDbf(Path.Combine(m_dir, "chosen.dbf")).Select(Function(r) CStr(r("NAME"))).ToArray())
+        Assert.Equal({"n2", "n4"}, Column("chosen", "NAME"))
 
         ' Deleting the shapefile takes the map layer of that name with it.
         Dim pChosen As ESRI.ArcGIS.Carto.IFeatureLayer = New ESRI.ArcGIS.Carto.FeatureLayer
@@ -383,7 +393,7 @@ Public Class GdbTests
     <Fact>
     Public Sub GeometryToFClass()
         MakeGeodatabase()
-        Dim pGeometry As IGeometry = m_gdb.OpenFClassFromShapefile(m_dir, "alone").Search(Nothing, False).NextFeature.ShapeCopy
+        Dim pGeometry As IGeometry = FClass("alone").Search(Nothing, False).NextFeature.ShapeCopy
 
         Dim pShp As IFeatureClass = m_gdb.GeometryToFClass(Nothing, pGeometry, m_dir, "one")
         Assert.Equal(1, pShp.FeatureCount(Nothing))
@@ -403,16 +413,16 @@ Public Class GdbTests
         Dim repeated As NG.Geometry = NG.GeometryFactory.Default.CreatePolygon(New NG.Coordinate() {
             New NG.Coordinate(0, 0), New NG.Coordinate(0, 10), New NG.Coordinate(0, 10), New NG.Coordinate(10, 10), New NG.Coordinate(10, 0), New NG.Coordinate(0, 0)})
         WriteShapes("dirty", {repeated, NG.Polygon.Empty, TestData.Rect(20, 0, 30, 10)})
-        m_gdb.CleanShapes(m_gdb.OpenFClassFromShapefile(m_dir, "dirty"))
+        m_gdb.CleanShapes(FClass("dirty"))
 
         Dim cleaned As List(Of NG.Geometry) = Shapes("dirty")
-        Assert.Equal({"n1", "n3"}, TestData.ReadDbf(Path.Combine(m_dir, "dirty.dbf")).Select(Function(r) CStr(r("NAME"))).ToArray())
+        Assert.Equal({"n1", "n3"}, Column("dirty", "NAME"))
         Assert.Equal({5, 5}, cleaned.Select(Function(g) g.NumPoints).ToArray())
         Assert.Equal({100.0, 100.0}, cleaned.Select(Function(g) Math.Round(g.Area, 6)).ToArray())
 
         ' A line of no length is removed too.
         WriteShapes("lines", {TestData.Line(5, 5, 5, 5), TestData.Line(0, 0, 3, 4)})
-        m_gdb.CleanShapes(m_gdb.OpenFClassFromShapefile(m_dir, "lines"))
+        m_gdb.CleanShapes(FClass("lines"))
         Assert.Equal({5.0}, Shapes("lines").Select(Function(g) Math.Round(g.Length, 6)).ToArray())
     End Sub
 
@@ -423,15 +433,15 @@ Public Class GdbTests
             CType(TestData.Rect(0, 0, 10, 10).ExteriorRing, NG.LinearRing), {CType(TestData.Rect(2, 2, 4, 4).ExteriorRing, NG.LinearRing)})
         Dim multi As NG.Geometry = NG.GeometryFactory.Default.CreateMultiPolygon({holed, TestData.Rect(20, 0, 25, 5)})
         WriteShapes("parts", {multi, TestData.Rect(50, 0, 51, 1)})
-        m_gdb.Explode(Nothing, m_gdb.OpenFClassFromShapefile(m_dir, "parts"), "exploded")
+        m_gdb.Explode(Nothing, FClass("parts"), "exploded")
 
         Dim pieces As List(Of NG.Geometry) = Shapes("exploded")
         Assert.Equal({96.0, 25.0, 1.0}, pieces.Select(Function(g) Math.Round(g.Area, 6)).ToArray())
-        Assert.Equal({"n1", "n1", "n2"}, TestData.ReadDbf(Path.Combine(m_dir, "exploded.dbf")).Select(Function(r) CStr(r("NAME"))).ToArray())
+        Assert.Equal({"n1", "n1", "n2"}, Column("exploded", "NAME"))
 
         ' Lines: one feature per path.
         WriteShapes("roads", {NG.GeometryFactory.Default.CreateMultiLineString({TestData.Line(0, 0, 1, 0), TestData.Line(5, 5, 5, 8)})})
-        m_gdb.Explode(Nothing, m_gdb.OpenFClassFromShapefile(m_dir, "roads"), "roadparts")
+        m_gdb.Explode(Nothing, FClass("roads"), "roadparts")
         Assert.Equal({1.0, 3.0}, Shapes("roadparts").Select(Function(g) Math.Round(g.Length, 6)).ToArray())
 
         ' Multipoints: one-point multipoints.
@@ -440,9 +450,9 @@ Public Class GdbTests
         Dim wells As New NetTopologySuite.Features.Feature(NG.GeometryFactory.Default.CreateMultiPointFromCoords(
             {New NG.Coordinate(1, 2), New NG.Coordinate(3, 4), New NG.Coordinate(5, 6)}), pAttributes)
         NetTopologySuite.IO.Esri.Shapefile.WriteAllFeatures({wells}, Path.Combine(m_dir, "wells.shp"), TestData.PrjFeet)
-        m_gdb.Explode(Nothing, m_gdb.OpenFClassFromShapefile(m_dir, "wells"), "wellparts")
+        m_gdb.Explode(Nothing, FClass("wells"), "wellparts")
         Assert.Equal({"MULTIPOINT ((1 2))", "MULTIPOINT ((3 4))", "MULTIPOINT ((5 6))"}, Shapes("wellparts").Select(Function(g) g.AsText()).ToArray())
-        Assert.Equal({"wells", "wells", "wells"}, TestData.ReadDbf(Path.Combine(m_dir, "wellparts.dbf")).Select(Function(r) CStr(r("NAME"))).ToArray())
+        Assert.Equal({"wells", "wells", "wells"}, Column("wellparts", "NAME"))
     End Sub
 
     <Fact>

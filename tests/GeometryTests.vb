@@ -13,6 +13,7 @@ Imports Xunit
 Public Class GeometryTests
 
     Private ReadOnly m_Geo As New CGeometry("GeometryTests", norbelorLogCategory.norbelorUtilities, norbelorLogPath.norbelorLogPath)
+    Private ReadOnly m_SR As ISpatialReference = Grid()
 
     Private Shared Function Grid(Optional ByVal dblUnits As Double = 1000) As ISpatialReference
         Dim pSR As ISpatialReference = New UnknownCoordinateSystemClass
@@ -55,17 +56,16 @@ Public Class GeometryTests
 
     <Fact>
     Public Sub IntersectsTwoPolygonsAsUpdateHydroDoes()
-        Dim pSR As ISpatialReference = Grid()
-        Dim pSub As IGeometry = Square(0, 0, 100, pSR)
-        Dim pLand As IGeometry = Square(50, 50, 100, pSR)
+        Dim pSub As IGeometry = Square(0, 0, 100, m_SR)
+        Dim pLand As IGeometry = Square(50, 50, 100, m_SR)
         m_Geo.SimplifyNorbelor(pSub)
         m_Geo.SimplifyNorbelor(pLand)
         Dim pOut As IGeometry = m_Geo.IntersectNorbelor(pSub, pLand, esriGeometryDimension.esriGeometry2Dimension)
         Assert.Equal(2500, Area(pOut), 6)
-        Assert.Same(pSR, pOut.SpatialReference)
+        Assert.Same(m_SR, pOut.SpatialReference)
 
         ' Shapes that only touch give an empty polygon of area 0, never Nothing.
-        Dim pNext As IGeometry = Square(100, 0, 100, pSR)
+        Dim pNext As IGeometry = Square(100, 0, 100, m_SR)
         Dim blnOK As Boolean
         Dim pNone As IGeometry = m_Geo.IntersectNorbelor(pSub, pNext, esriGeometryDimension.esriGeometry2Dimension, blnOK)
         Assert.True(blnOK)
@@ -76,9 +76,8 @@ Public Class GeometryTests
 
     <Fact>
     Public Sub UnionsTwoPolygons()
-        Dim pSR As ISpatialReference = Grid()
-        Dim pA As IGeometry = Square(0, 0, 100, pSR)
-        Dim pB As IGeometry = Square(50, 50, 100, pSR)
+        Dim pA As IGeometry = Square(0, 0, 100, m_SR)
+        Dim pB As IGeometry = Square(50, 50, 100, m_SR)
         Dim pOut As IGeometry = m_Geo.UnionNorbelor(pA, pB)
         Assert.Equal(17500, Area(pOut), 6)
         Assert.Equal(1, Parts(pOut))
@@ -88,9 +87,8 @@ Public Class GeometryTests
 
     <Fact>
     Public Sub DifferenceAndSymmetricDifferenceOfTwoPolygons()
-        Dim pSR As ISpatialReference = Grid()
-        Dim pA As IGeometry = Square(0, 0, 100, pSR)
-        Dim pB As IGeometry = Square(50, 50, 100, pSR)
+        Dim pA As IGeometry = Square(0, 0, 100, m_SR)
+        Dim pB As IGeometry = Square(50, 50, 100, m_SR)
         Assert.Equal(7500, Area(m_Geo.DifferenceNorbelor(pA, pB)), 6)
         Dim pSym As IGeometry = m_Geo.SymmetricDiffNorbelor(pA, pB)
         Assert.Equal(15000, Area(pSym), 6)
@@ -99,17 +97,16 @@ Public Class GeometryTests
 
     <Fact>
     Public Sub CutsAPolygonAndAPolylineIntoLeftAndRight()
-        Dim pSR As ISpatialReference = Grid()
         ' The cutter runs north along x = 30: the left side is west of it.
-        Dim pCutter As IPolyline = Shape(New Polyline, pSR, 30, -10, 30, 110)
+        Dim pCutter As IPolyline = Shape(New Polyline, m_SR, 30, -10, 30, 110)
         Dim pLeft As IGeometry = Nothing
         Dim pRight As IGeometry = Nothing
-        m_Geo.CutNorbelor(Square(0, 0, 100, pSR), pCutter, pLeft, pRight)
+        m_Geo.CutNorbelor(Square(0, 0, 100, m_SR), pCutter, pLeft, pRight)
         Assert.Equal(3000, Area(pLeft), 6)
         Assert.Equal(7000, Area(pRight), 6)
         Assert.Equal(30, pLeft.Envelope.XMax, 6)
 
-        m_Geo.CutNorbelor(Shape(New Polyline, pSR, 0, 50, 100, 50), pCutter, pLeft, pRight)
+        m_Geo.CutNorbelor(Shape(New Polyline, m_SR, 0, 50, 100, 50), pCutter, pLeft, pRight)
         Assert.Equal(30, CType(pLeft, IPolyline).Length, 6)
         Assert.Equal(70, CType(pRight, IPolyline).Length, 6)
     End Sub
@@ -118,24 +115,22 @@ Public Class GeometryTests
 
     <Fact>
     Public Sub CrossesTellsCrossingLines()
-        Dim pSR As ISpatialReference = Grid()
-        Assert.True(m_Geo.CrossesNorbelor(Shape(New Polyline, pSR, 0, 0, 10, 10), Shape(New Polyline, pSR, 0, 10, 10, 0)))
-        Assert.False(m_Geo.CrossesNorbelor(Shape(New Polyline, pSR, 0, 0, 10, 0), Shape(New Polyline, pSR, 0, 5, 10, 5)))
+        Assert.True(m_Geo.CrossesNorbelor(Shape(New Polyline, m_SR, 0, 0, 10, 10), Shape(New Polyline, m_SR, 0, 10, 10, 0)))
+        Assert.False(m_Geo.CrossesNorbelor(Shape(New Polyline, m_SR, 0, 0, 10, 0), Shape(New Polyline, m_SR, 0, 5, 10, 5)))
     End Sub
 
     <Fact>
     Public Sub AlterPrecisionRelRunsEachRelation()
-        Dim pSR As ISpatialReference = Grid()
-        Dim pBig As IGeometry = Square(0, 0, 100, pSR)
+        Dim pBig As IGeometry = Square(0, 0, 100, m_SR)
         Dim cases As New List(Of Tuple(Of String, IGeometry, Boolean)) From {
-            Tuple.Create("CONTAINS", Square(10, 10, 10, pSR), True),
-            Tuple.Create("Within", Square(-10, -10, 200, pSR), True),
-            Tuple.Create("DISJOINT", Square(200, 200, 10, pSR), True),
-            Tuple.Create("EQUALS", Square(0, 0, 100, pSR), True),
-            Tuple.Create("OVERLAPS", Square(50, 50, 100, pSR), True),
-            Tuple.Create("TOUCHES", Square(100, 0, 50, pSR), True),
-            Tuple.Create("CROSSES", Shape(New Polyline, pSR, -10, 50, 110, 50), True),
-            Tuple.Create("TOUCHES", Square(10, 10, 10, pSR), False)}
+            Tuple.Create("CONTAINS", Square(10, 10, 10, m_SR), True),
+            Tuple.Create("Within", Square(-10, -10, 200, m_SR), True),
+            Tuple.Create("DISJOINT", Square(200, 200, 10, m_SR), True),
+            Tuple.Create("EQUALS", Square(0, 0, 100, m_SR), True),
+            Tuple.Create("OVERLAPS", Square(50, 50, 100, m_SR), True),
+            Tuple.Create("TOUCHES", Square(100, 0, 50, m_SR), True),
+            Tuple.Create("CROSSES", Shape(New Polyline, m_SR, -10, 50, 110, 50), True),
+            Tuple.Create("TOUCHES", Square(10, 10, 10, m_SR), False)}
         For Each c In cases
             Dim strOp As String = c.Item1
             Dim blnResult As Boolean = Not c.Item3
@@ -144,16 +139,15 @@ Public Class GeometryTests
             Assert.Equal(c.Item1, strOp)
         Next
         ' The input keeps its own spatial reference object.
-        Assert.Same(pSR, pBig.SpatialReference)
+        Assert.Same(m_SR, pBig.SpatialReference)
     End Sub
 
     ' ---- 3. Simplify and clone ----
 
     <Fact>
     Public Sub SimplifyReplacesTheCallersVariableWithASimplifiedCopy()
-        Dim pSR As ISpatialReference = Grid()
         ' A bow tie: its two triangles cross at (5,5).
-        Dim pBow As IGeometry = Shape(New Polygon, pSR, 0, 0, 10, 10, 10, 0, 0, 10)
+        Dim pBow As IGeometry = Shape(New Polygon, m_SR, 0, 0, 10, 10, 10, 0, 0, 10)
         Dim pOriginal As IGeometry = pBow
         Dim blnOK As Boolean
         m_Geo.SimplifyNorbelor(pBow, False, blnOK)
@@ -165,7 +159,7 @@ Public Class GeometryTests
         Assert.Equal(1, Parts(pOriginal))
 
         ' The copy is snapped to the 0.001 grid first.
-        Dim pLine As IGeometry = Shape(New Polyline, pSR, 0.00049, 0, 10.0004, 0)
+        Dim pLine As IGeometry = Shape(New Polyline, m_SR, 0.00049, 0, 10.0004, 0)
         m_Geo.ForceSimplifyNorbelor(pLine)
         Assert.Equal(0, CType(pLine, IPolyline).FromPoint.X)
         Assert.Equal(10, CType(pLine, IPolyline).ToPoint.X)
@@ -173,8 +167,7 @@ Public Class GeometryTests
 
     <Fact>
     Public Sub SimplifyLeavesWhatItCannotSimplify()
-        Dim pSR As ISpatialReference = Grid()
-        Dim inputs As IGeometry() = {Pt(1, 2, pSR), New Polygon With {.SpatialReference = pSR}, Square(0, 0, 10, Nothing), Nothing}
+        Dim inputs As IGeometry() = {Pt(1, 2, m_SR), New Polygon With {.SpatialReference = m_SR}, Square(0, 0, 10, Nothing), Nothing}
         For Each pIn As IGeometry In inputs
             Dim g As IGeometry = pIn
             Dim blnOK As Boolean = True
@@ -188,13 +181,12 @@ Public Class GeometryTests
 
     <Fact>
     Public Sub CloneGeometryGivesAnIndependentCopy()
-        Dim pSR As ISpatialReference = Grid()
-        Dim pA As IGeometry = Square(0, 0, 10, pSR)
+        Dim pA As IGeometry = Square(0, 0, 10, m_SR)
         Dim pB As IGeometry = m_Geo.CloneGeometry(pA)
-        CType(pB, IPointCollection).AddPoint(Pt(20, 20, pSR))
+        CType(pB, IPointCollection).AddPoint(Pt(20, 20, m_SR))
         Assert.Equal(5, CType(pA, IPointCollection).PointCount)
         Assert.Equal(6, CType(pB, IPointCollection).PointCount)
-        Assert.Same(pSR, pB.SpatialReference)
+        Assert.Same(m_SR, pB.SpatialReference)
         Assert.Null(m_Geo.CloneGeometry(Nothing))
     End Sub
 
@@ -205,9 +197,8 @@ Public Class GeometryTests
     ''' </summary>
     <Fact>
     Public Sub PrecisionRetriesRecoverFailedOperations()
-        Dim pSR As ISpatialReference = Grid()
-        Dim pBow As IGeometry = Shape(New Polygon, pSR, 0, 0, 10, 10, 10, 0, 0, 10)
-        Dim pSq As IGeometry = Square(0, 0, 10, pSR)
+        Dim pBow As IGeometry = Shape(New Polygon, m_SR, 0, 0, 10, 10, 10, 0, 0, 10)
+        Dim pSq As IGeometry = Square(0, 0, 10, m_SR)
         Dim blnOK As Boolean
         Dim pOut As IGeometry = m_Geo.IntersectNorbelor(pBow, pSq, esriGeometryDimension.esriGeometry2Dimension, blnOK)
         Assert.True(blnOK)
@@ -216,7 +207,7 @@ Public Class GeometryTests
 
         Dim strOp As String = "CONTAINS"
         Dim blnResult As Boolean = True
-        m_Geo.AlterPrecisionRel(strOp, Shape(New Polygon, pSR, 0, 0, 10, 10, 10, 0, 0, 10), Pt(1, 5, pSR), blnResult)
+        m_Geo.AlterPrecisionRel(strOp, Shape(New Polygon, m_SR, 0, 0, 10, 10, 10, 0, 0, 10), Pt(1, 5, m_SR), blnResult)
         Assert.Equal("failed", strOp)
         Assert.False(blnResult)
 
@@ -240,9 +231,8 @@ Public Class GeometryTests
     ''' <summary>Nothing, empty or unreferenced inputs: the overlays return Nothing, Union a copy of the other shape.</summary>
     <Fact>
     Public Sub OverlaysRefuseMissingInputs()
-        Dim pSR As ISpatialReference = Grid()
-        Dim pA As IGeometry = Square(0, 0, 100, pSR)
-        Dim pEmpty As IGeometry = New Polygon With {.SpatialReference = pSR}
+        Dim pA As IGeometry = Square(0, 0, 100, m_SR)
+        Dim pEmpty As IGeometry = New Polygon With {.SpatialReference = m_SR}
         Dim pNoSR As IGeometry = Square(0, 0, 100, Nothing)
         For Each pOther As IGeometry In {Nothing, pEmpty, pNoSR}
             Assert.Null(m_Geo.IntersectNorbelor(pA, pOther, esriGeometryDimension.esriGeometry2Dimension))
@@ -253,7 +243,7 @@ Public Class GeometryTests
         Assert.NotSame(pA, pCopy)
         Assert.Equal(10000, Area(pCopy), 6)
         Assert.Equal(10000, Area(m_Geo.UnionNorbelor(pA, pEmpty)), 6)
-        Assert.Null(m_Geo.UnionNorbelor(pA, Shape(New Polyline, pSR, 0, 0, 1, 1)))
+        Assert.Null(m_Geo.UnionNorbelor(pA, Shape(New Polyline, m_SR, 0, 0, 1, 1)))
         Assert.Null(m_Geo.UnionNorbelor(pA, pNoSR))
     End Sub
 
@@ -298,8 +288,7 @@ Public Class GeometryTests
 
     <Fact>
     Public Sub BuffersAPolygonAndVerifiesIt()
-        Dim pSR As ISpatialReference = Grid()
-        Dim pSq As IGeometry = Square(0, 0, 100, pSR)
+        Dim pSq As IGeometry = Square(0, 0, 100, m_SR)
         Dim dblDist As Double = 10
         Dim blnVerified As Boolean
         Dim pOut As IGeometry = m_Geo.BufferNorbelor(pSq, dblDist, True, blnVerified)
@@ -318,10 +307,9 @@ Public Class GeometryTests
 
     <Fact>
     Public Sub ConvexHullOfABentAndAStraightLine()
-        Dim pSR As ISpatialReference = Grid()
-        Assert.Equal(50, Area(m_Geo.ConvexHullNorbelor(Shape(New Polyline, pSR, 0, 0, 10, 0, 10, 10))), 6)
+        Assert.Equal(50, Area(m_Geo.ConvexHullNorbelor(Shape(New Polyline, m_SR, 0, 0, 10, 0, 10, 10))), 6)
         ' A straight line has no area, so it gets a buffer of a thousandth of its length.
-        Dim pThin As IGeometry = m_Geo.ConvexHullNorbelor(Shape(New Polyline, pSR, 0, 0, 500, 0))
+        Dim pThin As IGeometry = m_Geo.ConvexHullNorbelor(Shape(New Polyline, m_SR, 0, 0, 500, 0))
         Assert.Equal(esriGeometryType.esriGeometryPolygon, pThin.GeometryType)
         Assert.InRange(Area(pThin), 499, 501)
         Assert.Equal(0.5, pThin.Envelope.YMax, 3)
@@ -329,23 +317,21 @@ Public Class GeometryTests
 
     <Fact>
     Public Sub CircleIsARegularPolygonOfTheAskedVertexCount()
-        Dim pSR As ISpatialReference = Grid()
         For Each n As Integer In {8, 11}
-            Dim pCircle As IPolygon = m_Geo.CircleNorbelor(Pt(100, 100, pSR), 10, n)
+            Dim pCircle As IPolygon = m_Geo.CircleNorbelor(Pt(100, 100, m_SR), 10, n)
             ' Closed rings repeat their first vertex.
             Assert.Equal(n + 1, CType(pCircle, IPointCollection).PointCount)
             Assert.Equal(n / 2 * 100 * Math.Sin(2 * Math.PI / n), Area(pCircle), 2)
             Assert.Equal(110, pCircle.Envelope.XMax, 3)
         Next
-        Assert.Null(m_Geo.CircleNorbelor(Pt(0, 0, pSR), 10, 2))
+        Assert.Null(m_Geo.CircleNorbelor(Pt(0, 0, m_SR), 10, 2))
     End Sub
 
     <Fact>
     Public Sub EnvelopeToPolygonDrawsTheRectangleClockwise()
-        Dim pSR As ISpatialReference = Grid()
         Dim pEnv As IEnvelope = New EnvelopeClass
         pEnv.PutCoords(0, 0, 30, 20)
-        pEnv.SpatialReference = pSR
+        pEnv.SpatialReference = m_SR
         Dim pPoly As IPolygon = m_Geo.EnvelopeToPolygon(pEnv)
         Assert.Equal(600, Area(pPoly), 6)
         Assert.Equal(5, CType(pPoly, IPointCollection).PointCount)
@@ -358,24 +344,22 @@ Public Class GeometryTests
 
     <Fact>
     Public Sub ConvertsPartsToPolygonsAndPolylines()
-        Dim pSR As ISpatialReference = Grid()
-        Dim pRing As IRing = CType(Square(0, 0, 10, pSR), IGeometryCollection).Geometry(0)
+        Dim pRing As IRing = CType(Square(0, 0, 10, m_SR), IGeometryCollection).Geometry(0)
         Assert.Equal(100, Area(m_Geo.RingToPolygon(pRing)), 6)
 
-        Dim pLines As IGeometryCollection = Shape(New Polyline, pSR, 0, 0, 0, 10, 10, 10, 10, 0, 0, 0)
+        Dim pLines As IGeometryCollection = Shape(New Polyline, m_SR, 0, 0, 0, 10, 10, 10, 10, 0, 0, 0)
         Dim pClosed As IPath = pLines.Geometry(0)
         Assert.Equal(100, Area(m_Geo.PathToPolygon(pClosed)), 6)
         Assert.Equal(40, m_Geo.PathToPolyline(pClosed).Length, 6)
 
-        Dim pOpen As IPath = CType(Shape(New Polyline, pSR, 0, 0, 10, 0), IGeometryCollection).Geometry(0)
+        Dim pOpen As IPath = CType(Shape(New Polyline, m_SR, 0, 0, 10, 0), IGeometryCollection).Geometry(0)
         Assert.Null(m_Geo.PathToPolygon(pOpen))
         Assert.Null(m_Geo.PathToPolyline(Nothing))
     End Sub
 
     <Fact>
     Public Sub ExtendedPolylineGrowsATenthAtEachEnd()
-        Dim pSR As ISpatialReference = Grid()
-        Dim pOut As IPolyline = m_Geo.ExtendedPolyline(Shape(New Polyline, pSR, 0, 0, 200, 0))
+        Dim pOut As IPolyline = m_Geo.ExtendedPolyline(Shape(New Polyline, m_SR, 0, 0, 200, 0))
         Assert.Equal(240, pOut.Length, 6)
         Assert.Equal(-20, pOut.FromPoint.X, 6)
         Assert.Equal(220, pOut.ToPoint.X, 6)
@@ -392,8 +376,7 @@ Public Class GeometryTests
 
     <Fact>
     Public Sub CleanPolygonIslandsDropsTheHoles()
-        Dim pSR As ISpatialReference = Grid()
-        Dim pIn As IPolygon = Holed(pSR)
+        Dim pIn As IPolygon = Holed(m_SR)
         Assert.Equal(9900, Area(pIn), 6)
         Dim pOut As IPolygon = m_Geo.CleanPolygonIslands(pIn)
         Assert.Equal(10000, Area(pOut), 6)
@@ -403,19 +386,17 @@ Public Class GeometryTests
 
     <Fact>
     Public Sub RemoveBayAreasFillsEnclosedRings()
-        Dim pSR As ISpatialReference = Grid()
-        Dim pOut As IPolygon = m_Geo.RemoveBayAreas(Holed(pSR))
+        Dim pOut As IPolygon = m_Geo.RemoveBayAreas(Holed(m_SR))
         Assert.Equal(10000, Area(pOut), 6)
         Assert.Equal(1, Parts(pOut))
-        Assert.Null(m_Geo.RemoveBayAreas(New Polygon With {.SpatialReference = pSR}))
+        Assert.Null(m_Geo.RemoveBayAreas(New Polygon With {.SpatialReference = m_SR}))
     End Sub
 
     <Fact>
     Public Sub RemoveDanglesDropsClosedPartsAndTheShorterOfTwoFromOnePoint()
-        Dim pSR As ISpatialReference = Grid()
-        Dim pLine As IGeometryCollection = Shape(New Polyline, pSR, 0, 0, 10, 0)
-        pLine.AddGeometry(CType(Shape(New Polyline, pSR, 0, 0, 0, 3), IGeometryCollection).Geometry(0))
-        pLine.AddGeometry(CType(Shape(New Polyline, pSR, 50, 50, 60, 50, 60, 60, 50, 50), IGeometryCollection).Geometry(0))
+        Dim pLine As IGeometryCollection = Shape(New Polyline, m_SR, 0, 0, 10, 0)
+        pLine.AddGeometry(CType(Shape(New Polyline, m_SR, 0, 0, 0, 3), IGeometryCollection).Geometry(0))
+        pLine.AddGeometry(CType(Shape(New Polyline, m_SR, 50, 50, 60, 50, 60, 60, 50, 50), IGeometryCollection).Geometry(0))
         Dim pOut As IPolyline = m_Geo.RemoveDangles(pLine)
         Assert.Equal(1, Parts(pOut))
         Assert.Equal(10, pOut.Length, 6)
@@ -425,43 +406,41 @@ Public Class GeometryTests
 
     <Fact>
     Public Sub MeasuresAPointAgainstALine()
-        Dim pSR As ISpatialReference = Grid()
-        Dim pLine As IPolyline = Shape(New Polyline, pSR, 0, 0, 10, 0, 10, 10)
-        Dim pP As IPoint = Pt(4, 3, pSR)
+        Dim pLine As IPolyline = Shape(New Polyline, m_SR, 0, 0, 10, 0, 10, 10)
+        Dim pP As IPoint = Pt(4, 3, m_SR)
         Assert.Equal(3, m_Geo.DistBtwn2Shapes(pLine, pP), 6)
         Assert.Equal(3, m_Geo.DistBtwnPointAndLine(pP, pLine), 6)
         Assert.Equal(0.2, m_Geo.PointPosition(pLine, pP), 6)
         Assert.Equal(0.2, m_Geo.PointPositionQPD(pLine, pP), 6)
         ' The line runs east first: (4,3) lies on its left, (4,-3) on its right.
         Assert.False(m_Geo.RightSideTest(pP, pLine))
-        Assert.True(m_Geo.RightSideTest(Pt(4, -3, pSR), pLine))
+        Assert.True(m_Geo.RightSideTest(Pt(4, -3, m_SR), pLine))
     End Sub
 
     <Fact>
     Public Sub SnapPointToPolylineFindsTheNearestPoint()
-        Dim pSR As ISpatialReference = Grid()
-        Dim pLine As IPolyline = Shape(New Polyline, pSR, 0, 0, 10, 0, 10, 10)
+        Dim pLine As IPolyline = Shape(New Polyline, m_SR, 0, 0, 10, 0, 10, 10)
         Dim dblDist As Double = 0
         Dim dblAlong As Double = 0
-        Dim pOut As IPoint = m_Geo.SnapPointToPolyline(pLine, Pt(4, 3, pSR), dblDist, dblAlong)
+        Dim pOut As IPoint = m_Geo.SnapPointToPolyline(pLine, Pt(4, 3, m_SR), dblDist, dblAlong)
         Assert.Equal(4, pOut.X, 6)
         Assert.Equal(0, pOut.Y, 6)
         Assert.Equal(3, dblDist, 6)
         Assert.Equal(0.2, dblAlong, 6)
 
         ' Beyond the end the last vertex is nearest; on the line the point is its own snap (distance 0).
-        pOut = m_Geo.SnapPointToPolyline(pLine, Pt(12, 14, pSR), dblDist, dblAlong)
+        pOut = m_Geo.SnapPointToPolyline(pLine, Pt(12, 14, m_SR), dblDist, dblAlong)
         Assert.Equal(10, pOut.X, 6)
         Assert.Equal(10, pOut.Y, 6)
         Assert.Equal(1, dblAlong, 6)
-        pOut = m_Geo.SnapPointToPolyline(pLine, Pt(10, 5, pSR), dblDist, dblAlong)
+        pOut = m_Geo.SnapPointToPolyline(pLine, Pt(10, 5, m_SR), dblDist, dblAlong)
         Assert.Equal(5, pOut.Y, 6)
         Assert.Equal(0, dblDist)
         Assert.Equal(0.75, dblAlong, 6)
 
         ' A two-vertex line takes the projection directly.
         Dim dblUnused As Double = -9999
-        pOut = m_Geo.SnapPointToPolyline(Shape(New Polyline, pSR, 0, 0, 10, 0), Pt(4, 3, pSR), dblUnused)
+        pOut = m_Geo.SnapPointToPolyline(Shape(New Polyline, m_SR, 0, 0, 10, 0), Pt(4, 3, m_SR), dblUnused)
         Assert.Equal(4, pOut.X, 6)
         Assert.Equal(-9999, dblUnused)
     End Sub
@@ -470,13 +449,12 @@ Public Class GeometryTests
 
     <Fact>
     Public Sub VertexIntersectFindsTheMeetingPoint()
-        Dim pSR As ISpatialReference = Grid()
-        Dim pOut As IPoint = m_Geo.VertexIntersectNorbelor(Nothing, Shape(New Polyline, pSR, 0, 0, 10, 10), Shape(New Polyline, pSR, 0, 10, 10, 0), pSR)
+        Dim pOut As IPoint = m_Geo.VertexIntersectNorbelor(Nothing, Shape(New Polyline, m_SR, 0, 0, 10, 10), Shape(New Polyline, m_SR, 0, 10, 10, 0), m_SR)
         Assert.Equal(5, pOut.X, 6)
         Assert.Equal(5, pOut.Y, 6)
 
         ' A vertex within the snap tolerance (2 / 1000 * 5 = 0.01) of the other line wins.
-        pOut = m_Geo.VertexIntersectNorbelor(Nothing, Shape(New Polyline, pSR, 0, 0, 10, 0), Shape(New Polyline, pSR, 3, 0.008, 3, 10), pSR)
+        pOut = m_Geo.VertexIntersectNorbelor(Nothing, Shape(New Polyline, m_SR, 0, 0, 10, 0), Shape(New Polyline, m_SR, 3, 0.008, 3, 10), m_SR)
         Assert.Equal(3, pOut.X, 6)
         Assert.Equal(0.008, pOut.Y, 6)
 

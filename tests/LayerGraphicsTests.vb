@@ -18,12 +18,13 @@ Public Class LayerGraphicsTests
     Private Shared ReadOnly s_LogFile As String = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(GetType(CLayer).Assembly.Location), _
                                                                                "..", "Data", "Log", "Hydraulics.txt"))
 
+    Private ReadOnly m_App As IApplication = New MxApplication()
+    Private ReadOnly m_Doc As IMxDocument = CType(m_App.Document, IMxDocument)
+    Private ReadOnly m_Graphics As CGraphics = NewGraphics()
+    Private ReadOnly m_Layer As New CLayer("LayerGraphicsTests", norbelorLogCategory.norbelorHydraulics, norbelorLogPath.norbelorLogPath)
+
     Private Shared Function NewGraphics() As CGraphics
         Return New CGraphics("LayerGraphicsTests", norbelorLogCategory.norbelorHydraulics, norbelorLogPath.norbelorLogPath)
-    End Function
-
-    Private Shared Function NewLayer() As CLayer
-        Return New CLayer("LayerGraphicsTests", norbelorLogCategory.norbelorHydraulics, norbelorLogPath.norbelorLogPath)
     End Function
 
     ''' <summary>The log entries ("function: message", first line only) written from now on, read
@@ -57,8 +58,8 @@ Public Class LayerGraphicsTests
         Return CType(pColl, IPolygon)
     End Function
 
-    Private Shared Function Elements(ByVal doc As IMxDocument, ByVal name As String) As List(Of IElement)
-        Dim pLayer As IGraphicsContainer = CType(NewGraphics().GetExistingGraphicsLayer(doc, name), IGraphicsContainer)
+    Private Function Elements(ByVal name As String) As List(Of IElement)
+        Dim pLayer As IGraphicsContainer = CType(NewGraphics().GetExistingGraphicsLayer(m_Doc, name), IGraphicsContainer)
         Dim all As New List(Of IElement)
         pLayer.Reset()
         Dim pElement As IElement = pLayer.Next
@@ -69,8 +70,8 @@ Public Class LayerGraphicsTests
         Return all
     End Function
 
-    Private Shared Function SubLayerNames(ByVal doc As IMxDocument) As String()
-        Dim pComposite As ICompositeLayer = CType(doc.FocusMap.BasicGraphicsLayer, ICompositeLayer)
+    Private Function SubLayerNames() As String()
+        Dim pComposite As ICompositeLayer = CType(m_Doc.FocusMap.BasicGraphicsLayer, ICompositeLayer)
         Return Enumerable.Range(0, pComposite.Count).Select(Function(i) pComposite.Layer(i).Name).ToArray()
     End Function
 
@@ -81,23 +82,21 @@ Public Class LayerGraphicsTests
 
     <Fact>
     Public Sub AddCreateLinePointPolygonMakeNamedHiddenGraphics()
-        Dim doc As IMxDocument = CType(New MxApplication().Document, IMxDocument)
-        Dim g As CGraphics = NewGraphics()
-        g.AddCreateLine(Line(0, 0, 10, 10), doc, "Selection")
-        g.AddCreateLine(Line(0, 0, 5, 0), doc, "Selection")
-        g.AddCreateLine(Line(1, 1, 2, 2), doc, "EndLines")
-        g.AddCreateLine(Line(1, 1, 3, 3), doc, "NewTransect")
-        g.AddCreatePoint(Pt(4, 5), doc, "OnTheFlyPointUp")
-        g.AddCreatePoint(Pt(6, 7), doc, "Point")
-        g.AddCreatePolygon(Square(0, 0, 10), doc, "OnTheFlyPolygon")
-        g.AddCreatePolygon(Square(5, 5, 1), doc, "Polygon")
+        m_Graphics.AddCreateLine(Line(0, 0, 10, 10), m_Doc, "Selection")
+        m_Graphics.AddCreateLine(Line(0, 0, 5, 0), m_Doc, "Selection")
+        m_Graphics.AddCreateLine(Line(1, 1, 2, 2), m_Doc, "EndLines")
+        m_Graphics.AddCreateLine(Line(1, 1, 3, 3), m_Doc, "NewTransect")
+        m_Graphics.AddCreatePoint(Pt(4, 5), m_Doc, "OnTheFlyPointUp")
+        m_Graphics.AddCreatePoint(Pt(6, 7), m_Doc, "Point")
+        m_Graphics.AddCreatePolygon(Square(0, 0, 10), m_Doc, "OnTheFlyPolygon")
+        m_Graphics.AddCreatePolygon(Square(5, 5, 1), m_Doc, "Polygon")
 
-        Assert.Equal({"Selection", "EndLines", "NewTransect", "OnTheFlyPointUp", "Point", "OnTheFlyPolygon", "Polygon"}, SubLayerNames(doc))
-        For Each strName As String In SubLayerNames(doc)
-            Assert.False(CType(g.GetExistingGraphicsLayer(doc, strName), ILayer).Visible)
+        Assert.Equal({"Selection", "EndLines", "NewTransect", "OnTheFlyPointUp", "Point", "OnTheFlyPolygon", "Polygon"}, SubLayerNames())
+        For Each strName As String In SubLayerNames()
+            Assert.False(CType(m_Graphics.GetExistingGraphicsLayer(m_Doc, strName), ILayer).Visible)
         Next
 
-        Dim sel = Elements(doc, "Selection")
+        Dim sel = Elements("Selection")
         Assert.Equal(2, sel.Count)
         Assert.True(sel.All(Function(e) e.Locked))
         Dim pSelSym As ISimpleLineSymbol = CType(CType(sel(1), ILineElement).Symbol, ISimpleLineSymbol)
@@ -105,22 +104,22 @@ Public Class LayerGraphicsTests
         Assert.Equal(4.0, pSelSym.Width)
         Assert.Equal(5.0, CType(sel(1).Geometry, IPolyline).Length)
 
-        Dim pArrow As ILineSymbol = CType(Elements(doc, "EndLines")(0), ILineElement).Symbol
+        Dim pArrow As ILineSymbol = CType(Elements("EndLines")(0), ILineElement).Symbol
         Assert.Equal(2.0, pArrow.Width)
         Assert.Equal("0,0,0", Rgb(pArrow.Color))
-        Dim pTransect As IElement = Elements(doc, "NewTransect").Single()
+        Dim pTransect As IElement = Elements("NewTransect").Single()
         Assert.False(pTransect.Locked)
         Assert.Equal(1.0, CType(pTransect, ILineElement).Symbol.Width)
 
-        Assert.Equal("0,200,0", Rgb(CType(Elements(doc, "OnTheFlyPointUp")(0), IMarkerElement).Symbol.Color))
-        Assert.Equal("0,0,0", Rgb(CType(Elements(doc, "Point")(0), IMarkerElement).Symbol.Color))
-        Assert.Equal(6.0, CType(Elements(doc, "Point")(0).Geometry, IPoint).X)
+        Assert.Equal("0,200,0", Rgb(CType(Elements("OnTheFlyPointUp")(0), IMarkerElement).Symbol.Color))
+        Assert.Equal("0,0,0", Rgb(CType(Elements("Point")(0), IMarkerElement).Symbol.Color))
+        Assert.Equal(6.0, CType(Elements("Point")(0).Geometry, IPoint).X)
 
-        Dim pFly As ISimpleFillSymbol = CType(CType(Elements(doc, "OnTheFlyPolygon")(0), IFillShapeElement).Symbol, ISimpleFillSymbol)
+        Dim pFly As ISimpleFillSymbol = CType(CType(Elements("OnTheFlyPolygon")(0), IFillShapeElement).Symbol, ISimpleFillSymbol)
         Assert.Equal(esriSimpleFillStyle.esriSFSSolid, pFly.Style)
         Assert.Equal("143,188,143", Rgb(pFly.Color))
         Assert.Equal("0,0,0", Rgb(pFly.Outline.Color))
-        Dim pOther As ISimpleFillSymbol = CType(CType(Elements(doc, "Polygon")(0), IFillShapeElement).Symbol, ISimpleFillSymbol)
+        Dim pOther As ISimpleFillSymbol = CType(CType(Elements("Polygon")(0), IFillShapeElement).Symbol, ISimpleFillSymbol)
         Assert.Equal(esriSimpleFillStyle.esriSFSHollow, pOther.Style)
         Assert.Equal("255,0,0", Rgb(pOther.Outline.Color))
         Assert.Equal(2.0, pOther.Outline.Width)
@@ -128,68 +127,60 @@ Public Class LayerGraphicsTests
 
     <Fact>
     Public Sub AddCreateTextKeepsOneLabelExceptOnAxisLabels()
-        Dim doc As IMxDocument = CType(New MxApplication().Document, IMxDocument)
-        Dim g As CGraphics = NewGraphics()
-        g.AddCreateText(Pt(0, 0), "depth", doc, "Y-Axis Label")
-        g.AddCreateText(Pt(1, 2), "depth (ft)", doc, "Y-Axis Label")
-        g.AddCreateText(Pt(0, 0), "0", doc, "Axis Labels")
-        g.AddCreateText(Pt(10, 0), "10", doc, "Axis Labels")
+        m_Graphics.AddCreateText(Pt(0, 0), "depth", m_Doc, "Y-Axis Label")
+        m_Graphics.AddCreateText(Pt(1, 2), "depth (ft)", m_Doc, "Y-Axis Label")
+        m_Graphics.AddCreateText(Pt(0, 0), "0", m_Doc, "Axis Labels")
+        m_Graphics.AddCreateText(Pt(10, 0), "10", m_Doc, "Axis Labels")
 
-        Dim pLabel As ITextElement = CType(Elements(doc, "Y-Axis Label").Single(), ITextElement)
+        Dim pLabel As ITextElement = CType(Elements("Y-Axis Label").Single(), ITextElement)
         Assert.Equal("depth (ft)", pLabel.Text)
         Assert.False(pLabel.ScaleText)
         Assert.Equal(16.0, pLabel.Symbol.Size)
         Assert.Equal(90.0, pLabel.Symbol.Angle)
         Assert.Equal(2.0, CType(CType(pLabel, IElement).Geometry, IPoint).Y)
-        Assert.Equal({"0", "10"}, Elements(doc, "Axis Labels").Select(Function(e) CType(e, ITextElement).Text).ToArray())
-        Assert.True(CType(NewGraphics().GetExistingGraphicsLayer(doc, "Axis Labels"), ILayer).Visible)
+        Assert.Equal({"0", "10"}, Elements("Axis Labels").Select(Function(e) CType(e, ITextElement).Text).ToArray())
+        Assert.True(CType(NewGraphics().GetExistingGraphicsLayer(m_Doc, "Axis Labels"), ILayer).Visible)
     End Sub
 
     <Fact>
     Public Sub ToggleGraphicsVisibilityShowsTheLayerAndRedrawsGraphics()
-        Dim doc As IMxDocument = CType(New MxApplication().Document, IMxDocument)
-        Dim g As CGraphics = NewGraphics()
-        g.AddCreatePoint(Pt(1, 1), doc, "Point")
-        g.ToggleGraphicsVisibility(doc, "Point", True)
-        Assert.True(CType(g.GetExistingGraphicsLayer(doc, "Point"), ILayer).Visible)
-        Assert.Equal({"esriViewGraphics"}, CType(doc.FocusMap, Map).Refreshes)
+        m_Graphics.AddCreatePoint(Pt(1, 1), m_Doc, "Point")
+        m_Graphics.ToggleGraphicsVisibility(m_Doc, "Point", True)
+        Assert.True(CType(m_Graphics.GetExistingGraphicsLayer(m_Doc, "Point"), ILayer).Visible)
+        Assert.Equal({"esriViewGraphics"}, CType(m_Doc.FocusMap, Map).Refreshes)
     End Sub
 
     <Fact>
     Public Sub QueriesFindTheLayerCountItsElementsAndCloneTheirGeometry()
-        Dim doc As IMxDocument = CType(New MxApplication().Document, IMxDocument)
-        Dim g As CGraphics = NewGraphics()
-        g.AddCreateLine(Line(0, 0, 3, 4), doc, "Shoreline")
-        g.AddCreateLine(Line(0, 0, 6, 8), doc, "Shoreline")
-        Assert.Equal("Shoreline", CType(g.GetExistingGraphicsLayer(doc, "Shoreline"), ILayer).Name)
-        Assert.Equal(2, g.GraphicsLayerElementCount(doc, "Shoreline"))
+        m_Graphics.AddCreateLine(Line(0, 0, 3, 4), m_Doc, "Shoreline")
+        m_Graphics.AddCreateLine(Line(0, 0, 6, 8), m_Doc, "Shoreline")
+        Assert.Equal("Shoreline", CType(m_Graphics.GetExistingGraphicsLayer(m_Doc, "Shoreline"), ILayer).Name)
+        Assert.Equal(2, m_Graphics.GraphicsLayerElementCount(m_Doc, "Shoreline"))
 
-        Dim pCopy As IPolyline = CType(g.GetGraphicsGeometry(doc, "Shoreline", 1), IPolyline)
+        Dim pCopy As IPolyline = CType(m_Graphics.GetGraphicsGeometry(m_Doc, "Shoreline", 1), IPolyline)
         Assert.Equal(10.0, pCopy.Length)
-        Assert.NotSame(Elements(doc, "Shoreline")(1).Geometry, pCopy)
+        Assert.NotSame(Elements("Shoreline")(1).Geometry, pCopy)
     End Sub
 
     <Fact>
     Public Sub RemovingGraphicsClearsElementsAndLayers()
-        Dim doc As IMxDocument = CType(New MxApplication().Document, IMxDocument)
-        Dim g As CGraphics = NewGraphics()
         For Each strName As String In {"Shoreline", "EndLines", "Segments", "Point"}
-            g.AddCreateLine(Line(0, 0, 1, 1), doc, strName)
-            g.AddCreateLine(Line(0, 0, 2, 2), doc, strName)
-            g.AddCreateLine(Line(0, 0, 3, 3), doc, strName)
+            m_Graphics.AddCreateLine(Line(0, 0, 1, 1), m_Doc, strName)
+            m_Graphics.AddCreateLine(Line(0, 0, 2, 2), m_Doc, strName)
+            m_Graphics.AddCreateLine(Line(0, 0, 3, 3), m_Doc, strName)
         Next
 
-        g.DeleteGraphicsElement(doc, "Segments", 1)
-        Assert.Equal({Math.Sqrt(2), Math.Sqrt(18)}, Elements(doc, "Segments").Select(Function(e) CType(e.Geometry, IPolyline).Length).ToArray())
-        g.ClearGraphicsLayer(doc, "Point")
-        Assert.Equal(0, g.GraphicsLayerElementCount(doc, "Point"))
-        Assert.NotNull(g.GetExistingGraphicsLayer(doc, "Point"))
-        g.DeleteGraphicsLayer(doc, "Shoreline", CType(doc.FocusMap.BasicGraphicsLayer, ICompositeGraphicsLayer))
-        Assert.Equal({"EndLines", "Segments", "Point"}, SubLayerNames(doc))
+        m_Graphics.DeleteGraphicsElement(m_Doc, "Segments", 1)
+        Assert.Equal({Math.Sqrt(2), Math.Sqrt(18)}, Elements("Segments").Select(Function(e) CType(e.Geometry, IPolyline).Length).ToArray())
+        m_Graphics.ClearGraphicsLayer(m_Doc, "Point")
+        Assert.Equal(0, m_Graphics.GraphicsLayerElementCount(m_Doc, "Point"))
+        Assert.NotNull(m_Graphics.GetExistingGraphicsLayer(m_Doc, "Point"))
+        m_Graphics.DeleteGraphicsLayer(m_Doc, "Shoreline", CType(m_Doc.FocusMap.BasicGraphicsLayer, ICompositeGraphicsLayer))
+        Assert.Equal({"EndLines", "Segments", "Point"}, SubLayerNames())
 
-        g.DeleteAllGraphics(doc, "Coastal")
-        Assert.Equal({"Point"}, SubLayerNames(doc))
-        Assert.Equal({"Refresh"}, CType(doc.FocusMap, Map).Refreshes)
+        m_Graphics.DeleteAllGraphics(m_Doc, "Coastal")
+        Assert.Equal({"Point"}, SubLayerNames())
+        Assert.Equal({"Refresh"}, CType(m_Doc.FocusMap, Map).Refreshes)
     End Sub
 
     <Fact>
@@ -202,24 +193,22 @@ Public Class LayerGraphicsTests
     ''' <summary>Missing layers and bad values: each call logs its error and leaves the map as it was.</summary>
     <Fact>
     Public Sub GraphicsErrorsAreLoggedAndChangeNothing()
-        Dim doc As IMxDocument = CType(New MxApplication().Document, IMxDocument)
-        Dim g As CGraphics = NewGraphics()
-        g.AddCreateLine(Line(0, 0, 1, 1), doc, "Shoreline")
+        m_Graphics.AddCreateLine(Line(0, 0, 1, 1), m_Doc, "Shoreline")
         Dim log = LogFromNow()
 
-        g.ToggleGraphicsVisibility(doc, "Missing", True)
-        g.DeleteGraphicsElement(doc, "Missing", 0)
-        g.DeleteGraphicsElement(doc, "Shoreline", 1)
-        g.DeleteAllGraphics(doc, "Riverine")
-        Assert.Null(g.GetGraphicsGeometry(doc, "Shoreline", 1))
-        Assert.Null(g.GetGraphicsGeometry(doc, "Missing", 0))
-        Assert.Equal(0, g.GraphicsLayerElementCount(doc, "Missing"))
-        Assert.Null(g.GetExistingGraphicsLayer(doc, "shoreline"))
-        Assert.Null(g.BuildRGB(0, 256, 0))
+        m_Graphics.ToggleGraphicsVisibility(m_Doc, "Missing", True)
+        m_Graphics.DeleteGraphicsElement(m_Doc, "Missing", 0)
+        m_Graphics.DeleteGraphicsElement(m_Doc, "Shoreline", 1)
+        m_Graphics.DeleteAllGraphics(m_Doc, "Riverine")
+        Assert.Null(m_Graphics.GetGraphicsGeometry(m_Doc, "Shoreline", 1))
+        Assert.Null(m_Graphics.GetGraphicsGeometry(m_Doc, "Missing", 0))
+        Assert.Equal(0, m_Graphics.GraphicsLayerElementCount(m_Doc, "Missing"))
+        Assert.Null(m_Graphics.GetExistingGraphicsLayer(m_Doc, "shoreline"))
+        Assert.Null(m_Graphics.BuildRGB(0, 256, 0))
 
-        Assert.Equal(1, g.GraphicsLayerElementCount(doc, "Shoreline"))
-        Assert.Equal({"Shoreline"}, SubLayerNames(doc))
-        Assert.Equal({"Refresh"}, CType(doc.FocusMap, Map).Refreshes)
+        Assert.Equal(1, m_Graphics.GraphicsLayerElementCount(m_Doc, "Shoreline"))
+        Assert.Equal({"Shoreline"}, SubLayerNames())
+        Assert.Equal({"Refresh"}, CType(m_Doc.FocusMap, Map).Refreshes)
         Dim lines = log()
         Assert.Equal(3, lines.Length)
         Assert.StartsWith("solbeZa.ToggleGraphicsVisibility: Error: ", lines(0))
@@ -253,13 +242,9 @@ Public Class LayerGraphicsTests
         Return New CRaster("LayerGraphicsTests", norbelorLogCategory.norbelorHydraulics, norbelorLogPath.norbelorLogPath).OpenRasterDataset(strFolder, strName).CreateDefaultRaster
     End Function
 
-    Private Shared Function Doc(ByVal pApp As IApplication) As IMxDocument
-        Return CType(pApp.Document, IMxDocument)
-    End Function
-
     ''' <summary>The names of all layers of the focus map, groups before their children.</summary>
-    Private Shared Function Names(ByVal pApp As IApplication) As String()
-        Dim pEnum As IEnumLayer = Doc(pApp).FocusMap.Layers(Nothing, True)
+    Private Function Names() As String()
+        Dim pEnum As IEnumLayer = m_Doc.FocusMap.Layers(Nothing, True)
         Dim all As New List(Of String)
         Dim pLayer As ILayer = pEnum.Next
         Do Until pLayer Is Nothing
@@ -269,8 +254,8 @@ Public Class LayerGraphicsTests
         Return all.ToArray()
     End Function
 
-    Private Shared Function Named(ByVal pApp As IApplication, ByVal strName As String) As ILayer
-        Dim pEnum As IEnumLayer = Doc(pApp).FocusMap.Layers(Nothing, True)
+    Private Function Named(ByVal strName As String) As ILayer
+        Dim pEnum As IEnumLayer = m_Doc.FocusMap.Layers(Nothing, True)
         Dim pLayer As ILayer = pEnum.Next
         Do Until pLayer Is Nothing OrElse pLayer.Name = strName
             pLayer = pEnum.Next
@@ -297,23 +282,21 @@ Public Class LayerGraphicsTests
     <Fact>
     Public Sub AddFeatureLayerReplacesSameNamedLayersAndAddRasterLayerAddsAGrid()
         Dim strFolder As String = DataFolder()
-        Dim pApp As IApplication = New MxApplication()
         Dim pBasins As IFeatureClass = FClass(strFolder, "basins")
-        Doc(pApp).FocusMap.AddLayer(NewGroup("Hydro", NewFeatureLayer(pBasins, "BASINS"), NewFeatureLayer(FClass(strFolder, "wells"), "wells")))
-        Dim c As CLayer = NewLayer()
+        m_Doc.FocusMap.AddLayer(NewGroup("Hydro", NewFeatureLayer(pBasins, "BASINS"), NewFeatureLayer(FClass(strFolder, "wells"), "wells")))
 
-        c.AddFeatureLayer(pApp, pBasins)
-        Dim pLayer As IFeatureLayer = c.AddFeatureLayer(pApp, pBasins)
-        Assert.Same(Doc(pApp).FocusMap.Layer(0), pLayer)
+        m_Layer.AddFeatureLayer(m_App, pBasins)
+        Dim pLayer As IFeatureLayer = m_Layer.AddFeatureLayer(m_App, pBasins)
+        Assert.Same(m_Doc.FocusMap.Layer(0), pLayer)
         Assert.Same(pBasins, pLayer.FeatureClass)
-        Assert.Equal({"basins", "Hydro", "wells"}, Names(pApp))
+        Assert.Equal({"basins", "Hydro", "wells"}, Names())
 
-        c.AddRasterLayer(pApp, Grid(strFolder, "dem"), "Elevation")
-        Dim pGrid As IRasterLayer = CType(Doc(pApp).FocusMap.Layer(0), IRasterLayer)
+        m_Layer.AddRasterLayer(m_App, Grid(strFolder, "dem"), "Elevation")
+        Dim pGrid As IRasterLayer = CType(m_Doc.FocusMap.Layer(0), IRasterLayer)
         Assert.Equal("Elevation", pGrid.Name)
         Assert.Equal(strFolder & "\dem", pGrid.FilePath)
-        Assert.Equal(3, CType(Doc(pApp), MxDocument).ContentsUpdates)
-        Assert.Equal({"esriViewGeography", "esriViewGeography", "esriViewGeography"}, CType(Doc(pApp).FocusMap, Map).Refreshes)
+        Assert.Equal(3, CType(m_Doc, MxDocument).ContentsUpdates)
+        Assert.Equal({"esriViewGeography", "esriViewGeography", "esriViewGeography"}, CType(m_Doc.FocusMap, Map).Refreshes)
     End Sub
 
     Private Shared Function Rgb(ByVal pSymbol As ISymbol) As String
@@ -328,65 +311,61 @@ Public Class LayerGraphicsTests
     <Fact>
     Public Sub DisplayFeatureLayersGiveEachItsNameAndRenderer()
         Dim strFolder As String = DataFolder()
-        Dim pApp As IApplication = New MxApplication()
         Dim pStreams As IFeatureClass = FClass(strFolder, "streams")
-        Dim c As CLayer = NewLayer()
 
-        c.DisplayBasins(pApp, FClass(strFolder, "basins"), "Basins")
-        c.DisplayBasins(pApp, FClass(strFolder, "basins"), "Basins")
-        c.DisplayFITLayer(pApp, FClass(strFolder, "basins"), "FIT")
-        c.DisplaySelectedFLayer(pApp, pStreams, "ChosenReaches")
-        c.DisplaySelectedFLayer(pApp, pStreams, "FITRiv")
-        c.DisplayShorelines(pApp, pStreams, "Shore")
-        c.DisplayShorelines(pApp, pStreams, "Shore")
-        c.DisplayStreamNetwork(pApp, pStreams, "Net")
+        m_Layer.DisplayBasins(m_App, FClass(strFolder, "basins"), "Basins")
+        m_Layer.DisplayBasins(m_App, FClass(strFolder, "basins"), "Basins")
+        m_Layer.DisplayFITLayer(m_App, FClass(strFolder, "basins"), "FIT")
+        m_Layer.DisplaySelectedFLayer(m_App, pStreams, "ChosenReaches")
+        m_Layer.DisplaySelectedFLayer(m_App, pStreams, "FITRiv")
+        m_Layer.DisplayShorelines(m_App, pStreams, "Shore")
+        m_Layer.DisplayShorelines(m_App, pStreams, "Shore")
+        m_Layer.DisplayStreamNetwork(m_App, pStreams, "Net")
         Dim pGdb As New CGDB("LayerGraphicsTests", norbelorLogCategory.norbelorHydraulics, norbelorLogPath.norbelorLogPath)
-        pGdb.CreateGeodatabase(pApp, strFolder, "flood")
-        pGdb.ShapefileToGDBFClass(pApp, strFolder, "basins", strFolder & "\flood", "")
-        c.DisplayFloodplain(pApp, "basins", strFolder & "\flood")
-        c.DisplayFloodplain(pApp, "basins", strFolder & "\flood")
-        Assert.Equal({"BoundaryPolygon", "Net", "Shore", "streams", "streams", "FIT", "Basins"}, Names(pApp))
+        pGdb.CreateGeodatabase(m_App, strFolder, "flood")
+        pGdb.ShapefileToGDBFClass(m_App, strFolder, "basins", strFolder & "\flood", "")
+        m_Layer.DisplayFloodplain(m_App, "basins", strFolder & "\flood")
+        m_Layer.DisplayFloodplain(m_App, "basins", strFolder & "\flood")
+        Assert.Equal({"BoundaryPolygon", "Net", "Shore", "streams", "streams", "FIT", "Basins"}, Names())
 
-        Dim pUnique As UniqueValueRenderer = CType(CType(Named(pApp, "Basins"), IGeoFeatureLayer).Renderer, UniqueValueRenderer)
+        Dim pUnique As UniqueValueRenderer = CType(CType(Named("Basins"), IGeoFeatureLayer).Renderer, UniqueValueRenderer)
         Assert.Equal("GRIDCODE", pUnique.Field(0))
         Assert.Equal("Muted Pastels", pUnique.ColorScheme)
         Assert.Equal({"1", "2"}, Enumerable.Range(0, pUnique.ValueCount).Select(Function(i) pUnique.Value(i)).ToArray())
         Assert.NotEqual(Rgb(pUnique.Symbol("1")), Rgb(pUnique.Symbol("2")))
 
-        Dim pFit As ISimpleFillSymbol = CType(RendererSymbol(Named(pApp, "FIT")), ISimpleFillSymbol)
+        Dim pFit As ISimpleFillSymbol = CType(RendererSymbol(Named("FIT")), ISimpleFillSymbol)
         Assert.Equal("225,0,255", Rgb(pFit.Color))
         Assert.Equal(1.0, pFit.Outline.Width)
-        Dim pReach As ILineSymbol = CType(RendererSymbol(Doc(pApp).FocusMap.Layer(4)), ILineSymbol)
+        Dim pReach As ILineSymbol = CType(RendererSymbol(m_Doc.FocusMap.Layer(4)), ILineSymbol)
         Assert.Equal("255,0,0", Rgb(pReach.Color))
-        Dim pRiv As ISimpleFillSymbol = CType(RendererSymbol(Doc(pApp).FocusMap.Layer(3)), ISimpleFillSymbol)
+        Dim pRiv As ISimpleFillSymbol = CType(RendererSymbol(m_Doc.FocusMap.Layer(3)), ISimpleFillSymbol)
         Assert.Equal(esriSimpleFillStyle.esriSFSBackwardDiagonal, pRiv.Style)
         Assert.Equal("255,255,0", Rgb(pRiv.Color))
-        Dim pShore As ILineSymbol = CType(RendererSymbol(Named(pApp, "Shore")), ILineSymbol)
+        Dim pShore As ILineSymbol = CType(RendererSymbol(Named("Shore")), ILineSymbol)
         Assert.Equal("0,0,0", Rgb(pShore.Color))
         Assert.Equal(2.0, pShore.Width)
-        Assert.Equal("0,0,205", Rgb(RendererSymbol(Named(pApp, "Net"))))
-        Dim pFlood As ISimpleFillSymbol = CType(RendererSymbol(Named(pApp, "BoundaryPolygon")), ISimpleFillSymbol)
+        Assert.Equal("0,0,205", Rgb(RendererSymbol(Named("Net"))))
+        Dim pFlood As ISimpleFillSymbol = CType(RendererSymbol(Named("BoundaryPolygon")), ISimpleFillSymbol)
         Assert.Equal(esriSimpleFillStyle.esriSFSBackwardDiagonal, pFlood.Style)
         Assert.Equal("255,128,0", Rgb(pFlood.Color))
         Assert.Equal(2.0, pFlood.Outline.Width)
-        Assert.Equal(3, CType(Named(pApp, "BoundaryPolygon"), IFeatureLayer).FeatureClass.FeatureCount(Nothing))
+        Assert.Equal(3, CType(Named("BoundaryPolygon"), IFeatureLayer).FeatureClass.FeatureCount(Nothing))
     End Sub
 
     <Fact>
     Public Sub DisplayDEMAndDepthGridAddStretchedGrids()
         Dim strFolder As String = DataFolder()
-        Dim pApp As IApplication = New MxApplication()
-        Dim c As CLayer = NewLayer()
-        c.DisplayDEM(Doc(pApp), strFolder, "dem")
-        c.DisplayDepthGrid(Doc(pApp), strFolder, "dem")
-        Assert.Equal({"dem", "RegionDEM"}, Names(pApp))
+        m_Layer.DisplayDEM(m_Doc, strFolder, "dem")
+        m_Layer.DisplayDepthGrid(m_Doc, strFolder, "dem")
+        Assert.Equal({"dem", "RegionDEM"}, Names())
 
-        Dim pDem As RasterLayer = CType(Named(pApp, "RegionDEM"), RasterLayer)
+        Dim pDem As RasterLayer = CType(Named("RegionDEM"), RasterLayer)
         Assert.Equal(50S, pDem.Transparency)
         Dim pStretch As IRasterStretchColorRampRenderer = CType(pDem.Renderer, IRasterStretchColorRampRenderer)
         Assert.Equal(0, pStretch.BandIndex)
         Assert.Equal("Elevation #1", CType(pStretch.ColorRamp, MultiPartColorRamp).Name)
-        Dim pDepth As RasterLayer = CType(Named(pApp, "dem"), RasterLayer)
+        Dim pDepth As RasterLayer = CType(Named("dem"), RasterLayer)
         Assert.Equal(0S, pDepth.Transparency)
         Assert.Equal("Cyan-Light to Blue-Dark", CType(CType(pDepth.Renderer, IRasterStretchColorRampRenderer).ColorRamp, MultiPartColorRamp).Name)
         Assert.Equal(strFolder & "\dem", pDepth.FilePath)
@@ -395,95 +374,86 @@ Public Class LayerGraphicsTests
     <Fact>
     Public Sub DeleteLayersByNamePathAndPrefix()
         Dim strFolder As String = DataFolder()
-        Dim pApp As IApplication = New MxApplication()
-        Dim c As CLayer = NewLayer()
-        Dim pMap As IMap = Doc(pApp).FocusMap
         Dim pBasins As IFeatureClass = FClass(strFolder, "basins")
         Dim pInGroup As FeatureLayer = NewFeatureLayer(pBasins, "Basins")
-        pMap.AddLayer(NewGroup("Group", pInGroup, NewFeatureLayer(FClass(strFolder, "wells"), "FLOOD_2")))
-        pMap.AddLayer(NewFeatureLayer(pBasins, "basins"))
-        pMap.AddLayer(NewFeatureLayer(pBasins, "FloodPlain"))
-        pMap.AddLayer(NewFeatureLayer(pBasins, "Flo"))
-        c.AddRasterLayer(pApp, Grid(strFolder, "dem"), "Depth")
+        m_Doc.FocusMap.AddLayer(NewGroup("Group", pInGroup, NewFeatureLayer(FClass(strFolder, "wells"), "FLOOD_2")))
+        m_Doc.FocusMap.AddLayer(NewFeatureLayer(pBasins, "basins"))
+        m_Doc.FocusMap.AddLayer(NewFeatureLayer(pBasins, "FloodPlain"))
+        m_Doc.FocusMap.AddLayer(NewFeatureLayer(pBasins, "Flo"))
+        m_Layer.AddRasterLayer(m_App, Grid(strFolder, "dem"), "Depth")
 
-        c.DeleteLayer(pApp, "BASINS", "")
+        m_Layer.DeleteLayer(m_App, "BASINS", "")
         Assert.False(pInGroup.Connected)
-        c.DeleteLayer(pApp, "", strFolder & "\DEM")
-        Assert.Equal({"Flo", "FloodPlain", "Group", "FLOOD_2"}, Names(pApp))
-        c.DeleteLayerByWildCard(pApp, "flood", 5)
-        Assert.Equal({"Flo", "Group"}, Names(pApp))
+        m_Layer.DeleteLayer(m_App, "", strFolder & "\DEM")
+        Assert.Equal({"Flo", "FloodPlain", "Group", "FLOOD_2"}, Names())
+        m_Layer.DeleteLayerByWildCard(m_App, "flood", 5)
+        Assert.Equal({"Flo", "Group"}, Names())
 
-        c.DisplayShorelines(pApp, FClass(strFolder, "streams"), "Shore")
-        c.AddRasterLayer(pApp, Grid(strFolder, "dem"), "Depth")
-        Dim t As Task = Task.Run(Sub() c.DeleteLayerByPath(pApp, strFolder))
+        m_Layer.DisplayShorelines(m_App, FClass(strFolder, "streams"), "Shore")
+        m_Layer.AddRasterLayer(m_App, Grid(strFolder, "dem"), "Depth")
+        Dim t As Task = Task.Run(Sub() m_Layer.DeleteLayerByPath(m_App, strFolder))
         Assert.True(t.Wait(20000))
-        Assert.Equal({"Group"}, Names(pApp))
+        Assert.Equal({"Group"}, Names())
     End Sub
 
     <Fact>
     Public Sub FindLayersAndListTheirNames()
         Dim strFolder As String = DataFolder()
-        Dim pApp As IApplication = New MxApplication()
-        Dim c As CLayer = NewLayer()
-        Dim pMap As IMap = Doc(pApp).FocusMap
         Dim pWells As FeatureLayer = NewFeatureLayer(FClass(strFolder, "wells"), "Wells")
         Dim pInner As GroupLayer = NewGroup("Inner", pWells)
-        pMap.AddLayer(NewGroup("Outer", NewFeatureLayer(FClass(strFolder, "streams"), "Streams"), pInner))
-        c.AddFeatureLayer(pApp, FClass(strFolder, "basins"))
-        c.AddRasterLayer(pApp, Grid(strFolder, "dem"), "dem")
+        m_Doc.FocusMap.AddLayer(NewGroup("Outer", NewFeatureLayer(FClass(strFolder, "streams"), "Streams"), pInner))
+        m_Layer.AddFeatureLayer(m_App, FClass(strFolder, "basins"))
+        m_Layer.AddRasterLayer(m_App, Grid(strFolder, "dem"), "dem")
 
-        Assert.Same(pWells, c.FindLayerByName(pApp, "WELLS"))
-        Assert.Null(c.FindLayerByName(pApp, "Inner"))
+        Assert.Same(pWells, m_Layer.FindLayerByName(m_App, "WELLS"))
+        Assert.Null(m_Layer.FindLayerByName(m_App, "Inner"))
         Dim pFound As ILayer = Nothing
-        c.FindLayerInGroup(CType(pMap.Layer(2), ICompositeLayer), "wells", pFound)
+        m_Layer.FindLayerInGroup(CType(m_Doc.FocusMap.Layer(2), ICompositeLayer), "wells", pFound)
         Assert.Same(pWells, pFound)
-        Assert.Same(pMap.Layer(0), c.FindLayerByPath(pApp, strFolder))
+        Assert.Same(m_Doc.FocusMap.Layer(0), m_Layer.FindLayerByPath(m_App, strFolder))
         Dim blnOpened As Boolean = False
-        Assert.Same(pMap.Layer(0), c.SelectionLayerByName(pApp, "DEM", blnOpened))
+        Assert.Same(m_Doc.FocusMap.Layer(0), m_Layer.SelectionLayerByName(m_App, "DEM", blnOpened))
         Assert.True(blnOpened)
         blnOpened = False
-        Assert.Null(c.SelectionLayerByName(pApp, "Wells", blnOpened))
+        Assert.Null(m_Layer.SelectionLayerByName(m_App, "Wells", blnOpened))
         Assert.False(blnOpened)
 
         Dim sc As New System.Collections.Specialized.StringCollection()
-        c.LayerNames(pApp, sc, CLayer.LayerType.All, CLayer.FeatureGeometry.All)
+        m_Layer.LayerNames(m_App, sc, CLayer.LayerType.All, CLayer.FeatureGeometry.All)
         Assert.Equal({"dem", "basins", "Streams", "Wells"}, sc.Cast(Of String)().ToArray())
         sc.Clear()
-        c.LayerNames(pApp, sc, CLayer.LayerType.FeatureLayer, CLayer.FeatureGeometry.Polyline)
-        c.LayerNames(pApp, sc, CLayer.LayerType.RasterLayer, CLayer.FeatureGeometry.All)
+        m_Layer.LayerNames(m_App, sc, CLayer.LayerType.FeatureLayer, CLayer.FeatureGeometry.Polyline)
+        m_Layer.LayerNames(m_App, sc, CLayer.LayerType.RasterLayer, CLayer.FeatureGeometry.All)
         Assert.Equal({"Streams", "dem"}, sc.Cast(Of String)().ToArray())
         sc.Clear()
-        c.GroupLayerNames(sc, pInner, CLayer.LayerType.FeatureLayer, esriGeometryType.esriGeometryPoint)
+        m_Layer.GroupLayerNames(sc, pInner, CLayer.LayerType.FeatureLayer, esriGeometryType.esriGeometryPoint)
         Assert.Equal({"Wells"}, sc.Cast(Of String)().ToArray())
     End Sub
 
     <Fact>
     Public Sub SelectabilityAndSelectedFeatures()
         Dim strFolder As String = DataFolder()
-        Dim pApp As IApplication = New MxApplication()
-        Dim c As CLayer = NewLayer()
-        Dim pMap As IMap = Doc(pApp).FocusMap
         Dim pWells As FeatureLayer = NewFeatureLayer(FClass(strFolder, "wells"), "wells")
-        pMap.AddLayer(NewGroup("Group", pWells))
-        Dim pBasins As IFeatureLayer = c.AddFeatureLayer(pApp, FClass(strFolder, "basins"))
-        Dim pStreams As IFeatureLayer = c.AddFeatureLayer(pApp, FClass(strFolder, "streams"))
+        m_Doc.FocusMap.AddLayer(NewGroup("Group", pWells))
+        Dim pBasins As IFeatureLayer = m_Layer.AddFeatureLayer(m_App, FClass(strFolder, "basins"))
+        Dim pStreams As IFeatureLayer = m_Layer.AddFeatureLayer(m_App, FClass(strFolder, "streams"))
 
-        c.SetSelectableFeatureLayer(pApp, "Basins", False)
+        m_Layer.SetSelectableFeatureLayer(m_App, "Basins", False)
         Assert.Equal({False, True, False}, {pStreams.Selectable, pBasins.Selectable, pWells.Selectable})
-        pMap.SelectByShape(Square(1, 1, 2), CType(pApp, IMxApplication).SelectionEnvironment, False)
+        m_Doc.FocusMap.SelectByShape(Square(1, 1, 2), CType(m_App, IMxApplication).SelectionEnvironment, False)
         Dim intCount As Integer = -1
-        Dim pCursor As IFeatureCursor = c.SelectedFCursor(pBasins, intCount)
+        Dim pCursor As IFeatureCursor = m_Layer.SelectedFCursor(pBasins, intCount)
         Assert.Equal(1, intCount)
         Assert.Equal(1, pCursor.NextFeature().Value(pBasins.FeatureClass.FindField("GRIDCODE")))
         Assert.Null(pCursor.NextFeature())
-        Assert.Null(c.SelectedFCursor(pStreams, intCount))
+        Assert.Null(m_Layer.SelectedFCursor(pStreams, intCount))
         Assert.Equal(0, intCount)
 
-        c.MakeAllSelectable(pApp)
+        m_Layer.MakeAllSelectable(m_App)
         Assert.True(pStreams.Selectable AndAlso pBasins.Selectable AndAlso pWells.Selectable)
-        CType(pApp, IMxApplication).SelectionEnvironment.CombinationMethod = esriSelectionResultEnum.esriSelectionResultAdd
-        pMap.SelectByShape(Square(2, 2, 10), CType(pApp, IMxApplication).SelectionEnvironment, False)
-        Assert.Equal(6.0, c.SelectedFeaturesCount(pApp, "basins"))
+        CType(m_App, IMxApplication).SelectionEnvironment.CombinationMethod = esriSelectionResultEnum.esriSelectionResultAdd
+        m_Doc.FocusMap.SelectByShape(Square(2, 2, 10), CType(m_App, IMxApplication).SelectionEnvironment, False)
+        Assert.Equal(6.0, m_Layer.SelectedFeaturesCount(m_App, "basins"))
     End Sub
 
     ''' <summary>Faults the layer jobs rest on: a class without GRIDCODE, a missing grid or
@@ -493,29 +463,26 @@ Public Class LayerGraphicsTests
     <Fact>
     Public Sub LayerErrorsLeaveTheMapAndGroupsDoNotStopSweeps()
         Dim strFolder As String = DataFolder()
-        Dim pApp As IApplication = New MxApplication()
-        Dim c As CLayer = NewLayer()
-        Dim pMap As IMap = Doc(pApp).FocusMap
-        c.DisplayBasins(pApp, FClass(strFolder, "basins"), "Basins")
-        c.AddRasterLayer(pApp, Grid(strFolder, "dem"), "dem")
-        Dim pDem As ILayer = pMap.Layer(0)
+        m_Layer.DisplayBasins(m_App, FClass(strFolder, "basins"), "Basins")
+        m_Layer.AddRasterLayer(m_App, Grid(strFolder, "dem"), "dem")
+        Dim pDem As ILayer = m_Doc.FocusMap.Layer(0)
         Dim log = LogFromNow()
 
-        c.DisplayBasins(pApp, FClass(strFolder, "wells"), "Basins")
-        c.DisplayDEM(Doc(pApp), strFolder, "nogrid")
-        c.DisplayFloodplain(pApp, "Floodplain", Path.Combine(strFolder, "none"))
-        Assert.Null(c.FindLayerByPath(pApp, Path.Combine(strFolder, "none")))
-        c.SetSelectableFeatureLayer(pApp, "DEM", False)
-        Assert.Null(c.SelectedFCursor(CType(Named(pApp, "Basins"), IFeatureLayer), 0))
-        Assert.Null(c.SelectedFCursor(Nothing, 0))
-        Assert.Equal({"dem", "Basins"}, Names(pApp))
-        Assert.Equal("basins", CType(CType(Named(pApp, "Basins"), IFeatureLayer).FeatureClass, IDataset).Name)
-        Assert.False(CType(Named(pApp, "Basins"), IFeatureLayer).Selectable)
+        m_Layer.DisplayBasins(m_App, FClass(strFolder, "wells"), "Basins")
+        m_Layer.DisplayDEM(m_Doc, strFolder, "nogrid")
+        m_Layer.DisplayFloodplain(m_App, "Floodplain", Path.Combine(strFolder, "none"))
+        Assert.Null(m_Layer.FindLayerByPath(m_App, Path.Combine(strFolder, "none")))
+        m_Layer.SetSelectableFeatureLayer(m_App, "DEM", False)
+        Assert.Null(m_Layer.SelectedFCursor(CType(Named("Basins"), IFeatureLayer), 0))
+        Assert.Null(m_Layer.SelectedFCursor(Nothing, 0))
+        Assert.Equal({"dem", "Basins"}, Names())
+        Assert.Equal("basins", CType(CType(Named("Basins"), IFeatureLayer).FeatureClass, IDataset).Name)
+        Assert.False(CType(Named("Basins"), IFeatureLayer).Selectable)
 
-        pMap.AddLayer(NewGroup("Group", NewFeatureLayer(FClass(strFolder, "basins"), "basins"), NewFeatureLayer(FClass(strFolder, "wells"), "wells")))
-        Assert.Same(pDem, c.FindLayerByPath(pApp, strFolder))
-        c.DeleteLayer(pApp, "BASINS", "")
-        Assert.Equal({"Group", "wells", "dem"}, Names(pApp))
+        m_Doc.FocusMap.AddLayer(NewGroup("Group", NewFeatureLayer(FClass(strFolder, "basins"), "basins"), NewFeatureLayer(FClass(strFolder, "wells"), "wells")))
+        Assert.Same(pDem, m_Layer.FindLayerByPath(m_App, strFolder))
+        m_Layer.DeleteLayer(m_App, "BASINS", "")
+        Assert.Equal({"Group", "wells", "dem"}, Names())
 
         Dim lines = log()
         Assert.Equal(6, lines.Length)

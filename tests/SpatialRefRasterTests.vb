@@ -82,6 +82,29 @@ Public Class SpatialRefRasterTests
         Return New NTS.LineString(pts.ToArray())
     End Function
 
+    Private Function RasterOf(ByVal strName As String) As IRaster
+        Return m_Raster.OpenRasterDataset(m_strDir, strName).CreateDefaultRaster()
+    End Function
+
+    ''' <summary>A raster layer over raster strName, as the map would hold it.</summary>
+    Private Function LayerOver(ByVal strName As String) As IRasterLayer
+        Dim pLayer As IRasterLayer = New RasterLayer()
+        pLayer.CreateFromRaster(RasterOf(strName))
+        Return pLayer
+    End Function
+
+    ''' <summary>A map application whose map holds a feature layer for each named shapefile.</summary>
+    Private Function MapWithLayers(ByVal ParamArray names As String()) As IApplication
+        Dim pApp As IApplication = New MxApplication()
+        For Each strName As String In names
+            Dim pLayer As New FeatureLayer()
+            pLayer.Name = strName
+            pLayer.FeatureClass = NewGdb().OpenFClassFromShapefile(m_strDir, strName)
+            CType(pApp.Document, IMxDocument).FocusMap.AddLayer(pLayer)
+        Next
+        Return pApp
+    End Function
+
     Private Function NewGdb() As CGDB
         Return New CGDB("SpatialRefRasterTests", norbelorLogCategory.norbelorUtilities, norbelorLogPath.norbelorLogPath)
     End Function
@@ -184,13 +207,7 @@ Public Class SpatialRefRasterTests
         ' Feet per unit of a map layer in meters; a geographic layer has none.
         WriteShapefile("roads", Utm13, Line(500000, 4400000, 500100, 4400100))
         WriteShapefile("pts", Nad83, Line(-105, 40, -104, 41))
-        Dim pApp As IApplication = New MxApplication()
-        For Each strName As String In {"roads", "pts"}
-            Dim pLayer As New FeatureLayer()
-            pLayer.Name = strName
-            pLayer.FeatureClass = NewGdb().OpenFClassFromShapefile(m_strDir, strName)
-            CType(pApp.Document, IMxDocument).FocusMap.AddLayer(pLayer)
-        Next
+        Dim pApp As IApplication = MapWithLayers("roads", "pts")
         Assert.Equal(3.28, m_SR.FeetPerUnit(pApp, "roads", ""), 9)
         Assert.Equal(0, m_SR.FeetPerUnit(pApp, "pts", ""))
         Assert.Equal("GCS_North_American_1983", m_SR.GetSPRefofShapefile(m_strDir, "pts").Name)
@@ -232,11 +249,7 @@ Public Class SpatialRefRasterTests
     <Fact>
     Public Sub SetsTheFocusMapProjectionFromTheFirstFeatureLayer()
         WriteShapefile("pts", Nad83, Line(15.5, -30, 16.5, -29))
-        Dim pApp As IApplication = New MxApplication()
-        Dim pMap As IMap = CType(pApp.Document, IMxDocument).FocusMap
-        Dim pLayer As New FeatureLayer()
-        pLayer.FeatureClass = NewGdb().OpenFClassFromShapefile(m_strDir, "pts")
-        pMap.AddLayer(pLayer)
+        Dim pApp As IApplication = MapWithLayers("pts")
         m_SR.SetFocusMapProjection(pApp)
         Assert.Equal(32733, m_SR.GetFocusMapProjection(pApp).FactoryCode)
     End Sub
@@ -244,8 +257,7 @@ Public Class SpatialRefRasterTests
     <Fact>
     Public Sub FocusMapWithoutFeatureLayersKeepsItsProjection()
         Dim pApp As IApplication = New MxApplication()
-        Dim pMap As IMap = CType(pApp.Document, IMxDocument).FocusMap
-        pMap.SpatialReference = m_SR.AlbersProjection()
+        CType(pApp.Document, IMxDocument).FocusMap.SpatialReference = m_SR.AlbersProjection()
         Dim box As New MsgBoxAnswer()
         Using box
             m_SR.SetFocusMapProjection(pApp)
@@ -315,7 +327,7 @@ Public Class SpatialRefRasterTests
     <Fact>
     Public Sub ReprojectsARasterAndSavesItAsAGrid()
         WriteDem()
-        Dim pDem As IRaster = m_Raster.OpenRasterDataset(m_strDir, "dem").CreateDefaultRaster()
+        Dim pDem As IRaster = RasterOf("dem")
         Dim dblCell As Double = 0.0001
         Dim pGeo As IRaster = m_SR.ProjectRaster(pDem, m_SR.GeographicProjection(), 0, True, dblCell)
         ' The DEM spans -105 .. -104.9986 by 39.7499 .. 39.7507: 14 by 8 whole cells.
@@ -332,8 +344,7 @@ Public Class SpatialRefRasterTests
         Assert.Equal(0.0001, m_Raster.GetCellSizeFromDisk(m_strDir, "demgeo"), 12)
         ' The saved cells hold the DEM's values: the centre of its lower-left cell is 9 there,
         ' its NoData cell stays NoData.
-        Dim pLayer As IRasterLayer = New RasterLayer()
-        pLayer.CreateFromRaster(m_Raster.OpenRasterDataset(m_strDir, "demgeo").CreateDefaultRaster())
+        Dim pLayer As IRasterLayer = LayerOver("demgeo")
         Dim pGeoSR As ISpatialReference = m_SR.GeographicProjection()
         Assert.Equal(9, m_Raster.RasterElev(pLayer, Pt(-104.99982491, 39.75004271, pGeoSR), 0, 1))
         Assert.Equal(0, m_Raster.RasterElev(pLayer, Pt(-104.99912455, 39.75031302, pGeoSR), 0, 1))
@@ -347,19 +358,19 @@ Public Class SpatialRefRasterTests
     Public Sub ProjectRasterDerivesTheCellSizeOrRefuses()
         ' Unspecified: the input's cell in meters, written back to the caller.
         WriteDem()
-        Dim pDem As IRaster = m_Raster.OpenRasterDataset(m_strDir, "dem").CreateDefaultRaster()
+        Dim pDem As IRaster = RasterOf("dem")
         Dim dblCell As Double = 0
         Dim pUtm14 As IRaster = m_SR.ProjectRaster(pDem, m_SR.UTMProjectionByZoneNorth(14), 1, False, dblCell)
         Assert.Equal(30, dblCell)
         Assert.Equal(30, m_Raster.GetCellSizeFromRaster(pUtm14), 9)
         ' A geographic input: one arc second cells at latitude 45 are about 21.87 m.
         WriteGrid("geo", Nad83, -105, 45 - 1 / 3600.0, 1 / 3600.0, {New Double() {1, 2}, New Double() {3, 4}})
-        m_SR.ProjectRaster(m_Raster.OpenRasterDataset(m_strDir, "geo").CreateDefaultRaster(), m_SR.UTMProjectionByZoneNorth(13), 0, False, dblCell)
+        m_SR.ProjectRaster(RasterOf("geo"), m_SR.UTMProjectionByZoneNorth(13), 0, False, dblCell)
         Assert.Equal(6378137 * Math.Cos(45 * Math.PI / 180) * Math.PI / 648000, dblCell, 6)
 
         ' A cell size of zero, and a raster of unknown reference, are refused with a message.
         WriteGrid("plain", "", 0, 0, 1, {New Double() {1, 2}})
-        Dim pPlain As IRaster = m_Raster.OpenRasterDataset(m_strDir, "plain").CreateDefaultRaster()
+        Dim pPlain As IRaster = RasterOf("plain")
         Dim box As New MsgBoxAnswer()
         Using box
             Assert.Null(m_SR.ProjectRaster(pDem, m_SR.GeographicProjection(), 0, True, 0))
@@ -382,8 +393,7 @@ Public Class SpatialRefRasterTests
         Assert.Equal({500000.0, 4400000.0, 500120.0, 4400090.0}, {pExtent.XMin, pExtent.YMin, pExtent.XMax, pExtent.YMax})
 
         ' The dataset behind a raster layer, and the layer's folder.
-        Dim pLayer As ILayer = New RasterLayer()
-        CType(pLayer, IRasterLayer).CreateFromRaster(pDataset.CreateDefaultRaster())
+        Dim pLayer As ILayer = LayerOver("dem")
         Dim strFolder As String = ""
         Assert.Equal(30, m_Raster.GetCellSizeFromRasterDataset(m_Raster.GetRasterDataset(pLayer, strFolder)))
         Assert.Equal(m_strDir, strFolder)
@@ -409,7 +419,7 @@ Public Class SpatialRefRasterTests
         Assert.Equal("unchanged", strFolder)
         ' Saving needs an existing folder and a raster.
         Dim blnSaved As Boolean = True
-        m_Raster.MakePermanent(m_Raster.OpenRasterDataset(m_strDir, "dem").CreateDefaultRaster(), strMissing, "x", blnSaved)
+        m_Raster.MakePermanent(RasterOf("dem"), strMissing, "x", blnSaved)
         Assert.False(blnSaved)
         blnSaved = True
         m_Raster.MakePermanent(Nothing, m_strDir, "x", blnSaved)
@@ -426,9 +436,7 @@ Public Class SpatialRefRasterTests
         File.WriteAllText(Path.Combine(m_strDir, "dem.rrd"), "")
         Dim pApp As IApplication = New MxApplication()
         Dim pMap As IMap = CType(pApp.Document, IMxDocument).FocusMap
-        Dim pLayer As IRasterLayer = New RasterLayer()
-        pLayer.CreateFromRaster(m_Raster.OpenRasterDataset(m_strDir, "dem").CreateDefaultRaster())
-        pMap.AddLayer(pLayer)
+        pMap.AddLayer(LayerOver("dem"))
         Dim blnCanDelete As Boolean
         m_Raster.DeleteGrid(m_strDir, "dem", blnCanDelete, pApp)
         Assert.True(blnCanDelete)
@@ -441,8 +449,7 @@ Public Class SpatialRefRasterTests
     <Fact>
     Public Sub ReadsTheCellValueUnderAPoint()
         WriteDem()
-        Dim pLayer As IRasterLayer = New RasterLayer()
-        pLayer.CreateFromRaster(m_Raster.OpenRasterDataset(m_strDir, "dem").CreateDefaultRaster())
+        Dim pLayer As IRasterLayer = LayerOver("dem")
         Dim pUtm As ISpatialReference = m_SR.UTMProjectionByZoneNorth(13)
         ' (value + 2) * 2: 6 in the middle row, NoData and outside count as 0.
         Assert.Equal(16, m_Raster.RasterElev(pLayer, Pt(500045, 4400045, pUtm), 2, 2))

@@ -23,6 +23,7 @@ Public Class ToolsTests
     Private ReadOnly m_Doc As IMxDocument
     Private ReadOnly m_Layer As IFeatureLayer
     Private ReadOnly m_SR As ISpatialReference
+    Private ReadOnly m_Graphics As New CGraphics("ToolsTests", Cat, LogPath)
 
     Public Sub New()
         Dim strFolder As String = TestData.NewTempFolder()
@@ -171,11 +172,10 @@ Public Class ToolsTests
         Clicks(tool, 0, 0, 30, 0, 30, 20, 0, 20)
         CType(tool, ITool).OnDblClick()
 
-        Dim pGraphics As New CGraphics("ToolsTests", Cat, LogPath)
-        Dim pPolygon As IPolygon = pGraphics.GetGraphicsGeometry(m_Doc, "Polygon", 0)
+        Dim pPolygon As IPolygon = m_Graphics.GetGraphicsGeometry(m_Doc, "Polygon", 0)
         Assert.Equal(600.0, CType(pPolygon, IArea).Area, 6)
         Assert.Same(m_SR, pPolygon.SpatialReference)
-        Assert.True(CType(pGraphics.GetExistingGraphicsLayer(m_Doc, "Polygon"), ILayer).Visible)
+        Assert.True(CType(m_Graphics.GetExistingGraphicsLayer(m_Doc, "Polygon"), ILayer).Visible)
         Assert.Null(m_App.CurrentTool)
         Assert.Equal("esriViewGraphics", Refreshes().Last())
 
@@ -186,7 +186,7 @@ Public Class ToolsTests
             CType(tool, ITool).OnDblClick()
             Assert.Equal({"The shape drawn is not a polygon." & vbCrLf & "Please try again."}, box.Texts)
         End Using
-        Assert.Equal(1, pGraphics.GraphicsLayerElementCount(m_Doc, "Polygon"))
+        Assert.Equal(1, m_Graphics.GraphicsLayerElementCount(m_Doc, "Polygon"))
         Assert.Null(m_App.CurrentTool)
     End Sub
 
@@ -239,12 +239,11 @@ Public Class ToolsTests
         m_App.CurrentTool = New CToolDrawPolygon("ToolsTests", Cat, LogPath)
         Clicks(tool, 12.5, 7.25)
 
-        Dim pGraphics As New CGraphics("ToolsTests", Cat, LogPath)
-        Dim pPoint As IPoint = pGraphics.GetGraphicsGeometry(m_Doc, "Point", 0)
+        Dim pPoint As IPoint = m_Graphics.GetGraphicsGeometry(m_Doc, "Point", 0)
         Assert.Equal(12.5, pPoint.X)
         Assert.Equal(7.25, pPoint.Y)
-        Assert.Equal(1, pGraphics.GraphicsLayerElementCount(m_Doc, "Point"))
-        Assert.True(CType(pGraphics.GetExistingGraphicsLayer(m_Doc, "Point"), ILayer).Visible)
+        Assert.Equal(1, m_Graphics.GraphicsLayerElementCount(m_Doc, "Point"))
+        Assert.True(CType(m_Graphics.GetExistingGraphicsLayer(m_Doc, "Point"), ILayer).Visible)
         Assert.Null(m_App.CurrentTool)
     End Sub
 
@@ -261,11 +260,10 @@ Public Class ToolsTests
         Clicks(tool, 0, 0, 30, 0, 30, 40)
         CType(tool, ITool).OnDblClick()
 
-        Dim pGraphics As New CGraphics("ToolsTests", Cat, LogPath)
-        Dim pLine As IPolyline = pGraphics.GetGraphicsGeometry(m_Doc, "Shoreline", 0)
+        Dim pLine As IPolyline = m_Graphics.GetGraphicsGeometry(m_Doc, "Shoreline", 0)
         Assert.Equal(70.0, pLine.Length, 6)
         Assert.Same(m_SR, pLine.SpatialReference)
-        Assert.True(CType(pGraphics.GetExistingGraphicsLayer(m_Doc, "Shoreline"), ILayer).Visible)
+        Assert.True(CType(m_Graphics.GetExistingGraphicsLayer(m_Doc, "Shoreline"), ILayer).Visible)
         Assert.Null(m_App.CurrentTool)
         Assert.Equal("Refresh", Refreshes().Last())
 
@@ -277,7 +275,7 @@ Public Class ToolsTests
             Assert.Equal({"The line should not intersect itself." & vbNewLine & "Please try again",
                           "The shape drawn is not a line." & vbNewLine & "Please try again."}, box.Texts)
         End Using
-        Assert.Equal(1, pGraphics.GraphicsLayerElementCount(m_Doc, "Shoreline"))
+        Assert.Equal(1, m_Graphics.GraphicsLayerElementCount(m_Doc, "Shoreline"))
     End Sub
 
 End Class

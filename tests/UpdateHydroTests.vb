@@ -64,6 +64,19 @@ Public Class UpdateHydroTests
                 If(blnSupplement, " " & CStr(r("Supplement")), "")).OrderBy(Function(s) s, StringComparer.Ordinal).ToArray()
     End Function
 
+    Private Function SubBasinAreas() As IEnumerable(Of Double)
+        Return TestData.ReadDbf(Path.Combine(m_folder, "subbasins.dbf")).Select(Function(r) CDbl(r("AreaSF")))
+    End Function
+
+    ''' <summary>Runs a step and gives the texts of the message boxes it showed, each answered OK.</summary>
+    Private Shared Function Boxes(ByVal action As Action) As List(Of String)
+        Dim box As New MsgBoxAnswer()
+        Using box
+            action()
+        End Using
+        Return box.Texts
+    End Function
+
     ''' <summary>Writes MapsPath.txt beside the program, runs LoadData on it, and removes it (a
     ''' failed read leaves it open).</summary>
     Private Function LoadMapsPath(ByVal lines As String()) As CInputParams
@@ -99,11 +112,10 @@ Public Class UpdateHydroTests
     <Fact>
     Public Sub ValidateSpRefsAcceptsLayersOfOneReference()
         Dim p = Setup()
-        Dim box As New MsgBoxAnswer()
-        Using box
-            Assert.True(modUpdateHydro.ValidateSpRefs(p))
-        End Using
-        Assert.Empty(box.Texts)
+        Dim blnValid As Boolean
+        Dim texts As List(Of String) = Boxes(Sub() blnValid = modUpdateHydro.ValidateSpRefs(p))
+        Assert.True(blnValid)
+        Assert.Empty(texts)
     End Sub
 
     <Fact>
@@ -163,7 +175,7 @@ Public Class UpdateHydroTests
         modUpdateHydro.UpdateSubBasins(p, m_bar)
 
         Assert.True(modUpdateHydro.g_blnNoErrors)
-        Assert.Equal({10000.0, 6000.0}, TestData.ReadDbf(Path.Combine(m_folder, "subbasins.dbf")).Select(Function(r) CDbl(r("AreaSF"))))
+        Assert.Equal({10000.0, 6000.0}, SubBasinAreas())
     End Sub
 
     ''' <summary>A missing layer and layers of different references each stop the run with their
@@ -172,21 +184,18 @@ Public Class UpdateHydroTests
     Public Sub ValidateSpRefsRejectsMissingLayersAndMixedReferences()
         Dim p = Setup()
         p.LandUseShapefileName = "nolanduse"
-        Dim box As New MsgBoxAnswer()
-        Using box
-            Assert.False(modUpdateHydro.ValidateSpRefs(p))
-        End Using
+        Dim blnValid As Boolean
+        Dim texts As List(Of String) = Boxes(Sub() blnValid = modUpdateHydro.ValidateSpRefs(p))
+        Assert.False(blnValid)
         Assert.Equal({"The input land use shapefile 'nolanduse'" & vbCrLf & "cannot be found at path " & m_folder & vbCrLf &
-                      "Please remedy this error and begin again."}, box.Texts)
+                      "Please remedy this error and begin again."}, texts)
 
         p.LandUseShapefileName = "landuse"
         File.WriteAllText(Path.Combine(m_folder, "tc.prj"), TestData.PrjWgs84)
-        box = New MsgBoxAnswer()
-        Using box
-            Assert.False(modUpdateHydro.ValidateSpRefs(p))
-        End Using
+        texts = Boxes(Sub() blnValid = modUpdateHydro.ValidateSpRefs(p))
+        Assert.False(blnValid)
         Assert.Equal({"The input shapefiles to be applied have inconsistent spatial" & vbCrLf &
-                      "references.  Please remedy this error and begin again."}, box.Texts)
+                      "references.  Please remedy this error and begin again."}, texts)
     End Sub
 
     ''' <summary>An Integer code field and a missing code field are refused with their message
@@ -194,35 +203,26 @@ Public Class UpdateHydroTests
     <Fact>
     Public Sub UpdateStepsRefuseWrongOrMissingCodeField()
         Dim p = Setup("LU_CODE:I")
-        Dim box As New MsgBoxAnswer()
-        Using box
-            modUpdateHydro.UpdateLandUse(p, m_bar)
-        End Using
-        Assert.Single(box.Texts)
-        Assert.StartsWith("The type of the 'LU_CODE' field in the land use shapefile" & vbCrLf & "should be character or decimal.", box.Texts(0))
+        Dim texts As List(Of String) = Boxes(Sub() modUpdateHydro.UpdateLandUse(p, m_bar))
+        Assert.Single(texts)
+        Assert.StartsWith("The type of the 'LU_CODE' field in the land use shapefile" & vbCrLf & "should be character or decimal.", texts(0))
         Assert.False(modUpdateHydro.g_blnNoErrors)
         Assert.False(File.Exists(Path.Combine(m_folder, "TempLuData.dbf")))
 
         modUpdateHydro.g_blnNoErrors = True
         p.LandUseField = "LANDUSE"
-        box = New MsgBoxAnswer()
-        Using box
-            modUpdateHydro.UpdateLandUse(p, m_bar)
-        End Using
-        Assert.Single(box.Texts)
-        Assert.StartsWith("The land use shapefile is missing the 'LANDUSE' field.", box.Texts(0))
-        Assert.Contains("Path: " & m_folder, box.Texts(0))
+        texts = Boxes(Sub() modUpdateHydro.UpdateLandUse(p, m_bar))
+        Assert.Single(texts)
+        Assert.StartsWith("The land use shapefile is missing the 'LANDUSE' field.", texts(0))
+        Assert.Contains("Path: " & m_folder, texts(0))
         Assert.False(modUpdateHydro.g_blnNoErrors)
 
         modUpdateHydro.g_blnNoErrors = True
         TestData.WriteShapefile(Path.Combine(m_folder, "soils.shp"), CodeShapes, {"SOIL_CODE:I"},
             {New Object() {1}, New Object() {2}, New Object() {2}, New Object() {3}}, TestData.PrjFeet)
-        box = New MsgBoxAnswer()
-        Using box
-            modUpdateHydro.UpdateSoils(p, m_bar)
-        End Using
-        Assert.Single(box.Texts)
-        Assert.StartsWith("The type of the 'SOIL_CODE' field in the soil shapefile" & vbCrLf & "should be character or decimal.", box.Texts(0))
+        texts = Boxes(Sub() modUpdateHydro.UpdateSoils(p, m_bar))
+        Assert.Single(texts)
+        Assert.StartsWith("The type of the 'SOIL_CODE' field in the soil shapefile" & vbCrLf & "should be character or decimal.", texts(0))
         Assert.False(modUpdateHydro.g_blnNoErrors)
     End Sub
 
@@ -250,7 +250,7 @@ Public Class UpdateHydroTests
         modUpdateHydro.g_blnNoErrors = True
         modUpdateHydro.UpdateSubBasins(p, m_bar)
         Assert.False(modUpdateHydro.g_blnNoErrors)
-        Assert.Equal({10000.0, 0.0, 0.0}, TestData.ReadDbf(Path.Combine(m_folder, "subbasins.dbf")).Select(Function(r) CDbl(r("AreaSF"))))
+        Assert.Equal({10000.0, 0.0, 0.0}, SubBasinAreas())
     End Sub
 
 End Class

@@ -15,6 +15,7 @@ Public Class UtilityTests
     Implements IDisposable
 
     Private ReadOnly m_dir As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+    Private ReadOnly m_sys As New CSystem("UtilityTests", norbelorLogCategory.norbelorUtilities, norbelorLogPath.norbelorLogPath)
 
     ''' <summary>Where CLogMessage puts norbelorLogPath logs: Data\Log above the assembly's folder.</summary>
     Private Shared ReadOnly LogDir As String = Path.GetFullPath(Path.Combine( _
@@ -30,11 +31,8 @@ Public Class UtilityTests
         Directory.Delete(m_dir, True)
     End Sub
 
-    Private Shared Function NewSystem() As CSystem
-        Return New CSystem("UtilityTests", norbelorLogCategory.norbelorUtilities, norbelorLogPath.norbelorLogPath)
-    End Function
 
-    ''' <summary>The lines a CSystem from NewSystem logs (to Workflow.txt) while action runs.</summary>
+    ''' <summary>The lines m_sys logs (to Workflow.txt) while action runs.</summary>
     Private Shared Function LoggedBy(ByVal action As Action) As String()
         Dim strFile = Path.Combine(LogDir, "Workflow.txt")
         Dim before = If(File.Exists(strFile), File.ReadAllLines(strFile).Length, 0)
@@ -206,50 +204,48 @@ Public Class UtilityTests
 
     <Fact>
     Public Sub PathAndTextHelpersSplitStripAndMakeFolders()
-        Dim sys = NewSystem()
         Dim strPath As String = Nothing, strName As String = Nothing
-        sys.ParseFullName("C:\maps\a.mxd", strPath, strName)
+        m_sys.ParseFullName("C:\maps\a.mxd", strPath, strName)
         Assert.Equal({"C:\maps\", "a.mxd"}, {strPath, strName})
-        sys.ParseFullName("C:\maps\", strPath, strName)
+        m_sys.ParseFullName("C:\maps\", strPath, strName)
         Assert.Equal({"C:\", "maps\"}, {strPath, strName})
-        Assert.Equal(8, sys.SplitFilePath("C:\maps\a.mxd"))
+        Assert.Equal(8, m_sys.SplitFilePath("C:\maps\a.mxd"))
         Dim strSlashed = "C:\data\\"
-        sys.StripSlash(strSlashed)
+        m_sys.StripSlash(strSlashed)
         Assert.Equal("C:\data\", strSlashed)
         Dim strTabbed = vbTab & "name" & vbTab & vbTab
-        sys.StripTab(strTabbed)
+        m_sys.StripTab(strTabbed)
         Assert.Equal(vbTab & "name", strTabbed)
 
         Dim blnMade As Boolean
-        sys.MakeDirectory(m_dir, "out", blnMade)
+        m_sys.MakeDirectory(m_dir, "out", blnMade)
         Assert.True(blnMade)
         Assert.True(Directory.Exists(Path.Combine(m_dir, "out")))
-        Assert.True(sys.FolderExists(m_dir & "\out"))
+        Assert.True(m_sys.FolderExists(m_dir & "\out"))
 
         Dim blnInvalid As Boolean, strBad As String = Nothing
-        sys.InvalidFilenameChars("my_file 2", blnInvalid, strBad)
+        m_sys.InvalidFilenameChars("my_file 2", blnInvalid, strBad)
         Assert.False(blnInvalid)
-        sys.InvalidFilenameChars("my-file", blnInvalid, strBad)
+        m_sys.InvalidFilenameChars("my-file", blnInvalid, strBad)
         Assert.True(blnInvalid)
         Assert.Equal("-", strBad)
     End Sub
 
     <Fact>
     Public Sub PathHelpersWithoutBackslashOrOnAFileGiveTheirFallbacks()
-        Dim sys = NewSystem()
         Dim strPath As String = Nothing, strName As String = Nothing
-        sys.ParseFullName(" plain.shp ", strPath, strName)
+        m_sys.ParseFullName(" plain.shp ", strPath, strName)
         Assert.Equal({"", "plain.shp"}, {strPath, strName})
-        Assert.Equal(0, sys.SplitFilePath("plain.shp"))
-        Assert.False(sys.FolderExists(m_dir & "\missing"))
+        Assert.Equal(0, m_sys.SplitFilePath("plain.shp"))
+        Assert.False(m_sys.FolderExists(m_dir & "\missing"))
         Dim blnInvalid As Boolean, strBad As String = Nothing
-        sys.InvalidFilenameChars("", blnInvalid, strBad)
+        m_sys.InvalidFilenameChars("", blnInvalid, strBad)
         Assert.True(blnInvalid)
 
         ' A folder cannot be made inside a file: the error reaches the caller, with False.
         File.WriteAllText(Path.Combine(m_dir, "afile"), "")
         Dim blnMade As Boolean = True
-        Assert.Throws(Of IOException)(Sub() sys.MakeDirectory(m_dir & "\afile", "out", blnMade))
+        Assert.Throws(Of IOException)(Sub() m_sys.MakeDirectory(m_dir & "\afile", "out", blnMade))
         Assert.False(blnMade)
     End Sub
 
@@ -257,13 +253,12 @@ Public Class UtilityTests
 
     <Fact>
     Public Sub DuplicatesAreRemovedInOrderOfFirstAppearance()
-        Dim sys = NewSystem()
         Dim ints As New Collection
         For Each i In {4, 7, 4, 9, 7, 7, 1, 4}
             ints.Add(i)
         Next
         Dim blnDone As Boolean, colRemoved As Collection = Nothing
-        Dim colUnique = sys.RemoveDuplicates(ints, blnDone, colRemoved)
+        Dim colUnique = m_sys.RemoveDuplicates(ints, blnDone, colRemoved)
         Assert.True(blnDone)
         Assert.Equal({4, 7, 9, 1}, colUnique.Cast(Of Integer)())
         Assert.Equal({4, 7}, colRemoved.Cast(Of Integer)())
@@ -274,7 +269,7 @@ Public Class UtilityTests
             strs.Add(s)
         Next
         blnDone = False
-        colUnique = sys.RemoveStringDuplicates(strs, blnDone, colRemoved)
+        colUnique = m_sys.RemoveStringDuplicates(strs, blnDone, colRemoved)
         Assert.True(blnDone)
         Assert.Equal({"x", "abc", "y"}, colUnique.Cast(Of String)())
         Assert.Equal({"x", "abc"}, colRemoved.Cast(Of String)())
@@ -282,34 +277,33 @@ Public Class UtilityTests
 
     <Fact>
     Public Sub CollectionsAreSearchedFlippedSortedAndCleared()
-        Dim sys = NewSystem()
         Dim col As New Collection From {3, 5, 3}
         Dim intIndex As Integer = -1, intFound As Integer = 0
-        Assert.True(sys.FindIntegerInCollection(col, 3, intIndex, intFound))
+        Assert.True(m_sys.FindIntegerInCollection(col, 3, intIndex, intFound))
         Assert.Equal({1, 2}, {intIndex, intFound})
-        Assert.False(sys.FindIntegerInCollection(col, 4))
+        Assert.False(m_sys.FindIntegerInCollection(col, 4))
 
         Dim words As New Collection From {"A", "b", "a"}
         intFound = 0
-        Assert.True(sys.FindStringInCollection(words, "a", intIndex, intFound))
+        Assert.True(m_sys.FindStringInCollection(words, "a", intIndex, intFound))
         Assert.Equal({1, 2}, {intIndex, intFound})
-        Assert.True(sys.FindStringInStringCollection(New StringCollection From {"A", "a"}, "a", intIndex))
+        Assert.True(m_sys.FindStringInStringCollection(New StringCollection From {"A", "a"}, "a", intIndex))
         Assert.Equal(1, intIndex)
-        Assert.False(sys.FindStringInStringCollection(New StringCollection From {"A"}, "a", intIndex))
+        Assert.False(m_sys.FindStringInStringCollection(New StringCollection From {"A"}, "a", intIndex))
         Assert.Equal(-1, intIndex)
 
-        Assert.Equal({"a", "b", "A"}, sys.FlipCollection(words).Cast(Of String)())
-        Assert.Equal({1, 3, 5, 9}, sys.ValuesCollectionSort(New Collection From {5, 3, 9, 1}, True, True).Cast(Of Integer)())
-        Assert.Equal({2.5, 1.5, 0.5}, sys.ValuesCollectionSort(New Collection From {1.5, 0.5, 2.5}, False, False).Cast(Of Double)())
+        Assert.Equal({"a", "b", "A"}, m_sys.FlipCollection(words).Cast(Of String)())
+        Assert.Equal({1, 3, 5, 9}, m_sys.ValuesCollectionSort(New Collection From {5, 3, 9, 1}, True, True).Cast(Of Integer)())
+        Assert.Equal({2.5, 1.5, 0.5}, m_sys.ValuesCollectionSort(New Collection From {1.5, 0.5, 2.5}, False, False).Cast(Of Double)())
 
         Using cbo As New ComboBox()
             cbo.Items.AddRange({"one", "two"})
-            Assert.Equal(1, sys.FindComboBoxIndex("two", cbo))
-            Assert.Equal(-1, sys.FindComboBoxIndex("Two", cbo))
+            Assert.Equal(1, m_sys.FindComboBoxIndex("two", cbo))
+            Assert.Equal(-1, m_sys.FindComboBoxIndex("Two", cbo))
         End Using
 
         Dim same = words
-        sys.ClearCollection(words)
+        m_sys.ClearCollection(words)
         Assert.Null(words)
         Assert.Equal(0, same.Count)
     End Sub
@@ -318,67 +312,63 @@ Public Class UtilityTests
 
     <Fact>
     Public Sub TimeToRunAndLog10()
-        Dim sys = NewSystem()
-        Assert.Equal(" Hours: 1, Mins:02, Secs:05", sys.TimeToRun(Now.AddSeconds(-3725)))
-        Assert.Equal(3.0, sys.Log10Norbelor(1000.0), 12)
-        Assert.Equal(Double.NegativeInfinity, sys.Log10Norbelor(0.0))
+        Assert.Equal(" Hours: 1, Mins:02, Secs:05", m_sys.TimeToRun(Now.AddSeconds(-3725)))
+        Assert.Equal(3.0, m_sys.Log10Norbelor(1000.0), 12)
+        Assert.Equal(Double.NegativeInfinity, m_sys.Log10Norbelor(0.0))
     End Sub
 
     ' ---------------------------------------------------------------- 6. forms helpers
 
     <Fact>
     Public Sub ControlsAreDisabledAndTheSaveFolderIsChosen()
-        Dim sys = NewSystem()
         Using frm As New Form()
             Dim pnl As New Panel()
             Dim btnInner As New Button()
             pnl.Controls.Add(btnInner)
             Dim txt As New TextBox()
             frm.Controls.AddRange({pnl, txt})
-            sys.DisableControls(frm, True)
+            m_sys.DisableControls(frm, True)
             Assert.False(pnl.Enabled)
             Assert.False(txt.Enabled)
             Assert.False(btnInner.Enabled)
-            sys.DisableControls(frm, False)
+            m_sys.DisableControls(frm, False)
             Assert.True(txt.Enabled)
             Assert.True(btnInner.Enabled)
         End Using
 
         PressInFolderDialog("OK")
-        Assert.Equal(m_dir, sys.FClassSaveDialog(Nothing, CSystem.SaveDialogPath.UserDefined, m_dir))
+        Assert.Equal(m_dir, m_sys.FClassSaveDialog(Nothing, CSystem.SaveDialogPath.UserDefined, m_dir))
         PressInFolderDialog("Cancel")
-        Assert.Equal("", sys.FClassSaveDialog(Nothing, CSystem.SaveDialogPath.UserDefined, m_dir))
+        Assert.Equal("", m_sys.FClassSaveDialog(Nothing, CSystem.SaveDialogPath.UserDefined, m_dir))
     End Sub
 
     ' ---------------------------------------------------------------- 7. map application queries
 
     <Fact>
     Public Sub TheMapApplicationIsQueried()
-        Dim sys = NewSystem()
         Dim pApp As IApplication = New MxApplication(m_dir & "\maps\hydro.mxd")
-        Assert.Equal(m_dir & "\maps", sys.MxdPath(pApp))
-        Assert.IsAssignableFrom(Of ESRI.ArcGIS.Editor.IEditor)(sys.GetEditor(pApp))
+        Assert.Equal(m_dir & "\maps", m_sys.MxdPath(pApp))
+        Assert.IsAssignableFrom(Of ESRI.ArcGIS.Editor.IEditor)(m_sys.GetEditor(pApp))
 
-        sys.SetupProgressBar(pApp, "Updating", 1, 40, 2)
+        m_sys.SetupProgressBar(pApp, "Updating", 1, 40, 2)
         Dim bar = CType(pApp.StatusBar.ProgressBar, AppStepProgressor)
         Assert.Equal(("Updating", 1, 40, 2, 0, True), (bar.Message, bar.MinRange, bar.MaxRange, bar.StepValue, bar.Position, bar.Visible))
 
         PressInFolderDialog("OK")
-        Assert.Equal(m_dir & "\maps", sys.FClassSaveDialog(pApp, CSystem.SaveDialogPath.MxDPath, ""))
+        Assert.Equal(m_dir & "\maps", m_sys.FClassSaveDialog(pApp, CSystem.SaveDialogPath.MxDPath, ""))
 
         ' Only the map application runs, no catalog application: no lock to release, nothing logged.
-        Assert.Empty(LoggedBy(Sub() sys.ReleaseCatalogLock()))
+        Assert.Empty(LoggedBy(Sub() m_sys.ReleaseCatalogLock()))
     End Sub
 
     <Fact>
     Public Sub MxdPathWithoutADocumentIsLoggedAndNothing()
-        Dim sys = NewSystem()
         Dim strPath As String = "unset"
-        Dim lines = LoggedBy(Sub() strPath = sys.MxdPath(New MxApplication()))
+        Dim lines = LoggedBy(Sub() strPath = m_sys.MxdPath(New MxApplication()))
         Assert.Null(strPath)
         Assert.Contains("  solbeZa.CSystem.MxdPath: System exception: ", lines(0))
         ' A document name without a folder leaves no folder to give.
-        lines = LoggedBy(Sub() strPath = sys.MxdPath(New MxApplication("hydro.mxd")))
+        lines = LoggedBy(Sub() strPath = m_sys.MxdPath(New MxApplication("hydro.mxd")))
         Assert.Null(strPath)
         Assert.Contains("  solbeZa.CSystem.MxdPath: System exception: ", lines(0))
     End Sub
@@ -387,13 +377,12 @@ Public Class UtilityTests
 
     <Fact>
     Public Sub ExtensionLicencesAreRefused()
-        Dim sys = NewSystem()
         Dim bln3D, blnSpatial As Boolean
         Dim lines As String() = Nothing
         Using box As New MsgBoxAnswer()
             lines = LoggedBy(Sub()
-                                 bln3D = sys.Enable3DAnalyst()
-                                 blnSpatial = sys.EnableSpatialAnalyst()
+                                 bln3D = m_sys.Enable3DAnalyst()
+                                 blnSpatial = m_sys.EnableSpatialAnalyst()
                              End Sub)
             Assert.Equal({"Use of this functionality requires a license for the 3D Analyst extension.",
                           "Use of this functionality requires a license for the Spatial Analyst extension."}, box.Texts)
@@ -443,12 +432,11 @@ Public Class UtilityTests
 
     <Fact>
     Public Sub ReleaseComObjectFreesNothingAndRefusesAPlainObject()
-        Dim sys = NewSystem()
         Dim objNone As Object = Nothing
-        Assert.True(sys.ReleaseComObject(objNone))
+        Assert.True(m_sys.ReleaseComObject(objNone))
         Dim obj As Object = New Collection
         Dim blnReleased As Boolean = True
-        Dim lines = LoggedBy(Sub() blnReleased = sys.ReleaseComObject(obj))
+        Dim lines = LoggedBy(Sub() blnReleased = m_sys.ReleaseComObject(obj))
         Assert.False(blnReleased)
         Assert.NotNull(obj)
         Assert.Matches(New Regex("^\S+ \S+  solbeZa\.CSystem\.ReleaseComObject: System exception: .*: intErrTracker = 2$", RegexOptions.Singleline),
