@@ -21,19 +21,11 @@ Public Class GeometryTests
         Return pSR
     End Function
 
-    Private Shared Function Pt(ByVal x As Double, ByVal y As Double, ByVal pSR As ISpatialReference) As IPoint
-        Dim p As IPoint = New Point
-        p.SpatialReference = pSR
-        p.X = x
-        p.Y = y
-        Return p
-    End Function
-
     ''' <summary>A shape of the given kind through x0, y0, x1, y1, ... (polygons closed).</summary>
     Private Shared Function Shape(ByVal pShape As IPointCollection, ByVal pSR As ISpatialReference, ParamArray xy As Double()) As IGeometry
         CType(pShape, IGeometry).SpatialReference = pSR
         For i As Integer = 0 To xy.Length - 2 Step 2
-            pShape.AddPoint(Pt(xy(i), xy(i + 1), pSR))
+            pShape.AddPoint(MapPoint(xy(i), xy(i + 1), pSR))
         Next
         If TypeOf pShape Is IPolygon Then CType(pShape, IPolygon).Close()
         Return CType(pShape, IGeometry)
@@ -75,7 +67,7 @@ Public Class GeometryTests
     End Sub
 
     <Fact>
-    Public Sub UnionsTwoPolygons()
+    Public Sub UnionDifferenceAndSymmetricDifferenceOfTwoPolygons()
         Dim pA As IGeometry = Square(0, 0, 100, m_SR)
         Dim pB As IGeometry = Square(50, 50, 100, m_SR)
         Dim pOut As IGeometry = m_Geo.UnionNorbelor(pA, pB)
@@ -83,12 +75,7 @@ Public Class GeometryTests
         Assert.Equal(1, Parts(pOut))
         ' The inputs are not touched.
         Assert.Equal(5, CType(pA, IPointCollection).PointCount)
-    End Sub
 
-    <Fact>
-    Public Sub DifferenceAndSymmetricDifferenceOfTwoPolygons()
-        Dim pA As IGeometry = Square(0, 0, 100, m_SR)
-        Dim pB As IGeometry = Square(50, 50, 100, m_SR)
         Assert.Equal(7500, Area(m_Geo.DifferenceNorbelor(pA, pB)), 6)
         Dim pSym As IGeometry = m_Geo.SymmetricDiffNorbelor(pA, pB)
         Assert.Equal(15000, Area(pSym), 6)
@@ -167,7 +154,7 @@ Public Class GeometryTests
 
     <Fact>
     Public Sub SimplifyLeavesWhatItCannotSimplify()
-        Dim inputs As IGeometry() = {Pt(1, 2, m_SR), New Polygon With {.SpatialReference = m_SR}, Square(0, 0, 10, Nothing), Nothing}
+        Dim inputs As IGeometry() = {MapPoint(1, 2, m_SR), New Polygon With {.SpatialReference = m_SR}, Square(0, 0, 10, Nothing), Nothing}
         For Each pIn As IGeometry In inputs
             Dim g As IGeometry = pIn
             Dim blnOK As Boolean = True
@@ -183,7 +170,7 @@ Public Class GeometryTests
     Public Sub CloneGeometryGivesAnIndependentCopy()
         Dim pA As IGeometry = Square(0, 0, 10, m_SR)
         Dim pB As IGeometry = m_Geo.CloneGeometry(pA)
-        CType(pB, IPointCollection).AddPoint(Pt(20, 20, m_SR))
+        CType(pB, IPointCollection).AddPoint(MapPoint(20, 20, m_SR))
         Assert.Equal(5, CType(pA, IPointCollection).PointCount)
         Assert.Equal(6, CType(pB, IPointCollection).PointCount)
         Assert.Same(m_SR, pB.SpatialReference)
@@ -207,7 +194,7 @@ Public Class GeometryTests
 
         Dim strOp As String = "CONTAINS"
         Dim blnResult As Boolean = True
-        m_Geo.AlterPrecisionRel(strOp, Shape(New Polygon, m_SR, 0, 0, 10, 10, 10, 0, 0, 10), Pt(1, 5, m_SR), blnResult)
+        m_Geo.AlterPrecisionRel(strOp, Shape(New Polygon, m_SR, 0, 0, 10, 10, 10, 0, 0, 10), MapPoint(1, 5, m_SR), blnResult)
         Assert.Equal("failed", strOp)
         Assert.False(blnResult)
 
@@ -318,13 +305,13 @@ Public Class GeometryTests
     <Fact>
     Public Sub CircleIsARegularPolygonOfTheAskedVertexCount()
         For Each n As Integer In {8, 11}
-            Dim pCircle As IPolygon = m_Geo.CircleNorbelor(Pt(100, 100, m_SR), 10, n)
+            Dim pCircle As IPolygon = m_Geo.CircleNorbelor(MapPoint(100, 100, m_SR), 10, n)
             ' Closed rings repeat their first vertex.
             Assert.Equal(n + 1, CType(pCircle, IPointCollection).PointCount)
             Assert.Equal(n / 2 * 100 * Math.Sin(2 * Math.PI / n), Area(pCircle), 2)
             Assert.Equal(110, pCircle.Envelope.XMax, 3)
         Next
-        Assert.Null(m_Geo.CircleNorbelor(Pt(0, 0, m_SR), 10, 2))
+        Assert.Null(m_Geo.CircleNorbelor(MapPoint(0, 0, m_SR), 10, 2))
     End Sub
 
     <Fact>
@@ -407,14 +394,14 @@ Public Class GeometryTests
     <Fact>
     Public Sub MeasuresAPointAgainstALine()
         Dim pLine As IPolyline = Shape(New Polyline, m_SR, 0, 0, 10, 0, 10, 10)
-        Dim pP As IPoint = Pt(4, 3, m_SR)
+        Dim pP As IPoint = MapPoint(4, 3, m_SR)
         Assert.Equal(3, m_Geo.DistBtwn2Shapes(pLine, pP), 6)
         Assert.Equal(3, m_Geo.DistBtwnPointAndLine(pP, pLine), 6)
         Assert.Equal(0.2, m_Geo.PointPosition(pLine, pP), 6)
         Assert.Equal(0.2, m_Geo.PointPositionQPD(pLine, pP), 6)
         ' The line runs east first: (4,3) lies on its left, (4,-3) on its right.
         Assert.False(m_Geo.RightSideTest(pP, pLine))
-        Assert.True(m_Geo.RightSideTest(Pt(4, -3, m_SR), pLine))
+        Assert.True(m_Geo.RightSideTest(MapPoint(4, -3, m_SR), pLine))
     End Sub
 
     <Fact>
@@ -422,25 +409,25 @@ Public Class GeometryTests
         Dim pLine As IPolyline = Shape(New Polyline, m_SR, 0, 0, 10, 0, 10, 10)
         Dim dblDist As Double = 0
         Dim dblAlong As Double = 0
-        Dim pOut As IPoint = m_Geo.SnapPointToPolyline(pLine, Pt(4, 3, m_SR), dblDist, dblAlong)
+        Dim pOut As IPoint = m_Geo.SnapPointToPolyline(pLine, MapPoint(4, 3, m_SR), dblDist, dblAlong)
         Assert.Equal(4, pOut.X, 6)
         Assert.Equal(0, pOut.Y, 6)
         Assert.Equal(3, dblDist, 6)
         Assert.Equal(0.2, dblAlong, 6)
 
         ' Beyond the end the last vertex is nearest; on the line the point is its own snap (distance 0).
-        pOut = m_Geo.SnapPointToPolyline(pLine, Pt(12, 14, m_SR), dblDist, dblAlong)
+        pOut = m_Geo.SnapPointToPolyline(pLine, MapPoint(12, 14, m_SR), dblDist, dblAlong)
         Assert.Equal(10, pOut.X, 6)
         Assert.Equal(10, pOut.Y, 6)
         Assert.Equal(1, dblAlong, 6)
-        pOut = m_Geo.SnapPointToPolyline(pLine, Pt(10, 5, m_SR), dblDist, dblAlong)
+        pOut = m_Geo.SnapPointToPolyline(pLine, MapPoint(10, 5, m_SR), dblDist, dblAlong)
         Assert.Equal(5, pOut.Y, 6)
         Assert.Equal(0, dblDist)
         Assert.Equal(0.75, dblAlong, 6)
 
         ' A two-vertex line takes the projection directly.
         Dim dblUnused As Double = -9999
-        pOut = m_Geo.SnapPointToPolyline(Shape(New Polyline, m_SR, 0, 0, 10, 0), Pt(4, 3, m_SR), dblUnused)
+        pOut = m_Geo.SnapPointToPolyline(Shape(New Polyline, m_SR, 0, 0, 10, 0), MapPoint(4, 3, m_SR), dblUnused)
         Assert.Equal(4, pOut.X, 6)
         Assert.Equal(-9999, dblUnused)
     End Sub

@@ -35,17 +35,10 @@ Public Class LayerGraphicsTests
             .Where(Function(l) l.Contains("  solbeZa.")).Select(Function(l) l.Substring(l.IndexOf("  solbeZa.") + 2)).ToArray()
     End Function
 
-    Private Shared Function Pt(ByVal x As Double, ByVal y As Double) As IPoint
-        Dim p As IPoint = New ESRI.ArcGIS.Geometry.Point
-        p.X = x
-        p.Y = y
-        Return p
-    End Function
-
     Private Shared Function Line(ByVal ParamArray xy As Double()) As IPolyline
         Dim pColl As IPointCollection = New Polyline
         For i As Integer = 0 To xy.Length - 1 Step 2
-            pColl.AddPoint(Pt(xy(i), xy(i + 1)))
+            pColl.AddPoint(MapPoint(xy(i), xy(i + 1)))
         Next
         Return CType(pColl, IPolyline)
     End Function
@@ -53,7 +46,7 @@ Public Class LayerGraphicsTests
     Private Shared Function Square(ByVal x As Double, ByVal y As Double, ByVal size As Double) As IPolygon
         Dim pColl As IPointCollection = New Polygon
         For Each c As Double() In {New Double() {x, y}, New Double() {x, y + size}, New Double() {x + size, y + size}, New Double() {x + size, y}, New Double() {x, y}}
-            pColl.AddPoint(Pt(c(0), c(1)))
+            pColl.AddPoint(MapPoint(c(0), c(1)))
         Next
         Return CType(pColl, IPolygon)
     End Function
@@ -86,8 +79,8 @@ Public Class LayerGraphicsTests
         m_Graphics.AddCreateLine(Line(0, 0, 5, 0), m_Doc, "Selection")
         m_Graphics.AddCreateLine(Line(1, 1, 2, 2), m_Doc, "EndLines")
         m_Graphics.AddCreateLine(Line(1, 1, 3, 3), m_Doc, "NewTransect")
-        m_Graphics.AddCreatePoint(Pt(4, 5), m_Doc, "OnTheFlyPointUp")
-        m_Graphics.AddCreatePoint(Pt(6, 7), m_Doc, "Point")
+        m_Graphics.AddCreatePoint(MapPoint(4, 5), m_Doc, "OnTheFlyPointUp")
+        m_Graphics.AddCreatePoint(MapPoint(6, 7), m_Doc, "Point")
         m_Graphics.AddCreatePolygon(Square(0, 0, 10), m_Doc, "OnTheFlyPolygon")
         m_Graphics.AddCreatePolygon(Square(5, 5, 1), m_Doc, "Polygon")
 
@@ -127,10 +120,10 @@ Public Class LayerGraphicsTests
 
     <Fact>
     Public Sub AddCreateTextKeepsOneLabelExceptOnAxisLabels()
-        m_Graphics.AddCreateText(Pt(0, 0), "depth", m_Doc, "Y-Axis Label")
-        m_Graphics.AddCreateText(Pt(1, 2), "depth (ft)", m_Doc, "Y-Axis Label")
-        m_Graphics.AddCreateText(Pt(0, 0), "0", m_Doc, "Axis Labels")
-        m_Graphics.AddCreateText(Pt(10, 0), "10", m_Doc, "Axis Labels")
+        m_Graphics.AddCreateText(MapPoint(0, 0), "depth", m_Doc, "Y-Axis Label")
+        m_Graphics.AddCreateText(MapPoint(1, 2), "depth (ft)", m_Doc, "Y-Axis Label")
+        m_Graphics.AddCreateText(MapPoint(0, 0), "0", m_Doc, "Axis Labels")
+        m_Graphics.AddCreateText(MapPoint(10, 0), "10", m_Doc, "Axis Labels")
 
         Dim pLabel As ITextElement = CType(Elements("Y-Axis Label").Single(), ITextElement)
         Assert.Equal("depth (ft)", pLabel.Text)
@@ -144,7 +137,7 @@ Public Class LayerGraphicsTests
 
     <Fact>
     Public Sub ToggleGraphicsVisibilityShowsTheLayerAndRedrawsGraphics()
-        m_Graphics.AddCreatePoint(Pt(1, 1), m_Doc, "Point")
+        m_Graphics.AddCreatePoint(MapPoint(1, 1), m_Doc, "Point")
         m_Graphics.ToggleGraphicsVisibility(m_Doc, "Point", True)
         Assert.True(CType(m_Graphics.GetExistingGraphicsLayer(m_Doc, "Point"), ILayer).Visible)
         Assert.Equal({"esriViewGraphics"}, CType(m_Doc.FocusMap, Map).Refreshes)

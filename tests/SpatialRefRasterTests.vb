@@ -109,14 +109,6 @@ Public Class SpatialRefRasterTests
         Return New CGDB("SpatialRefRasterTests", norbelorLogCategory.norbelorUtilities, norbelorLogPath.norbelorLogPath)
     End Function
 
-    Private Shared Function Pt(ByVal x As Double, ByVal y As Double, ByVal pSR As ISpatialReference) As IPoint
-        Dim p As IPoint = New PointClass()
-        p.X = x
-        p.Y = y
-        p.SpatialReference = pSR
-        Return p
-    End Function
-
     ' ---- Job 1: build spatial references -------------------------------------------------
 
     <Fact>
@@ -130,7 +122,7 @@ Public Class SpatialRefRasterTests
         Assert.True(TypeOf pAlbers Is IProjectedCoordinateSystem)
         Assert.Equal(102003, pAlbers.FactoryCode)
         ' The Albers origin (-96, 37.5) is at (0, 0).
-        Dim pOrigin As IGeometry = Pt(-96, 37.5, pGcs)
+        Dim pOrigin As IGeometry = MapPoint(-96, 37.5, pGcs)
         m_SR.ProjectVector(pOrigin, pAlbers)
         Assert.Equal(0, CType(pOrigin, IPoint).X, 3)
         Assert.Equal(0, CType(pOrigin, IPoint).Y, 3)
@@ -201,7 +193,7 @@ Public Class SpatialRefRasterTests
         ' The XY units of a geometry's reference; none without a reference.
         Dim pCoarse As ISpatialReference = m_SR.UTMProjectionByZoneNorth(13)
         pCoarse.SetFalseOriginAndUnits(0, 0, 1000)
-        Assert.Equal(1000, m_SR.ReturnPrecision(Pt(1, 2, pCoarse)))
+        Assert.Equal(1000, m_SR.ReturnPrecision(MapPoint(1, 2, pCoarse)))
         Assert.Equal(0, m_SR.ReturnPrecision(New PointClass()))
 
         ' Feet per unit of a map layer in meters; a geographic layer has none.
@@ -272,7 +264,7 @@ Public Class SpatialRefRasterTests
     <Fact>
     Public Sub ReprojectsVectors()
         ' A point moves into UTM 13N in place: (-105, 40) is (500000, 4427757.22).
-        Dim pGeom As IGeometry = Pt(-105, 40, m_SR.GeographicProjection())
+        Dim pGeom As IGeometry = MapPoint(-105, 40, m_SR.GeographicProjection())
         m_SR.ProjectVector(pGeom, m_SR.UTMProjectionByZoneNorth(13))
         Assert.Equal(32613, pGeom.SpatialReference.FactoryCode)
         Assert.Equal(500000, CType(pGeom, IPoint).X, 2)
@@ -292,7 +284,7 @@ Public Class SpatialRefRasterTests
         Assert.Equal(32613, m_SR.GetSPRefofShapefile(m_strDir, "roads_utm").FactoryCode)
 
         ' One geometry into a one-feature shapefile in the geometry's reference.
-        Dim pClass As IFeatureClass = m_SR.GeometryToFClassSPREF(Nothing, Pt(500000, 4427757, pOutSR), m_strDir, "one")
+        Dim pClass As IFeatureClass = m_SR.GeometryToFClassSPREF(Nothing, MapPoint(500000, 4427757, pOutSR), m_strDir, "one")
         Assert.Equal(1, pClass.FeatureCount(Nothing))
         pClass = Nothing
         Assert.Equal("WGS_1984_UTM_Zone_13N", m_SR.GetSPRefofShapefile(m_strDir, "one").Name)
@@ -346,8 +338,8 @@ Public Class SpatialRefRasterTests
         ' its NoData cell stays NoData.
         Dim pLayer As IRasterLayer = LayerOver("demgeo")
         Dim pGeoSR As ISpatialReference = m_SR.GeographicProjection()
-        Assert.Equal(9, m_Raster.RasterElev(pLayer, Pt(-104.99982491, 39.75004271, pGeoSR), 0, 1))
-        Assert.Equal(0, m_Raster.RasterElev(pLayer, Pt(-104.99912455, 39.75031302, pGeoSR), 0, 1))
+        Assert.Equal(9, m_Raster.RasterElev(pLayer, MapPoint(-104.99982491, 39.75004271, pGeoSR), 0, 1))
+        Assert.Equal(0, m_Raster.RasterElev(pLayer, MapPoint(-104.99912455, 39.75031302, pGeoSR), 0, 1))
 
         ' Saving again over it replaces it.
         m_Raster.MakePermanent(pGeo, m_strDir, "demgeo", blnSaved)
@@ -452,9 +444,9 @@ Public Class SpatialRefRasterTests
         Dim pLayer As IRasterLayer = LayerOver("dem")
         Dim pUtm As ISpatialReference = m_SR.UTMProjectionByZoneNorth(13)
         ' (value + 2) * 2: 6 in the middle row, NoData and outside count as 0.
-        Assert.Equal(16, m_Raster.RasterElev(pLayer, Pt(500045, 4400045, pUtm), 2, 2))
-        Assert.Equal(4, m_Raster.RasterElev(pLayer, Pt(500075, 4400045, pUtm), 2, 2))
-        Assert.Equal(4, m_Raster.RasterElev(pLayer, Pt(600000, 4400045, pUtm), 2, 2))
+        Assert.Equal(16, m_Raster.RasterElev(pLayer, MapPoint(500045, 4400045, pUtm), 2, 2))
+        Assert.Equal(4, m_Raster.RasterElev(pLayer, MapPoint(500075, 4400045, pUtm), 2, 2))
+        Assert.Equal(4, m_Raster.RasterElev(pLayer, MapPoint(600000, 4400045, pUtm), 2, 2))
     End Sub
 
 End Class

@@ -6,7 +6,7 @@ Imports NetTopologySuite.IO.Esri.Dbf.Fields
 Imports NetTopologySuite.IO.Esri.Shapefiles.Writers
 
 ''' <summary>
-''' Test data for every test file: a fresh temp folder, shapefiles written with
+''' Test data for every test file: a fresh temp folder, map points, shapefiles written with
 ''' NetTopologySuite.IO.Esri.Shapefile (with an optional .prj), and .dbf files read back.
 ''' </summary>
 Public Module TestData
@@ -37,6 +37,16 @@ Public Module TestData
             coords.Add(New Coordinate(xy(i), xy(i + 1)))
         Next
         Return GeometryFactory.Default.CreateLineString(coords.ToArray())
+    End Function
+
+    ''' <summary>A point of the ArcObjects stand-in at x, y in the given reference (none if left out).</summary>
+    Public Function MapPoint(ByVal x As Double, ByVal y As Double, Optional ByVal pSR As ESRI.ArcGIS.Geometry.ISpatialReference = Nothing) _
+        As ESRI.ArcGIS.Geometry.IPoint
+        Dim p As ESRI.ArcGIS.Geometry.IPoint = New ESRI.ArcGIS.Geometry.Point
+        p.X = x
+        p.Y = y
+        p.SpatialReference = pSR
+        Return p
     End Function
 
     ''' <summary>

@@ -40,11 +40,7 @@ Public Class ToolsTests
 
     ''' <summary>A map point as the document's CurrentLocation gives it (in the map's reference).</summary>
     Private Function Pt(ByVal x As Double, ByVal y As Double) As IPoint
-        Dim pPoint As IPoint = New PointClass
-        pPoint.X = x
-        pPoint.Y = y
-        pPoint.SpatialReference = m_SR
-        Return pPoint
+        Return MapPoint(x, y, m_SR)
     End Function
 
     ''' <summary>The host's part: create the tool with the application, click it, make it current.</summary>
