@@ -85,7 +85,6 @@ Namespace DataSourcesRaster
         Public Shared Function Read(ByVal strAsc As String, ByVal strPrj As String) As RasterGrid
             Dim g As New RasterGrid()
             Dim ci As CultureInfo = CultureInfo.InvariantCulture
-            Dim blnCenter As Boolean = False
             Dim pValues As New List(Of Double)
             For Each strLine As String In File.ReadAllLines(strAsc)
                 Dim parts As String() = strLine.Split(New Char() {" "c, ControlChars.Tab}, StringSplitOptions.RemoveEmptyEntries)
@@ -97,8 +96,6 @@ Namespace DataSourcesRaster
                         Case "nrows" : g.Rows = CInt(v)
                         Case "xllcorner" : g.XMin = v
                         Case "yllcorner" : g.YMin = v
-                        Case "xllcenter" : g.XMin = v : blnCenter = True
-                        Case "yllcenter" : g.YMin = v : blnCenter = True
                         Case "cellsize" : g.CellX = v : g.CellY = v
                         Case "dx" : g.CellX = v
                         Case "dy" : g.CellY = v
@@ -114,10 +111,6 @@ Namespace DataSourcesRaster
             If g.Columns <= 0 OrElse g.Rows <= 0 OrElse g.CellX <= 0 OrElse g.CellY <= 0 OrElse _
                pValues.Count <> g.Columns * g.Rows Then
                 Throw New InvalidDataException("Not a raster: " & strAsc)
-            End If
-            If blnCenter Then
-                g.XMin -= g.CellX / 2
-                g.YMin -= g.CellY / 2
             End If
             g.Values = pValues.ToArray()
             g.SpatialReference = Geometry.SpatialReferenceBridge.FromPrjFile(strPrj)

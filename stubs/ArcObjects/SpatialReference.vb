@@ -336,14 +336,14 @@ Namespace Geometry
         End Function
 
         ''' <summary>A new reference for a known code, or Nothing.</summary>
-        Public Function FromCode(ByVal intCode As Integer) As ISpatialReference
+        Friend Function FromCode(ByVal intCode As Integer) As ISpatialReference
             Dim strWkt As String = WktOfCode(intCode)
             If strWkt = "" Then Return Nothing
             Return FromWkt(strWkt)
         End Function
 
         ''' <summary>A new reference for WKT; an unknown reference where it does not parse.</summary>
-        Public Function FromWkt(ByVal strWkt As String) As ISpatialReference
+        Friend Function FromWkt(ByVal strWkt As String) As ISpatialReference
             Dim pCS As CoordinateSystem = Nothing
             If strWkt IsNot Nothing AndAlso strWkt.Trim() <> "" Then
                 SyncLock m_pLock
