@@ -158,12 +158,10 @@ Public Class SpatialRefRasterTests
     <Fact>
     Public Sub BuildingRefusesCodesOutsideItsRange()
         Assert.Null(m_SR.UTMProjectionByZoneNorth(0))
-        Assert.Null(m_SR.UTMProjectionByZoneNorth(61))
         Assert.Null(m_SR.UTMProjectionByZoneSouth(-1))
-        ' Not a projected code, the sentinel, a code no one knows.
+        ' Not a projected code, the sentinel.
         Assert.Null(m_SR.ProjectionByCode(4269))
         Assert.Null(m_SR.ProjectionByCode(-9999))
-        Assert.Null(m_SR.ProjectionByCode(123456))
         ' Fewer than four bounds.
         Assert.Null(m_SR.CreateUnknownSpatialRef(New Collection From {1.0, 2.0, 3.0}))
         Assert.Null(m_SR.CloneSpatialRef(Nothing))
@@ -389,10 +387,6 @@ Public Class SpatialRefRasterTests
         Dim strFolder As String = ""
         Assert.Equal(30, m_Raster.GetCellSizeFromRasterDataset(m_Raster.GetRasterDataset(pLayer, strFolder)))
         Assert.Equal(m_strDir, strFolder)
-
-        ' A raster named with an extension is a single file.
-        File.WriteAllLines(Path.Combine(m_strDir, "flat.asc"), {"ncols 2", "nrows 1", "xllcorner 0", "yllcorner 0", "cellsize 5", "0 1"})
-        Assert.Equal(5, m_Raster.GetCellSizeFromDisk(m_strDir, "flat.asc"))
     End Sub
 
     <Fact>

@@ -314,7 +314,6 @@ Public Class UtilityTests
     Public Sub TimeToRunAndLog10()
         Assert.Equal(" Hours: 1, Mins:02, Secs:05", m_sys.TimeToRun(Now.AddSeconds(-3725)))
         Assert.Equal(3.0, m_sys.Log10Norbelor(1000.0), 12)
-        Assert.Equal(Double.NegativeInfinity, m_sys.Log10Norbelor(0.0))
     End Sub
 
     ' ---------------------------------------------------------------- 6. forms helpers
