@@ -19,7 +19,6 @@ Namespace Geometry
 
     ' The numbers end up in logs and in shape type fields.
     Public Enum esriGeometryType
-        esriGeometryNull = 0
         esriGeometryPoint = 1
         esriGeometryMultipoint = 2
         esriGeometryPolyline = 3
@@ -49,7 +48,6 @@ Namespace Geometry
         ReadOnly Property Envelope As IEnvelope
         Sub SnapToSpatialReference()
         Sub Project(ByVal newReferenceSystem As ISpatialReference)
-        Sub SetEmpty()
     End Interface
 
     Public Interface IPoint
@@ -114,16 +112,16 @@ Namespace Geometry
 
     Public Interface IEnvelope
         Inherits IGeometry
-        Property XMin As Double
-        Property YMin As Double
-        Property XMax As Double
-        Property YMax As Double
-        Property Width As Double
-        Property Height As Double
+        ReadOnly Property XMin As Double
+        ReadOnly Property YMin As Double
+        ReadOnly Property XMax As Double
+        ReadOnly Property YMax As Double
+        ReadOnly Property Width As Double
+        ReadOnly Property Height As Double
         Property LowerLeft As IPoint
-        Property UpperLeft As IPoint
+        ReadOnly Property UpperLeft As IPoint
         Property UpperRight As IPoint
-        Property LowerRight As IPoint
+        ReadOnly Property LowerRight As IPoint
         Sub PutCoords(ByVal XMin As Double, ByVal YMin As Double, ByVal XMax As Double, ByVal YMax As Double)
     End Interface
 
@@ -154,7 +152,6 @@ Namespace Geometry
     End Interface
 
     Public Interface IEnumGeometry
-        ReadOnly Property Count As Integer
         Function [Next]() As IGeometry
         Sub Reset()
     End Interface
@@ -221,13 +218,13 @@ Namespace Geometry
 
         Public MustOverride ReadOnly Property GeometryType As esriGeometryType Implements IGeometry.GeometryType
         Public MustOverride ReadOnly Property IsEmpty As Boolean Implements IGeometry.IsEmpty
-        Public MustOverride Sub SetEmpty() Implements IGeometry.SetEmpty
         ''' <summary>This shape as a NetTopologySuite geometry.</summary>
         Friend MustOverride Function ToNtsGeometry() As NG.Geometry
         ''' <summary>Every vertex, live, for snapping and projecting.</summary>
         Friend MustOverride Function Coordinates() As IEnumerable(Of NG.Coordinate)
-        Protected MustOverride Function NewEmpty() As GeometryBase
-        Protected MustOverride Sub CopyTo(ByVal target As GeometryBase)
+        ''' <summary>On a fresh memberwise clone: swaps the lists it shares with the original for copies.</summary>
+        Protected Overridable Sub CopyVertices()
+        End Sub
         ''' <summary>Takes over the shape of a NetTopologySuite result (Simplify, ConstructUnion).</summary>
         Friend Overridable Sub SetFromNts(ByVal g As NG.Geometry)
             Throw New COMException(GeoErr.Unknown)
@@ -242,7 +239,7 @@ Namespace Geometry
             End Set
         End Property
 
-        Public Overridable ReadOnly Property Dimension As esriGeometryDimension Implements IGeometry.Dimension
+        Public ReadOnly Property Dimension As esriGeometryDimension Implements IGeometry.Dimension
             Get
                 Select Case GeometryType
                     Case esriGeometryType.esriGeometryPoint, esriGeometryType.esriGeometryMultipoint
@@ -283,17 +280,14 @@ Namespace Geometry
         Public Sub Project(ByVal newReferenceSystem As ISpatialReference) Implements IGeometry.Project
             If newReferenceSystem Is Nothing Then Exit Sub
             If Not m_sr Is Nothing AndAlso Not m_sr Is newReferenceSystem Then
-                SrGrid.Transform(m_sr, newReferenceSystem, Coordinates())
+                SpatialReferenceBridge.TransformCoordinates(m_sr, newReferenceSystem, Coordinates())
             End If
             m_sr = newReferenceSystem
         End Sub
 
         Public Function Clone() As esriSystem.IClone Implements esriSystem.IClone.Clone
-            Dim g As GeometryBase = NewEmpty()
-            CopyTo(g)
-            g.m_sr = m_sr
-            g.m_knownSimple = m_knownSimple
-            g.m_zAware = m_zAware
+            Dim g As GeometryBase = CType(MemberwiseClone(), GeometryBase)
+            g.CopyVertices()
             Return g
         End Function
 
@@ -323,7 +317,7 @@ Namespace Geometry
             End Set
         End Property
 
-        Public Overridable ReadOnly Property IsSimple As Boolean Implements ITopologicalOperator2.IsSimple
+        Public ReadOnly Property IsSimple As Boolean Implements ITopologicalOperator2.IsSimple
             Get
                 Dim g As NG.Geometry = ToNtsGeometry()
                 If TypeOf g Is NG.IPolygonal Then Return g.IsValid
@@ -335,14 +329,14 @@ Namespace Geometry
             m_knownSimple = True
         End Sub
 
-        Public Overridable ReadOnly Property Boundary As IGeometry Implements ITopologicalOperator.Boundary
+        Public ReadOnly Property Boundary As IGeometry Implements ITopologicalOperator.Boundary
             Get
-                Return GeometryBridge.FromNts(Operand(Me).Boundary, m_sr)
+                Return GeometryBridge.FromNts(GeometryOps.Operand(Me).Boundary, m_sr)
             End Get
         End Property
 
         Public Function Buffer(ByVal distance As Double) As IGeometry Implements ITopologicalOperator.Buffer
-            Dim g As NG.Geometry = Run(Function() Operand(Me).Buffer(distance))
+            Dim g As NG.Geometry = GeometryOps.Run(Function() GeometryOps.Operand(Me).Buffer(distance))
             Return GeometryBridge.FromNtsAs(g, esriGeometryDimension.esriGeometry2Dimension, m_sr)
         End Function
 
@@ -355,14 +349,14 @@ Namespace Geometry
                 g = geometries.Next()
             Loop
             If parts.Count = 0 Then Exit Sub
-            Dim u As NG.Geometry = Run(Function() NetTopologySuite.Operation.Union.UnaryUnionOp.Union(parts))
+            Dim u As NG.Geometry = GeometryOps.Run(Function() NetTopologySuite.Operation.Union.UnaryUnionOp.Union(parts))
             SetFromNts(u)
             m_knownSimple = True
         End Sub
 
         ''' <summary>The hull of a straight line or a single point is not an area, so it comes back as an empty polygon.</summary>
         Public Function ConvexHull() As IGeometry Implements ITopologicalOperator.ConvexHull
-            Dim h As NG.Geometry = Run(Function() Operand(Me).ConvexHull())
+            Dim h As NG.Geometry = GeometryOps.Run(Function() GeometryOps.Operand(Me).ConvexHull())
             If TypeOf h Is NG.Polygon Then Return GeometryBridge.FromNts(h, m_sr)
             Dim p As New Polygon
             p.SpatialReference = m_sr
@@ -421,16 +415,7 @@ Namespace Geometry
         End Function
 
         Public Function ReturnDistance(ByVal other As IGeometry) As Double Implements IProximityOperator.ReturnDistance
-            Return Run(Function() Operand(Me).Distance(GeometryOps.Operand(other, Me)))
-        End Function
-
-        ''' <summary>The NetTopologySuite form of a shape handed to an operation; a broken area raises the non-simple error.</summary>
-        Friend Shared Function Operand(ByVal g As IGeometry) As NG.Geometry
-            Return GeometryOps.Operand(g)
-        End Function
-
-        Friend Shared Function Run(Of T)(ByVal f As Func(Of T)) As T
-            Return GeometryOps.Run(f)
+            Return GeometryOps.Run(Function() GeometryOps.Operand(Me).Distance(GeometryOps.Operand(other, Me)))
         End Function
     End Class
 
@@ -446,9 +431,6 @@ Namespace Geometry
         Implements IPoint
 
         Friend m_c As New NG.Coordinate(Double.NaN, Double.NaN)
-
-        Public Sub New()
-        End Sub
 
         Public Property X As Double Implements IPoint.X
             Get
@@ -480,10 +462,6 @@ Namespace Geometry
             End Get
         End Property
 
-        Public Overrides Sub SetEmpty()
-            m_c = New NG.Coordinate(Double.NaN, Double.NaN)
-        End Sub
-
         Friend Overrides Function ToNtsGeometry() As NG.Geometry
             If IsEmpty Then Return GeometryBridge.Factory.CreatePoint()
             Return GeometryBridge.Factory.CreatePoint(New NG.Coordinate(m_c.X, m_c.Y))
@@ -494,17 +472,13 @@ Namespace Geometry
             Return New NG.Coordinate() {m_c}
         End Function
 
-        Protected Overrides Function NewEmpty() As GeometryBase
-            Return New Point
-        End Function
-
-        Protected Overrides Sub CopyTo(ByVal target As GeometryBase)
-            CType(target, Point).m_c = New NG.Coordinate(m_c.X, m_c.Y)
+        Protected Overrides Sub CopyVertices()
+            m_c = New NG.Coordinate(m_c.X, m_c.Y)
         End Sub
 
         Friend Overrides Sub SetFromNts(ByVal g As NG.Geometry)
             If g.IsEmpty Then
-                SetEmpty()
+                m_c = New NG.Coordinate(Double.NaN, Double.NaN)
             ElseIf g.NumPoints = 1 Then
                 m_c = New NG.Coordinate(g.Coordinate.X, g.Coordinate.Y)
             Else
@@ -517,69 +491,47 @@ Namespace Geometry
         Inherits Point
     End Class
 
-    Public Class Multipoint
+    ''' <summary>
+    ''' Shapes made of runs of vertices (multipoints, paths, rings, polylines, polygons): their
+    ''' point collection, over all runs in order; added points go to the last run.
+    ''' </summary>
+    Public MustInherit Class VertexBase
         Inherits GeometryBase
-        Implements IMultipoint, IPointCollection, IGeometryCollection
+        Implements IPointCollection
 
-        Friend m_pts As New List(Of NG.Coordinate)
-
-        Public Overrides ReadOnly Property GeometryType As esriGeometryType
-            Get
-                Return esriGeometryType.esriGeometryMultipoint
-            End Get
-        End Property
+        ''' <summary>The live vertex runs in order, one per part.</summary>
+        Friend MustOverride Function Runs() As List(Of List(Of NG.Coordinate))
+        ''' <summary>The run that added points go to.</summary>
+        Friend MustOverride Function LastRun() As List(Of NG.Coordinate)
 
         Public Overrides ReadOnly Property IsEmpty As Boolean
             Get
-                Return m_pts.Count = 0
+                Return Runs().All(Function(r) r.Count = 0)
             End Get
         End Property
 
-        Public Overrides Sub SetEmpty()
-            m_pts.Clear()
-        End Sub
-
-        Friend Overrides Function ToNtsGeometry() As NG.Geometry
-            Return GeometryBridge.Factory.CreateMultiPointFromCoords(m_pts.Select(Function(c) New NG.Coordinate(c.X, c.Y)).ToArray())
-        End Function
-
         Friend Overrides Function Coordinates() As IEnumerable(Of NG.Coordinate)
-            Return m_pts
+            Return Runs().SelectMany(Function(r) r)
         End Function
-
-        Protected Overrides Function NewEmpty() As GeometryBase
-            Return New Multipoint
-        End Function
-
-        Protected Overrides Sub CopyTo(ByVal target As GeometryBase)
-            CType(target, Multipoint).m_pts = m_pts.Select(Function(c) New NG.Coordinate(c.X, c.Y)).ToList()
-        End Sub
-
-        Friend Overrides Sub SetFromNts(ByVal g As NG.Geometry)
-            m_pts = g.Coordinates.Select(Function(c) New NG.Coordinate(c.X, c.Y)).ToList()
-        End Sub
-
-        Public Overrides Sub Simplify()
-            ' Repeated points are dropped.
-            Dim seen As New HashSet(Of String)
-            m_pts = m_pts.Where(Function(c) seen.Add(c.X.ToString("R") & " " & c.Y.ToString("R"))).ToList()
-            m_knownSimple = True
-        End Sub
 
         Public ReadOnly Property PointCount As Integer Implements IPointCollection.PointCount
             Get
-                Return m_pts.Count
+                Return Runs().Sum(Function(r) r.Count)
             End Get
         End Property
 
         Public ReadOnly Property PointAt(ByVal i As Integer) As IPoint Implements IPointCollection.Point
             Get
-                Return GeometryBridge.MakePoint(m_pts(i), m_sr)
+                For Each r As List(Of NG.Coordinate) In Runs()
+                    If i < r.Count Then Return GeometryBridge.MakePoint(r(i), m_sr)
+                    i -= r.Count
+                Next
+                Throw New ArgumentOutOfRangeException("i")
             End Get
         End Property
 
         Public Sub AddPoint(ByVal inPoint As IPoint, Optional ByRef before As Object = Nothing, Optional ByRef after As Object = Nothing) Implements IPointCollection.AddPoint
-            m_pts.Add(New NG.Coordinate(inPoint.X, inPoint.Y))
+            LastRun().Add(New NG.Coordinate(inPoint.X, inPoint.Y))
             m_knownSimple = False
         End Sub
 
@@ -587,6 +539,46 @@ Namespace Geometry
             For i As Integer = 0 To newPoints.PointCount - 1
                 AddPoint(newPoints.Point(i))
             Next
+        End Sub
+    End Class
+
+    Public Class Multipoint
+        Inherits VertexBase
+        Implements IMultipoint, IGeometryCollection
+
+        Friend m_pts As New List(Of NG.Coordinate)
+
+        Friend Overrides Function Runs() As List(Of List(Of NG.Coordinate))
+            Return New List(Of List(Of NG.Coordinate)) From {m_pts}
+        End Function
+
+        Friend Overrides Function LastRun() As List(Of NG.Coordinate)
+            Return m_pts
+        End Function
+
+        Public Overrides ReadOnly Property GeometryType As esriGeometryType
+            Get
+                Return esriGeometryType.esriGeometryMultipoint
+            End Get
+        End Property
+
+        Friend Overrides Function ToNtsGeometry() As NG.Geometry
+            Return GeometryBridge.Factory.CreateMultiPointFromCoords(LineMath.CopyRun(m_pts).ToArray())
+        End Function
+
+        Protected Overrides Sub CopyVertices()
+            m_pts = LineMath.CopyRun(m_pts)
+        End Sub
+
+        Friend Overrides Sub SetFromNts(ByVal g As NG.Geometry)
+            m_pts = LineMath.CopyRun(g.Coordinates)
+        End Sub
+
+        Public Overrides Sub Simplify()
+            ' Repeated points are dropped.
+            Dim seen As New HashSet(Of String)
+            m_pts = m_pts.Where(Function(c) seen.Add(c.X.ToString("R") & " " & c.Y.ToString("R"))).ToList()
+            m_knownSimple = True
         End Sub
 
         Public ReadOnly Property GeometryCount As Integer Implements IGeometryCollection.GeometryCount
@@ -618,26 +610,47 @@ Namespace Geometry
         End Sub
     End Class
 
-    ''' <summary>A list of vertices shared by paths, rings and the parts of polylines and polygons.</summary>
+    ''' <summary>Paths, rings, lines, polylines and polygons: the curve and its segments, over the vertex runs.</summary>
     Public MustInherit Class CurveBase
-        Inherits GeometryBase
-        Implements ICurve
+        Inherits VertexBase
+        Implements ICurve, ISegmentCollection
 
-        Public MustOverride ReadOnly Property Length As Double Implements ICurve.Length
-        Public MustOverride ReadOnly Property FromPoint As IPoint Implements ICurve.FromPoint
-        Public MustOverride ReadOnly Property ToPoint As IPoint Implements ICurve.ToPoint
-        Public MustOverride ReadOnly Property IsClosed As Boolean Implements ICurve.IsClosed
-        ''' <summary>The vertex runs in order, one per part.</summary>
-        Friend MustOverride Function Runs() As List(Of List(Of NG.Coordinate))
+        ''' <summary>The run a segment that does not join the last vertex goes to: a single run carries on.</summary>
+        Friend Overridable Function StartRun() As List(Of NG.Coordinate)
+            Return LastRun()
+        End Function
+
+        Public ReadOnly Property Length As Double Implements ICurve.Length
+            Get
+                Return Runs().Sum(Function(r) LineMath.RunLength(r))
+            End Get
+        End Property
+
+        Public ReadOnly Property FromPoint As IPoint Implements ICurve.FromPoint
+            Get
+                Return GeometryBridge.MakePoint(Coordinates().FirstOrDefault(), m_sr)
+            End Get
+        End Property
+
+        Public ReadOnly Property ToPoint As IPoint Implements ICurve.ToPoint
+            Get
+                Return GeometryBridge.MakePoint(Coordinates().LastOrDefault(), m_sr)
+            End Get
+        End Property
+
+        ''' <summary>Every run closed (more than two vertices, the last on the first).</summary>
+        Public ReadOnly Property IsClosed As Boolean Implements ICurve.IsClosed
+            Get
+                Dim rs As List(Of List(Of NG.Coordinate)) = Runs()
+                Return rs.Count > 0 AndAlso rs.All(Function(r) r.Count > 2 AndAlso r(0).Equals2D(r(r.Count - 1)))
+            End Get
+        End Property
 
         Public Sub QueryPoint(ByVal extension As esriSegmentExtension, ByVal distanceAlongCurve As Double, _
                               ByVal asRatio As Boolean, ByVal outPoint As IPoint) Implements ICurve.QueryPoint
             Dim c As NG.Coordinate = LineMath.PointAlong(Runs(), If(asRatio, distanceAlongCurve * Length, distanceAlongCurve), _
                                                          extension = esriSegmentExtension.esriExtendTangents)
-            If outPoint Is Nothing Then Exit Sub
-            outPoint.X = c.X
-            outPoint.Y = c.Y
-            outPoint.SpatialReference = m_sr
+            PutPoint(outPoint, c)
         End Sub
 
         Public Sub QueryPointAndDistance(ByVal extension As esriSegmentExtension, ByVal inPoint As IPoint, _
@@ -649,21 +662,50 @@ Namespace Geometry
             distanceAlongCurve = If(asRatio AndAlso Length > 0, hit.Along / Length, hit.Along)
             distanceFromCurve = hit.Distance
             bRightSide = hit.RightSide
-            If outPoint Is Nothing Then Exit Sub
-            outPoint.X = hit.Point.X
-            outPoint.Y = hit.Point.Y
-            outPoint.SpatialReference = m_sr
+            PutPoint(outPoint, hit.Point)
         End Sub
 
-        Friend Overrides Function Coordinates() As IEnumerable(Of NG.Coordinate)
-            Return Runs().SelectMany(Function(r) r)
-        End Function
+        ''' <summary>Writes a found point into the caller's point, if there is one.</summary>
+        Protected Sub PutPoint(ByVal target As IPoint, ByVal c As NG.Coordinate)
+            If target Is Nothing Then Exit Sub
+            target.X = c.X
+            target.Y = c.Y
+            target.SpatialReference = m_sr
+        End Sub
+
+        Public ReadOnly Property SegmentCount As Integer Implements ISegmentCollection.SegmentCount
+            Get
+                Return Runs().Sum(Function(r) Math.Max(0, r.Count - 1))
+            End Get
+        End Property
+
+        Public ReadOnly Property Segment(ByVal i As Integer) As ISegment Implements ISegmentCollection.Segment
+            Get
+                For Each r As List(Of NG.Coordinate) In Runs()
+                    Dim n As Integer = Math.Max(0, r.Count - 1)
+                    If i < n Then Return LineClass.Between(r(i), r(i + 1), m_sr)
+                    i -= n
+                Next
+                Throw New ArgumentOutOfRangeException("i")
+            End Get
+        End Property
+
+        Public Sub AddSegment(ByVal inSegment As ISegment, Optional ByRef before As Object = Nothing, Optional ByRef after As Object = Nothing) Implements ISegmentCollection.AddSegment
+            Dim f As IPoint = inSegment.FromPoint
+            Dim t As IPoint = inSegment.ToPoint
+            Dim pts As List(Of NG.Coordinate) = LastRun()
+            If pts.Count = 0 OrElse pts(pts.Count - 1).X <> f.X OrElse pts(pts.Count - 1).Y <> f.Y Then
+                If pts.Count > 0 Then pts = StartRun()
+                pts.Add(New NG.Coordinate(f.X, f.Y))
+            End If
+            pts.Add(New NG.Coordinate(t.X, t.Y))
+            m_knownSimple = False
+        End Sub
     End Class
 
     ''' <summary>One run of vertices: a Path, a Ring, or a two-point Line segment.</summary>
     Public MustInherit Class PartBase
         Inherits CurveBase
-        Implements IPointCollection, ISegmentCollection
 
         Friend m_pts As New List(Of NG.Coordinate)
 
@@ -671,92 +713,16 @@ Namespace Geometry
             Return New List(Of List(Of NG.Coordinate)) From {m_pts}
         End Function
 
-        Public Overrides ReadOnly Property IsEmpty As Boolean
-            Get
-                Return m_pts.Count = 0
-            End Get
-        End Property
-
-        Public Overrides Sub SetEmpty()
-            m_pts.Clear()
-        End Sub
-
-        Public Overrides ReadOnly Property Length As Double
-            Get
-                Return LineMath.RunLength(m_pts)
-            End Get
-        End Property
-
-        Public Overrides ReadOnly Property FromPoint As IPoint
-            Get
-                If m_pts.Count = 0 Then Return New Point With {.SpatialReference = m_sr}
-                Return GeometryBridge.MakePoint(m_pts(0), m_sr)
-            End Get
-        End Property
-
-        Public Overrides ReadOnly Property ToPoint As IPoint
-            Get
-                If m_pts.Count = 0 Then Return New Point With {.SpatialReference = m_sr}
-                Return GeometryBridge.MakePoint(m_pts(m_pts.Count - 1), m_sr)
-            End Get
-        End Property
-
-        Public Overrides ReadOnly Property IsClosed As Boolean
-            Get
-                Return m_pts.Count > 2 AndAlso m_pts(0).Equals2D(m_pts(m_pts.Count - 1))
-            End Get
-        End Property
+        Friend Overrides Function LastRun() As List(Of NG.Coordinate)
+            Return m_pts
+        End Function
 
         Friend Overrides Function ToNtsGeometry() As NG.Geometry
             Return GeometryBridge.MakeLine(m_pts)
         End Function
 
-        Protected Overrides Sub CopyTo(ByVal target As GeometryBase)
-            CType(target, PartBase).m_pts = LineMath.CopyRun(m_pts)
-        End Sub
-
-        Public ReadOnly Property PointCount As Integer Implements IPointCollection.PointCount
-            Get
-                Return m_pts.Count
-            End Get
-        End Property
-
-        Public ReadOnly Property PointAt(ByVal i As Integer) As IPoint Implements IPointCollection.Point
-            Get
-                Return GeometryBridge.MakePoint(m_pts(i), m_sr)
-            End Get
-        End Property
-
-        Public Sub AddPoint(ByVal inPoint As IPoint, Optional ByRef before As Object = Nothing, Optional ByRef after As Object = Nothing) Implements IPointCollection.AddPoint
-            m_pts.Add(New NG.Coordinate(inPoint.X, inPoint.Y))
-            m_knownSimple = False
-        End Sub
-
-        Public Sub AddPointCollection(ByVal newPoints As IPointCollection) Implements IPointCollection.AddPointCollection
-            For i As Integer = 0 To newPoints.PointCount - 1
-                AddPoint(newPoints.Point(i))
-            Next
-        End Sub
-
-        Public ReadOnly Property SegmentCount As Integer Implements ISegmentCollection.SegmentCount
-            Get
-                Return Math.Max(0, m_pts.Count - 1)
-            End Get
-        End Property
-
-        Public ReadOnly Property Segment(ByVal i As Integer) As ISegment Implements ISegmentCollection.Segment
-            Get
-                Return LineClass.Between(m_pts(i), m_pts(i + 1), m_sr)
-            End Get
-        End Property
-
-        Public Sub AddSegment(ByVal inSegment As ISegment, Optional ByRef before As Object = Nothing, Optional ByRef after As Object = Nothing) Implements ISegmentCollection.AddSegment
-            Dim f As IPoint = inSegment.FromPoint
-            If m_pts.Count = 0 OrElse m_pts(m_pts.Count - 1).X <> f.X OrElse m_pts(m_pts.Count - 1).Y <> f.Y Then
-                m_pts.Add(New NG.Coordinate(f.X, f.Y))
-            End If
-            m_pts.Add(New NG.Coordinate(inSegment.ToPoint.X, inSegment.ToPoint.Y))
-            m_knownSimple = False
+        Protected Overrides Sub CopyVertices()
+            m_pts = LineMath.CopyRun(m_pts)
         End Sub
     End Class
 
@@ -770,9 +736,6 @@ Namespace Geometry
             End Get
         End Property
 
-        Protected Overrides Function NewEmpty() As GeometryBase
-            Return New PathClass
-        End Function
     End Class
 
     Public Class Ring
@@ -792,9 +755,6 @@ Namespace Geometry
             End Get
         End Property
 
-        Protected Overrides Function NewEmpty() As GeometryBase
-            Return New Ring
-        End Function
     End Class
 
     Public Class LineClass
@@ -815,15 +775,12 @@ Namespace Geometry
             End Get
         End Property
 
-        Protected Overrides Function NewEmpty() As GeometryBase
-            Return New LineClass
-        End Function
     End Class
 
     ''' <summary>Polylines and polygons: a list of live parts (paths or rings).</summary>
     Public MustInherit Class PolycurveBase
         Inherits CurveBase
-        Implements IPolycurve, IPointCollection, IGeometryCollection, ISegmentCollection, IHitTest
+        Implements IPolycurve, IGeometryCollection, IHitTest
 
         Friend m_parts As New List(Of PartBase)
 
@@ -833,54 +790,27 @@ Namespace Geometry
             Return m_parts.Select(Function(p) p.m_pts).ToList()
         End Function
 
-        Public Overrides ReadOnly Property IsEmpty As Boolean
-            Get
-                Return m_parts.All(Function(p) p.m_pts.Count = 0)
-            End Get
-        End Property
+        Friend Overrides Function LastRun() As List(Of NG.Coordinate)
+            If m_parts.Count = 0 Then Return StartRun()
+            Return m_parts(m_parts.Count - 1).m_pts
+        End Function
 
-        Public Overrides Sub SetEmpty()
-            m_parts.Clear()
+        ''' <summary>A new, empty last part.</summary>
+        Friend Overrides Function StartRun() As List(Of NG.Coordinate)
+            AddRun(New NG.Coordinate() {})
+            Return m_parts(m_parts.Count - 1).m_pts
+        End Function
+
+        Protected Overrides Sub CopyVertices()
+            m_parts = m_parts.Select(Function(p) CType(p.Clone(), PartBase)).ToList()
         End Sub
 
-        Public Overrides ReadOnly Property Length As Double
-            Get
-                Return m_parts.Sum(Function(p) LineMath.RunLength(p.m_pts))
-            End Get
-        End Property
-
-        Public Overrides ReadOnly Property FromPoint As IPoint
-            Get
-                If IsEmpty Then Return New Point With {.SpatialReference = m_sr}
-                Return GeometryBridge.MakePoint(m_parts(0).m_pts(0), m_sr)
-            End Get
-        End Property
-
-        Public Overrides ReadOnly Property ToPoint As IPoint
-            Get
-                If IsEmpty Then Return New Point With {.SpatialReference = m_sr}
-                Dim last As List(Of NG.Coordinate) = m_parts(m_parts.Count - 1).m_pts
-                Return GeometryBridge.MakePoint(last(last.Count - 1), m_sr)
-            End Get
-        End Property
-
-        Public Overrides ReadOnly Property IsClosed As Boolean
-            Get
-                Return m_parts.Count > 0 AndAlso m_parts.All(Function(p) p.IsClosed)
-            End Get
-        End Property
-
-        Protected Overrides Sub CopyTo(ByVal target As GeometryBase)
-            Dim t As PolycurveBase = CType(target, PolycurveBase)
-            t.m_parts = m_parts.Select(Function(p) CType(p.Clone(), PartBase)).ToList()
-        End Sub
-
-        ''' <summary>Adds a part of the right kind holding a copy of the given vertices.</summary>
-        Friend Sub AddRun(ByVal pts As IEnumerable(Of NG.Coordinate))
+        ''' <summary>Adds a part of the right kind holding a copy of the given vertices, last or at the index.</summary>
+        Friend Sub AddRun(ByVal pts As IEnumerable(Of NG.Coordinate), Optional ByVal index As Integer = -1)
             Dim p As PartBase = NewPart()
             p.m_pts = LineMath.CopyRun(pts)
             p.SpatialReference = m_sr
-            m_parts.Add(p)
+            m_parts.Insert(If(index < 0, m_parts.Count, index), p)
         End Sub
 
         ' ---- IPolycurve ----
@@ -919,46 +849,13 @@ Namespace Geometry
             newPartIndex = hit.Part
             newSegmentIndex = idx
             If createPart AndAlso idx > 0 AndAlso idx < pts.Count - 1 Then
-                Dim tail As PartBase = NewPart()
-                tail.m_pts = pts.GetRange(idx, pts.Count - idx)
-                tail.SpatialReference = m_sr
+                AddRun(pts.Skip(idx), hit.Part + 1)
                 pts.RemoveRange(idx + 1, pts.Count - idx - 1)
-                m_parts.Insert(hit.Part + 1, tail)
                 newPartIndex = hit.Part + 1
                 newSegmentIndex = 0
                 SplitHappened = True
             End If
             m_knownSimple = False
-        End Sub
-
-        ' ---- IPointCollection: all vertices of all parts; added points go to the last part ----
-
-        Public ReadOnly Property PointCount As Integer Implements IPointCollection.PointCount
-            Get
-                Return m_parts.Sum(Function(p) p.m_pts.Count)
-            End Get
-        End Property
-
-        Public ReadOnly Property PointAt(ByVal i As Integer) As IPoint Implements IPointCollection.Point
-            Get
-                For Each p As PartBase In m_parts
-                    If i < p.m_pts.Count Then Return GeometryBridge.MakePoint(p.m_pts(i), m_sr)
-                    i -= p.m_pts.Count
-                Next
-                Throw New ArgumentOutOfRangeException("i")
-            End Get
-        End Property
-
-        Public Sub AddPoint(ByVal inPoint As IPoint, Optional ByRef before As Object = Nothing, Optional ByRef after As Object = Nothing) Implements IPointCollection.AddPoint
-            If m_parts.Count = 0 Then AddRun(New NG.Coordinate() {})
-            m_parts(m_parts.Count - 1).m_pts.Add(New NG.Coordinate(inPoint.X, inPoint.Y))
-            m_knownSimple = False
-        End Sub
-
-        Public Sub AddPointCollection(ByVal newPoints As IPointCollection) Implements IPointCollection.AddPointCollection
-            For i As Integer = 0 To newPoints.PointCount - 1
-                AddPoint(newPoints.Point(i))
-            Next
         End Sub
 
         ' ---- IGeometryCollection: the parts themselves ----
@@ -977,11 +874,9 @@ Namespace Geometry
         End Property
 
         Public Sub AddGeometry(ByVal inGeometry As IGeometry, Optional ByRef before As Object = Nothing, Optional ByRef after As Object = Nothing) Implements IGeometryCollection.AddGeometry
-            If TypeOf inGeometry Is PartBase Then
-                AddRun(CType(inGeometry, PartBase).m_pts)
-            ElseIf TypeOf inGeometry Is PolycurveBase Then
-                For Each p As PartBase In CType(inGeometry, PolycurveBase).m_parts
-                    AddRun(p.m_pts)
+            If TypeOf inGeometry Is CurveBase Then
+                For Each run As List(Of NG.Coordinate) In CType(inGeometry, CurveBase).Runs()
+                    AddRun(run)
                 Next
             Else
                 Throw New COMException(GeoErr.Unknown)
@@ -997,39 +892,6 @@ Namespace Geometry
             m_parts.RemoveRange(index, Count)
         End Sub
 
-        ' ---- ISegmentCollection ----
-
-        Public ReadOnly Property SegmentCount As Integer Implements ISegmentCollection.SegmentCount
-            Get
-                Return m_parts.Sum(Function(p) Math.Max(0, p.m_pts.Count - 1))
-            End Get
-        End Property
-
-        Public ReadOnly Property Segment(ByVal i As Integer) As ISegment Implements ISegmentCollection.Segment
-            Get
-                For Each p As PartBase In m_parts
-                    Dim n As Integer = Math.Max(0, p.m_pts.Count - 1)
-                    If i < n Then Return LineClass.Between(p.m_pts(i), p.m_pts(i + 1), m_sr)
-                    i -= n
-                Next
-                Throw New ArgumentOutOfRangeException("i")
-            End Get
-        End Property
-
-        Public Sub AddSegment(ByVal inSegment As ISegment, Optional ByRef before As Object = Nothing, Optional ByRef after As Object = Nothing) Implements ISegmentCollection.AddSegment
-            Dim f As IPoint = inSegment.FromPoint
-            Dim t As IPoint = inSegment.ToPoint
-            If m_parts.Count = 0 Then AddRun(New NG.Coordinate() {})
-            Dim pts As List(Of NG.Coordinate) = m_parts(m_parts.Count - 1).m_pts
-            If pts.Count > 0 AndAlso (pts(pts.Count - 1).X <> f.X OrElse pts(pts.Count - 1).Y <> f.Y) Then
-                AddRun(New NG.Coordinate() {})
-                pts = m_parts(m_parts.Count - 1).m_pts
-            End If
-            If pts.Count = 0 Then pts.Add(New NG.Coordinate(f.X, f.Y))
-            pts.Add(New NG.Coordinate(t.X, t.Y))
-            m_knownSimple = False
-        End Sub
-
         ''' <summary>Finds the nearest point of the boundary; a negative search radius sets no limit.</summary>
         Public Function HitTest(ByVal QueryPoint As IPoint, ByVal searchRadius As Double, ByVal geometryPart As esriGeometryHitPartType, _
                                 ByVal hitPoint As IPoint, ByRef hitDistance As Double, ByRef hitPartIndex As Integer, _
@@ -1037,11 +899,7 @@ Namespace Geometry
             Dim hit As LineMath.Nearest = LineMath.NearestOn(Runs(), New NG.Coordinate(QueryPoint.X, QueryPoint.Y))
             If hit Is Nothing Then Return False
             If searchRadius >= 0 AndAlso hit.Distance > searchRadius Then Return False
-            If Not hitPoint Is Nothing Then
-                hitPoint.X = hit.Point.X
-                hitPoint.Y = hit.Point.Y
-                hitPoint.SpatialReference = m_sr
-            End If
+            PutPoint(hitPoint, hit.Point)
             hitDistance = hit.Distance
             hitPartIndex = hit.Part
             hitSegmentIndex = hit.Segment
@@ -1062,10 +920,6 @@ Namespace Geometry
 
         Friend Overrides Function NewPart() As PartBase
             Return New PathClass
-        End Function
-
-        Protected Overrides Function NewEmpty() As GeometryBase
-            Return New Polyline
         End Function
 
         Friend Overrides Function ToNtsGeometry() As NG.Geometry
@@ -1093,17 +947,13 @@ Namespace Geometry
             m_parts.RemoveAll(Function(p) p.m_pts.Count < 2)
             Dim g As NG.Geometry = ToNtsGeometry()
             If Not g.IsEmpty AndAlso Not g.IsSimple Then
-                Dim noded As NG.Geometry = Run(Function() NetTopologySuite.Operation.Union.UnaryUnionOp.Union(g))
+                Dim noded As NG.Geometry = GeometryOps.Run(Function() NetTopologySuite.Operation.Union.UnaryUnionOp.Union(g))
                 Dim merger As New NetTopologySuite.Operation.Linemerge.LineMerger
                 merger.Add(noded)
                 SetFromNts(GeometryBridge.Factory.BuildGeometry(merger.GetMergedLineStrings()))
             End If
             m_knownSimple = True
         End Sub
-    End Class
-
-    Public Class PolylineClass
-        Inherits Polyline
     End Class
 
     Public Class Polygon
@@ -1118,10 +968,6 @@ Namespace Geometry
 
         Friend Overrides Function NewPart() As PartBase
             Return New Ring
-        End Function
-
-        Protected Overrides Function NewEmpty() As GeometryBase
-            Return New Polygon
         End Function
 
         Friend Overrides Function ToNtsGeometry() As NG.Geometry
@@ -1156,7 +1002,7 @@ Namespace Geometry
         Public Overrides Sub Simplify()
             GeometryOps.GridCheck(Me, m_sr)
             Dim g As NG.Geometry = ToNtsGeometry()
-            If Not g.IsValid Then g = Run(Function() NetTopologySuite.Geometries.Utilities.GeometryFixer.Fix(g))
+            If Not g.IsValid Then g = GeometryOps.Run(Function() NetTopologySuite.Geometries.Utilities.GeometryFixer.Fix(g))
             SetFromNts(g)
             m_knownSimple = True
         End Sub
@@ -1170,9 +1016,7 @@ Namespace Geometry
 
         Public ReadOnly Property Centroid As IPoint Implements IArea.Centroid
             Get
-                Dim g As NG.Geometry = Operand(Me)
-                If g.IsEmpty Then Return New Point With {.SpatialReference = m_sr}
-                Return GeometryBridge.MakePoint(g.Centroid.Coordinate, m_sr)
+                Return GeometryBridge.MakePoint(GeometryOps.Operand(Me).Centroid.Coordinate, m_sr)
             End Get
         End Property
 
@@ -1184,7 +1028,7 @@ Namespace Geometry
 
         ''' <summary>One polygon per exterior ring, holding its holes, into the first Count slots.</summary>
         Public Sub GetConnectedComponents(ByVal Count As Integer, ByVal connectedComponents() As IPolygon) Implements IPolygon2.GetConnectedComponents
-            Dim g As NG.Geometry = Operand(Me)
+            Dim g As NG.Geometry = GeometryOps.Operand(Me)
             For i As Integer = 0 To Math.Min(Count, Math.Min(g.NumGeometries, connectedComponents.Length)) - 1
                 Dim part As New Polygon
                 part.SpatialReference = m_sr
@@ -1195,25 +1039,20 @@ Namespace Geometry
         End Sub
     End Class
 
-    Public Class PolygonClass
-        Inherits Polygon
-    End Class
-
     Public Class Envelope
         Inherits GeometryBase
         Implements IEnvelope, IArea
 
-        Private m_xmin As Double = Double.NaN
-        Private m_ymin As Double = Double.NaN
-        Private m_xmax As Double = Double.NaN
-        Private m_ymax As Double = Double.NaN
+        Public Property XMin As Double = Double.NaN Implements IEnvelope.XMin
+        Public Property YMin As Double = Double.NaN Implements IEnvelope.YMin
+        Public Property XMax As Double = Double.NaN Implements IEnvelope.XMax
+        Public Property YMax As Double = Double.NaN Implements IEnvelope.YMax
 
         Friend Sub Expand(ByVal x As Double, ByVal y As Double)
             If IsEmpty Then
-                m_xmin = x : m_xmax = x : m_ymin = y : m_ymax = y
+                PutCoords(x, y, x, y)
             Else
-                m_xmin = Math.Min(m_xmin, x) : m_xmax = Math.Max(m_xmax, x)
-                m_ymin = Math.Min(m_ymin, y) : m_ymax = Math.Max(m_ymax, y)
+                PutCoords(Math.Min(XMin, x), Math.Min(YMin, y), Math.Max(XMax, x), Math.Max(YMax, y))
             End If
         End Sub
 
@@ -1225,32 +1064,24 @@ Namespace Geometry
 
         Public Overrides ReadOnly Property IsEmpty As Boolean
             Get
-                Return Double.IsNaN(m_xmin) OrElse Double.IsNaN(m_ymin) OrElse Double.IsNaN(m_xmax) OrElse Double.IsNaN(m_ymax)
+                Return Double.IsNaN(XMin) OrElse Double.IsNaN(YMin) OrElse Double.IsNaN(XMax) OrElse Double.IsNaN(YMax)
             End Get
         End Property
 
-        Public Overrides Sub SetEmpty()
-            m_xmin = Double.NaN : m_ymin = Double.NaN : m_xmax = Double.NaN : m_ymax = Double.NaN
-        End Sub
-
         Friend Overrides Function ToNtsGeometry() As NG.Geometry
             If IsEmpty Then Return GeometryBridge.Factory.CreatePolygon()
-            Return GeometryBridge.Factory.ToGeometry(New NG.Envelope(m_xmin, m_xmax, m_ymin, m_ymax))
+            Return GeometryBridge.Factory.ToGeometry(New NG.Envelope(XMin, XMax, YMin, YMax))
         End Function
 
-        Friend Overrides Function Coordinates() As IEnumerable(Of NG.Coordinate)
-            ' Snapping and projecting move the two corners.
-            Return New EnvelopeCorners(Me)
+        ''' <summary>The two corners as live coordinates: what snapping and projecting do to them is written back at the end.</summary>
+        Friend Overrides Iterator Function Coordinates() As IEnumerable(Of NG.Coordinate)
+            If IsEmpty Then Return
+            Dim ll As New NG.Coordinate(XMin, YMin)
+            Dim ur As New NG.Coordinate(XMax, YMax)
+            Yield ll
+            Yield ur
+            PutCoords(ll.X, ll.Y, ur.X, ur.Y)
         End Function
-
-        Protected Overrides Function NewEmpty() As GeometryBase
-            Return New Envelope
-        End Function
-
-        Protected Overrides Sub CopyTo(ByVal target As GeometryBase)
-            Dim e As Envelope = CType(target, Envelope)
-            e.m_xmin = m_xmin : e.m_ymin = m_ymin : e.m_xmax = m_xmax : e.m_ymax = m_ymax
-        End Sub
 
         Public Overrides ReadOnly Property EnvelopeOf As IEnvelope
             Get
@@ -1258,109 +1089,57 @@ Namespace Geometry
             End Get
         End Property
 
-        Public Property XMin As Double Implements IEnvelope.XMin
-            Get
-                Return m_xmin
-            End Get
-            Set(ByVal value As Double)
-                m_xmin = value
-            End Set
-        End Property
-
-        Public Property YMin As Double Implements IEnvelope.YMin
-            Get
-                Return m_ymin
-            End Get
-            Set(ByVal value As Double)
-                m_ymin = value
-            End Set
-        End Property
-
-        Public Property XMax As Double Implements IEnvelope.XMax
-            Get
-                Return m_xmax
-            End Get
-            Set(ByVal value As Double)
-                m_xmax = value
-            End Set
-        End Property
-
-        Public Property YMax As Double Implements IEnvelope.YMax
-            Get
-                Return m_ymax
-            End Get
-            Set(ByVal value As Double)
-                m_ymax = value
-            End Set
-        End Property
-
-        Public Property Width As Double Implements IEnvelope.Width
+        Public ReadOnly Property Width As Double Implements IEnvelope.Width
             Get
                 If IsEmpty Then Return 0
-                Return m_xmax - m_xmin
+                Return XMax - XMin
             End Get
-            Set(ByVal value As Double)
-                m_xmax = m_xmin + value
-            End Set
         End Property
 
-        Public Property Height As Double Implements IEnvelope.Height
+        Public ReadOnly Property Height As Double Implements IEnvelope.Height
             Get
                 If IsEmpty Then Return 0
-                Return m_ymax - m_ymin
+                Return YMax - YMin
             End Get
-            Set(ByVal value As Double)
-                m_ymax = m_ymin + value
-            End Set
         End Property
 
         Private Function Corner(ByVal x As Double, ByVal y As Double) As IPoint
-            Dim p As New Point
-            p.X = x
-            p.Y = y
-            p.SpatialReference = m_sr
-            Return p
+            Return GeometryBridge.MakePoint(New NG.Coordinate(x, y), m_sr)
         End Function
 
         Public Property LowerLeft As IPoint Implements IEnvelope.LowerLeft
             Get
-                Return Corner(m_xmin, m_ymin)
+                Return Corner(XMin, YMin)
             End Get
             Set(ByVal value As IPoint)
-                m_xmin = value.X : m_ymin = value.Y
+                XMin = value.X : YMin = value.Y
             End Set
         End Property
 
-        Public Property UpperLeft As IPoint Implements IEnvelope.UpperLeft
+        Public ReadOnly Property UpperLeft As IPoint Implements IEnvelope.UpperLeft
             Get
-                Return Corner(m_xmin, m_ymax)
+                Return Corner(XMin, YMax)
             End Get
-            Set(ByVal value As IPoint)
-                m_xmin = value.X : m_ymax = value.Y
-            End Set
         End Property
 
         Public Property UpperRight As IPoint Implements IEnvelope.UpperRight
             Get
-                Return Corner(m_xmax, m_ymax)
+                Return Corner(XMax, YMax)
             End Get
             Set(ByVal value As IPoint)
-                m_xmax = value.X : m_ymax = value.Y
+                XMax = value.X : YMax = value.Y
             End Set
         End Property
 
-        Public Property LowerRight As IPoint Implements IEnvelope.LowerRight
+        Public ReadOnly Property LowerRight As IPoint Implements IEnvelope.LowerRight
             Get
-                Return Corner(m_xmax, m_ymin)
+                Return Corner(XMax, YMin)
             End Get
-            Set(ByVal value As IPoint)
-                m_xmax = value.X : m_ymin = value.Y
-            End Set
         End Property
 
         Public Sub PutCoords(ByVal XMin As Double, ByVal YMin As Double, ByVal XMax As Double, ByVal YMax As Double) Implements IEnvelope.PutCoords
-            m_xmin = Math.Min(XMin, XMax) : m_xmax = Math.Max(XMin, XMax)
-            m_ymin = Math.Min(YMin, YMax) : m_ymax = Math.Max(YMin, YMax)
+            Me.XMin = Math.Min(XMin, XMax) : Me.XMax = Math.Max(XMin, XMax)
+            Me.YMin = Math.Min(YMin, YMax) : Me.YMax = Math.Max(YMin, YMax)
         End Sub
 
         Public ReadOnly Property Area As Double Implements IArea.Area
@@ -1371,29 +1150,9 @@ Namespace Geometry
 
         Public ReadOnly Property Centroid As IPoint Implements IArea.Centroid
             Get
-                Return Corner((m_xmin + m_xmax) / 2, (m_ymin + m_ymax) / 2)
+                Return Corner((XMin + XMax) / 2, (YMin + YMax) / 2)
             End Get
         End Property
-
-        ''' <summary>The two corners as live coordinates: changes are written back on each step.</summary>
-        Private Class EnvelopeCorners
-            Implements IEnumerable(Of NG.Coordinate)
-            Private ReadOnly m_env As Envelope
-            Public Sub New(ByVal env As Envelope)
-                m_env = env
-            End Sub
-            Public Iterator Function GetEnumerator() As IEnumerator(Of NG.Coordinate) Implements IEnumerable(Of NG.Coordinate).GetEnumerator
-                If m_env.IsEmpty Then Return
-                Dim ll As New NG.Coordinate(m_env.m_xmin, m_env.m_ymin)
-                Dim ur As New NG.Coordinate(m_env.m_xmax, m_env.m_ymax)
-                Yield ll
-                Yield ur
-                m_env.PutCoords(ll.X, ll.Y, ur.X, ur.Y)
-            End Function
-            Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
-                Return GetEnumerator()
-            End Function
-        End Class
     End Class
 
     Public Class EnvelopeClass
@@ -1419,10 +1178,6 @@ Namespace Geometry
             End Get
         End Property
 
-        Public Overrides Sub SetEmpty()
-            m_items.Clear()
-        End Sub
-
         Friend Overrides Function ToNtsGeometry() As NG.Geometry
             Return GeometryBridge.Factory.CreateGeometryCollection(m_items.Select(Function(g) GeometryBridge.ToNts(g)).ToArray())
         End Function
@@ -1431,12 +1186,9 @@ Namespace Geometry
             Return m_items.OfType(Of GeometryBase)().SelectMany(Function(g) g.Coordinates())
         End Function
 
-        Protected Overrides Function NewEmpty() As GeometryBase
-            Return New GeometryBag
-        End Function
-
-        Protected Overrides Sub CopyTo(ByVal target As GeometryBase)
-            CType(target, GeometryBag).m_items = m_items.Select(Function(g) CType(CType(g, esriSystem.IClone).Clone(), IGeometry)).ToList()
+        Protected Overrides Sub CopyVertices()
+            m_items = m_items.Select(Function(g) CType(CType(g, esriSystem.IClone).Clone(), IGeometry)).ToList()
+            m_next = 0
         End Sub
 
         Public ReadOnly Property GeometryCount As Integer Implements IGeometryCollection.GeometryCount
@@ -1462,12 +1214,6 @@ Namespace Geometry
         Public Sub RemoveGeometries(ByVal index As Integer, ByVal Count As Integer) Implements IGeometryCollection.RemoveGeometries
             m_items.RemoveRange(index, Count)
         End Sub
-
-        Public ReadOnly Property Count As Integer Implements IEnumGeometry.Count
-            Get
-                Return m_items.Count
-            End Get
-        End Property
 
         Public Function [Next]() As IGeometry Implements IEnumGeometry.Next
             If m_next >= m_items.Count Then Return Nothing
@@ -1496,7 +1242,7 @@ Namespace Geometry
     ''' stand-in files (shapefiles, layers, tools) go through it.
     ''' </summary>
     Public Module GeometryBridge
-        Public ReadOnly Factory As New NG.GeometryFactory()
+        Friend ReadOnly Factory As New NG.GeometryFactory()
 
         Public Function ToNts(ByVal pGeometry As IGeometry) As NG.Geometry
             If pGeometry Is Nothing Then Return Nothing
@@ -1567,11 +1313,10 @@ Namespace Geometry
             Return list
         End Function
 
+        ''' <summary>A point at the coordinate; an empty point for Nothing.</summary>
         Friend Function MakePoint(ByVal c As NG.Coordinate, ByVal sr As ISpatialReference) As IPoint
-            Dim p As New Point
-            p.X = c.X
-            p.Y = c.Y
-            p.SpatialReference = sr
+            Dim p As New Point With {.SpatialReference = sr}
+            If Not c Is Nothing Then p.m_c = New NG.Coordinate(c.X, c.Y)
             Return p
         End Function
 
@@ -1706,11 +1451,10 @@ Namespace Geometry
             End If
             Dim r As NG.Geometry
             Select Case dimension
-                Case esriGeometryDimension.esriGeometry2Dimension
+                Case esriGeometryDimension.esriGeometry2Dimension, esriGeometryDimension.esriGeometry1Dimension
                     r = Run(Function() OverlayNG.Overlay(na, nb, SpatialFunction.Intersection, pm))
-                Case esriGeometryDimension.esriGeometry1Dimension
-                    r = Run(Function() OverlayNG.Overlay(na, nb, SpatialFunction.Intersection, pm))
-                    If TypeOf na Is NG.IPolygonal AndAlso TypeOf nb Is NG.IPolygonal Then
+                    If dimension = esriGeometryDimension.esriGeometry1Dimension AndAlso _
+                       TypeOf na Is NG.IPolygonal AndAlso TypeOf nb Is NG.IPolygonal Then
                         Dim sharedLines As NG.Geometry = Run(Function() OverlayNG.Overlay(na.Boundary, nb.Boundary, SpatialFunction.Intersection, pm))
                         r = GeometryBridge.Factory.CreateMultiLineString( _
                             GeometryBridge.Flatten(r).Concat(GeometryBridge.Flatten(sharedLines)).OfType(Of NG.LineString)().ToArray())
@@ -1799,15 +1543,13 @@ Namespace Geometry
                         Dim noded As NG.Geometry = NetTopologySuite.Operation.Union.UnaryUnionOp.Union( _
                             CType(GeometryBridge.Factory.CreateGeometryCollection(New NG.Geometry() {na, nc}), NG.Geometry))
                         For Each p As NG.Geometry In GeometryBridge.Flatten(noded)
-                            Dim mid As NG.Coordinate = LineMath.PointAlong(New List(Of List(Of NG.Coordinate)) From {p.Coordinates.ToList()}, p.Length / 2, False)
-                            Dim pm As NG.Point = GeometryBridge.Factory.CreatePoint(mid)
+                            Dim pm As NG.Point = GeometryBridge.Factory.CreatePoint(MidPoint(p))
                             If na.Distance(pm) < 0.000000001 AndAlso nc.Distance(pm) > 0.000000001 Then pieces.Add(p)
                         Next
                     End If
                     If pieces.Count < 2 Then Return False
                     For Each p As NG.Geometry In pieces
-                        Dim probe As NG.Coordinate = If(isArea, p.InteriorPoint.Coordinate, _
-                            LineMath.PointAlong(New List(Of List(Of NG.Coordinate)) From {p.Coordinates.ToList()}, p.Length / 2, False))
+                        Dim probe As NG.Coordinate = If(isArea, p.InteriorPoint.Coordinate, MidPoint(p))
                         Dim hit As LineMath.Nearest = LineMath.NearestOn(cutRuns, probe)
                         If hit.RightSide Then rights.Add(p) Else lefts.Add(p)
                     Next
@@ -1820,6 +1562,11 @@ Namespace Geometry
             leftGeom = GeometryBridge.FromNtsAs(Run(Function() merge(lefts)), dimension, a.SpatialReference)
             rightGeom = GeometryBridge.FromNtsAs(Run(Function() merge(rights)), dimension, a.SpatialReference)
         End Sub
+
+        ''' <summary>The point halfway along a line.</summary>
+        Private Function MidPoint(ByVal line As NG.Geometry) As NG.Coordinate
+            Return LineMath.PointAlong(New List(Of List(Of NG.Coordinate)) From {line.Coordinates.ToList()}, line.Length / 2, False)
+        End Function
     End Module
 
     ''' <summary>Plain vertex arithmetic: ring areas, lengths, positions along a line.</summary>
@@ -1946,11 +1693,6 @@ Namespace Geometry
             If t > 0 Then Return t
             Return 0.000000001
         End Function
-
-        ''' <summary>Moves coordinates between two coordinate systems; unknown or equal systems leave them.</summary>
-        Sub Transform(ByVal srFrom As ISpatialReference, ByVal srTo As ISpatialReference, ByVal coords As IEnumerable(Of NG.Coordinate))
-            SpatialReferenceBridge.TransformCoordinates(srFrom, srTo, coords)
-        End Sub
     End Module
 
 End Namespace
