@@ -214,7 +214,6 @@ Namespace Geometry
 
         Protected m_sr As ISpatialReference
         Protected m_knownSimple As Boolean
-        Private m_zAware As Boolean
 
         Public MustOverride ReadOnly Property GeometryType As esriGeometryType Implements IGeometry.GeometryType
         Public MustOverride ReadOnly Property IsEmpty As Boolean Implements IGeometry.IsEmpty
@@ -292,13 +291,6 @@ Namespace Geometry
         End Function
 
         Public Property ZAware As Boolean Implements IZAware.ZAware
-            Get
-                Return m_zAware
-            End Get
-            Set(ByVal value As Boolean)
-                m_zAware = value
-            End Set
-        End Property
 
         ' ---- topological operator ----
 
