@@ -82,16 +82,31 @@ Public Class SpatialRefRasterTests
         Return New NTS.LineString(pts.ToArray())
     End Function
 
-    Private Function NewGdb() As CGDB
-        Return New CGDB("SpatialRefRasterTests", norbelorLogCategory.norbelorUtilities, norbelorLogPath.norbelorLogPath)
+    Private Function RasterOf(ByVal strName As String) As IRaster
+        Return m_Raster.OpenRasterDataset(m_strDir, strName).CreateDefaultRaster()
     End Function
 
-    Private Shared Function Pt(ByVal x As Double, ByVal y As Double, ByVal pSR As ISpatialReference) As IPoint
-        Dim p As IPoint = New PointClass()
-        p.X = x
-        p.Y = y
-        p.SpatialReference = pSR
-        Return p
+    ''' <summary>A raster layer over raster strName, as the map would hold it.</summary>
+    Private Function LayerOver(ByVal strName As String) As IRasterLayer
+        Dim pLayer As IRasterLayer = New RasterLayer()
+        pLayer.CreateFromRaster(RasterOf(strName))
+        Return pLayer
+    End Function
+
+    ''' <summary>A map application whose map holds a feature layer for each named shapefile.</summary>
+    Private Function MapWithLayers(ByVal ParamArray names As String()) As IApplication
+        Dim pApp As IApplication = New MxApplication()
+        For Each strName As String In names
+            Dim pLayer As New FeatureLayer()
+            pLayer.Name = strName
+            pLayer.FeatureClass = NewGdb().OpenFClassFromShapefile(m_strDir, strName)
+            CType(pApp.Document, IMxDocument).FocusMap.AddLayer(pLayer)
+        Next
+        Return pApp
+    End Function
+
+    Private Function NewGdb() As CGDB
+        Return New CGDB("SpatialRefRasterTests", norbelorLogCategory.norbelorUtilities, norbelorLogPath.norbelorLogPath)
     End Function
 
     ' ---- Job 1: build spatial references -------------------------------------------------
@@ -107,7 +122,7 @@ Public Class SpatialRefRasterTests
         Assert.True(TypeOf pAlbers Is IProjectedCoordinateSystem)
         Assert.Equal(102003, pAlbers.FactoryCode)
         ' The Albers origin (-96, 37.5) is at (0, 0).
-        Dim pOrigin As IGeometry = Pt(-96, 37.5, pGcs)
+        Dim pOrigin As IGeometry = MapPoint(-96, 37.5, pGcs)
         m_SR.ProjectVector(pOrigin, pAlbers)
         Assert.Equal(0, CType(pOrigin, IPoint).X, 3)
         Assert.Equal(0, CType(pOrigin, IPoint).Y, 3)
@@ -178,19 +193,13 @@ Public Class SpatialRefRasterTests
         ' The XY units of a geometry's reference; none without a reference.
         Dim pCoarse As ISpatialReference = m_SR.UTMProjectionByZoneNorth(13)
         pCoarse.SetFalseOriginAndUnits(0, 0, 1000)
-        Assert.Equal(1000, m_SR.ReturnPrecision(Pt(1, 2, pCoarse)))
+        Assert.Equal(1000, m_SR.ReturnPrecision(MapPoint(1, 2, pCoarse)))
         Assert.Equal(0, m_SR.ReturnPrecision(New PointClass()))
 
         ' Feet per unit of a map layer in meters; a geographic layer has none.
         WriteShapefile("roads", Utm13, Line(500000, 4400000, 500100, 4400100))
         WriteShapefile("pts", Nad83, Line(-105, 40, -104, 41))
-        Dim pApp As IApplication = New MxApplication()
-        For Each strName As String In {"roads", "pts"}
-            Dim pLayer As New FeatureLayer()
-            pLayer.Name = strName
-            pLayer.FeatureClass = NewGdb().OpenFClassFromShapefile(m_strDir, strName)
-            CType(pApp.Document, IMxDocument).FocusMap.AddLayer(pLayer)
-        Next
+        Dim pApp As IApplication = MapWithLayers("roads", "pts")
         Assert.Equal(3.28, m_SR.FeetPerUnit(pApp, "roads", ""), 9)
         Assert.Equal(0, m_SR.FeetPerUnit(pApp, "pts", ""))
         Assert.Equal("GCS_North_American_1983", m_SR.GetSPRefofShapefile(m_strDir, "pts").Name)
@@ -232,11 +241,7 @@ Public Class SpatialRefRasterTests
     <Fact>
     Public Sub SetsTheFocusMapProjectionFromTheFirstFeatureLayer()
         WriteShapefile("pts", Nad83, Line(15.5, -30, 16.5, -29))
-        Dim pApp As IApplication = New MxApplication()
-        Dim pMap As IMap = CType(pApp.Document, IMxDocument).FocusMap
-        Dim pLayer As New FeatureLayer()
-        pLayer.FeatureClass = NewGdb().OpenFClassFromShapefile(m_strDir, "pts")
-        pMap.AddLayer(pLayer)
+        Dim pApp As IApplication = MapWithLayers("pts")
         m_SR.SetFocusMapProjection(pApp)
         Assert.Equal(32733, m_SR.GetFocusMapProjection(pApp).FactoryCode)
     End Sub
@@ -244,8 +249,7 @@ Public Class SpatialRefRasterTests
     <Fact>
     Public Sub FocusMapWithoutFeatureLayersKeepsItsProjection()
         Dim pApp As IApplication = New MxApplication()
-        Dim pMap As IMap = CType(pApp.Document, IMxDocument).FocusMap
-        pMap.SpatialReference = m_SR.AlbersProjection()
+        CType(pApp.Document, IMxDocument).FocusMap.SpatialReference = m_SR.AlbersProjection()
         Dim box As New MsgBoxAnswer()
         Using box
             m_SR.SetFocusMapProjection(pApp)
@@ -260,7 +264,7 @@ Public Class SpatialRefRasterTests
     <Fact>
     Public Sub ReprojectsVectors()
         ' A point moves into UTM 13N in place: (-105, 40) is (500000, 4427757.22).
-        Dim pGeom As IGeometry = Pt(-105, 40, m_SR.GeographicProjection())
+        Dim pGeom As IGeometry = MapPoint(-105, 40, m_SR.GeographicProjection())
         m_SR.ProjectVector(pGeom, m_SR.UTMProjectionByZoneNorth(13))
         Assert.Equal(32613, pGeom.SpatialReference.FactoryCode)
         Assert.Equal(500000, CType(pGeom, IPoint).X, 2)
@@ -280,7 +284,7 @@ Public Class SpatialRefRasterTests
         Assert.Equal(32613, m_SR.GetSPRefofShapefile(m_strDir, "roads_utm").FactoryCode)
 
         ' One geometry into a one-feature shapefile in the geometry's reference.
-        Dim pClass As IFeatureClass = m_SR.GeometryToFClassSPREF(Nothing, Pt(500000, 4427757, pOutSR), m_strDir, "one")
+        Dim pClass As IFeatureClass = m_SR.GeometryToFClassSPREF(Nothing, MapPoint(500000, 4427757, pOutSR), m_strDir, "one")
         Assert.Equal(1, pClass.FeatureCount(Nothing))
         pClass = Nothing
         Assert.Equal("WGS_1984_UTM_Zone_13N", m_SR.GetSPRefofShapefile(m_strDir, "one").Name)
@@ -315,7 +319,7 @@ Public Class SpatialRefRasterTests
     <Fact>
     Public Sub ReprojectsARasterAndSavesItAsAGrid()
         WriteDem()
-        Dim pDem As IRaster = m_Raster.OpenRasterDataset(m_strDir, "dem").CreateDefaultRaster()
+        Dim pDem As IRaster = RasterOf("dem")
         Dim dblCell As Double = 0.0001
         Dim pGeo As IRaster = m_SR.ProjectRaster(pDem, m_SR.GeographicProjection(), 0, True, dblCell)
         ' The DEM spans -105 .. -104.9986 by 39.7499 .. 39.7507: 14 by 8 whole cells.
@@ -332,11 +336,10 @@ Public Class SpatialRefRasterTests
         Assert.Equal(0.0001, m_Raster.GetCellSizeFromDisk(m_strDir, "demgeo"), 12)
         ' The saved cells hold the DEM's values: the centre of its lower-left cell is 9 there,
         ' its NoData cell stays NoData.
-        Dim pLayer As IRasterLayer = New RasterLayer()
-        pLayer.CreateFromRaster(m_Raster.OpenRasterDataset(m_strDir, "demgeo").CreateDefaultRaster())
+        Dim pLayer As IRasterLayer = LayerOver("demgeo")
         Dim pGeoSR As ISpatialReference = m_SR.GeographicProjection()
-        Assert.Equal(9, m_Raster.RasterElev(pLayer, Pt(-104.99982491, 39.75004271, pGeoSR), 0, 1))
-        Assert.Equal(0, m_Raster.RasterElev(pLayer, Pt(-104.99912455, 39.75031302, pGeoSR), 0, 1))
+        Assert.Equal(9, m_Raster.RasterElev(pLayer, MapPoint(-104.99982491, 39.75004271, pGeoSR), 0, 1))
+        Assert.Equal(0, m_Raster.RasterElev(pLayer, MapPoint(-104.99912455, 39.75031302, pGeoSR), 0, 1))
 
         ' Saving again over it replaces it.
         m_Raster.MakePermanent(pGeo, m_strDir, "demgeo", blnSaved)
@@ -347,19 +350,19 @@ Public Class SpatialRefRasterTests
     Public Sub ProjectRasterDerivesTheCellSizeOrRefuses()
         ' Unspecified: the input's cell in meters, written back to the caller.
         WriteDem()
-        Dim pDem As IRaster = m_Raster.OpenRasterDataset(m_strDir, "dem").CreateDefaultRaster()
+        Dim pDem As IRaster = RasterOf("dem")
         Dim dblCell As Double = 0
         Dim pUtm14 As IRaster = m_SR.ProjectRaster(pDem, m_SR.UTMProjectionByZoneNorth(14), 1, False, dblCell)
         Assert.Equal(30, dblCell)
         Assert.Equal(30, m_Raster.GetCellSizeFromRaster(pUtm14), 9)
         ' A geographic input: one arc second cells at latitude 45 are about 21.87 m.
         WriteGrid("geo", Nad83, -105, 45 - 1 / 3600.0, 1 / 3600.0, {New Double() {1, 2}, New Double() {3, 4}})
-        m_SR.ProjectRaster(m_Raster.OpenRasterDataset(m_strDir, "geo").CreateDefaultRaster(), m_SR.UTMProjectionByZoneNorth(13), 0, False, dblCell)
+        m_SR.ProjectRaster(RasterOf("geo"), m_SR.UTMProjectionByZoneNorth(13), 0, False, dblCell)
         Assert.Equal(6378137 * Math.Cos(45 * Math.PI / 180) * Math.PI / 648000, dblCell, 6)
 
         ' A cell size of zero, and a raster of unknown reference, are refused with a message.
         WriteGrid("plain", "", 0, 0, 1, {New Double() {1, 2}})
-        Dim pPlain As IRaster = m_Raster.OpenRasterDataset(m_strDir, "plain").CreateDefaultRaster()
+        Dim pPlain As IRaster = RasterOf("plain")
         Dim box As New MsgBoxAnswer()
         Using box
             Assert.Null(m_SR.ProjectRaster(pDem, m_SR.GeographicProjection(), 0, True, 0))
@@ -382,8 +385,7 @@ Public Class SpatialRefRasterTests
         Assert.Equal({500000.0, 4400000.0, 500120.0, 4400090.0}, {pExtent.XMin, pExtent.YMin, pExtent.XMax, pExtent.YMax})
 
         ' The dataset behind a raster layer, and the layer's folder.
-        Dim pLayer As ILayer = New RasterLayer()
-        CType(pLayer, IRasterLayer).CreateFromRaster(pDataset.CreateDefaultRaster())
+        Dim pLayer As ILayer = LayerOver("dem")
         Dim strFolder As String = ""
         Assert.Equal(30, m_Raster.GetCellSizeFromRasterDataset(m_Raster.GetRasterDataset(pLayer, strFolder)))
         Assert.Equal(m_strDir, strFolder)
@@ -409,7 +411,7 @@ Public Class SpatialRefRasterTests
         Assert.Equal("unchanged", strFolder)
         ' Saving needs an existing folder and a raster.
         Dim blnSaved As Boolean = True
-        m_Raster.MakePermanent(m_Raster.OpenRasterDataset(m_strDir, "dem").CreateDefaultRaster(), strMissing, "x", blnSaved)
+        m_Raster.MakePermanent(RasterOf("dem"), strMissing, "x", blnSaved)
         Assert.False(blnSaved)
         blnSaved = True
         m_Raster.MakePermanent(Nothing, m_strDir, "x", blnSaved)
@@ -426,9 +428,7 @@ Public Class SpatialRefRasterTests
         File.WriteAllText(Path.Combine(m_strDir, "dem.rrd"), "")
         Dim pApp As IApplication = New MxApplication()
         Dim pMap As IMap = CType(pApp.Document, IMxDocument).FocusMap
-        Dim pLayer As IRasterLayer = New RasterLayer()
-        pLayer.CreateFromRaster(m_Raster.OpenRasterDataset(m_strDir, "dem").CreateDefaultRaster())
-        pMap.AddLayer(pLayer)
+        pMap.AddLayer(LayerOver("dem"))
         Dim blnCanDelete As Boolean
         m_Raster.DeleteGrid(m_strDir, "dem", blnCanDelete, pApp)
         Assert.True(blnCanDelete)
@@ -441,13 +441,12 @@ Public Class SpatialRefRasterTests
     <Fact>
     Public Sub ReadsTheCellValueUnderAPoint()
         WriteDem()
-        Dim pLayer As IRasterLayer = New RasterLayer()
-        pLayer.CreateFromRaster(m_Raster.OpenRasterDataset(m_strDir, "dem").CreateDefaultRaster())
+        Dim pLayer As IRasterLayer = LayerOver("dem")
         Dim pUtm As ISpatialReference = m_SR.UTMProjectionByZoneNorth(13)
         ' (value + 2) * 2: 6 in the middle row, NoData and outside count as 0.
-        Assert.Equal(16, m_Raster.RasterElev(pLayer, Pt(500045, 4400045, pUtm), 2, 2))
-        Assert.Equal(4, m_Raster.RasterElev(pLayer, Pt(500075, 4400045, pUtm), 2, 2))
-        Assert.Equal(4, m_Raster.RasterElev(pLayer, Pt(600000, 4400045, pUtm), 2, 2))
+        Assert.Equal(16, m_Raster.RasterElev(pLayer, MapPoint(500045, 4400045, pUtm), 2, 2))
+        Assert.Equal(4, m_Raster.RasterElev(pLayer, MapPoint(500075, 4400045, pUtm), 2, 2))
+        Assert.Equal(4, m_Raster.RasterElev(pLayer, MapPoint(600000, 4400045, pUtm), 2, 2))
     End Sub
 
 End Class
