@@ -727,7 +727,6 @@ Namespace Geometry
                 Return esriGeometryType.esriGeometryPath
             End Get
         End Property
-
     End Class
 
     Public Class Ring
@@ -746,7 +745,6 @@ Namespace Geometry
                 Return LineMath.SignedArea(m_pts) < 0
             End Get
         End Property
-
     End Class
 
     Public Class LineClass
@@ -766,7 +764,6 @@ Namespace Geometry
                 Return esriGeometryType.esriGeometryLine
             End Get
         End Property
-
     End Class
 
     ''' <summary>Polylines and polygons: a list of live parts (paths or rings).</summary>
@@ -1022,11 +1019,7 @@ Namespace Geometry
         Public Sub GetConnectedComponents(ByVal Count As Integer, ByVal connectedComponents() As IPolygon) Implements IPolygon2.GetConnectedComponents
             Dim g As NG.Geometry = GeometryOps.Operand(Me)
             For i As Integer = 0 To Math.Min(Count, Math.Min(g.NumGeometries, connectedComponents.Length)) - 1
-                Dim part As New Polygon
-                part.SpatialReference = m_sr
-                part.SetFromNts(g.GetGeometryN(i))
-                part.m_knownSimple = True
-                connectedComponents(i) = part
+                connectedComponents(i) = CType(GeometryBridge.FromNtsAs(g.GetGeometryN(i), esriGeometryDimension.esriGeometry2Dimension, m_sr), IPolygon)
             Next
         End Sub
     End Class
@@ -1276,18 +1269,20 @@ Namespace Geometry
                                   ByVal sr As ISpatialReference) As IGeometry
             Dim parts As List(Of NG.Geometry) = Flatten(geom)
             Dim result As GeometryBase
+            Dim shape As NG.Geometry
             Select Case dimension
                 Case esriGeometryDimension.esriGeometry2Dimension
                     result = New Polygon
-                    result.SetFromNts(Factory.CreateMultiPolygon(parts.OfType(Of NG.Polygon)().ToArray()))
+                    shape = Factory.CreateMultiPolygon(parts.OfType(Of NG.Polygon)().ToArray())
                 Case esriGeometryDimension.esriGeometry1Dimension
                     result = New Polyline
-                    result.SetFromNts(Factory.CreateMultiLineString(parts.OfType(Of NG.LineString)().ToArray()))
+                    shape = Factory.CreateMultiLineString(parts.OfType(Of NG.LineString)().ToArray())
                 Case Else
                     result = New Multipoint
-                    result.SetFromNts(Factory.CreateMultiPoint(parts.OfType(Of NG.Point)().ToArray()))
+                    shape = Factory.CreateMultiPoint(parts.OfType(Of NG.Point)().ToArray())
             End Select
             result.SpatialReference = sr
+            result.SetFromNts(shape)
             result.IsKnownSimple2 = True
             Return result
         End Function
@@ -1313,7 +1308,7 @@ Namespace Geometry
         End Function
 
         Friend Function MakeLine(ByVal pts As IEnumerable(Of NG.Coordinate)) As NG.LineString
-            Dim c As NG.Coordinate() = pts.Select(Function(p) New NG.Coordinate(p.X, p.Y)).ToArray()
+            Dim c As NG.Coordinate() = LineMath.CopyRun(pts).ToArray()
             If c.Length < 2 Then Return Factory.CreateLineString()
             Return Factory.CreateLineString(c)
         End Function
