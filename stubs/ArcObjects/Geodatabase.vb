@@ -175,12 +175,6 @@ Namespace Geodatabase
         ReadOnly Property SubsetNames As IEnumDatasetName
     End Interface
 
-    ''' <summary>What the enumerators here share: the next item (Nothing after the last) and a restart.</summary>
-    Public Interface IEnumItems(Of T)
-        Function [Next]() As T
-        Sub Reset()
-    End Interface
-
     Public Interface IEnumDatasetName
         Inherits IEnumItems(Of IDatasetName)
     End Interface
@@ -1504,34 +1498,13 @@ Namespace Geodatabase
 
     '================================================================ workspace and names
 
-    ''' <summary>A list taken of the items given, handed out one at a time.</summary>
-    Public Class EnumItems(Of T)
-        Implements IEnumItems(Of T)
-
-        Private ReadOnly m_items As List(Of T)
-        Private m_pos As Integer
-
-        Public Sub New(ByVal items As IEnumerable(Of T))
-            m_items = items.ToList()
-        End Sub
-
-        Public Function [Next]() As T Implements IEnumItems(Of T).Next
-            If m_pos >= m_items.Count Then Return Nothing
-            m_pos += 1
-            Return m_items(m_pos - 1)
-        End Function
-
-        Public Sub Reset() Implements IEnumItems(Of T).Reset
-            m_pos = 0
-        End Sub
-    End Class
-
+    ''' <summary>A list taken of the names given, handed out by the shared enumerator.</summary>
     Public Class EnumDatasetName
         Inherits EnumItems(Of IDatasetName)
         Implements IEnumDatasetName
 
         Public Sub New(ByVal names As IEnumerable(Of IDatasetName))
-            MyBase.New(names)
+            MyBase.New(names.ToList())
         End Sub
     End Class
 
