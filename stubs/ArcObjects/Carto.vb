@@ -1421,8 +1421,8 @@ Namespace esriSystem
         Function [Next]() As T
     End Interface
 
-    ''' <summary>The enumerator over a list; IEnumLayer, IEnumColors and IEnumStyleGalleryItem
-    ''' are served by subclasses of it.</summary>
+    ''' <summary>The enumerator over a list; the layer, colour, style item, dataset name and field
+    ''' error enumerators are subclasses of it.</summary>
     Public Class EnumItems(Of T)
         Implements IEnumItems(Of T)
 

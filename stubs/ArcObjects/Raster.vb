@@ -72,7 +72,7 @@ Namespace DataSourcesRaster
 
         ''' <summary>The .asc file and the .prj file of a raster named strName in strFolder.</summary>
         Public Shared Sub FilesOf(ByVal strFolder As String, ByVal strName As String, ByRef strAsc As String, ByRef strPrj As String)
-            Dim strDir As String = RasterBridge.LocalPath(strFolder)
+            Dim strDir As String = Geodatabase.ShapefileWorkspace.LocalPath(strFolder)
             If Path.GetExtension(strName) = "" Then
                 strAsc = Path.Combine(strDir, strName, strName & ".asc")
                 strPrj = Path.Combine(strDir, strName, strName & ".prj")
@@ -350,7 +350,7 @@ Namespace DataSourcesRaster
             If pWorkspace Is Nothing Then Throw New ArgumentException("Not a raster workspace")
             Dim strAsc As String = Nothing, strPrj As String = Nothing
             RasterGrid.FilesOf(pWorkspace.m_strFolder, newName, strAsc, strPrj)
-            If File.Exists(strAsc) OrElse Directory.Exists(Path.Combine(RasterBridge.LocalPath(pWorkspace.m_strFolder), newName)) Then
+            If File.Exists(strAsc) OrElse Directory.Exists(Path.Combine(Geodatabase.ShapefileWorkspace.LocalPath(pWorkspace.m_strFolder), newName)) Then
                 Throw New IOException("A raster named " & newName & " already exists")
             End If
             Materialize().Write(strAsc, strPrj)
@@ -433,7 +433,7 @@ Namespace DataSourcesRaster
         Friend ReadOnly m_strFolder As String
 
         Friend Sub New(ByVal strFolder As String)
-            If Not Directory.Exists(RasterBridge.LocalPath(strFolder)) Then
+            If Not Directory.Exists(Geodatabase.ShapefileWorkspace.LocalPath(strFolder)) Then
                 Throw New DirectoryNotFoundException("No folder " & strFolder)
             End If
             m_strFolder = strFolder
@@ -483,10 +483,6 @@ Namespace DataSourcesRaster
     ''' references and the value under a point (for a raster layer's Identify).
     ''' </summary>
     Public Module RasterBridge
-
-        Friend Function LocalPath(ByVal strPath As String) As String
-            Return strPath.Replace("\"c, Path.DirectorySeparatorChar)
-        End Function
 
         Friend Function FilePathOf(ByVal strFolder As String, ByVal strName As String) As String
             Return strFolder.TrimEnd("\"c, "/"c) & "\" & strName
