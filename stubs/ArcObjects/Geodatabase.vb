@@ -1478,7 +1478,7 @@ Namespace Geodatabase
 
         ''' <summary>Writes an empty shapefile with these fields (the Shape field's GeometryDef gives
         ''' the type and the .prj).</summary>
-        Public Shared Function Create(ByVal strShpPath As String, ByVal pFields As IFields) As ShapefileFeatureClass
+        Public Shared Shadows Function Create(ByVal strShpPath As String, ByVal pFields As IFields) As ShapefileFeatureClass
             strShpPath = ShapefileWorkspace.LocalPath(strShpPath)
             Dim pDef As IGeometryDef = Nothing
             For i As Integer = 0 To pFields.FieldCount - 1
