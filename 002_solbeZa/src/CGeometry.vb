@@ -454,9 +454,8 @@ ERROR_HANDLER:
 
         'generating new points
         For i = 0 To 360 - dblConstAngle / 2 Step dblConstAngle
-            ' i is a Double, so every step of 360 / n is taken. With 8 vertices the step is 45 and
-            ' points lie at 0, 45, up to 315 degrees. The end value, half a step short of 360, stops
-            ' before 360 would repeat the start.
+            ' Points lie every 360 / n degrees: with 8 vertices at 0, 45, up to 315 degrees. The end
+            ' value, half a step short of 360, stops before 360 would repeat the start.
             dblAngleInRadians = (i * dblPi) / 180
             dblEasting = Math.Cos(dblAngleInRadians) * dblRadius + pCenter.X
             dblNorthing = Math.Sin(dblAngleInRadians) * dblRadius + pCenter.Y

@@ -98,7 +98,7 @@ Public Class CIniFile
             ByVal Key As String, _
             ByVal [Default] As Boolean) As Boolean
 
-        ' Any nonzero value reads as True, so the -1 that WriteBoolean stores for True reads back True.
+        ' Any nonzero value reads as True.
         ReadBoolean = GetPrivateProfileInt(Section, Key, CInt([Default]), m_strFullFilePath) <> 0
     End Function
 
