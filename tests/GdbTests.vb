@@ -409,16 +409,19 @@ Public Class GdbTests
 
     <Fact>
     Public Sub CleanShapesInPlace()
-        ' A square with a repeated corner, an empty shape, a plain square.
+        ' A square with a repeated corner, an empty shape, a plain square, a bow tie.
         Dim repeated As NG.Geometry = NG.GeometryFactory.Default.CreatePolygon(New NG.Coordinate() {
             New NG.Coordinate(0, 0), New NG.Coordinate(0, 10), New NG.Coordinate(0, 10), New NG.Coordinate(10, 10), New NG.Coordinate(10, 0), New NG.Coordinate(0, 0)})
-        WriteShapes("dirty", {repeated, NG.Polygon.Empty, TestData.Rect(20, 0, 30, 10)})
+        Dim bowTie As NG.Geometry = NG.GeometryFactory.Default.CreatePolygon(New NG.Coordinate() {
+            New NG.Coordinate(0, 0), New NG.Coordinate(10, 10), New NG.Coordinate(10, 0), New NG.Coordinate(0, 10), New NG.Coordinate(0, 0)})
+        WriteShapes("dirty", {repeated, NG.Polygon.Empty, TestData.Rect(20, 0, 30, 10), bowTie})
         m_gdb.CleanShapes(FClass("dirty"))
 
         Dim cleaned As List(Of NG.Geometry) = Shapes("dirty")
-        Assert.Equal({"n1", "n3"}, Column("dirty", "NAME"))
-        Assert.Equal({5, 5}, cleaned.Select(Function(g) g.NumPoints).ToArray())
-        Assert.Equal({100.0, 100.0}, cleaned.Select(Function(g) Math.Round(g.Area, 6)).ToArray())
+        Assert.Equal({"n1", "n3", "n4"}, Column("dirty", "NAME"))
+        Assert.Equal({5, 5, 8}, cleaned.Select(Function(g) g.NumPoints).ToArray())
+        Assert.Equal({100.0, 100.0, 50.0}, cleaned.Select(Function(g) Math.Round(g.Area, 6)).ToArray())
+        Assert.Equal(2, cleaned(2).NumGeometries)
 
         ' A line of no length is removed too.
         WriteShapes("lines", {TestData.Line(5, 5, 5, 5), TestData.Line(0, 0, 3, 4)})

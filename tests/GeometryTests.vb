@@ -117,7 +117,9 @@ Public Class GeometryTests
             Tuple.Create("OVERLAPS", Square(50, 50, 100, m_SR), True),
             Tuple.Create("TOUCHES", Square(100, 0, 50, m_SR), True),
             Tuple.Create("CROSSES", Shape(New Polyline, m_SR, -10, 50, 110, 50), True),
-            Tuple.Create("TOUCHES", Square(10, 10, 10, m_SR), False)}
+            Tuple.Create("TOUCHES", Square(10, 10, 10, m_SR), False),
+            Tuple.Create("CONTAINS", CType(MapPoint(50, 50, m_SR), IGeometry), True),
+            Tuple.Create("CONTAINS", CType(MapPoint(50, 0, m_SR), IGeometry), False)}
         For Each c In cases
             Dim strOp As String = c.Item1
             Dim blnResult As Boolean = Not c.Item3
@@ -127,6 +129,11 @@ Public Class GeometryTests
         Next
         ' The input keeps its own spatial reference object.
         Assert.Same(m_SR, pBig.SpatialReference)
+        ' A polygon does not hold its boundary: a point on the edge is not within it either.
+        Dim strWithin As String = "WITHIN"
+        Dim blnWithin As Boolean = True
+        m_Geo.AlterPrecisionRel(strWithin, MapPoint(50, 0, m_SR), pBig, blnWithin)
+        Assert.False(blnWithin)
     End Sub
 
     ' ---- 3. Simplify and clone ----
@@ -197,6 +204,11 @@ Public Class GeometryTests
         m_Geo.AlterPrecisionRel(strOp, Shape(New Polygon, m_SR, 0, 0, 10, 10, 10, 0, 0, 10), MapPoint(1, 5, m_SR), blnResult)
         Assert.Equal("failed", strOp)
         Assert.False(blnResult)
+        ' On units past the upper bound the search turns downward once, and still gives up.
+        Dim pHuge As ISpatialReference = Grid(1000000000000.0)
+        strOp = "CONTAINS"
+        m_Geo.AlterPrecisionRel(strOp, Shape(New Polygon, pHuge, 0, 0, 10, 10, 10, 0, 0, 10), Square(0, 0, 10, pHuge), blnResult)
+        Assert.Equal("failed", strOp)
 
         ' With 1E10 units, vertices 3,000,000 from the origin lie beyond the grid.
         Dim pFine As ISpatialReference = Grid(10000000000.0)

@@ -298,7 +298,10 @@ Public Class SpatialRefRasterTests
         Dim pOutSR As ISpatialReference = m_SR.AlbersProjection()
         m_SR.ProjectFClass(Nothing, pOutSR, New Specialized.StringCollection From {m_strDir, "", "roads", m_strDir, "hydro", "utm", "roads"}, False, True)
         Assert.Equal(32613, pOutSR.FactoryCode)
-        Assert.Equal(2, gdb.OpenGDBFClass(m_strDir & "\hydro", "roads").FeatureCount(Nothing))
+        Dim pCursor As IFeatureCursor = gdb.OpenGDBFClass(m_strDir & "\hydro", "roads").Search(Nothing, False)
+        pCursor.NextFeature()
+        Assert.Equal(508523.51, CType(pCursor.NextFeature.ShapeCopy, IPolyline).ToPoint.X, 2)
+        Assert.Null(pCursor.NextFeature)
 
         ' A geodatabase class as input, back into a geographic shapefile.
         m_SR.ProjectFClass(Nothing, m_SR.GeographicProjection(), New Specialized.StringCollection From {m_strDir, "hydro", "roads", m_strDir, "", "", "back"}, True, False)

@@ -115,9 +115,9 @@ nextIter:
 
         newPrecision = newPrecision * dblFactor
 
-        ' Upper bound reached. The direction reverses and restarts from just below the starting
-        ' units, not from the large value.
-        If newPrecision >= 100000000000.0# Then
+        ' Upper bound reached while scaling up. The direction reverses, once, and restarts from
+        ' just below the starting units, not from the large value.
+        If newPrecision >= 100000000000.0# And dblFactor = dblFactorSaved Then
             dblFactor = dblFactorInv
             newPrecision = tolerance * dblFactor
         ElseIf newPrecision <= (tolerance / 10000) Then

@@ -1312,7 +1312,9 @@ Namespace Geodatabase
         End Function
 
         Protected Overrides Sub ReadFile()
-            Using reader = Shapefile.OpenRead(m_path)
+            ' Each stored shape is read as it is, rings and vertices kept; cleaning is left to Simplify.
+            Dim options As New Shapefiles.Readers.ShapefileReaderOptions With {.GeometryBuilderMode = Shapefiles.Readers.GeometryBuilderMode.IgnoreInvalidShapes}
+            Using reader = Shapefile.OpenRead(m_path, options)
                 m_encoding = reader.Encoding
                 m_shapeType = EsriType(reader.ShapeType)
                 SetFields(reader.Fields, True, m_shapeType)

@@ -1482,9 +1482,9 @@ Namespace Geometry
                                    Case "DISJOINT"
                                        Return Not near
                                    Case "CONTAINS"
-                                       If pointB AndAlso Not pointA Then Return near AndAlso (na.Dimension = NG.Dimension.Surface OrElse Not Touching(na, nb, tol))
+                                       If pointB AndAlso Not pointA Then Return near AndAlso Not Touching(na, nb, tol)
                                    Case "WITHIN"
-                                       If pointA AndAlso Not pointB Then Return near AndAlso (nb.Dimension = NG.Dimension.Surface OrElse Not Touching(nb, na, tol))
+                                       If pointA AndAlso Not pointB Then Return near AndAlso Not Touching(nb, na, tol)
                                End Select
                            End If
                            Select Case op
@@ -1499,7 +1499,7 @@ Namespace Geometry
                        End Function)
         End Function
 
-        ''' <summary>True when the points lie on the ends of the line (its boundary), within the tolerance.</summary>
+        ''' <summary>True when the points lie on the boundary (a line's ends, a polygon's rings), within the tolerance.</summary>
         Private Function Touching(ByVal line As NG.Geometry, ByVal pts As NG.Geometry, ByVal tol As Double) As Boolean
             Dim b As NG.Geometry = line.Boundary
             Return Not b.IsEmpty AndAlso b.Distance(pts) <= tol
