@@ -20,12 +20,12 @@ Public Class UpdateHydroTests
 
     ''' <summary>A fresh folder with the sub basins, land use, soils, rainfall and Tc layers; the
     ''' module state as frmUpdateHydro.New and Load leave it; parameters for every step.</summary>
-    Private Function Setup(Optional ByVal strLandUseCode As String = "LU_CODE:C10") As CInputParams
+    Private Function Setup(Optional ByVal strLandUseCode As String = "LU_CODE:C10", Optional ByVal strB1Id As String = "B1") As CInputParams
         m_folder = TestData.NewTempFolder()
         TestData.WriteShapefile(Path.Combine(m_folder, "subbasins.shp"),
             {TestData.Rect(0, 0, 100, 100), TestData.Rect(100, 0, 200, 100), TestData.Rect(0, 100, 100, 200)},
             {"BasinId:C2", "SUB_ID:C10", "AreaSF:D"},
-            {New Object() {"01", "A1", 0.0}, New Object() {"01", "A2", 0.0}, New Object() {"02", "B1", 0.0}}, TestData.PrjFeet)
+            {New Object() {"01", "A1", 0.0}, New Object() {"01", "A2", 0.0}, New Object() {"02", strB1Id, 0.0}}, TestData.PrjFeet)
         Dim codes As Object() = If(strLandUseCode.EndsWith(":I"), New Object() {1, 2, 2, 3}, New Object() {"R", "C", "C", "F"})
         TestData.WriteShapefile(Path.Combine(m_folder, "landuse.shp"), CodeShapes, {strLandUseCode},
             codes.Select(Function(c) New Object() {c}).ToArray(), TestData.PrjFeet)
@@ -78,13 +78,14 @@ Public Class UpdateHydroTests
     End Function
 
     ''' <summary>Writes MapsPath.txt beside the program, runs LoadData on it, and removes it (a
-    ''' failed read leaves it open).</summary>
+    ''' read, failed or not, leaves it closed: no one else may then hold it).</summary>
     Private Function LoadMapsPath(ByVal lines As String()) As CInputParams
         Dim strFile As String = Path.Combine(Path.GetDirectoryName(GetType(frmUpdateHydro).Assembly.Location), "MapsPath.txt")
         If File.Exists(strFile) Then File.Delete(strFile)
         File.WriteAllLines(strFile, lines)
         Dim p As New CInputParams
         modUpdateHydro.LoadData(p)
+        File.Open(strFile, FileMode.Open, FileAccess.ReadWrite, FileShare.None).Dispose()
         File.Delete(strFile)
         Return p
     End Function
@@ -147,6 +148,12 @@ Public Class UpdateHydroTests
         ' two B'1 parts of A1 merge through a where clause with the quote doubled.
         Assert.Equal({"01 A1 A 5000 1.25", "01 A1 B'1 5000 2", "01 A1 C 0 3", "01 A2 B'1 0 2", "01 A2 C 10000 3",
                       "02 B1 A 0 1.25", "02 B1 B'1 0 2", "02 B1 C 0 3"}, Rows("TempRainData", "RainCode", True))
+
+        ' Basin 02's sub basin under the id A1 keeps rows of its own.
+        p = Setup(strB1Id:="A1")
+        modUpdateHydro.UpdateRainfall(p, m_bar)
+        Assert.Equal({"01 A1 A 5000 1.25", "01 A1 B'1 5000 2", "01 A1 C 0 3", "01 A2 B'1 0 2", "01 A2 C 10000 3",
+                      "02 A1 A 0 1.25", "02 A1 B'1 0 2", "02 A1 C 0 3"}, Rows("TempRainData", "RainCode", True))
     End Sub
 
     <Fact>

@@ -253,6 +253,9 @@ cleanup:
             intFileNum = FreeFile()
 
             strOutputFolderPath = InputParams.OutputFolderPath
+            ' An earlier run's success marker goes, so that only this failure's marker is left.
+            strFilePath = strOutputFolderPath & "\" & m_strEndProgramFile
+            If My.Computer.FileSystem.FileExists(strFilePath) Then Kill(strFilePath)
             strFilePath = strOutputFolderPath & "\" & m_strProgramCancelledFile
             intErrTracker = 2
             FileOpen(intFileNum, strFilePath, OpenMode.Output)

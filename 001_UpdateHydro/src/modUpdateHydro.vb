@@ -67,6 +67,7 @@ Module modUpdateHydro
         ' Fills InputParams from MapsPath.txt one value at a time. On any read or conversion error
         ' it logs the tracker value and sets g_blnNoErrors False.
         Dim intErrTracker As Integer
+        Dim intFile As Integer
         Try
             '------------------------------------------------------------------------------
             'This sub reads the MapsPath.txt table and sets the input value parameters
@@ -74,7 +75,6 @@ Module modUpdateHydro
             '  that the order of the fields in the MapsPath.txt table is according to
             '  the way these fields were written out by the project setup dialog.
             '------------------------------------------------------------------------------
-            Dim intFile As Integer
             Dim strFilePath As String
             Dim strTemp As String
             Dim strFolderPath As String
@@ -374,6 +374,8 @@ Module modUpdateHydro
             g_CLogMessage.LogMessageNew("System exception: " & eSysExcept.Message & _
                 ": intErrTracker = " & CStr(intErrTracker))
             g_blnNoErrors = False
+        Finally
+            FileClose(intFile)
         End Try
     End Sub
 
@@ -1281,6 +1283,7 @@ Module modUpdateHydro
                 Exit Sub
             End If
             Dim scSubBasinIds As New StringCollection
+            Dim scBasinIds As New StringCollection
             Dim strCurrentRainCode As String
             strCurrentRainCode = ""
 
@@ -1358,6 +1361,7 @@ Module modUpdateHydro
                 strBasinId = CStr(pSubBasinFeature.Value(intBasinFieldIndex))
                 strSubBasinId = CStr(pSubBasinFeature.Value(intSubBasinFieldIndex))
                 scSubBasinIds.Add(strSubBasinId)
+                scBasinIds.Add(strBasinId)
 
                 geometryCopy = pSubBasinFeature.ShapeCopy
                 pGeometry.SimplifyNorbelor(geometryCopy)
@@ -1444,7 +1448,7 @@ Module modUpdateHydro
 
             intErrTracker = 17
             SumRemoveDuplicates(pRainDataTable, scSubBasinIds, m_strRainCode, pBar, _
-                DuplicateType.Rainfall)
+                DuplicateType.Rainfall, scBasinIds)
 
             g_CLogMessage.CallingFunction = "UpdateHydro.modUpdateHydro.UpdateRainfall"
             g_CLogMessage.LogMessageNew("Leaving")
@@ -2551,9 +2555,11 @@ Module modUpdateHydro
             ByVal scSubBasinIds As StringCollection, _
             ByVal strTargetField As String, _
             ByRef pBar As ProgressBar, _
-            ByVal DupType As DuplicateType)
-        ' For each sub basin id, finds code values that occur on more than one row and collapses
-        ' those rows into one row holding the summed area.
+            ByVal DupType As DuplicateType, _
+            Optional ByVal scBasinIds As StringCollection = Nothing)
+        ' For each sub basin id (with its basin id, where scBasinIds holds one for each), finds code
+        ' values that occur on more than one row and collapses those rows into one row holding the
+        ' summed area.
         Dim intErrTracker As Integer
         Try
             '-----------------------------------------------------------
@@ -2591,19 +2597,21 @@ Module modUpdateHydro
             Dim booContinueCounting As Boolean
             Dim strWhereClause1 As String
             Dim strWhereClause2 As String
+            Dim strBasinClause As String = ""
             Dim dblSumArea As Double
             Dim dblCurrentArea As Double
             Dim intRowCount As Integer
             Dim intCount As Integer
 
             booContinueCounting = True
-            ' Grouping is by SubBasinId alone, with no BasinId term, so rows from different basins
-            ' that share a sub basin id fall into one group. An id collected twice is visited
-            ' twice; on the second visit its rows have already been merged.
+            ' Grouping is by SubBasinId, and by BasinId too where scBasinIds is given, so rows from
+            ' different basins that share a sub basin id stay apart. An id collected twice is
+            ' visited twice; on the second visit its rows have already been merged.
             For intIndex = 0 To scSubBasinIds.Count - 1
                 intErrTracker = 3
                 strSubBasinId = scSubBasinIds(intIndex)
-                pQueryFilter.WhereClause = "SubBasinId" & " = '" & Replace(strSubBasinId, "'", "''") & "'"
+                If Not scBasinIds Is Nothing Then strBasinClause = " AND BasinId = '" & Replace(scBasinIds(intIndex), "'", "''") & "'"
+                pQueryFilter.WhereClause = "SubBasinId" & " = '" & Replace(strSubBasinId, "'", "''") & "'" & strBasinClause
 
                 '----------------------------------------------
                 'Load a collection with the strTargetField values in the table
@@ -2638,7 +2646,7 @@ Module modUpdateHydro
                         intErrTracker = 8
                         strValue = CStr(colDuplicates.Item(intDupIndex))
                         strWhereClause1 = "SubBasinId" & " = '" & _
-                            Replace(strSubBasinId, "'", "''") & "'"
+                            Replace(strSubBasinId, "'", "''") & "'" & strBasinClause
                         intErrTracker = 9
                         strWhereClause2 = ""
                         Select Case DupType
