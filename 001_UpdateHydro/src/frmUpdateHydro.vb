@@ -138,9 +138,12 @@ Public Class frmUpdateHydro
                 End If
 
                 intErrTracker = 11
-                ' The success marker is written even when no update option was selected.
+                ' The success marker is written even when no update option was selected. A failed
+                ' LoadData, with no step run, gets the failure marker.
                 If g_blnNoErrors Then
                     Call WriteSuccess(m_InputParams)
+                Else
+                    Call WriteFailure(m_InputParams)
                 End If
             End If
 
