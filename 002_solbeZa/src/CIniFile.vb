@@ -77,11 +77,12 @@ Public Class CIniFile
         Dim retVal As Integer
         Dim strTemp As New System.Text.StringBuilder(256)
         retVal = GetPrivateProfileString(Section, Key, [Default], strTemp, strTemp.Capacity, m_strFullFilePath)
-        ' The count excludes the terminating null; values over 255 characters are cut. With a
-        ' count of 0 the function falls through and returns Nothing, not "".
+        ' The count excludes the terminating null; values over 255 characters are cut. A count of
+        ' 0 (an empty value, or a missing key with an empty default) gives "".
         If retVal > 0 Then
             Return Left(strTemp.ToString, retVal)
         End If
+        Return ""
     End Function
 
     Public Function ReadInteger( _
@@ -244,9 +245,8 @@ Public Class CIniFile
     End Function
 
     ''' <summary>
-    ''' Despite the first-equals search below, the split uses the last equal sign, so "a=b=c" gives
-    ''' key "a=b" and value "c". A line with no equal sign gives an empty key and the untrimmed line
-    ''' as value.
+    ''' The split uses the first equal sign, so "a=b=c" gives key "a" and value "b=c". A line with
+    ''' no equal sign gives an empty key and the untrimmed line as value.
     ''' </summary>
     Public Sub ParseKeyAndValue(ByRef strFullLine As String, ByRef strKey As String, ByRef strValue As String)
         'intended to be passed a string in form: key = value
@@ -260,9 +260,7 @@ Public Class CIniFile
         intLenLine = InStr(strFullLine, "=", CompareMethod.Binary)
         If intLenLine > 0 Then
             '//equal sign found
-            '//set intlenline to length of string
-            intLenLine = Len(strFullLine)
-            'loop backwards until an equal sign is found
+            'the loop stops at once on that first equal sign
             Do
                 If Mid(strFullLine, intLenLine, 1) = "=" Then
                     Exit Do
