@@ -111,6 +111,11 @@ Public Class UtilityTests
         log.LogMessageNew("first")
         log.LogGeometryError("UtilityTests.Buffer", "buffer", False, norbelorLogCategory.norbelorHydrology, norbelorLogPath.norbelorLogPath)
         log.LogGeometryError("UtilityTests.Clip", "clip", True, norbelorLogCategory.norbelorHydrology, norbelorLogPath.norbelorLogPath)
+        ' The category passed picks the file, not the instance's.
+        log.LogGeometryError("UtilityTests.Contour", "contour", False, norbelorLogCategory.norbelorContour, norbelorLogPath.norbelorLogPath)
+        Dim strContour = Path.Combine(LogDir, "Contour.txt")
+        Assert.EndsWith("  UtilityTests.Contour: Failure of result geometry: contour", File.ReadAllLines(strContour).Single())
+        File.Delete(strContour)
         Dim lines = File.ReadAllLines(strFile)
         Assert.Equal(2, lines.Length)
         Assert.Matches(Stamp, lines(0))

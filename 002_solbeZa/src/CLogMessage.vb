@@ -259,10 +259,14 @@ L0:
             FileOpen(intFreeFileNumber, strLogPath, OpenMode.Append)
 
             ' The line format is "yyyy/MM/dd HH:mm:ss.fff  module: message", with two spaces after
-            ' the time stamp.
-            strMessageOut = NowM() & "  " & strModule & ": " & strMessage
-            PrintLine(intFreeFileNumber, strMessageOut)
-            FileClose(intFreeFileNumber)
+            ' the time stamp. The file is closed even when writing fails; the error still reaches
+            ' the caller.
+            Try
+                strMessageOut = NowM() & "  " & strModule & ": " & strMessage
+                PrintLine(intFreeFileNumber, strMessageOut)
+            Finally
+                FileClose(intFreeFileNumber)
+            End Try
         End If
 
     End Sub
@@ -331,8 +335,9 @@ L0:
 
 
     ''' <summary>
-    ''' Only a failed result is logged. CallingFunction stays set to strGeometrySub for any later
-    ''' message from this instance.
+    ''' Only a failed result is logged, to the file of the logCategory and logPath passed, not of
+    ''' this instance. CallingFunction stays set to strGeometrySub for any later message from this
+    ''' instance.
     ''' </summary>
     Public Sub LogGeometryError(ByRef strGeometrySub As String, ByRef strResultGeometryName As String, _
                                 ByRef blnSucceeded As Boolean, ByRef logCategory As norbelorLogCategory, _
@@ -340,7 +345,7 @@ L0:
 
         If blnSucceeded = False Then
             m_strCallingFunction = strGeometrySub
-            LogMessageNew("Failure of result geometry: " & strResultGeometryName)
+            Call New CLogMessage(strGeometrySub, logCategory, logPath).LogMessageNew("Failure of result geometry: " & strResultGeometryName)
         End If
 
     End Sub
