@@ -90,6 +90,35 @@ Public Class UtilityTests
         End Property
     End Class
 
+    ''' <summary>A running catalog application: Select changes what is selected, Refresh is
+    ''' counted, and a 10th refresh throws, so a selection that never climbs ends in an error.</summary>
+    Private Class CatalogApp
+        Inherits MxApplication
+        Implements ESRI.ArcGIS.CatalogUI.IGxApplication, IGxSelection
+        Private m_selected As IGxObject
+        Public ReadOnly Refreshed As New List(Of String)
+        Public Sub New(ByVal selected As IGxObject)
+            m_selected = selected
+        End Sub
+        Public ReadOnly Property SelectedObject As IGxObject Implements ESRI.ArcGIS.CatalogUI.IGxApplication.SelectedObject
+            Get
+                Return m_selected
+            End Get
+        End Property
+        Public ReadOnly Property Selection As IGxSelection Implements ESRI.ArcGIS.CatalogUI.IGxApplication.Selection
+            Get
+                Return Me
+            End Get
+        End Property
+        Public Sub Refresh(ByVal Name As String) Implements ESRI.ArcGIS.CatalogUI.IGxApplication.Refresh
+            If Refreshed.Count = 9 Then Throw New InvalidOperationException("refreshed 10 times")
+            Refreshed.Add(Name)
+        End Sub
+        Public Sub [Select](ByVal unk As IGxObject, ByVal addToSelection As Boolean, ByVal initiator As Object) Implements IGxSelection.Select
+            m_selected = unk
+        End Sub
+    End Class
+
     ' ---------------------------------------------------------------- 1. logging
 
     <Fact>
@@ -352,6 +381,16 @@ Public Class UtilityTests
 
     <Fact>
     Public Sub TheMapApplicationIsQueried()
+        ' A running catalog application with a dataset or a personal geodatabase selected: the
+        ' selection moves up to the folder holding it, which is refreshed.
+        Dim folder As New GxItem("Folder", "C:\data")
+        For Each selected In {New GxItem("Shapefile", "C:\data\roads.shp", folder), New GxItem("Personal Geodatabase", "C:\data\hydro.mdb", folder)}
+            Dim catalog As New CatalogApp(selected)
+            Assert.Empty(LoggedBy(Sub() m_sys.ReleaseCatalogLock()))
+            Assert.Same(folder, catalog.SelectedObject)
+            Assert.Equal({"C:\data"}, catalog.Refreshed)
+        Next
+
         Dim pApp As IApplication = New MxApplication(m_dir & "\maps\hydro.mxd")
         Assert.Equal(m_dir & "\maps", m_sys.MxdPath(pApp))
         Assert.IsAssignableFrom(Of ESRI.ArcGIS.Editor.IEditor)(m_sys.GetEditor(pApp))

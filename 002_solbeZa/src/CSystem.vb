@@ -618,9 +618,9 @@ ErrorHandler:
                             End If
                             'refresh the parent folder
                             pCatApp.Refresh(strFullName)
-                            ' The selection is re-read and reselected after each refresh. The loop
-                            ' repeats until the selected object's category is a folder.
-                            pGxObject = pCatApp.SelectedObject
+                            ' The parent is selected after each refresh, so the selection climbs
+                            ' one level a pass until its category is a folder.
+                            pGxObject = pGxObject2
                             pGxSelection = pCatApp.Selection()
                             pGxSelection.Select(pGxObject, False, Nothing)
                             strCategory = UCase(pGxObject.Category)
