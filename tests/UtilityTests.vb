@@ -90,6 +90,35 @@ Public Class UtilityTests
         End Property
     End Class
 
+    ''' <summary>A running catalog application: Select changes what is selected, Refresh is
+    ''' counted, and a 10th refresh throws, so a selection that never climbs ends in an error.</summary>
+    Private Class CatalogApp
+        Inherits MxApplication
+        Implements ESRI.ArcGIS.CatalogUI.IGxApplication, IGxSelection
+        Private m_selected As IGxObject
+        Public ReadOnly Refreshed As New List(Of String)
+        Public Sub New(ByVal selected As IGxObject)
+            m_selected = selected
+        End Sub
+        Public ReadOnly Property SelectedObject As IGxObject Implements ESRI.ArcGIS.CatalogUI.IGxApplication.SelectedObject
+            Get
+                Return m_selected
+            End Get
+        End Property
+        Public ReadOnly Property Selection As IGxSelection Implements ESRI.ArcGIS.CatalogUI.IGxApplication.Selection
+            Get
+                Return Me
+            End Get
+        End Property
+        Public Sub Refresh(ByVal Name As String) Implements ESRI.ArcGIS.CatalogUI.IGxApplication.Refresh
+            If Refreshed.Count = 9 Then Throw New InvalidOperationException("refreshed 10 times")
+            Refreshed.Add(Name)
+        End Sub
+        Public Sub [Select](ByVal unk As IGxObject, ByVal addToSelection As Boolean, ByVal initiator As Object) Implements IGxSelection.Select
+            m_selected = unk
+        End Sub
+    End Class
+
     ' ---------------------------------------------------------------- 1. logging
 
     <Fact>
@@ -111,6 +140,11 @@ Public Class UtilityTests
         log.LogMessageNew("first")
         log.LogGeometryError("UtilityTests.Buffer", "buffer", False, norbelorLogCategory.norbelorHydrology, norbelorLogPath.norbelorLogPath)
         log.LogGeometryError("UtilityTests.Clip", "clip", True, norbelorLogCategory.norbelorHydrology, norbelorLogPath.norbelorLogPath)
+        ' The category passed picks the file, not the instance's.
+        log.LogGeometryError("UtilityTests.Contour", "contour", False, norbelorLogCategory.norbelorContour, norbelorLogPath.norbelorLogPath)
+        Dim strContour = Path.Combine(LogDir, "Contour.txt")
+        Assert.EndsWith("  UtilityTests.Contour: Failure of result geometry: contour", File.ReadAllLines(strContour).Single())
+        File.Delete(strContour)
         Dim lines = File.ReadAllLines(strFile)
         Assert.Equal(2, lines.Length)
         Assert.Matches(Stamp, lines(0))
@@ -176,7 +210,7 @@ Public Class UtilityTests
     Public Sub IniFileGivesDefaultsWhenMissingAndCutsLongValues()
         Dim none As New CIniFile(m_dir & "\none.ini")
         Assert.Equal("fallback", none.ReadString("S", "K", "fallback"))
-        Assert.Null(none.ReadString("S", "K", ""))
+        Assert.Equal("", none.ReadString("S", "K", ""))
         Assert.Equal(7, none.ReadInteger("S", "K", 7))
         Assert.True(none.ReadBoolean("S", "K", True))
         Assert.Empty(none.ReadSection("S"))
@@ -186,14 +220,16 @@ Public Class UtilityTests
         Dim ini As New CIniFile(m_dir & "\long.ini")
         ini.WriteString("S", "Long", New String("x"c, 300))
         ini.WriteString("S", "Quoted", """ spaced """)
+        ini.WriteString("S", "Empty", "")
         Assert.Equal(255, ini.ReadString("S", "Long", "").Length)
         Assert.Equal(" spaced ", ini.ReadString("S", "Quoted", ""))
         Assert.Equal("fallback", ini.ReadString("S", "Missing", "fallback"))
+        Assert.Equal("", ini.ReadString("S", "Empty", "fallback"))
         Assert.Equal(-3, ini.ReadInteger("Other", "K", -3))
 
         Dim strKey As String = Nothing, strValue As String = Nothing
         ini.ParseKeyAndValue("a=b=c", strKey, strValue)
-        Assert.Equal({"a=b", "c"}, {strKey, strValue})
+        Assert.Equal({"a", "b=c"}, {strKey, strValue})
         ini.ParseKeyAndValue("=c", strKey, strValue)
         Assert.Equal({"", ""}, {strKey, strValue})
         ini.ParseKeyAndValue(" no sign ", strKey, strValue)
@@ -345,6 +381,16 @@ Public Class UtilityTests
 
     <Fact>
     Public Sub TheMapApplicationIsQueried()
+        ' A running catalog application with a dataset or a personal geodatabase selected: the
+        ' selection moves up to the folder holding it, which is refreshed.
+        Dim folder As New GxItem("Folder", "C:\data")
+        For Each selected In {New GxItem("Shapefile", "C:\data\roads.shp", folder), New GxItem("Personal Geodatabase", "C:\data\hydro.mdb", folder)}
+            Dim catalog As New CatalogApp(selected)
+            Assert.Empty(LoggedBy(Sub() m_sys.ReleaseCatalogLock()))
+            Assert.Same(folder, catalog.SelectedObject)
+            Assert.Equal({"C:\data"}, catalog.Refreshed)
+        Next
+
         Dim pApp As IApplication = New MxApplication(m_dir & "\maps\hydro.mxd")
         Assert.Equal(m_dir & "\maps", m_sys.MxdPath(pApp))
         Assert.IsAssignableFrom(Of ESRI.ArcGIS.Editor.IEditor)(m_sys.GetEditor(pApp))
