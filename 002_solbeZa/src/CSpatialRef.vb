@@ -936,6 +936,7 @@ AssignProjection:
         Dim pGeoDef As ESRI.ArcGIS.Geodatabase.IGeometryDef
         Dim pGeoDefEdit As ESRI.ArcGIS.Geodatabase.IGeometryDefEdit
         Dim clsGDBApp As CGDB
+        Dim clsSystem As CSystem
         Dim strInPath As String
         Dim strInFClass As String
         Dim strInFClassPath As String
@@ -1114,6 +1115,14 @@ EndProjectVector:
         Catch err As System.Exception
             m_CLogMessage.CallingFunction = "solbeZa.CSpatialRef.ProjectFClass"
             m_CLogMessage.LogMessageNew("System exception: " & err.Message & ": intErrTracker = " & intErrTracker)
+        Finally
+            ' After an error in the copy loop the insert cursor still holds the features copied so
+            ' far, and they are written. Both cursors are then released on every path, so neither
+            ' class stays locked.
+            If intErrTracker >= 15 And intErrTracker <= 20 Then pOutFeatureCursor.Flush()
+            clsSystem = New CSystem(m_CLogMessage.CallingFunction, m_CLogMessage.LogCategory, m_CLogMessage.LogPath)
+            clsSystem.ReleaseComObject(pInFeatureCursor)
+            clsSystem.ReleaseComObject(pOutFeatureCursor)
         End Try
 
     End Sub
