@@ -313,6 +313,9 @@ Public Class SpatialRefRasterTests
         ' The same class as input and output is left as it is.
         m_SR.ProjectFClass(Nothing, Nothing, New Specialized.StringCollection From {m_strDir, "hydro", "roads", m_strDir, "hydro", "utm", "roads"}, True, True)
         Assert.Equal(2, gdb.OpenGDBFClass(m_strDir & "\hydro", "roads").FeatureCount(Nothing))
+        ' Also when the output name differs only in case.
+        m_SR.ProjectFClass(Nothing, Nothing, New Specialized.StringCollection From {m_strDir, "hydro", "roads", m_strDir, "hydro", "utm", "ROADS"}, True, True)
+        Assert.Equal(2, gdb.OpenGDBFClass(m_strDir & "\hydro", "roads").FeatureCount(Nothing))
     End Sub
 
     ' ---- Job 6 and 8: reproject a raster, save it as a grid ------------------------------

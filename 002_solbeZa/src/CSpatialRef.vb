@@ -975,7 +975,9 @@ AssignProjection:
             strInFClassPath = strInPath & "\" & strInGDB
             strOutFClassPath = strOutPath & "\" & strOutGDB
             If blnInputIsGDB And blnOutputIsGDB Then
-                If strInFClassPath = strOutFClassPath And strInFClass = strOutFClass Then GoTo EndProjectVector
+                ' Class names are compared ignoring case, as CreateGDBFClass does when it removes
+                ' a same-named class.
+                If strInFClassPath = strOutFClassPath And UCase(strInFClass) = UCase(strOutFClass) Then GoTo EndProjectVector
             End If
             intErrTracker = 3
             clsGDBApp = New CGDB(m_CLogMessage.CallingFunction, m_CLogMessage.LogCategory, m_CLogMessage.LogPath)
