@@ -1219,7 +1219,9 @@ NextFC:
             pFWorksMan.DeleteByName(pDSName)
             pDSName = pEnumDataset.Next
         Loop
-        ' The workspace reference is dropped before the .mdb file is deleted from disk.
+        ' The workspace is released, and with it the .mdb file, before the file is deleted from
+        ' disk.
+        pSystem.ReleaseComObject(pWks)
         pWks = Nothing
         System.IO.File.Delete(strGDB)
         Exit Sub
