@@ -358,6 +358,12 @@ Public Class GdbTests
         Assert.Equal(2, lines.Count)
         Assert.Equal(10.0, lines(0).Length, 6)
         Assert.Equal({"ROADS", "CURBS"}, Column("fromcad", "Layer"))
+
+        ' A query filter picks the features exported.
+        Dim pFilter As IQueryFilter = New QueryFilter
+        pFilter.WhereClause = "Layer = 'CURBS'"
+        m_gdb.CADToShapefile(Nothing, pLayer, m_dir, "curbs", pFilter, Nothing)
+        Assert.Equal({"CURBS"}, Column("curbs", "Layer"))
     End Sub
 
     <Fact>

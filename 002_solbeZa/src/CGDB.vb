@@ -125,9 +125,9 @@ Public Class CGDB
             intErrTracker = 10
             Dim pExportOp As IExportOperation
             pExportOp = New ExportOperation
-            ' With no query filter and no selection set the whole class is exported. The final 0
-            ' means there is no parent window.
-            pExportOp.ExportFeatureClass(pInFCName, Nothing, Nothing, Nothing, pOutFCName, 0)
+            ' The caller's query filter and selection set pick the features; with Nothing for
+            ' both the whole class is exported. The final 0 means there is no parent window.
+            pExportOp.ExportFeatureClass(pInFCName, pQueryFilter, pSelSet, Nothing, pOutFCName, 0)
 
             intErrTracker = 11
             ' Set again because OpenFClassFromShapefile and the helpers may have changed
