@@ -197,7 +197,9 @@ Public Class GdbTests
         Dim pField As IField = m_gdb.CopyField(Fields("sq").Field(3))
         Assert.Equal("NAME", pField.Name)
         Assert.Equal(esriFieldType.esriFieldTypeString, pField.Type)
-        Assert.Equal(15, pField.Length)
+        Assert.Equal(10, pField.Length)
+        ' A text field longer than 15 characters keeps its length.
+        Assert.Equal(20, m_gdb.CopyField(TextField("NOTE", 20)).Length)
     End Sub
 
     '---------------------------------------------------------------- 3. create storage

@@ -246,11 +246,10 @@ Public Class CGDB
             Dim pReturnField As IFieldEdit
             pReturnField = New FieldClass
 
-            ' Only name, precision, scale and type come from the input. Length is always 15
-            ' whatever the input's length, and alias, nullability and geometry definition keep the
-            ' FieldClass defaults.
+            ' Only name, length, precision, scale and type come from the input. Alias,
+            ' nullability and geometry definition keep the FieldClass defaults.
             With pReturnField
-                .Length = 15
+                .Length = pInputField.Length
                 .Name = pInputField.Name
                 .Precision = pInputField.Precision
                 .Scale = pInputField.Scale
