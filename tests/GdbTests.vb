@@ -342,6 +342,13 @@ Public Class GdbTests
         Assert.Equal({"alone2", "target:copied"}, GdbContents("g2"))
         Assert.Equal(2, m_gdb.OpenGDBFClass(m_dir & "\g2", "copied").FeatureCount(Nothing))
         Assert.Equal(3, m_gdb.OpenGDBFClass(m_dir & "\g2", "alone2").FeatureCount(Nothing))
+
+        ' The index grid of a standalone output, from 1200 extents of 10 by 4.5 (side ratio 0.45,
+        ' under one half), is half the longest side.
+        WriteShapes("strips", Enumerable.Range(0, 1200).Select(Function(i) CType(TestData.Rect(20 * i, 0, 20 * i + 10, 4.5), NG.Geometry)).ToArray())
+        Dim pGrid As System.Reflection.MethodInfo = GetType(solbeZa.CGDB).GetMethod("DefaultIndexGrid", _
+            System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Instance)
+        Assert.Equal(5.0, CDbl(pGrid.Invoke(m_gdb, {FClass("strips")})), 6)
     End Sub
 
     <Fact>

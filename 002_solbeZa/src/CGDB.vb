@@ -737,8 +737,7 @@ LogError:
                 Exit Function
             End If
 
-            ' lngNumFeatures is lngFCount capped at 1000. It sets the sampling step and is also
-            ' the divisor for the average ratio below.
+            ' lngNumFeatures is lngFCount capped at 1000. It sets the sampling step.
             lngNumFeatures = lngFCount * 1
             'set max at 1000
             If lngNumFeatures > 1000 Then lngNumFeatures = 1000
@@ -754,9 +753,10 @@ LogError:
             strFieldName = pField.Name
 
             Dim lngFeat As Integer
-            ' Samples at most 1000 numbers from 1 to lngFCount at an even step. Example: 5000
-            ' features give lngFCount 4999 and a step of CInt(4999 / 1000) = 5, so the values are
-            ' 1, 6, 11 ... 4996, which is 1000 values. With 1000 features or fewer the step is 1
+            ' Samples numbers from 1 to lngFCount at an even step. Example: 5000 features give
+            ' lngFCount 4999 and a step of CInt(4999 / 1000) = 5, so the values are 1, 6, 11 ...
+            ' 4996, which is 1000 values. The rounded step can give more or fewer than 1000: 1500
+            ' features give a step of 1 and 1499 values. With 1000 features or fewer the step is 1
             ' and every value is taken.
             For lngCount = 1 To lngFCount Step CInt(lngFCount / lngNumFeatures)
                 ' The Collection is 1-based, and the batch loop below relies on that when it reads
@@ -800,11 +800,11 @@ LogError:
                 Loop
             Next lngCount
 
-            ' dblSmallestGrid starts at 1, and dividing it by lngNumFeatures gives roughly the
-            ' average ratio. Above 0.5 (mostly squarish extents) the result is halfway between the
-            ' shortest and longest side: 10 and 90 give 50. Otherwise the result is half the
+            ' dblSmallestGrid starts at 1, and dividing it by the number of samples gives roughly
+            ' the average ratio. Above 0.5 (mostly squarish extents) the result is halfway between
+            ' the shortest and longest side: 10 and 90 give 50. Otherwise the result is half the
             ' longest side, which is 45 for the same extents.
-            If dblSmallestGrid / (lngNumFeatures) > 0.5 Then ' feats near one edge
+            If dblSmallestGrid / (sortcollection.Count) > 0.5 Then ' feats near one edge
                 DefaultIndexGrid = (dblLargestFirstGrid + (dblMaxGridSize - dblLargestFirstGrid) / 2) * 1.0#
             Else
                 DefaultIndexGrid = ((dblMaxGridSize / 2) * 1.0#)
