@@ -197,7 +197,9 @@ Public Class GdbTests
         Dim pField As IField = m_gdb.CopyField(Fields("sq").Field(3))
         Assert.Equal("NAME", pField.Name)
         Assert.Equal(esriFieldType.esriFieldTypeString, pField.Type)
-        Assert.Equal(15, pField.Length)
+        Assert.Equal(10, pField.Length)
+        ' A text field longer than 15 characters keeps its length.
+        Assert.Equal(20, m_gdb.CopyField(TextField("NOTE", 20)).Length)
     End Sub
 
     '---------------------------------------------------------------- 3. create storage
@@ -340,6 +342,13 @@ Public Class GdbTests
         Assert.Equal({"alone2", "target:copied"}, GdbContents("g2"))
         Assert.Equal(2, m_gdb.OpenGDBFClass(m_dir & "\g2", "copied").FeatureCount(Nothing))
         Assert.Equal(3, m_gdb.OpenGDBFClass(m_dir & "\g2", "alone2").FeatureCount(Nothing))
+
+        ' The index grid of a standalone output, from 1200 extents of 10 by 4.5 (side ratio 0.45,
+        ' under one half), is half the longest side.
+        WriteShapes("strips", Enumerable.Range(0, 1200).Select(Function(i) CType(TestData.Rect(20 * i, 0, 20 * i + 10, 4.5), NG.Geometry)).ToArray())
+        Dim pGrid As System.Reflection.MethodInfo = GetType(solbeZa.CGDB).GetMethod("DefaultIndexGrid", _
+            System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Instance)
+        Assert.Equal(5.0, CDbl(pGrid.Invoke(m_gdb, {FClass("strips")})), 6)
     End Sub
 
     <Fact>
@@ -358,6 +367,12 @@ Public Class GdbTests
         Assert.Equal(2, lines.Count)
         Assert.Equal(10.0, lines(0).Length, 6)
         Assert.Equal({"ROADS", "CURBS"}, Column("fromcad", "Layer"))
+
+        ' A query filter picks the features exported.
+        Dim pFilter As IQueryFilter = New QueryFilter
+        pFilter.WhereClause = "Layer = 'CURBS'"
+        m_gdb.CADToShapefile(Nothing, pLayer, m_dir, "curbs", pFilter, Nothing)
+        Assert.Equal({"CURBS"}, Column("curbs", "Layer"))
     End Sub
 
     <Fact>

@@ -125,9 +125,9 @@ Public Class CGDB
             intErrTracker = 10
             Dim pExportOp As IExportOperation
             pExportOp = New ExportOperation
-            ' With no query filter and no selection set the whole class is exported. The final 0
-            ' means there is no parent window.
-            pExportOp.ExportFeatureClass(pInFCName, Nothing, Nothing, Nothing, pOutFCName, 0)
+            ' The caller's query filter and selection set pick the features; with Nothing for
+            ' both the whole class is exported. The final 0 means there is no parent window.
+            pExportOp.ExportFeatureClass(pInFCName, pQueryFilter, pSelSet, Nothing, pOutFCName, 0)
 
             intErrTracker = 11
             ' Set again because OpenFClassFromShapefile and the helpers may have changed
@@ -246,11 +246,10 @@ Public Class CGDB
             Dim pReturnField As IFieldEdit
             pReturnField = New FieldClass
 
-            ' Only name, precision, scale and type come from the input. Length is always 15
-            ' whatever the input's length, and alias, nullability and geometry definition keep the
-            ' FieldClass defaults.
+            ' Only name, length, precision, scale and type come from the input. Alias,
+            ' nullability and geometry definition keep the FieldClass defaults.
             With pReturnField
-                .Length = 15
+                .Length = pInputField.Length
                 .Name = pInputField.Name
                 .Precision = pInputField.Precision
                 .Scale = pInputField.Scale
@@ -738,8 +737,7 @@ LogError:
                 Exit Function
             End If
 
-            ' lngNumFeatures is lngFCount capped at 1000. It sets the sampling step and is also
-            ' the divisor for the average ratio below.
+            ' lngNumFeatures is lngFCount capped at 1000. It sets the sampling step.
             lngNumFeatures = lngFCount * 1
             'set max at 1000
             If lngNumFeatures > 1000 Then lngNumFeatures = 1000
@@ -755,9 +753,10 @@ LogError:
             strFieldName = pField.Name
 
             Dim lngFeat As Integer
-            ' Samples at most 1000 numbers from 1 to lngFCount at an even step. Example: 5000
-            ' features give lngFCount 4999 and a step of CInt(4999 / 1000) = 5, so the values are
-            ' 1, 6, 11 ... 4996, which is 1000 values. With 1000 features or fewer the step is 1
+            ' Samples numbers from 1 to lngFCount at an even step. Example: 5000 features give
+            ' lngFCount 4999 and a step of CInt(4999 / 1000) = 5, so the values are 1, 6, 11 ...
+            ' 4996, which is 1000 values. The rounded step can give more or fewer than 1000: 1500
+            ' features give a step of 1 and 1499 values. With 1000 features or fewer the step is 1
             ' and every value is taken.
             For lngCount = 1 To lngFCount Step CInt(lngFCount / lngNumFeatures)
                 ' The Collection is 1-based, and the batch loop below relies on that when it reads
@@ -801,11 +800,11 @@ LogError:
                 Loop
             Next lngCount
 
-            ' dblSmallestGrid starts at 1, and dividing it by lngNumFeatures gives roughly the
-            ' average ratio. Above 0.5 (mostly squarish extents) the result is halfway between the
-            ' shortest and longest side: 10 and 90 give 50. Otherwise the result is half the
+            ' dblSmallestGrid starts at 1, and dividing it by the number of samples gives roughly
+            ' the average ratio. Above 0.5 (mostly squarish extents) the result is halfway between
+            ' the shortest and longest side: 10 and 90 give 50. Otherwise the result is half the
             ' longest side, which is 45 for the same extents.
-            If dblSmallestGrid / (lngNumFeatures) > 0.5 Then ' feats near one edge
+            If dblSmallestGrid / (sortcollection.Count) > 0.5 Then ' feats near one edge
                 DefaultIndexGrid = (dblLargestFirstGrid + (dblMaxGridSize - dblLargestFirstGrid) / 2) * 1.0#
             Else
                 DefaultIndexGrid = ((dblMaxGridSize / 2) * 1.0#)
@@ -1219,7 +1218,9 @@ NextFC:
             pFWorksMan.DeleteByName(pDSName)
             pDSName = pEnumDataset.Next
         Loop
-        ' The workspace reference is dropped before the .mdb file is deleted from disk.
+        ' The workspace is released, and with it the .mdb file, before the file is deleted from
+        ' disk.
+        pSystem.ReleaseComObject(pWks)
         pWks = Nothing
         System.IO.File.Delete(strGDB)
         Exit Sub

@@ -936,6 +936,7 @@ AssignProjection:
         Dim pGeoDef As ESRI.ArcGIS.Geodatabase.IGeometryDef
         Dim pGeoDefEdit As ESRI.ArcGIS.Geodatabase.IGeometryDefEdit
         Dim clsGDBApp As CGDB
+        Dim clsSystem As CSystem
         Dim strInPath As String
         Dim strInFClass As String
         Dim strInFClassPath As String
@@ -974,7 +975,9 @@ AssignProjection:
             strInFClassPath = strInPath & "\" & strInGDB
             strOutFClassPath = strOutPath & "\" & strOutGDB
             If blnInputIsGDB And blnOutputIsGDB Then
-                If strInFClassPath = strOutFClassPath And strInFClass = strOutFClass Then GoTo EndProjectVector
+                ' Class names are compared ignoring case, as CreateGDBFClass does when it removes
+                ' a same-named class.
+                If strInFClassPath = strOutFClassPath And UCase(strInFClass) = UCase(strOutFClass) Then GoTo EndProjectVector
             End If
             intErrTracker = 3
             clsGDBApp = New CGDB(m_CLogMessage.CallingFunction, m_CLogMessage.LogCategory, m_CLogMessage.LogPath)
@@ -1114,6 +1117,14 @@ EndProjectVector:
         Catch err As System.Exception
             m_CLogMessage.CallingFunction = "solbeZa.CSpatialRef.ProjectFClass"
             m_CLogMessage.LogMessageNew("System exception: " & err.Message & ": intErrTracker = " & intErrTracker)
+        Finally
+            ' After an error in the copy loop the insert cursor still holds the features copied so
+            ' far, and they are written. Both cursors are then released on every path, so neither
+            ' class stays locked.
+            If intErrTracker >= 15 And intErrTracker <= 20 Then pOutFeatureCursor.Flush()
+            clsSystem = New CSystem(m_CLogMessage.CallingFunction, m_CLogMessage.LogCategory, m_CLogMessage.LogPath)
+            clsSystem.ReleaseComObject(pInFeatureCursor)
+            clsSystem.ReleaseComObject(pOutFeatureCursor)
         End Try
 
     End Sub
