@@ -150,6 +150,23 @@ Public Class ToolsTests
         CType(tool, ITool).OnMouseMove(1, 0, 0, 0)
         CType(tool, ITool).OnMouseUp(1, 0, 0, 0)
         Assert.Equal("A,B", Selected(m_Layer))
+
+        ' On a geographic map a click at the south pole cannot go into the conic feet reference:
+        ' the failure leaves no press behind, so a move without a press draws no box and the next
+        ' click selects at its point.
+        Dim pGeo As ISpatialReference = New CSpatialRef("ToolsTests", Cat, LogPath).GeographicProjection()
+        Dim feetTool As New CSelectFeatures("ToolsTests", Cat, LogPath, m_SR)
+        Load(feetTool)
+        m_Doc.FocusMap.SpatialReference = pGeo
+        m_Doc.CurrentLocation = MapPoint(-100, -90, pGeo)
+        CType(feetTool, ITool).OnMouseDown(1, 0, 0, 0)
+        CType(feetTool, ITool).OnMouseUp(1, 0, 0, 0)
+        Dim lines As String() = File.ReadAllLines(New CLogMessage("ToolsTests", Cat, LogPath).LogFolderPath().Replace("\", "/") & "/Hydrology.txt")
+        Assert.EndsWith("  solbeZa.CSelectFeatures.OnMouseUp: System exception: intErrTracker =  5", lines.Last())
+        Dim pC As IPoint = Pt(45, 5)
+        pC.Project(pGeo)
+        Clicks(feetTool, pC.X, pC.Y)
+        Assert.Equal("C", Selected(m_Layer))
     End Sub
 
     ''' <summary>
@@ -184,6 +201,15 @@ Public Class ToolsTests
         End Using
         Assert.Equal(1, m_Graphics.GraphicsLayerElementCount(m_Doc, "Polygon"))
         Assert.Null(m_App.CurrentTool)
+
+        ' Switching tools in the middle of a sketch drops it; the next sketch starts anew.
+        Load(tool)
+        Clicks(tool, 100, 100, 130, 100)
+        CType(tool, ITool).Deactivate()
+        Load(tool)
+        Clicks(tool, 0, 0, 10, 0, 10, 10)
+        CType(tool, ITool).OnDblClick()
+        Assert.Equal(50.0, CType(m_Graphics.GetGraphicsGeometry(m_Doc, "Polygon", 1), IArea).Area, 6)
     End Sub
 
     ''' <summary>
@@ -223,6 +249,18 @@ Public Class ToolsTests
         Dim lines As String() = File.ReadAllLines(pLog.LogFolderPath().Replace("\", "/") & "/Hydrology.txt")
         Assert.Matches("  solbeZa\.CToolDrawSelectionPolygon\.OnDblClick: System exception: .*: intErrTracker = 6$", lines.Last())
         Assert.Equal("A", Selected(m_Layer))
+        ' The failure ends the wait cursor and drops the stopped sketch: the next clicks start anew.
+        Assert.Same(System.Windows.Forms.Cursors.Default, System.Windows.Forms.Cursor.Current)
+        Clicks(rasterTool, -5, -5, 25, -5)
+
+        ' Switching tools in the middle of a sketch drops it; the next sketch starts anew.
+        Load(tool)
+        Clicks(tool, 100, 100, 130, 100)
+        CType(tool, ITool).Deactivate()
+        Load(tool)
+        Clicks(tool, 35, -5, 55, -5, 55, 15, 35, 15)
+        CType(tool, ITool).OnDblClick()
+        Assert.Equal("C", Selected(m_Layer))
     End Sub
 
     ''' <summary>Place a point: one click leaves a marker graphic "Point" there and releases the tool.</summary>
@@ -272,6 +310,15 @@ Public Class ToolsTests
                           "The shape drawn is not a line." & vbNewLine & "Please try again."}, box.Texts)
         End Using
         Assert.Equal(1, m_Graphics.GraphicsLayerElementCount(m_Doc, "Shoreline"))
+
+        ' Switching tools in the middle of a line drops it; the next line starts anew.
+        Load(tool)
+        Clicks(tool, 100, 100, 100, 130)
+        CType(tool, ITool).Deactivate()
+        Load(tool)
+        Clicks(tool, 0, 0, 30, 0)
+        CType(tool, ITool).OnDblClick()
+        Assert.Equal(30.0, CType(m_Graphics.GetGraphicsGeometry(m_Doc, "Shoreline", 1), IPolyline).Length, 6)
     End Sub
 
 End Class

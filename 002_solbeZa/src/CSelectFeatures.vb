@@ -445,17 +445,16 @@ Public Class CSelectFeatures : Implements ESRI.ArcGIS.SystemUI.ICommand, ESRI.Ar
             ' Only the selection draw phase is redrawn, not the whole map.
             m_pActiveView.PartialRefresh(esriViewDrawPhase.esriViewGeoSelection, Nothing, Nothing)
 
-            intStep = 9
-            ' These resets let the next press start a new click or box.
-            m_pNewEnvelopeFeedback = Nothing
-            m_blnMouseDown = False
-
         Catch err As COMException
             m_CLogMessage.CallingFunction = "solbeZa.CSelectFeatures.OnMouseUp"
             m_CLogMessage.LogMessageNew("COM exception: " & err.ErrorCode.ToString() & ", " & err.Message & ": intErrTracker = " & intStep)
         Catch err As Exception
             m_CLogMessage.CallingFunction = "solbeZa.CSelectFeatures.OnMouseUp"
             m_CLogMessage.LogMessageNew("System exception: intErrTracker =  " & intStep)
+        Finally
+            ' These resets let the next press start a new click or box, after a failure too.
+            m_pNewEnvelopeFeedback = Nothing
+            m_blnMouseDown = False
         End Try
 
     End Sub

@@ -160,7 +160,10 @@ Public Class CToolDrawPolygon
     ' Returns functionality to ArcMap when the framework releases the tool during the deactivate method.
     Private Function ITool_Deactivate() As Boolean Implements ESRI.ArcGIS.SystemUI.ITool.Deactivate
         ' Returning True lets the framework switch away from this tool at any time, including in
-        ' the middle of a sketch.
+        ' the middle of a sketch. An unfinished sketch is stopped and cleared, as OnDblClick does,
+        ' so the next mouse down after reactivation starts a new sketch.
+        If Not m_pNewPolygonFeedback Is Nothing Then m_pNewPolygonFeedback.Stop()
+        m_pNewPolygonFeedback = Nothing
         ITool_Deactivate = True
     End Function
 

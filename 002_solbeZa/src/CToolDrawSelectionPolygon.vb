@@ -168,9 +168,11 @@ Public Class CToolDrawSelectionPolygon
 #Region "ITool Implementations"
     ''' <summary>
     ''' Returning True lets ArcMap switch to another tool at any time, even while a sketch is in
-    ''' progress.
+    ''' progress; an unfinished sketch is stopped and cleared, so the next click starts a new one.
     ''' </summary>
     Private Function Deactivate() As Boolean Implements ESRI.ArcGIS.SystemUI.ITool.Deactivate
+        If Not m_pNewPolygonFeedback Is Nothing Then m_pNewPolygonFeedback.Stop()
+        m_pNewPolygonFeedback = Nothing
         Return True
     End Function
 
@@ -242,7 +244,6 @@ Public Class CToolDrawSelectionPolygon
             intErrTracker = 11
             'since the sketch is complete, set it back to the arrow
             m_pApp.CurrentTool = Nothing
-            System.Windows.Forms.Cursor.Current = Windows.Forms.Cursors.Default
             ' Redraw the graphics phase so what the sketch drew on screen is removed.
             m_pActiveView.PartialRefresh(esriViewDrawPhase.esriViewGraphics, Nothing, Nothing)
         Catch exc As COMException
@@ -253,6 +254,11 @@ Public Class CToolDrawSelectionPolygon
         Catch exc As Exception
             m_CLogMessage.CallingFunction = "solbeZa.CToolDrawSelectionPolygon.OnDblClick"
             m_CLogMessage.LogMessageNew("System exception: " & exc.Message & ": intErrTracker = " & CStr(intErrTracker))
+        Finally
+            ' After a failure too, the stopped sketch is dropped and the wait cursor ends, so the
+            ' next click starts a new polygon.
+            m_pNewPolygonFeedback = Nothing
+            System.Windows.Forms.Cursor.Current = Windows.Forms.Cursors.Default
         End Try
     End Sub
 

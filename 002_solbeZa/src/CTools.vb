@@ -365,8 +365,10 @@ Public Class CToolDrawLine
     ' *************************************************************************************
     ' Name: ITool.Deactivate
     Private Function ITool_Deactivate() As Boolean Implements ESRI.ArcGIS.SystemUI.ITool.Deactivate
-        ' Returning True lets ArcMap switch to another tool at any time. The feedback state is not
-        ' touched here.
+        ' Returning True lets ArcMap switch to another tool at any time. An unfinished line is
+        ' stopped and cleared, as OnDblClick does, so the next OnMouseDown starts a fresh line.
+        If Not m_pNewLineFeedback Is Nothing Then m_pNewLineFeedback.Stop()
+        m_pNewLineFeedback = Nothing
         ITool_Deactivate = True
     End Function
     ' *************************************************************************************
