@@ -398,6 +398,7 @@ Public Class CLayer
     Public Sub DisplayBasins(ByRef pApp As IApplication, ByRef pFeatureClass As IFeatureClass, ByVal strLayerName As String)
 
         Dim intErrTracker As Integer
+        Dim pFCursor As IFeatureCursor = Nothing
         Try
             m_CLogMessage.CallingFunction = "solbeZa.CLayer.DisplayBasins"
             m_CLogMessage.LogMessageNew("Entering")
@@ -459,7 +460,7 @@ Public Class CLayer
             ' FindField gives -1 when the class has no GRIDCODE field. Reading Value(-1) then
             ' fails, and the error is logged with intErrTracker = 7.
             intBasinLabelPos = pFeatureClass.FindField(m_strGridCode)
-            Dim pFCursor As IFeatureCursor, pFeature As IFeature
+            Dim pFeature As IFeature
             pFCursor = pFeatureClass.Search(Nothing, False)
             pFeature = pFCursor.NextFeature()
             intErrTracker = 6
@@ -527,6 +528,9 @@ Public Class CLayer
             m_CLogMessage.LogMessageNew("System exception: " & Exc.Message _
             & ": intErrTracker = " & CStr(intErrTracker))
 
+        Finally
+            ' The search cursor holds the data source until released, after a failure too.
+            If pFCursor IsNot Nothing AndAlso Marshal.IsComObject(pFCursor) Then Marshal.ReleaseComObject(pFCursor)
         End Try
 
 
