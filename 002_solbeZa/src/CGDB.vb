@@ -1220,7 +1220,7 @@ NextFC:
         Loop
         ' The workspace is released, and with it the .mdb file, before the file is deleted from
         ' disk.
-        pSystem.ReleaseComObject(pWks)
+        If Marshal.IsComObject(pWks) Then Marshal.ReleaseComObject(pWks)
         pWks = Nothing
         System.IO.File.Delete(strGDB)
         Exit Sub

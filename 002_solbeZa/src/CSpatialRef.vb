@@ -936,7 +936,6 @@ AssignProjection:
         Dim pGeoDef As ESRI.ArcGIS.Geodatabase.IGeometryDef
         Dim pGeoDefEdit As ESRI.ArcGIS.Geodatabase.IGeometryDefEdit
         Dim clsGDBApp As CGDB
-        Dim clsSystem As CSystem
         Dim strInPath As String
         Dim strInFClass As String
         Dim strInFClassPath As String
@@ -1122,9 +1121,8 @@ EndProjectVector:
             ' far, and they are written. Both cursors are then released on every path, so neither
             ' class stays locked.
             If intErrTracker >= 15 And intErrTracker <= 20 Then pOutFeatureCursor.Flush()
-            clsSystem = New CSystem(m_CLogMessage.CallingFunction, m_CLogMessage.LogCategory, m_CLogMessage.LogPath)
-            clsSystem.ReleaseComObject(pInFeatureCursor)
-            clsSystem.ReleaseComObject(pOutFeatureCursor)
+            If pInFeatureCursor IsNot Nothing AndAlso Marshal.IsComObject(pInFeatureCursor) Then Marshal.ReleaseComObject(pInFeatureCursor)
+            If pOutFeatureCursor IsNot Nothing AndAlso Marshal.IsComObject(pOutFeatureCursor) Then Marshal.ReleaseComObject(pOutFeatureCursor)
         End Try
 
     End Sub
