@@ -1742,7 +1742,7 @@ ERROR_HANDLER:
 
         Dim dblAlong As Double
         Dim dblDistFromLine As Double
-        Dim pPointHere As ESRI.ArcGIS.Geometry.IPoint = Nothing
+        Dim pPointHere As ESRI.ArcGIS.Geometry.IPoint = New ESRI.ArcGIS.Geometry.Point
         Dim blnIsRightSide As Boolean
 
         ' With asRatio True, the fifth argument receives the distance along the curve as a

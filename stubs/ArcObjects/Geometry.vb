@@ -651,15 +651,15 @@ Namespace Geometry
                                          ByRef bRightSide As Boolean) Implements ICurve.QueryPointAndDistance
             Dim hit As LineMath.Nearest = LineMath.NearestOn(Runs(), New NG.Coordinate(inPoint.X, inPoint.Y))
             If hit Is Nothing Then Throw New COMException(GeoErr.Unknown)
+            PutPoint(outPoint, hit.Point)
             distanceAlongCurve = If(asRatio AndAlso Length > 0, hit.Along / Length, hit.Along)
             distanceFromCurve = hit.Distance
             bRightSide = hit.RightSide
-            PutPoint(outPoint, hit.Point)
         End Sub
 
-        ''' <summary>Writes a found point into the caller's point, if there is one.</summary>
+        ''' <summary>Writes a found point into the caller's point, which the caller must have created.</summary>
         Protected Sub PutPoint(ByVal target As IPoint, ByVal c As NG.Coordinate)
-            If target Is Nothing Then Exit Sub
+            If target Is Nothing Then Throw New ArgumentNullException("outPoint")
             target.X = c.X
             target.Y = c.Y
             target.SpatialReference = m_sr
