@@ -44,6 +44,14 @@ Public Class GeometryTests
         Return CType(g, IGeometryCollection).GeometryCount
     End Function
 
+    ''' <summary>How often the precision search for strOp starts while action runs (its lines in Workflow.txt).</summary>
+    Private Shared Function PrecisionSearches(ByVal strOp As String, ByVal action As Action) As Integer
+        Dim strLog As String = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(GetType(CGeometry).Assembly.Location), "..", "Data", "Log", "Workflow.txt"))
+        Dim before As Integer = If(File.Exists(strLog), File.ReadAllLines(strLog).Length, 0)
+        action()
+        Return File.ReadAllLines(strLog).Skip(before).Count(Function(l) l.EndsWith("solbeZa.AlterPrecision - " & strOp & ": Entering"))
+    End Function
+
     ' ---- 1. Overlay two shapes ----
 
     <Fact>
@@ -194,10 +202,30 @@ Public Class GeometryTests
         Dim pBow As IGeometry = Shape(New Polygon, m_SR, 0, 0, 10, 10, 10, 0, 0, 10)
         Dim pSq As IGeometry = Square(0, 0, 10, m_SR)
         Dim blnOK As Boolean
-        Dim pOut As IGeometry = m_Geo.IntersectNorbelor(pBow, pSq, esriGeometryDimension.esriGeometry2Dimension, blnOK)
+        Dim pOut As IGeometry = Nothing
+        ' The search gives up once; the retry then runs on the simplified inputs and needs no second one.
+        Assert.Equal(1, PrecisionSearches("Intersection", Sub() pOut = m_Geo.IntersectNorbelor(pBow, pSq, esriGeometryDimension.esriGeometry2Dimension, blnOK)))
         Assert.True(blnOK)
         Assert.Equal(50, Area(pOut), 6)
         Assert.Equal(2, Parts(pBow))
+        ' The same for the other operations, and when the bow tie, on the finer grid, is the operator.
+        Dim Bow As Func(Of IGeometry) = Function() Shape(New Polygon, m_SR, 0, 0, 10, 10, 10, 0, 0, 10)
+        Assert.Equal(1, PrecisionSearches("Intersection", Sub() pOut = m_Geo.IntersectNorbelor(Square(0, 0, 10, Grid(100)), Bow(), esriGeometryDimension.esriGeometry2Dimension)))
+        Assert.Equal(50, Area(pOut), 6)
+        Assert.Equal(1, PrecisionSearches("Difference", Sub() pOut = m_Geo.DifferenceNorbelor(Bow(), Square(0, 0, 5, m_SR))))
+        Assert.Equal(37.5, Area(pOut), 6)
+        Assert.Equal(1, PrecisionSearches("SymmetricDiff", Sub() pOut = m_Geo.SymmetricDiffNorbelor(Bow(), Square(0, 0, 5, m_SR))))
+        Assert.Equal(50, Area(pOut), 6)
+        ' Cut simplifies the cutter for its retry too: the caller's variable gets the copy.
+        Dim pCutter As IPolyline = Shape(New Polyline, m_SR, 2, -10, 2, 20)
+        Dim pCutterIn As IPolyline = pCutter
+        Dim pLeft As IGeometry = Nothing
+        Dim pRight As IGeometry = Nothing
+        Assert.Equal(1, PrecisionSearches("Cut", Sub() m_Geo.CutNorbelor(Bow(), pCutter, pLeft, pRight)))
+        Assert.Equal(16, Area(pLeft), 6)
+        Assert.Equal(34, Area(pRight), 6)
+        Assert.NotSame(pCutterIn, pCutter)
+        Assert.Equal(100, Area(m_Geo.ConvexHullNorbelor(Bow())), 6)
 
         Dim strOp As String = "CONTAINS"
         Dim blnResult As Boolean = True

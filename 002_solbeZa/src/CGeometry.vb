@@ -914,6 +914,7 @@ ENDIT:
         If strProblemCallingFunctions = "failed" Then
 
             SimplifyNorbelor(pTempGeometry)
+            pTopoOperator = pTempGeometry
 
             strProblemCallingFunctions = "ConvexHull"
 
@@ -1016,6 +1017,7 @@ ERROR_HANDLER:
                 If strProblemCallingFunctions = "failed" Then
                     SimplifyNorbelor(pGeometry1)
                     SimplifyNorbelor(pGeometry2)
+                    pRelationalOperator = pGeometry1
                     strProblemCallingFunctions = "Crosses"
                     blnOUT = pRelationalOperator.Crosses(pGeometry2)
                 End If
@@ -1098,10 +1100,11 @@ ERROR_HANDLER:
 
                 If strProblemCallingFunctions = "failed" Then
 
-                    ' pGeometry is ByRef, so the caller's variable is replaced by its simplified
-                    ' copy.
+                    ' pGeometry and pCutterPolyline are ByRef, so the caller's variables are
+                    ' replaced by their simplified copies.
                     SimplifyNorbelor(pGeometry)
-                    SimplifyNorbelor(CType(pCutterPolyline, ESRI.ArcGIS.Geometry.IGeometry))
+                    SimplifyNorbelor(pCutterPolyline)
+                    pTopoOperator = pGeometry
 
                     strProblemCallingFunctions = "Cut"
 
@@ -1222,6 +1225,7 @@ ERROR_HANDLER:
                     ' simplified copies.
                     SimplifyNorbelor(pGeometry1)
                     SimplifyNorbelor(pGeometry2)
+                    pTopoOperator = pGeometry1
                     strProblemCallingFunctions = "Difference"
                     pGeometryOUT = pTopoOperator.Difference(pGeometry2)
 
@@ -1521,6 +1525,7 @@ ERROR_HANDLER:
                 ' pGeometry2 with simplified copies.
                 SimplifyNorbelor(pGeometry1)
                 SimplifyNorbelor(pGeometry2)
+                pTopoOperator = pGeometry1
 
                 strProblemCallingFunctions = "Intersection"
                 pGeometryOUT = pTopoOperator.Intersect(pGeometry2, ResultDimension)
@@ -1542,6 +1547,7 @@ ERROR_HANDLER:
 
                 SimplifyNorbelor(pGeometry1)
                 SimplifyNorbelor(pGeometry2)
+                pTopoOperator = pGeometry2
 
                 strProblemCallingFunctions = "Intersection"
                 pGeometryOUT = pTopoOperator.Intersect(pGeometry1, ResultDimension)
@@ -2485,6 +2491,7 @@ ERROR_HANDLER:
                 If strProblemCallingFunctions = "failed" Then
                     SimplifyNorbelor(pGeometry1)
                     SimplifyNorbelor(pGeometry2)
+                    pTopoOperator = pGeometry1
                     strProblemCallingFunctions = "SymmetricDiff"
                     pGeometryOUT = pTopoOperator.SymmetricDifference(pGeometry2)
                 End If
