@@ -272,6 +272,10 @@ Public Class GeometryTests
         Assert.Equal(10000, Area(m_Geo.UnionNorbelor(pA, pEmpty)), 6)
         Assert.Null(m_Geo.UnionNorbelor(pA, Shape(New Polyline, m_SR, 0, 0, 1, 1)))
         Assert.Null(m_Geo.UnionNorbelor(pA, pNoSR))
+        ' Two empty shapes give an empty shape of their own type.
+        Dim pNone As IGeometry = m_Geo.UnionNorbelor(New Polyline With {.SpatialReference = m_SR}, New Polyline With {.SpatialReference = m_SR})
+        Assert.Equal(esriGeometryType.esriGeometryPolyline, pNone.GeometryType)
+        Assert.True(pNone.IsEmpty)
     End Sub
 
     ' ---- 4. Union of a cursor's features ----
@@ -300,6 +304,15 @@ Public Class GeometryTests
         Assert.Equal(1, Parts(pOut))
         Assert.NotNull(pSR)
         Assert.Same(pSR, pOut.SpatialReference)
+
+        ' Point features are gathered into one multipoint.
+        Dim strFolder As String = TestData.NewTempFolder()
+        TestData.WriteShapefile(Path.Combine(strFolder, "pts.shp"), {New NetTopologySuite.Geometries.Point(1, 2), New NetTopologySuite.Geometries.Point(3, 4)}, _
+                                {"Id:I"}, {New Object() {1}, New Object() {2}}, TestData.PrjFeet)
+        Dim pWorkspace As IFeatureWorkspace = New ShapefileWorkspaceFactory().OpenFromFile(strFolder, 0)
+        pOut = m_Geo.ConstructUnionNorbelor(pWorkspace.OpenFeatureClass("pts").Search(Nothing, False))
+        Assert.Equal(esriGeometryType.esriGeometryMultipoint, pOut.GeometryType)
+        Assert.Equal(2, CType(pOut, IPointCollection).PointCount)
     End Sub
 
     ''' <summary>250 features: two full runs of 100 and a run of 50 are unioned, then joined.</summary>

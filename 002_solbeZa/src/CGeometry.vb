@@ -426,8 +426,9 @@ ERROR_HANDLER:
                            ByRef intNumberofVertices As Integer) _
                            As IPolygon
         ' Builds a regular polygon of intNumberofVertices points at dblRadius around pCenter, in
-        ' pCenter's spatial reference. The points start at angle 0, east of the center, and run
-        ' counterclockwise. Fewer than 3 vertices returns Nothing.
+        ' pCenter's spatial reference. The points start at angle 0, east of the center, and are
+        ' added counterclockwise; the simplified copy is returned. Fewer than 3 vertices returns
+        ' Nothing.
         On Error GoTo ERROR_HANDLER
 
         Dim pPolygon As IPolygon = Nothing
@@ -651,7 +652,7 @@ ERROR_HANDLER:
         ' The output type follows the last shape read, even when that shape is empty.
         Select Case pGeometryIN.Dimension
             Case esriGeometryDimension.esriGeometry0Dimension
-                pOUT = New ESRI.ArcGIS.Geometry.Point
+                pOUT = New ESRI.ArcGIS.Geometry.Multipoint
             Case esriGeometryDimension.esriGeometry1Dimension
                 pOUT = New ESRI.ArcGIS.Geometry.Polyline
             Case esriGeometryDimension.esriGeometry2Dimension
@@ -1855,6 +1856,7 @@ ERROR_HANDLER:
             If jj <> intNumPath2 Then
                 Dim pGeometryCollectionT As IGeometryCollection = pPolyline
                 Dim pPolygonT As IPolygon = CType(CloneGeometry(CType(pOutCol, ESRI.ArcGIS.Geometry.IGeometry)), IPolygon)
+                pUnionFeature = pPolygonT
 
                 j = 0
                 ' Runs until one path remains. After each union the scan restarts at index 0,
@@ -2631,7 +2633,7 @@ ERROR_HANDLER:
         ' Nothing.
         If pInputGeometry1.IsEmpty Then
             If pInputGeometry2.IsEmpty Then
-                pGeometyrOUT = New Polygon
+                pGeometyrOUT = CloneGeometry(pInputGeometry1)
                 Dim pGeometry As ESRI.ArcGIS.Geometry.IGeometry
                 pGeometry = pGeometyrOUT
                 pGeometry.SpatialReference = pSpatialRef.CloneSpatialRef(pInputGeometry1.SpatialReference)
