@@ -426,8 +426,9 @@ ERROR_HANDLER:
                            ByRef intNumberofVertices As Integer) _
                            As IPolygon
         ' Builds a regular polygon of intNumberofVertices points at dblRadius around pCenter, in
-        ' pCenter's spatial reference. The points start at angle 0, east of the center, and run
-        ' counterclockwise. Fewer than 3 vertices returns Nothing.
+        ' pCenter's spatial reference. The points start at angle 0, east of the center, and are
+        ' added counterclockwise; the simplified copy is returned. Fewer than 3 vertices returns
+        ' Nothing.
         On Error GoTo ERROR_HANDLER
 
         Dim pPolygon As IPolygon = Nothing
@@ -651,7 +652,7 @@ ERROR_HANDLER:
         ' The output type follows the last shape read, even when that shape is empty.
         Select Case pGeometryIN.Dimension
             Case esriGeometryDimension.esriGeometry0Dimension
-                pOUT = New ESRI.ArcGIS.Geometry.Point
+                pOUT = New ESRI.ArcGIS.Geometry.Multipoint
             Case esriGeometryDimension.esriGeometry1Dimension
                 pOUT = New ESRI.ArcGIS.Geometry.Polyline
             Case esriGeometryDimension.esriGeometry2Dimension
@@ -914,6 +915,7 @@ ENDIT:
         If strProblemCallingFunctions = "failed" Then
 
             SimplifyNorbelor(pTempGeometry)
+            pTopoOperator = pTempGeometry
 
             strProblemCallingFunctions = "ConvexHull"
 
@@ -1016,6 +1018,7 @@ ERROR_HANDLER:
                 If strProblemCallingFunctions = "failed" Then
                     SimplifyNorbelor(pGeometry1)
                     SimplifyNorbelor(pGeometry2)
+                    pRelationalOperator = pGeometry1
                     strProblemCallingFunctions = "Crosses"
                     blnOUT = pRelationalOperator.Crosses(pGeometry2)
                 End If
@@ -1098,10 +1101,11 @@ ERROR_HANDLER:
 
                 If strProblemCallingFunctions = "failed" Then
 
-                    ' pGeometry is ByRef, so the caller's variable is replaced by its simplified
-                    ' copy.
+                    ' pGeometry and pCutterPolyline are ByRef, so the caller's variables are
+                    ' replaced by their simplified copies.
                     SimplifyNorbelor(pGeometry)
-                    SimplifyNorbelor(CType(pCutterPolyline, ESRI.ArcGIS.Geometry.IGeometry))
+                    SimplifyNorbelor(pCutterPolyline)
+                    pTopoOperator = pGeometry
 
                     strProblemCallingFunctions = "Cut"
 
@@ -1222,6 +1226,7 @@ ERROR_HANDLER:
                     ' simplified copies.
                     SimplifyNorbelor(pGeometry1)
                     SimplifyNorbelor(pGeometry2)
+                    pTopoOperator = pGeometry1
                     strProblemCallingFunctions = "Difference"
                     pGeometryOUT = pTopoOperator.Difference(pGeometry2)
 
@@ -1521,6 +1526,7 @@ ERROR_HANDLER:
                 ' pGeometry2 with simplified copies.
                 SimplifyNorbelor(pGeometry1)
                 SimplifyNorbelor(pGeometry2)
+                pTopoOperator = pGeometry1
 
                 strProblemCallingFunctions = "Intersection"
                 pGeometryOUT = pTopoOperator.Intersect(pGeometry2, ResultDimension)
@@ -1542,6 +1548,7 @@ ERROR_HANDLER:
 
                 SimplifyNorbelor(pGeometry1)
                 SimplifyNorbelor(pGeometry2)
+                pTopoOperator = pGeometry2
 
                 strProblemCallingFunctions = "Intersection"
                 pGeometryOUT = pTopoOperator.Intersect(pGeometry1, ResultDimension)
@@ -1742,7 +1749,7 @@ ERROR_HANDLER:
 
         Dim dblAlong As Double
         Dim dblDistFromLine As Double
-        Dim pPointHere As ESRI.ArcGIS.Geometry.IPoint = Nothing
+        Dim pPointHere As ESRI.ArcGIS.Geometry.IPoint = New ESRI.ArcGIS.Geometry.Point
         Dim blnIsRightSide As Boolean
 
         ' With asRatio True, the fifth argument receives the distance along the curve as a
@@ -1849,6 +1856,7 @@ ERROR_HANDLER:
             If jj <> intNumPath2 Then
                 Dim pGeometryCollectionT As IGeometryCollection = pPolyline
                 Dim pPolygonT As IPolygon = CType(CloneGeometry(CType(pOutCol, ESRI.ArcGIS.Geometry.IGeometry)), IPolygon)
+                pUnionFeature = pPolygonT
 
                 j = 0
                 ' Runs until one path remains. After each union the scan restarts at index 0,
@@ -2485,6 +2493,7 @@ ERROR_HANDLER:
                 If strProblemCallingFunctions = "failed" Then
                     SimplifyNorbelor(pGeometry1)
                     SimplifyNorbelor(pGeometry2)
+                    pTopoOperator = pGeometry1
                     strProblemCallingFunctions = "SymmetricDiff"
                     pGeometryOUT = pTopoOperator.SymmetricDifference(pGeometry2)
                 End If
@@ -2624,7 +2633,7 @@ ERROR_HANDLER:
         ' Nothing.
         If pInputGeometry1.IsEmpty Then
             If pInputGeometry2.IsEmpty Then
-                pGeometyrOUT = New Polygon
+                pGeometyrOUT = CloneGeometry(pInputGeometry1)
                 Dim pGeometry As ESRI.ArcGIS.Geometry.IGeometry
                 pGeometry = pGeometyrOUT
                 pGeometry.SpatialReference = pSpatialRef.CloneSpatialRef(pInputGeometry1.SpatialReference)
