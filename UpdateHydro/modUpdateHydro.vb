@@ -524,9 +524,9 @@ Module modUpdateHydro
                 End If
 
                 intErrTracker = 6
-                Dim pGeoDataSetTemp As IGeoDataset
-                pGeoDataSetTemp = DirectCast(pSoilsFClass, IGeoDataset)
-                strSoilsSpRef = pGeoDataSetTemp.SpatialReference.Name
+                Dim pGeoDatasetTemp As IGeoDataset
+                pGeoDatasetTemp = DirectCast(pSoilsFClass, IGeoDataset)
+                strSoilsSpRef = pGeoDatasetTemp.SpatialReference.Name
                 g_CLogMessage.CallingFunction = "UpdateHydro.modUpdateHydro.ValidateSpRefs"
                 g_CLogMessage.LogMessageNew("Soils spatial reference: " & strSoilsSpRef)
                 intTotalShapefiles = intTotalShapefiles + 1

@@ -452,13 +452,13 @@ Public Class CGDB
 
         Dim pFWorkspaceMan As IFeatureWorkspaceManage
         pFWorkspaceMan = pFWksp
-        Dim pEnumDSName As ESRI.ArcGIS.geodatabase.IEnumDatasetName
+        Dim pEnumDSName As ESRI.ArcGIS.Geodatabase.IEnumDatasetName
 
         pEnumDSName = pWksp.DatasetNames(esriDatasetType.esriDTFeatureDataset)
         Dim pDSName As IDatasetName
         pDSName = pEnumDSName.Next
         Dim pFDSName As IFeatureDatasetName
-        Dim pEnumName2 As ESRI.ArcGIS.geodatabase.IEnumDatasetName
+        Dim pEnumName2 As ESRI.ArcGIS.Geodatabase.IEnumDatasetName
         Dim pDSName2 As IDatasetName
         ' Names match regardless of case, so an existing dataset that differs only in case is
         ' removed and recreated under the new spelling.
@@ -567,11 +567,11 @@ LogError:
 
             Dim pWorkspaceFact As IWorkspaceFactory
             pWorkspaceFact = New ESRI.ArcGIS.DataSourcesGDB.AccessWorkspaceFactoryClass
-            Dim pDS As ESRI.ArcGIS.geodatabase.IDatasetName
+            Dim pDS As ESRI.ArcGIS.Geodatabase.IDatasetName
             Dim strGDBFull As String = strPath & "\" & strGDBName & ".mdb"
 
             Dim pFWorksMan As IFeatureWorkspaceManage
-            Dim pWSN As ESRI.ArcGIS.geodatabase.IWorkspaceName
+            Dim pWSN As ESRI.ArcGIS.Geodatabase.IWorkspaceName
             intErrTracker = 2
 
             ' A new .mdb is created only when none exists. An existing one is kept and emptied
@@ -588,7 +588,7 @@ LogError:
             Dim pWks As IWorkspace
             pWks = pWorkspaceFact.OpenFromFile(strGDBFull, 0)
             pFWorksMan = CType(pWks, IFeatureWorkspaceManage)
-            Dim pEnumDataset As ESRI.ArcGIS.geodatabase.IEnumDatasetName
+            Dim pEnumDataset As ESRI.ArcGIS.Geodatabase.IEnumDatasetName
             ' Every standalone feature class is deleted.
             pEnumDataset = pWks.DatasetNames(esriDatasetType.esriDTFeatureClass)
             pDS = pEnumDataset.Next
@@ -612,10 +612,10 @@ LogError:
             ' never enumerated, so they survive.
             pEnumDataset = pWks.DatasetNames(esriDatasetType.esriDTFeatureDataset)
 
-            Dim pDSName As ESRI.ArcGIS.geodatabase.IFeatureDatasetName
+            Dim pDSName As ESRI.ArcGIS.Geodatabase.IFeatureDatasetName
             pDSName = pEnumDataset.Next
 
-            Dim pEnumName As ESRI.ArcGIS.geodatabase.IEnumDatasetName
+            Dim pEnumName As ESRI.ArcGIS.Geodatabase.IEnumDatasetName
 
             Do Until pDSName Is Nothing
                 intErrTracker = 10
@@ -862,10 +862,10 @@ LogError:
             ' strPath is the folder that holds the tables.
             pWks = pWorkspaceFact.OpenFromFile(strPath, 0)
             pFWorkspaceMan = CType(pWks, IFeatureWorkspaceManage)
-            Dim pEnumDataset As ESRI.ArcGIS.geodatabase.IEnumDatasetName
+            Dim pEnumDataset As ESRI.ArcGIS.Geodatabase.IEnumDatasetName
             'Mdb has a different call
             pEnumDataset = pWks.DatasetNames(esriDatasetType.esriDTTable)
-            Dim pDS As ESRI.ArcGIS.geodatabase.IDatasetName
+            Dim pDS As ESRI.ArcGIS.Geodatabase.IDatasetName
             pDS = pEnumDataset.Next
             Dim pLayer As New CLayer(m_CLogMessage.CallingFunction, m_CLogMessage.LogCategory, m_CLogMessage.LogPath)
             Do Until pDS Is Nothing
@@ -905,12 +905,12 @@ LogError:
             pWks = pWorkspaceFact.OpenFromFile(strGDBPath, 0)
             Dim pFWorkspaceMan As IFeatureWorkspaceManage
             pFWorkspaceMan = CType(pWks, IFeatureWorkspaceManage)
-            Dim pEnumDSName As ESRI.ArcGIS.geodatabase.IEnumDatasetName
+            Dim pEnumDSName As ESRI.ArcGIS.Geodatabase.IEnumDatasetName
             pEnumDSName = pWks.DatasetNames(esriDatasetType.esriDTFeatureDataset)
             Dim pFDSName As IDatasetName
             pFDSName = pEnumDSName.Next
             Dim pFDSChildName As IDatasetName
-            Dim pEnumFDSChildName As ESRI.ArcGIS.geodatabase.IEnumDatasetName
+            Dim pEnumFDSChildName As ESRI.ArcGIS.Geodatabase.IEnumDatasetName
             While Not pFDSName Is Nothing
                 ' Compares the first intNumOfCharacters characters of each name with strWildCard,
                 ' ignoring case. With "tmp" and 3, "TMP_roads" matches. With "tmp" and 4, only a
@@ -958,7 +958,7 @@ LogError:
             pWks = pWorkspaceFact.OpenFromFile(strGDBPath, 0)
             Dim pFWorkspaceMan As IFeatureWorkspaceManage
             pFWorkspaceMan = CType(pWks, IFeatureWorkspaceManage)
-            Dim pEnumDSName As ESRI.ArcGIS.geodatabase.IEnumDatasetName
+            Dim pEnumDSName As ESRI.ArcGIS.Geodatabase.IEnumDatasetName
             pEnumDSName = pWks.DatasetNames(esriDatasetType.esriDTFeatureClass)
             Dim pDSName As IDatasetName
             pDSName = pEnumDSName.Next
@@ -974,7 +974,7 @@ LogError:
             'Look for feature classes inside the feature datasets
             pEnumDSName = pWks.DatasetNames(esriDatasetType.esriDTFeatureDataset)
             Dim pDSName2 As IDatasetName
-            Dim pEnumSubsets As ESRI.ArcGIS.geodatabase.IEnumDatasetName
+            Dim pEnumSubsets As ESRI.ArcGIS.Geodatabase.IEnumDatasetName
             pDSName = pEnumDSName.Next
             While Not pDSName Is Nothing
                 pEnumSubsets = pDSName.SubsetNames
@@ -1006,10 +1006,10 @@ LogError:
         Dim pFeatWorkspace As IWorkspace
         Dim pWks As IWorkspace
         Dim pFWorkspaceMan As IFeatureWorkspaceManage
-        Dim pEnumDSName As ESRI.ArcGIS.geodatabase.IEnumDatasetName
+        Dim pEnumDSName As ESRI.ArcGIS.Geodatabase.IEnumDatasetName
         Dim pDSName As IDatasetName
         Dim pFDSName As IDatasetName
-        Dim pEnumSubsets As ESRI.ArcGIS.geodatabase.IEnumDatasetName
+        Dim pEnumSubsets As ESRI.ArcGIS.Geodatabase.IEnumDatasetName
         Try
             Dim pLayer As New CLayer(m_CLogMessage.CallingFunction, m_CLogMessage.LogCategory, m_CLogMessage.LogPath)
             Dim pSystem As New CSystem(m_CLogMessage.CallingFunction, m_CLogMessage.LogCategory, m_CLogMessage.LogPath)
@@ -1096,12 +1096,12 @@ NextFC:
             pWks = pWorkspaceFact.OpenFromFile(strGDBPath, 0)
             Dim pFWorkspaceMan As IFeatureWorkspaceManage
             pFWorkspaceMan = CType(pWks, IFeatureWorkspaceManage)
-            Dim pEnumDSName As ESRI.ArcGIS.geodatabase.IEnumDatasetName
+            Dim pEnumDSName As ESRI.ArcGIS.Geodatabase.IEnumDatasetName
             pEnumDSName = pWks.DatasetNames(esriDatasetType.esriDTFeatureDataset)
             Dim pDSName As IDatasetName
             pDSName = pEnumDSName.Next
             Dim pFDSName As IDatasetName
-            Dim pEnumFDSName As ESRI.ArcGIS.geodatabase.IEnumDatasetName
+            Dim pEnumFDSName As ESRI.ArcGIS.Geodatabase.IEnumDatasetName
             While Not pDSName Is Nothing
                 ' The dataset name matches regardless of case.
                 If UCase(pDSName.Name) = UCase(strDatasetName) Then
@@ -1144,7 +1144,7 @@ NextFC:
             pWks = pWorkspaceFact.OpenFromFile(strGDBPath, 0)
             Dim pFWorkspaceMan As IFeatureWorkspaceManage
             pFWorkspaceMan = CType(pWks, IFeatureWorkspaceManage)
-            Dim pEnumDSName As ESRI.ArcGIS.geodatabase.IEnumDatasetName
+            Dim pEnumDSName As ESRI.ArcGIS.Geodatabase.IEnumDatasetName
             ' Only standalone tables are searched, and no map layer is removed.
             pEnumDSName = pWks.DatasetNames(esriDatasetType.esriDTTable)
             Dim pDSName As IDatasetName
@@ -1190,9 +1190,9 @@ NextFC:
         pWks = pWorkspaceFact.OpenFromFile(strGDB, 0)
         Dim pFWorksMan As IFeatureWorkspaceManage
         pFWorksMan = CType(pWks, IFeatureWorkspaceManage)
-        Dim pEnumDataset As ESRI.ArcGIS.geodatabase.IEnumDatasetName
+        Dim pEnumDataset As ESRI.ArcGIS.Geodatabase.IEnumDatasetName
         pEnumDataset = pWks.DatasetNames(esriDatasetType.esriDTFeatureClass)
-        Dim pDS As ESRI.ArcGIS.geodatabase.IDatasetName
+        Dim pDS As ESRI.ArcGIS.Geodatabase.IDatasetName
         pDS = pEnumDataset.Next
         ' Standalone classes go first, then each dataset's classes and then the dataset itself.
         Do Until pDS Is Nothing 'Loop through all of the feature classes
@@ -1202,9 +1202,9 @@ NextFC:
             pDS = pEnumDataset.Next
         Loop
         pEnumDataset = pWks.DatasetNames(esriDatasetType.esriDTFeatureDataset)
-        Dim pDSName As ESRI.ArcGIS.geodatabase.IFeatureDatasetName
+        Dim pDSName As ESRI.ArcGIS.Geodatabase.IFeatureDatasetName
         pDSName = pEnumDataset.Next
-        Dim pEnumName As ESRI.ArcGIS.geodatabase.IEnumDatasetName
+        Dim pEnumName As ESRI.ArcGIS.Geodatabase.IEnumDatasetName
         Do Until pDSName Is Nothing
             pEnumName = pDSName.FeatureClassNames
             pDS = pEnumName.Next
@@ -1250,10 +1250,10 @@ LogDSNotFound:
             ' strPath is the folder, and strFileName is given without ".shp".
             pWks = pWorkspaceFact.OpenFromFile(strPath, 0)
             pFWorkspaceMan = CType(pWks, IFeatureWorkspaceManage)
-            Dim pEnumDataset As ESRI.ArcGIS.geodatabase.IEnumDatasetName
+            Dim pEnumDataset As ESRI.ArcGIS.Geodatabase.IEnumDatasetName
             'Mdb has a different call
             pEnumDataset = pWks.DatasetNames(esriDatasetType.esriDTFeatureClass)
-            Dim pDS As ESRI.ArcGIS.geodatabase.IDatasetName
+            Dim pDS As ESRI.ArcGIS.Geodatabase.IDatasetName
             pDS = pEnumDataset.Next
             Dim pLayer As CLayer
             Do Until pDS Is Nothing
@@ -1291,10 +1291,10 @@ LogDSNotFound:
             Dim pWks As IWorkspace
             pWks = pWorkspaceFact.OpenFromFile(strPath, 0)
             pFWorkspaceMan = CType(pWks, IFeatureWorkspaceManage)
-            Dim pEnumDataset As ESRI.ArcGIS.geodatabase.IEnumDatasetName
+            Dim pEnumDataset As ESRI.ArcGIS.Geodatabase.IEnumDatasetName
             'Mdb has a different call
             pEnumDataset = pWks.DatasetNames(esriDatasetType.esriDTFeatureClass)
-            Dim pDS As ESRI.ArcGIS.geodatabase.IDatasetName
+            Dim pDS As ESRI.ArcGIS.Geodatabase.IDatasetName
             pDS = pEnumDataset.Next
             Do Until pDS Is Nothing
                 ' This uses the same prefix rule as the other wildcard deletes. With "tmp" and 3,
@@ -1587,7 +1587,7 @@ LogDSNotFound:
             pWrkSpFact = New ESRI.ArcGIS.DataSourcesGDB.AccessWorkspaceFactoryClass()
             ' strGDBPath is given without ".mdb".
             pWrkSp = pWrkSpFact.OpenFromFile(strGDBPath & ".mdb", 0)
-            Dim pEnumDSName As ESRI.ArcGIS.geodatabase.IEnumDatasetName
+            Dim pEnumDSName As ESRI.ArcGIS.Geodatabase.IEnumDatasetName
             pEnumDSName = pWrkSp.DatasetNames(esriDatasetType.esriDTFeatureClass)
             Dim pDSName1 As IDatasetName
             pDSName1 = pEnumDSName.Next
@@ -1605,7 +1605,7 @@ LogDSNotFound:
             End While
             If blnFound = False Then
                 Dim pFeatDSName As IFeatureDatasetName
-                Dim pEnumDSNameTmp As ESRI.ArcGIS.geodatabase.IEnumDatasetName
+                Dim pEnumDSNameTmp As ESRI.ArcGIS.Geodatabase.IEnumDatasetName
                 pEnumDSNameTmp = pWrkSp.DatasetNames(esriDatasetType.esriDTFeatureDataset)
                 pFeatDSName = pEnumDSNameTmp.Next
                 Do Until pFeatDSName Is Nothing
@@ -1895,7 +1895,7 @@ LogDSNotFound:
             pWks = pWorkspaceFact.OpenFromFile(strPath, 0)
             Dim pFWorkspaceMan As IFeatureWorkspaceManage
             pFWorkspaceMan = CType(pWks, IFeatureWorkspaceManage)
-            Dim pEnumDSName As ESRI.ArcGIS.geodatabase.IEnumDatasetName
+            Dim pEnumDSName As ESRI.ArcGIS.Geodatabase.IEnumDatasetName
             pEnumDSName = pWks.DatasetNames(esriDatasetType.esriDTTable)
             Dim pDSName As IDatasetName
             pDSName = pEnumDSName.Next
@@ -1936,7 +1936,7 @@ ExitFunction:
             pWks = pWorkspaceFact.OpenFromFile(strPath, 0)
             Dim pFWorkspaceMan As IFeatureWorkspaceManage
             pFWorkspaceMan = CType(pWks, IFeatureWorkspaceManage)
-            Dim pEnumDSName As ESRI.ArcGIS.geodatabase.IEnumDatasetName
+            Dim pEnumDSName As ESRI.ArcGIS.Geodatabase.IEnumDatasetName
             pEnumDSName = pWks.DatasetNames(esriDatasetType.esriDTFeatureClass)
             Dim pDSName As IDatasetName
             pDSName = pEnumDSName.Next
@@ -1973,7 +1973,7 @@ PathNotFound:
             pWorkspaceFact = New ESRI.ArcGIS.DataSourcesGDB.AccessWorkspaceFactoryClass()
             pFeatWorkspace = pWorkspaceFact.OpenFromFile(strGDB, 0)
             pSystem.ReleaseCatalogLock()
-            Dim pEnumDSName As ESRI.ArcGIS.geodatabase.IEnumDatasetName
+            Dim pEnumDSName As ESRI.ArcGIS.Geodatabase.IEnumDatasetName
             pEnumDSName = pFeatWorkspace.DatasetNames(esriDatasetType.esriDTFeatureDataset)
             Dim pDSName As IDatasetName
             pDSName = pEnumDSName.Next
@@ -2005,10 +2005,10 @@ ExitFunction:
         Dim pFeatWorkspace As IFeatureWorkspace
         Dim pWks As IWorkspace
         Dim pFWorkspaceMan As IFeatureWorkspaceManage
-        Dim pEnumDSName As ESRI.ArcGIS.geodatabase.IEnumDatasetName
+        Dim pEnumDSName As ESRI.ArcGIS.Geodatabase.IEnumDatasetName
         Dim pDSName As IDatasetName
         Dim pFDSName As IFeatureDatasetName
-        Dim pEnumFDSName As ESRI.ArcGIS.geodatabase.IEnumDatasetName
+        Dim pEnumFDSName As ESRI.ArcGIS.Geodatabase.IEnumDatasetName
         Try
             Dim pSystem As New CSystem(m_CLogMessage.CallingFunction, m_CLogMessage.LogCategory, m_CLogMessage.LogPath)
             OpenGDBFClass = Nothing
@@ -2093,7 +2093,7 @@ ExitFunction:
 
                 Dim pFWorkspaceMan As IFeatureWorkspaceManage
                 pFWorkspaceMan = CType(pWks, IFeatureWorkspaceManage)
-                Dim pEnumDSName As ESRI.ArcGIS.geodatabase.IEnumDatasetName
+                Dim pEnumDSName As ESRI.ArcGIS.Geodatabase.IEnumDatasetName
                 pEnumDSName = pWks.DatasetNames(esriDatasetType.esriDTTable)
                 Dim pDSName As IDatasetName
                 pDSName = pEnumDSName.Next

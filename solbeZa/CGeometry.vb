@@ -2554,7 +2554,7 @@ ERROR_HANDLER:
         ' caller's own object.
         Dim pSpatialRef As New CSpatialRef(m_CLogMessage.CallingFunction, m_CLogMessage.LogCategory, m_CLogMessage.LogPath)
 
-        Dim pGeometyrOUT As ESRI.ArcGIS.Geometry.IGeometry = Nothing
+        Dim pGeometryOUT As ESRI.ArcGIS.Geometry.IGeometry = Nothing
         Dim intErrorTracker As Integer = 1
         Dim pGeometry1 As ESRI.ArcGIS.Geometry.IGeometry
         Dim pGeometry2 As ESRI.ArcGIS.Geometry.IGeometry
@@ -2568,15 +2568,15 @@ ERROR_HANDLER:
             If pInputGeometry2 Is Nothing Then
                 m_CLogMessage.CallingFunction = "solbeZa.UnionNorbelor"
                 m_CLogMessage.LogMessageNew("Both input geometries are nothing")
-                pGeometyrOUT = Nothing
-                Return pGeometyrOUT
+                pGeometryOUT = Nothing
+                Return pGeometryOUT
             Else
-                pGeometyrOUT = CloneGeometry(pInputGeometry2)
-                Return pGeometyrOUT
+                pGeometryOUT = CloneGeometry(pInputGeometry2)
+                Return pGeometryOUT
             End If
         ElseIf pInputGeometry2 Is Nothing Then
-            pGeometyrOUT = CloneGeometry(pInputGeometry1)
-            Return pGeometyrOUT
+            pGeometryOUT = CloneGeometry(pInputGeometry1)
+            Return pGeometryOUT
         End If
 
         intErrorTracker = 3
@@ -2586,7 +2586,7 @@ ERROR_HANDLER:
             Case Else
                 m_CLogMessage.CallingFunction = "solbeZa.UnionNorbelor"
                 m_CLogMessage.LogMessageNew("ERROR: Called w/ GeometryType: " & pInputGeometry1.GeometryType & " can not perform Topological Operations")
-                Return pGeometyrOUT
+                Return pGeometryOUT
         End Select
 
         intErrorTracker = 4
@@ -2596,7 +2596,7 @@ ERROR_HANDLER:
             Case Else
                 m_CLogMessage.CallingFunction = "solbeZa.UnionNorbelor"
                 m_CLogMessage.LogMessageNew("ERROR: Called w/ GeometryType: " & pInputGeometry2.GeometryType & " can not perform Topological Operations")
-                Return pGeometyrOUT
+                Return pGeometryOUT
         End Select
 
 
@@ -2605,7 +2605,7 @@ ERROR_HANDLER:
         If Not pInputGeometry1.GeometryType = pInputGeometry2.GeometryType Then
             m_CLogMessage.CallingFunction = "solbeZa.UnionNorbelor"
             m_CLogMessage.LogMessageNew("ERROR: Can not Union GeometryType: " & pInputGeometry1.GeometryType & " with GeometryType: " & pInputGeometry2.GeometryType)
-            Return pGeometyrOUT
+            Return pGeometryOUT
         End If
 
         intErrorTracker = 6
@@ -2617,7 +2617,7 @@ ERROR_HANDLER:
         If pGeometry1.SpatialReference Is Nothing Or pGeometry2.SpatialReference Is Nothing Then
             m_CLogMessage.CallingFunction = "solbeZa.UnionNorbelor"
             m_CLogMessage.LogMessageNew("At least one of the input geometries has no spatial reference, leaving early")
-            Return pGeometyrOUT
+            Return pGeometryOUT
         End If
 
         If Not pGeometry1.SpatialReference.HasXYPrecision Or Not pGeometry2.SpatialReference.HasXYPrecision Then
@@ -2633,18 +2633,18 @@ ERROR_HANDLER:
         ' Nothing.
         If pInputGeometry1.IsEmpty Then
             If pInputGeometry2.IsEmpty Then
-                pGeometyrOUT = CloneGeometry(pInputGeometry1)
+                pGeometryOUT = CloneGeometry(pInputGeometry1)
                 Dim pGeometry As ESRI.ArcGIS.Geometry.IGeometry
-                pGeometry = pGeometyrOUT
+                pGeometry = pGeometryOUT
                 pGeometry.SpatialReference = pSpatialRef.CloneSpatialRef(pInputGeometry1.SpatialReference)
-                Return pGeometyrOUT
+                Return pGeometryOUT
             Else
-                pGeometyrOUT = CloneGeometry(pInputGeometry2)
-                Return pGeometyrOUT
+                pGeometryOUT = CloneGeometry(pInputGeometry2)
+                Return pGeometryOUT
             End If
         ElseIf pInputGeometry2.IsEmpty Then
-            pGeometyrOUT = CloneGeometry(pInputGeometry1)
-            Return pGeometyrOUT
+            pGeometryOUT = CloneGeometry(pInputGeometry1)
+            Return pGeometryOUT
         End If
 
         intErrorTracker = 9
@@ -2668,7 +2668,7 @@ ERROR_HANDLER:
 
             intErrorTracker = 11
             pTopoOperator = pGeometry1
-            pGeometyrOUT = pTopoOperator.Union(pGeometry2)
+            pGeometryOUT = pTopoOperator.Union(pGeometry2)
 
             ' Three attempts run in this order: as is, then both inputs simplified with the same
             ' operator, then with the operands swapped. Each later attempt runs only if the error
@@ -2684,7 +2684,7 @@ ERROR_HANDLER:
                 SimplifyNorbelor(pGeometry2)
                 strProblemCallingFunctions = m_strUnion
                 pTopoOperator = pGeometry1
-                pGeometyrOUT = pTopoOperator.Union(pGeometry2)
+                pGeometryOUT = pTopoOperator.Union(pGeometry2)
 
             End If
 
@@ -2698,7 +2698,7 @@ ERROR_HANDLER:
                 strProblemCallingFunctions = m_strUnion
                 pTopoOperator = pGeometry2
 
-                pGeometyrOUT = pTopoOperator.Union(CType(pGeometry1, ESRI.ArcGIS.Geometry.IGeometry))
+                pGeometryOUT = pTopoOperator.Union(CType(pGeometry1, ESRI.ArcGIS.Geometry.IGeometry))
 
             End If
 
@@ -2706,7 +2706,7 @@ ERROR_HANDLER:
 
             intErrorTracker = 14
             pTopoOperator = pGeometry2
-            pGeometyrOUT = pTopoOperator.Union(pGeometry1)
+            pGeometryOUT = pTopoOperator.Union(pGeometry1)
 
             If strProblemCallingFunctions = "failed" Then
 
@@ -2722,7 +2722,7 @@ ERROR_HANDLER:
                 strProblemCallingFunctions = m_strUnion
                 pTopoOperator = pGeometry2
 
-                pGeometyrOUT = pTopoOperator.Union(pGeometry1)
+                pGeometryOUT = pTopoOperator.Union(pGeometry1)
 
             End If
 
@@ -2735,7 +2735,7 @@ ERROR_HANDLER:
 
                 strProblemCallingFunctions = m_strUnion
                 pTopoOperator = pGeometry1
-                pGeometyrOUT = pTopoOperator.Union(pGeometry2)
+                pGeometryOUT = pTopoOperator.Union(pGeometry2)
 
             End If
 
@@ -2754,11 +2754,11 @@ ERROR_HANDLER:
         Else
 
             strProblemCallingFunctions = ""
-            SimplifyNorbelor(pGeometyrOUT)
+            SimplifyNorbelor(pGeometryOUT)
 
         End If
 
-        Return pGeometyrOUT
+        Return pGeometryOUT
 
 ERROR_HANDLER:
 
@@ -2774,7 +2774,7 @@ ERROR_HANDLER:
                      "An internal error has occurred in the geometry system.", _
                      "An internal error in Simplify occurred.", "Automation error"
 
-                        AlterPrecision(strProblemCallingFunctions, pGeometry1, pGeometry2, pGeometyrOUT, 0, esriGeometryDimension.esriGeometryNoDimension, Nothing, Nothing)
+                        AlterPrecision(strProblemCallingFunctions, pGeometry1, pGeometry2, pGeometryOUT, 0, esriGeometryDimension.esriGeometryNoDimension, Nothing, Nothing)
                         Resume Next
                 End Select
                 m_CLogMessage.CallingFunction = "solbeZa.UnionNorbelor"
@@ -2787,7 +2787,7 @@ ERROR_HANDLER:
         End Select
 
 
-        Return pGeometyrOUT
+        Return pGeometryOUT
     End Function
 
 

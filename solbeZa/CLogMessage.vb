@@ -50,7 +50,7 @@ Public Class CLogMessage
         End Set
     End Property
 
-    Private Structure SHELLEXCUTEINFO
+    Private Structure SHELLEXECUTEINFO
         <MarshalAs(UnmanagedType.I4)> Public cbSize As Integer
         <MarshalAs(UnmanagedType.I4)> Public fMask As Integer
         <MarshalAs(UnmanagedType.I4)> Public hWnd As Integer ' Better in int typedef
@@ -82,7 +82,7 @@ Public Class CLogMessage
     'used to set or return a file date
     Private Declare Sub GetLocalTime Lib "Kernel32" (ByRef lpSystem As SYSTEMTIME)
 
-    Private Declare Function ShellExecuteEx Lib "shell32.dll" Alias "ShellExecuteExA" (ByRef lpExecInfo As SHELLEXCUTEINFO) As Integer
+    Private Declare Function ShellExecuteEx Lib "shell32.dll" Alias "ShellExecuteExA" (ByRef lpExecInfo As SHELLEXECUTEINFO) As Integer
 
     Public Sub New(ByVal strCallingFunction As String, ByVal logCategory As norbelorLogCategory, _
                    ByVal logPath As norbelorLogPath)
@@ -125,11 +125,11 @@ L0:
     Public Function BinFolderPath() As String
         Dim strFullName As String 'Full name of the registry key or data object
         Dim strLastKey As String 'Last subkey in the strFullName or name of the value
-        Dim Syster As CSystem
+        Dim pSystem As CSystem
 
         strFullName = System.Reflection.Assembly.GetExecutingAssembly.Location.Replace("/", "\")
-        Syster = New CSystem(m_strCallingFunction, m_LogCategory, m_LogPath)
-        Syster.ParseFullName(strFullName, strFullName, strLastKey)
+        pSystem = New CSystem(m_strCallingFunction, m_LogCategory, m_LogPath)
+        pSystem.ParseFullName(strFullName, strFullName, strLastKey)
 
         BinFolderPath = Left(strFullName, Len(strFullName) - 1)
     End Function
@@ -141,13 +141,13 @@ L0:
     Public Function DataFolderPath() As String
         Dim strFullName As String 'Full name of the registry key or data object
         Dim strLastKey As String 'Last subkey in the strFullName or name of the value
-        Dim Syster As CSystem
+        Dim pSystem As CSystem
 
         strFullName = System.Reflection.Assembly.GetExecutingAssembly.Location.Replace("/", "\")
-        Syster = New CSystem(m_strCallingFunction, m_LogCategory, m_LogPath)
-        Syster.ParseFullName(strFullName, strFullName, strLastKey)
+        pSystem = New CSystem(m_strCallingFunction, m_LogCategory, m_LogPath)
+        pSystem.ParseFullName(strFullName, strFullName, strLastKey)
         strFullName = Left(strFullName, Len(strFullName) - 1)
-        Syster.ParseFullName(strFullName, strFullName, strLastKey)
+        pSystem.ParseFullName(strFullName, strFullName, strLastKey)
         strFullName = Left(strFullName, Len(strFullName) - 1)
         DataFolderPath = strFullName & "\" & m_strData
     End Function

@@ -27,7 +27,7 @@
         'Assumes no lock is present to open an ArcMap session
 
         Dim intErrTracker As Integer, Layer As CLayer
-        Dim Syster As CSystem
+        Dim pSystem As CSystem
         Dim pRasterDataset As ESRI.ArcGIS.Geodatabase.IDataset
         Try
 
@@ -37,7 +37,7 @@
 
             Layer = New CLayer(m_CLogMessage.CallingFunction, m_CLogMessage.LogCategory, _
                                m_CLogMessage.LogPath)
-            Syster = New CSystem(m_CLogMessage.CallingFunction, m_CLogMessage.LogCategory, _
+            pSystem = New CSystem(m_CLogMessage.CallingFunction, m_CLogMessage.LogCategory, _
                                m_CLogMessage.LogPath)
 
             intErrTracker = 2
@@ -56,7 +56,7 @@
 
             intErrTracker = 5
 
-            Syster.ReleaseCatalogLock()
+            pSystem.ReleaseCatalogLock()
 
             intErrTracker = 6
 
@@ -218,18 +218,18 @@
                                ByRef pLayer As ESRI.ArcGIS.Carto.ILayer, _
                                ByRef strFolderPath As String _
                                ) As ESRI.ArcGIS.Geodatabase.IRasterDataset
-        Dim Syster As CSystem
+        Dim pSystem As CSystem
         Dim pRasterLayer As ESRI.ArcGIS.Carto.IRasterLayer
         Dim intCheck As Integer, strCheck As String, strFilePath As String
         Dim pRasterDataset As ESRI.ArcGIS.Geodatabase.IRasterDataset = Nothing
 
         Try
 
-            Syster = New CSystem(m_CLogMessage.CallingFunction, m_CLogMessage.LogCategory, m_CLogMessage.LogPath)
+            pSystem = New CSystem(m_CLogMessage.CallingFunction, m_CLogMessage.LogCategory, m_CLogMessage.LogPath)
 
             pRasterLayer = pLayer
             strFilePath = pRasterLayer.FilePath
-            intCheck = Syster.SplitFilePath(strFilePath)
+            intCheck = pSystem.SplitFilePath(strFilePath)
             ' Taking intCheck as the separator position: for "C:\a\grid", intCheck 5 gives the
             ' folder "C:\a" and, from 9 - 4 - 1 = 4 characters, the name "grid".
             strFolderPath = Left(strFilePath, intCheck - 1)

@@ -395,11 +395,11 @@ Public Class CSelectFeatures : Implements ESRI.ArcGIS.SystemUI.ICommand, ESRI.Ar
             ' example, a logged 7 means Stop succeeded and the failure came while setting or
             ' projecting the box's spatial reference.
             intStep = 1
-            Dim pApplicatinct As IMxApplication
-            pApplicatinct = CType(m_pApp, ESRI.ArcGIS.ArcMapUI.IMxApplication)
+            Dim pApplication As IMxApplication
+            pApplication = CType(m_pApp, ESRI.ArcGIS.ArcMapUI.IMxApplication)
             Dim pSelectEnv As ISelectionEnvironment
-            pSelectEnv = pApplicatinct.SelectionEnvironment
-            pApplicatinct.SelectionEnvironment.CombinationMethod = esriSelectionResultEnum.esriSelectionResultAdd
+            pSelectEnv = pApplication.SelectionEnvironment
+            pApplication.SelectionEnvironment.CombinationMethod = esriSelectionResultEnum.esriSelectionResultAdd
 
 
             intStep = 2

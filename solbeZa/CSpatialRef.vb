@@ -89,14 +89,14 @@ Public Class CSpatialRef
             ' and as tall as the input. Example: xMin 100 and xMax 200 give a pad of 100 and an X
             ' domain of 0 to 300. A zero-width or zero-height input gets no padding on that axis.
             Dim xDomainMin As Double = xMin - xPad
-            Dim xDominMax As Double = xMax + xPad
+            Dim xDomainMax As Double = xMax + xPad
             Dim yDomainMin As Double = yMin - yPad
             Dim yDomainMax As Double = yMax + yPad
 
             'Create & return spatial reference
             Dim pUnknownSpatRef As ESRI.ArcGIS.Geometry.ISpatialReference
             pUnknownSpatRef = New ESRI.ArcGIS.Geometry.UnknownCoordinateSystemClass
-            pUnknownSpatRef.SetDomain(xDomainMin, xDominMax, yDomainMin, yDomainMax)
+            pUnknownSpatRef.SetDomain(xDomainMin, xDomainMax, yDomainMin, yDomainMax)
             CreateUnknownSpatialRef = pUnknownSpatRef
             m_CLogMessage.CallingFunction = "solbeZa.CreateUnknownSpatialRef"
             m_CLogMessage.LogMessageNew("Leaving")
@@ -120,7 +120,7 @@ Public Class CSpatialRef
             Dim intFactoryCode As Integer
             Dim pSpatRef As ESRI.ArcGIS.Geometry.ISpatialReference
             Dim pGeoCoordSys As ESRI.ArcGIS.Geometry.IGeographicCoordinateSystem
-            Dim pProjCordSys As ESRI.ArcGIS.Geometry.IProjectedCoordinateSystem
+            Dim pProjCoordSys As ESRI.ArcGIS.Geometry.IProjectedCoordinateSystem
             Dim pSpatRefFact As ESRI.ArcGIS.Geometry.ISpatialReferenceFactory
             Dim dblFalseX As Double
             Dim dblFalseY As Double
@@ -136,8 +136,8 @@ Public Class CSpatialRef
                 pSpatRef = pGeoCoordSys
                 pSpatRef.SetFalseOriginAndUnits(dblFalseX, dblFalseY, dblTolerance)
             ElseIf TypeOf (pSpatialRef) Is ESRI.ArcGIS.Geometry.IProjectedCoordinateSystem Then
-                pProjCordSys = pSpatRefFact.CreateProjectedCoordinateSystem(intFactoryCode)
-                pSpatRef = pProjCordSys
+                pProjCoordSys = pSpatRefFact.CreateProjectedCoordinateSystem(intFactoryCode)
+                pSpatRef = pProjCoordSys
                 pSpatRef.SetFalseOriginAndUnits(dblFalseX, dblFalseY, dblTolerance)
             Else
                 ' A reference that is neither geographic nor projected becomes a fresh unknown
