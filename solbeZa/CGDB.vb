@@ -81,18 +81,14 @@ Public Class CGDB
 
             Dim pFDSName As IFeatureDatasetName
             pFDSName = New FeatureDatasetName
-            With pFDSName
-                CType(pFDSName, IDatasetName).Name = pFDS.Name
-                CType(pFDSName, IDatasetName).WorkspaceName = pNewWSN
-            End With
+            CType(pFDSName, IDatasetName).Name = pFDS.Name
+            CType(pFDSName, IDatasetName).WorkspaceName = pNewWSN
 
             intErrTracker = 6
             Dim pInFCName As IFeatureClassName
             pInFCName = New FeatureClassName
-            With pInFCName
-                CType(pInFCName, IDatasetName).Name = pDS.Name
-                CType(pInFCName, IDatasetName).WorkspaceName = pNewWSN
-            End With
+            CType(pInFCName, IDatasetName).Name = pDS.Name
+            CType(pInFCName, IDatasetName).WorkspaceName = pNewWSN
             ' The class name is resolved within the feature dataset name, inside the CAD
             ' workspace.
             pInFCName.FeatureDatasetName = pFDSName
@@ -155,7 +151,7 @@ Public Class CGDB
         Try
             'Call simplify geometry routine
 
-            Dim pGeomDef As New CGeometry(m_CLogMessage.CallingFunction, m_CLogMessage.LogCategory, m_CLogMessage.LogPath)
+            Dim pGeometryTools As New CGeometry(m_CLogMessage.CallingFunction, m_CLogMessage.LogCategory, m_CLogMessage.LogPath)
 
             Dim pFeature As IFeature
             Dim pFeatureCursor As IFeatureCursor
@@ -183,7 +179,7 @@ Public Class CGDB
                     m_CLogMessage.LogMessageNew("Geometry is empty, deleting the feature")
                 Else
                     'clean up the geometry
-                    pGeomDef.SimplifyNorbelor(pGeom, False, False, blnEmpty)
+                    pGeometryTools.SimplifyNorbelor(pGeom, False, False, blnEmpty)
 
                     ' A geometry that simplification left empty is deleted as well. Unlike the two
                     ' cases above, this deletion is not logged.
@@ -379,7 +375,6 @@ Public Class CGDB
             ' Add the object id field
             Dim pFieldID As IField
             Dim pFieldEditID As IFieldEdit
-            Dim pFieldsEditClone As IFieldsEdit
             intErrTracker = 13
             pFieldID = New FieldClass
             pFieldEditID = pFieldID
@@ -389,10 +384,9 @@ Public Class CGDB
                 .Type = esriFieldType.esriFieldTypeOID
             End With
             intErrTracker = 14
-            pFieldsEditClone = pCloneFields
             ' All input OID fields were removed above, so the new class has exactly one OID field,
             ' OBJECTID, and it is the last field.
-            pFieldsEditClone.AddField(pFieldID)
+            pFieldsEdit.AddField(pFieldID)
 
             'check for existing featureclass
             intErrTracker = 15
@@ -693,26 +687,19 @@ LogError:
     Private Function DefaultIndexGrid(ByRef pInFClass As ESRI.ArcGIS.Geodatabase.IFeatureClass) As Double
         Dim sortcollection As Collection
         sortcollection = New Collection
-        Dim pData(0) As Object
-        Dim varsort(3) As Object
 
         ' Any exception is logged and the function returns 0, the default for Double. That 0
         ' becomes the grid size in the callers.
         Try
             Dim dblMaxGridSize As Double
-            Dim dblLargestFirstGrid As Double
-            Dim dblSmallestGrid As Double
+            Dim dblMinExtentSide As Double
+            Dim dblRatioSum As Double
             dblMaxGridSize = 0
-            dblLargestFirstGrid = 1000000000000.0#
-            dblSmallestGrid = 1.0#
-            Dim lngIndex As Integer
+            dblMinExtentSide = 1000000000000.0#
+            dblRatioSum = 1.0#
+            Dim lngBatchSize As Integer
             Dim pCFilter As ESRI.ArcGIS.Geodatabase.IQueryFilter
 
-            varsort(0) = "minext"
-            varsort(1) = CType(5, Int16) ' (short) Grid Size Proportional to the Feature
-            varsort(2) = CType(-1, Int16) ' (short) Number of Features Included in Smallest Grid Size
-            varsort(3) = False
-            pData(0) = varsort
             Dim lngFCount As Integer
 
             lngFCount = pInFClass.FeatureCount(Nothing) - 1
@@ -738,7 +725,7 @@ LogError:
             End If
 
             ' lngNumFeatures is lngFCount capped at 1000. It sets the sampling step.
-            lngNumFeatures = lngFCount * 1
+            lngNumFeatures = lngFCount
             'set max at 1000
             If lngNumFeatures > 1000 Then lngNumFeatures = 1000
 
@@ -768,11 +755,11 @@ LogError:
 
             For lngCount = 0 To sortcollection.Count - 1 Step 250
                 'query at most 250 features at a time
-                lngIndex = Math.Min(sortcollection.Count - lngCount, 250)
+                lngBatchSize = Math.Min(sortcollection.Count - lngCount, 250)
                 ' Each query lists at most 250 values. For example, 1000 samples give four queries
                 ' of 250, and 260 samples give one query of 250 and one of 10.
                 strWhere = strFieldName & " IN("
-                For lngFeat = 1 To lngIndex
+                For lngFeat = 1 To lngBatchSize
                     strWhere = strWhere & CStr(sortcollection.Item(lngCount + lngFeat)) & ","
                 Next lngFeat
                 ' Drops the trailing comma before closing the IN list.
@@ -785,29 +772,29 @@ LogError:
                     pEnv = pFeat.Extent
                     ' dblMaxGridSize keeps the longest side of any sampled extent.
                     dblMaxGridSize = System.Math.Max(dblMaxGridSize, System.Math.Max(pEnv.Width, pEnv.Height))
-                    ' dblLargestFirstGrid keeps the shortest side of any sampled extent. It starts
+                    ' dblMinExtentSide keeps the shortest side of any sampled extent. It starts
                     ' at 1e12, so the first extent always replaces it.
-                    dblLargestFirstGrid = System.Math.Min(dblLargestFirstGrid, System.Math.Min(pEnv.Width, pEnv.Height))
+                    dblMinExtentSide = System.Math.Min(dblMinExtentSide, System.Math.Min(pEnv.Width, pEnv.Height))
                     ' Adds each extent's short-to-long side ratio, which is 1 for a square and
                     ' near 0 for a long thin shape. Once any extent has had a zero-length side,
                     ' 0.0001 is added instead.
-                    If dblLargestFirstGrid <> 0 Then
-                        dblSmallestGrid = dblSmallestGrid + System.Math.Min(pEnv.Width, pEnv.Height) / System.Math.Max(pEnv.Width, pEnv.Height)
+                    If dblMinExtentSide <> 0 Then
+                        dblRatioSum = dblRatioSum + System.Math.Min(pEnv.Width, pEnv.Height) / System.Math.Max(pEnv.Width, pEnv.Height)
                     Else
-                        dblSmallestGrid = dblSmallestGrid + 0.0001
+                        dblRatioSum = dblRatioSum + 0.0001
                     End If
                     pFeat = pCFSet.NextFeature
                 Loop
             Next lngCount
 
-            ' dblSmallestGrid starts at 1, and dividing it by the number of samples gives roughly
+            ' dblRatioSum starts at 1, and dividing it by the number of samples gives roughly
             ' the average ratio. Above 0.5 (mostly squarish extents) the result is halfway between
             ' the shortest and longest side: 10 and 90 give 50. Otherwise the result is half the
             ' longest side, which is 45 for the same extents.
-            If dblSmallestGrid / (sortcollection.Count) > 0.5 Then ' feats near one edge
-                DefaultIndexGrid = (dblLargestFirstGrid + (dblMaxGridSize - dblLargestFirstGrid) / 2) * 1.0#
+            If dblRatioSum / (sortcollection.Count) > 0.5 Then ' feats near one edge
+                DefaultIndexGrid = dblMinExtentSide + (dblMaxGridSize - dblMinExtentSide) / 2
             Else
-                DefaultIndexGrid = ((dblMaxGridSize / 2) * 1.0#)
+                DefaultIndexGrid = dblMaxGridSize / 2
             End If
             Exit Function
         Catch Exc As Exception
@@ -1003,12 +990,11 @@ LogError:
                                      ByRef strFileName As String, Optional ByRef strDatasetName As String = "")
         'pApp can be nothing
         Dim pWorkspaceFact As IWorkspaceFactory
-        Dim pFeatWorkspace As IWorkspace
         Dim pWks As IWorkspace
         Dim pFWorkspaceMan As IFeatureWorkspaceManage
         Dim pEnumDSName As ESRI.ArcGIS.Geodatabase.IEnumDatasetName
         Dim pDSName As IDatasetName
-        Dim pFDSName As IDatasetName
+        Dim pFDSChildName As IDatasetName
         Dim pEnumSubsets As ESRI.ArcGIS.Geodatabase.IEnumDatasetName
         Try
             Dim pLayer As New CLayer(m_CLogMessage.CallingFunction, m_CLogMessage.LogCategory, m_CLogMessage.LogPath)
@@ -1039,24 +1025,24 @@ LogError:
             pDSName = pEnumDSName.Next
             Do Until pDSName Is Nothing
                 pEnumSubsets = pDSName.SubsetNames
-                pFDSName = pEnumSubsets.Next
-                Do Until pFDSName Is Nothing
-                    If UCase(pFDSName.Name) = UCase(strFileName) Then
+                pFDSChildName = pEnumSubsets.Next
+                Do Until pFDSChildName Is Nothing
+                    If UCase(pFDSChildName.Name) = UCase(strFileName) Then
                         If Not pApp Is Nothing Then
                             pLayer.DeleteLayer(pApp, strFileName, "")
                         End If
-                        pFWorkspaceMan.DeleteByName(pFDSName)
-                        ' NextFC sits at the end of the Try, so the search stops after the first
+                        pFWorkspaceMan.DeleteByName(pFDSChildName)
+                        ' ExitSub sits at the end of the Try, so the search stops after the first
                         ' match inside a feature dataset. Standalone matches found earlier have
                         ' all been deleted by then.
-                        GoTo NextFC
+                        GoTo ExitSub
                     End If
-                    pFDSName = pEnumSubsets.Next
+                    pFDSChildName = pEnumSubsets.Next
                 Loop
                 pDSName = pEnumDSName.Next
             Loop
             Exit Sub
-NextFC:
+ExitSub:
         Catch Exc As Exception
             m_CLogMessage.CallingFunction = "solbeZa.CGDB.DeleteGDBFeatureClass"
             m_CLogMessage.LogMessageNew("Error: " & Exc.Message & vbCrLf & "Name: " & strFileName)
@@ -1069,9 +1055,8 @@ NextFC:
             pFWorkspaceMan = Nothing
             pEnumDSName = Nothing
             pDSName = Nothing
-            pFeatWorkspace = Nothing
             pEnumSubsets = Nothing
-            pFDSName = Nothing
+            pFDSChildName = Nothing
             System.Windows.Forms.Application.DoEvents()
         End Try
     End Sub
@@ -1100,20 +1085,20 @@ NextFC:
             pEnumDSName = pWks.DatasetNames(esriDatasetType.esriDTFeatureDataset)
             Dim pDSName As IDatasetName
             pDSName = pEnumDSName.Next
-            Dim pFDSName As IDatasetName
-            Dim pEnumFDSName As ESRI.ArcGIS.Geodatabase.IEnumDatasetName
+            Dim pFDSChildName As IDatasetName
+            Dim pEnumFDSChildName As ESRI.ArcGIS.Geodatabase.IEnumDatasetName
             While Not pDSName Is Nothing
                 ' The dataset name matches regardless of case.
                 If UCase(pDSName.Name) = UCase(strDatasetName) Then
-                    pEnumFDSName = pDSName.SubsetNames
-                    pFDSName = pEnumFDSName.Next
+                    pEnumFDSChildName = pDSName.SubsetNames
+                    pFDSChildName = pEnumFDSChildName.Next
                     ' Only the child classes' map layers are removed here. The data itself is
                     ' deleted with the dataset.
-                    While Not pFDSName Is Nothing
+                    While Not pFDSChildName Is Nothing
                         If Not pApp Is Nothing Then
-                            pLayer.DeleteLayer(pApp, pFDSName.Name, "")
+                            pLayer.DeleteLayer(pApp, pFDSChildName.Name, "")
                         End If
-                        pFDSName = pEnumFDSName.Next
+                        pFDSChildName = pEnumFDSChildName.Next
                     End While
                     pFWorkspaceMan.DeleteByName(pDSName)
                 End If
@@ -1336,7 +1321,7 @@ LogDSNotFound:
             Dim pWS As IWorkspace
             Dim pNewWS As IFeatureWorkspace
             Dim strFDS As String
-            Dim pProjectFC As IFeatureClass
+            Dim pOutFClass As IFeatureClass
             pDS = pFeatureClass
             pWS = pDS.Workspace
             pNewWS = CType(pWS, IFeatureWorkspace)
@@ -1348,9 +1333,9 @@ LogDSNotFound:
             End If
 
             Dim strPath As String
-            Dim strGDB As String
+            Dim strGDBFolder As String
             ' For file-system workspaces the output shapefile goes in the same folder as the
-            ' input. For other workspaces the folder is the strGDB value that ParseFullName
+            ' input. For other workspaces the folder is the strGDBFolder value that ParseFullName
             ' returns for the workspace path.
             If pWS.Type = ESRI.ArcGIS.Geodatabase.esriWorkspaceType.esriFileSystemWorkspace Then
                 'for shapefile or ia or rasters
@@ -1358,20 +1343,20 @@ LogDSNotFound:
             Else
                 'for personal geodatabase or arcsde
                 'get filename from the fullpathname
-                pSystem.ParseFullName(pWS.PathName, strGDB, strPath)
-                strPath = strGDB
+                pSystem.ParseFullName(pWS.PathName, strGDBFolder, strPath)
+                strPath = strGDBFolder
             End If
 
             ' CreateShapefile first removes any shapefile of this name. The new shapefile gets the
             ' input class's fields.
-            pProjectFC = CreateShapefile(pApp, strPath, strNewFClassName, pFields)
+            pOutFClass = CreateShapefile(pApp, strPath, strNewFClassName, pFields)
             Dim pInsertFC As IFeatureCursor
             Dim pInsertFB As IFeatureBuffer
             Dim pSearchCursor As IFeatureCursor
             Dim pFeature As IFeature
             'get insert cursor
-            pInsertFC = pProjectFC.Insert(True)
-            pInsertFB = pProjectFC.CreateFeatureBuffer
+            pInsertFC = pOutFClass.Insert(True)
+            pInsertFB = pOutFClass.CreateFeatureBuffer
 
             pSearchCursor = pFeatureClass.Search(Nothing, True)
             pFeature = pSearchCursor.NextFeature
@@ -1386,18 +1371,18 @@ LogDSNotFound:
                     InsertFeature(pInsertFC, pInsertFB, pFeature, pFeature.Shape)
                 Else
                     If pFeature.Shape.GeometryType = esriGeometryType.esriGeometryPolygon Then
-                        Dim pCloneGeomColl As IPolygon2
+                        Dim pClonePolygon As IPolygon2
                         'cast to esriGeometry polygon from feature shape
-                        pCloneGeomColl = pFeature.ShapeCopy
+                        pClonePolygon = pFeature.ShapeCopy
                         ' A VB array bound is the upper index, so this array has ExteriorRingCount
                         ' + 1 slots. The loop below uses only the first ExteriorRingCount of them.
-                        Dim pPolyColl(pCloneGeomColl.ExteriorRingCount) As IPolygon
+                        Dim pPolyColl(pClonePolygon.ExteriorRingCount) As IPolygon
                         ' GetConnectedComponents yields one polygon per exterior ring, with that
                         ' ring's interior rings kept inside it. Holes therefore stay with their
                         ' outer ring instead of becoming features of their own.
-                        pCloneGeomColl.GetConnectedComponents(pCloneGeomColl.ExteriorRingCount, pPolyColl)
+                        pClonePolygon.GetConnectedComponents(pClonePolygon.ExteriorRingCount, pPolyColl)
 
-                        For i = 0 To pCloneGeomColl.ExteriorRingCount - 1
+                        For i = 0 To pClonePolygon.ExteriorRingCount - 1
                             InsertFeature(pInsertFC, pInsertFB, pFeature, pPolyColl(i))
                         Next i
                     Else
@@ -1714,7 +1699,7 @@ LogDSNotFound:
         Try
             m_CLogMessage.CallingFunction = "solbeZa.CGDB.GeometryToFClass"
             m_CLogMessage.LogMessageNew("Feature class: " & strFClassName)
-            Dim pGeomDef As New CGeometry(m_CLogMessage.CallingFunction, m_CLogMessage.LogCategory, m_CLogMessage.LogPath)
+            Dim pGeometryTools As New CGeometry(m_CLogMessage.CallingFunction, m_CLogMessage.LogCategory, m_CLogMessage.LogPath)
 
             intErrTracker = 1
             Dim pClone As IClone
@@ -1726,7 +1711,7 @@ LogDSNotFound:
 
             intErrTracker = 2
             If blnSkipSimplify = False Then
-                pGeomDef.SimplifyNorbelor(pFeatGeom, False, False, False)
+                pGeometryTools.SimplifyNorbelor(pFeatGeom, False, False, False)
             End If
             ' With no dataset name the class uses the geometry's own spatial reference.
             If strDatasetName = "" Then
@@ -1930,7 +1915,7 @@ ExitFunction:
             ' A missing folder or an unmatched name returns Nothing.
             If Not System.IO.Directory.Exists(strPath) Then
                 'path does not exist
-                GoTo PathNotFound
+                GoTo ExitFunction
             End If
             Dim pWks As IWorkspace
             pWks = pWorkspaceFact.OpenFromFile(strPath, 0)
@@ -1946,11 +1931,11 @@ ExitFunction:
                     ' strShapefileName is given without ".shp", and the extension is appended for
                     ' the open.
                     OpenFClassFromShapefile = pFeatWorkspace.OpenFeatureClass(strShapefileName & ".shp")
-                    GoTo PathNotFound
+                    GoTo ExitFunction
                 End If
                 pDSName = pEnumDSName.Next
             Loop
-PathNotFound:
+ExitFunction:
         Catch Exc As Exception
             m_CLogMessage.CallingFunction = "solbeZa.CGDB.OpenFClassFromShapefile"
             m_CLogMessage.LogMessageNew("Error: " & Exc.Message & vbCrLf & "Name: " & strShapefileName)
@@ -1969,12 +1954,12 @@ PathNotFound:
             If Dir(strGDB, FileAttribute.Normal) = "" Then Exit Function
 
             Dim pWorkspaceFact As IWorkspaceFactory
-            Dim pFeatWorkspace As IWorkspace
+            Dim pWks As IWorkspace
             pWorkspaceFact = New ESRI.ArcGIS.DataSourcesGDB.AccessWorkspaceFactoryClass()
-            pFeatWorkspace = pWorkspaceFact.OpenFromFile(strGDB, 0)
+            pWks = pWorkspaceFact.OpenFromFile(strGDB, 0)
             pSystem.ReleaseCatalogLock()
             Dim pEnumDSName As ESRI.ArcGIS.Geodatabase.IEnumDatasetName
-            pEnumDSName = pFeatWorkspace.DatasetNames(esriDatasetType.esriDTFeatureDataset)
+            pEnumDSName = pWks.DatasetNames(esriDatasetType.esriDTFeatureDataset)
             Dim pDSName As IDatasetName
             pDSName = pEnumDSName.Next
             Dim pName As IName
@@ -2278,7 +2263,6 @@ ExitFunction:
             '---------------------------------------------------
             'Populate the other non-geometry fields
             '----------------------------------------------------
-            Dim pReturnFieldEdit2 As IFieldEdit
             j = 1
             For i = 0 To pFields.FieldCount - 1
                 pField = pFields.Field(i)
@@ -2287,14 +2271,13 @@ ExitFunction:
                 If pField.Type < esriFieldType.esriFieldTypeOID And pField.Editable Then
                     pReturnField = New FieldClass
                     pReturnFieldEdit = pReturnField
-                    pReturnFieldEdit2 = pReturnFieldEdit
-                    pReturnFieldEdit2.Editable = pField.Editable
-                    pReturnFieldEdit2.Length = pField.Length
-                    pReturnFieldEdit2.Name = pField.Name
-                    pReturnFieldEdit2.Precision = pField.Precision
-                    pReturnFieldEdit2.Scale = pField.Scale
-                    pReturnFieldEdit2.Type = pField.Type
-                    pReturnFieldEdit2.IsNullable = pField.IsNullable
+                    pReturnFieldEdit.Editable = pField.Editable
+                    pReturnFieldEdit.Length = pField.Length
+                    pReturnFieldEdit.Name = pField.Name
+                    pReturnFieldEdit.Precision = pField.Precision
+                    pReturnFieldEdit.Scale = pField.Scale
+                    pReturnFieldEdit.Type = pField.Type
+                    pReturnFieldEdit.IsNullable = pField.IsNullable
                     pOutFieldsEdit.Field(j) = pReturnField
                     j = j + 1
                 End If
