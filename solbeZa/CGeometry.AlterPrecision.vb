@@ -32,7 +32,7 @@ Partial Public Class CGeometry
 
         Dim pSpatialRef As New CSpatialRef(m_CLogMessage.CallingFunction, m_CLogMessage.LogCategory, m_CLogMessage.LogPath)
 
-        Dim dblFactor, tolerance, dblFactorInv, x0, y0, dblFactorSaved, newPrecision As Double
+        Dim dblFactor, dblPrecision, dblFactorInv, x0, y0, dblFactorSaved, dblNewPrecision As Double
         Dim i As Integer = 1
         dblFactorSaved = 11 / 10
         dblFactorInv = 10 / 11
@@ -61,11 +61,11 @@ Partial Public Class CGeometry
 
         pOutputSpatialRef = pSpatialRef.CloneSpatialRef(pInputSpatialRef)
         pInputGeometry1.SpatialReference = pOutputSpatialRef
-        pOutputSpatialRef.GetFalseOriginAndUnits(x0, y0, tolerance)
+        pOutputSpatialRef.GetFalseOriginAndUnits(x0, y0, dblPrecision)
 
-        newPrecision = tolerance
+        dblNewPrecision = dblPrecision
 
-        If newPrecision = 0 Then
+        If dblNewPrecision = 0 Then
             pInputGeometry1.SpatialReference = pInputSpatialRef
             m_CLogMessage.CallingFunction = "solbeZa.AlterPrecision - " & strOperationType
             m_CLogMessage.LogMessageNew("Error: dblNewPrecision = 0 SO EXITING ALTERPRECISION***")
@@ -74,12 +74,12 @@ Partial Public Class CGeometry
 
 nextIter:
 
-        newPrecision = newPrecision * dblFactor
+        dblNewPrecision = dblNewPrecision * dblFactor
 
-        If newPrecision >= 100000000000.0# And dblFactor = dblFactorSaved Then
+        If dblNewPrecision >= 100000000000.0# And dblFactor = dblFactorSaved Then
             dblFactor = dblFactorInv
-            newPrecision = tolerance * dblFactor
-        ElseIf newPrecision <= (tolerance / 10000) Then
+            dblNewPrecision = dblPrecision * dblFactor
+        ElseIf dblNewPrecision <= (dblPrecision / 10000) Then
             m_CLogMessage.CallingFunction = "solbeZa.AlterPrecision - " & strOperationType
             strOperationType = "failed"
             pInputGeometry1.SpatialReference = pInputSpatialRef
@@ -87,7 +87,7 @@ nextIter:
             Exit Sub
         End If
 
-        pOutputSpatialRef.SetFalseOriginAndUnits(x0, y0, newPrecision)
+        pOutputSpatialRef.SetFalseOriginAndUnits(x0, y0, dblNewPrecision)
 
         Dim pTopoOperator As ITopologicalOperator
         Dim pTopoOperator2 As ITopologicalOperator2

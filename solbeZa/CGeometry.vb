@@ -58,7 +58,7 @@ Partial Public Class CGeometry
 
         Dim pSpatialRef As New CSpatialRef(m_CLogMessage.CallingFunction, m_CLogMessage.LogCategory, m_CLogMessage.LogPath)
 
-        Dim dblFactor, tolerance, dblFactorInv, x0, y0, dblFactorSaved, newPrecision As Double
+        Dim dblFactor, dblPrecision, dblFactorInv, x0, y0, dblFactorSaved, dblNewPrecision As Double
         Dim i As Integer = 1
         ' Each failed try scales the units by 11/10. Once that passes 1E11, the search restarts
         ' just below the starting units and scales by 10/11 instead. Example: units of 1000 go
@@ -98,12 +98,12 @@ Partial Public Class CGeometry
         pInputGeometry1.SpatialReference = pOutputSpatialRef
         ' x0 and y0 are kept so every later SetFalseOriginAndUnits leaves the false origin where
         ' it was and moves only the units.
-        pOutputSpatialRef.GetFalseOriginAndUnits(x0, y0, tolerance)
+        pOutputSpatialRef.GetFalseOriginAndUnits(x0, y0, dblPrecision)
 
-        newPrecision = tolerance
+        dblNewPrecision = dblPrecision
 
         ' Zero units cannot be scaled, because every product would stay 0.
-        If newPrecision = 0 Then
+        If dblNewPrecision = 0 Then
             m_CLogMessage.CallingFunction = "solbeZa.AlterPrecisionRel - " & strOperationType
             m_CLogMessage.LogMessageNew("Error: dblNewPrecision = 0 SO EXITING ALTERPRECISION***")
             Exit Sub
@@ -113,14 +113,14 @@ Partial Public Class CGeometry
 ' failure therefore starts the next try with a freshly scaled value.
 nextIter:
 
-        newPrecision = newPrecision * dblFactor
+        dblNewPrecision = dblNewPrecision * dblFactor
 
         ' Upper bound reached while scaling up. The direction reverses, once, and restarts from
         ' just below the starting units, not from the large value.
-        If newPrecision >= 100000000000.0# And dblFactor = dblFactorSaved Then
+        If dblNewPrecision >= 100000000000.0# And dblFactor = dblFactorSaved Then
             dblFactor = dblFactorInv
-            newPrecision = tolerance * dblFactor
-        ElseIf newPrecision <= (tolerance / 10000) Then
+            dblNewPrecision = dblPrecision * dblFactor
+        ElseIf dblNewPrecision <= (dblPrecision / 10000) Then
             blnResult = False
             m_CLogMessage.CallingFunction = "solbeZa.AlterPrecisionRel - " & strOperationType
             strOperationType = "failed"
@@ -133,7 +133,7 @@ nextIter:
 
         ' The new units go onto pOutputSpatialRef, the clone made from pInputSpatialRef, so the
         ' input's reference object is not altered.
-        pOutputSpatialRef.SetFalseOriginAndUnits(x0, y0, newPrecision)
+        pOutputSpatialRef.SetFalseOriginAndUnits(x0, y0, dblNewPrecision)
 
         Dim pRelationalOperator As IRelationalOperator
 
@@ -1562,7 +1562,7 @@ ERROR_HANDLER:
 
         ' Results of point dimension are returned as the intersection produced them; only higher
         ' dimensions are simplified.
-        If ResultDimension > 1 Then
+        If ResultDimension > esriGeometryDimension.esriGeometry0Dimension Then
             SimplifyNorbelor(pGeometryOUT)
         End If
 
@@ -1683,8 +1683,8 @@ ERROR_HANDLER:
         ' end of the first give 30 / 80 = 0.375.
         On Error GoTo ERROR_HANDLER
 
-        Dim RightSide As Boolean 'not used
-        Dim IntNewPointIndex As Integer 'not used
+        Dim SplitHappened As Boolean 'not used
+        Dim IntNewPartIndex As Integer 'not used
         Dim pPolylineSplitted As ESRI.ArcGIS.Geometry.IPolyline
         Dim pSegmentColl As ESRI.ArcGIS.Geometry.ISegmentCollection
         Dim pSegment As ESRI.ArcGIS.Geometry.ISegment
@@ -1699,7 +1699,7 @@ ERROR_HANDLER:
         pClone = pPolyline
         pPolylineSplitted = pClone.Clone
         'Split the polyline in the pick point
-        pPolylineSplitted.SplitAtPoint(pPoint, True, False, RightSide, IntNewPointIndex, IntIndexClosePoint)
+        pPolylineSplitted.SplitAtPoint(pPoint, True, False, SplitHappened, IntNewPartIndex, IntIndexClosePoint)
         ' SplitAtPoint with projectOnto True puts a vertex where pPoint projects onto the line.
         ' That is the nearest point of the line, so the nearest to-point found below is that
         ' projection.
@@ -1747,23 +1747,23 @@ ERROR_HANDLER:
 
         On Error GoTo ERROR_HANDLER
 
-        Dim dblAlong As Double
         Dim dblDistFromLine As Double
+        Dim dblAlong As Double
         Dim pPointHere As ESRI.ArcGIS.Geometry.IPoint = New ESRI.ArcGIS.Geometry.Point
         Dim blnIsRightSide As Boolean
 
         ' With asRatio True, the fifth argument receives the distance along the curve as a
-        ' fraction of its length, and the sixth receives the offset from the curve.
-        ' dblDistFromLine therefore holds a 0 to 1 position, and that is the value returned.
+        ' fraction of its length, and the sixth receives the offset from the curve, so the
+        ' value returned is a 0 to 1 position.
         pPolyline.QueryPointAndDistance(ESRI.ArcGIS.Geometry.esriSegmentExtension.esriNoExtension, _
                                                  pPoint, _
                                                  True, _
                                                  pPointHere, _
-                                                 dblDistFromLine, _
                                                  dblAlong, _
+                                                 dblDistFromLine, _
                                                  blnIsRightSide)
 
-        PointPositionQPD = dblDistFromLine
+        PointPositionQPD = dblAlong
 
         Exit Function
 
@@ -1771,7 +1771,7 @@ ERROR_HANDLER:
 
         m_CLogMessage.CallingFunction = "solbeZa.PointPositionQPD"
         m_CLogMessage.LogMessageNew("Error: " & Err.Description)
-        Return dblDistFromLine
+        Return dblAlong
 
 
     End Function
@@ -2018,15 +2018,15 @@ ErrorRemovedangles:
 
         Dim pPointOut As ESRI.ArcGIS.Geometry.IPoint
         Dim Dist As Double
-        Dim IntNewSegmentIndex As Integer
-        Dim IntNewPointIndex As Integer
+        Dim IntHitPartIndex As Integer
+        Dim IntHitSegmentIndex As Integer
         Dim RightSide As Boolean
 
         pPointOut = New ESRI.ArcGIS.Geometry.Point
 
         Dim pHitTest As ESRI.ArcGIS.Geometry.IHitTest
         pHitTest = pPolyline
-        pHitTest.HitTest(pQueryPoint, -1, esriGeometryHitPartType.esriGeometryPartBoundary, pPointOut, Dist, IntNewSegmentIndex, IntNewPointIndex, RightSide)
+        pHitTest.HitTest(pQueryPoint, -1, esriGeometryHitPartType.esriGeometryPartBoundary, pPointOut, Dist, IntHitPartIndex, IntHitSegmentIndex, RightSide)
 
         Return RightSide
 
@@ -2201,7 +2201,7 @@ ERROR_HANDLER:
         On Error GoTo ERROR_HANDLER
 
         Dim pClone As IClone
-        Dim pDisjoint As Boolean
+        Dim blnPointOnLine As Boolean
         pClone = pPolyline
         Dim pPolylineIn As IPolyline
         'simplify the polyline (make a copy first, to avoid already-simplified polyline causing trouble)
@@ -2215,7 +2215,7 @@ ERROR_HANDLER:
 
         Dim x0, y0, x1, y1, x2, y2, dtX, dblDistanceSnap, dtXt, dtYt, dtXY, R, dblDistance2Min As Double
         Dim J As Integer
-        Dim Pts, oPoints As Collection
+        Dim oDistances, oPoints As Collection
 
         'Variables used to handle the GeometryCollection
         Dim pSegmentCol As ISegmentCollection
@@ -2229,9 +2229,9 @@ ERROR_HANDLER:
 
         x0 = pPointIn.X
         y0 = pPointIn.Y
-        pDisjoint = False
+        blnPointOnLine = False
         Dim pRelOp As IRelationalOperator = pPolylineIn
-        ' A point already touching the line is its own nearest point. pDisjoint is set True on
+        ' A point already touching the line is its own nearest point. blnPointOnLine is set True on
         ' this branch, and that later makes dblDistance 0.
         If Not pRelOp.Disjoint(pPointIn) Then
             pNearestPoint = New Point
@@ -2240,14 +2240,14 @@ ERROR_HANDLER:
                 .X = pPointIn.X
                 .Y = pPointIn.Y
             End With
-            pDisjoint = True
+            blnPointOnLine = True
         Else
             pPointCollectionA = pPolylineIn
             R = 0
-            ' Pts holds candidate distances and oPoints the matching points, at the same 1-based
+            ' oDistances holds candidate distances and oPoints the matching points, at the same 1-based
             ' index. Every add to one is paired with an add to the other, which the minimum search
             ' below relies on.
-            Pts = New Collection
+            oDistances = New Collection
             oPoints = New Collection
 
             ' Two-vertex line: R is the distance of the projection from the first vertex, and R
@@ -2316,7 +2316,7 @@ ERROR_HANDLER:
                         dblDistanceSnap = Math.Sqrt((x0 - dtXt) ^ 2 + (y0 - dtYt) ^ 2)
 
                         'AUGMENT COLLECTIONS.
-                        Pts.Add(dblDistanceSnap)
+                        oDistances.Add(dblDistanceSnap)
 
                         pNearestPoint = New Point
 
@@ -2347,19 +2347,19 @@ NEXT_SEGMENT:
                 'GET THE DISTANCE BETWEEN THE THIS POINT AND EACH VERTEX.
                 dblDistanceSnap = Math.Sqrt((x0 - x1) ^ 2 + (y0 - y1) ^ 2)
                 'AUGMENT THE COLLECTIONS.
-                Pts.Add(dblDistanceSnap)
+                oDistances.Add(dblDistanceSnap)
             Next J
             'END LOOP
 
             lngSegments = oPoints.Count
-            dblDistanceSnap = Pts(1)
+            dblDistanceSnap = oDistances(1)
             pNearestPoint = oPoints(1)
 
             ' Ties keep the earlier candidate, so a projection onto a segment wins over a vertex
             ' at equal distance.
             If lngSegments > 1 Then
                 For J = 2 To lngSegments
-                    R = Pts(J)
+                    R = oDistances(J)
                     If R < dblDistanceSnap Then
                         dblDistanceSnap = R
                         pNearestPoint = oPoints(J)
@@ -2380,8 +2380,8 @@ FINISH:
 
         'if the point is on the polyline then the dblDistance is 0
         If Not dblDistance = -9999 Then
-            ' pDisjoint is True when the point touched the line, so the offset is 0.
-            If pDisjoint Then
+            ' blnPointOnLine is True when the point touched the line, so the offset is 0.
+            If blnPointOnLine Then
                 dblDistance = 0
             Else
                 dblDistance = Math.Sqrt((x0 - pPoint.X) ^ 2 + (y0 - pPoint.Y) ^ 2)
@@ -2433,7 +2433,7 @@ FINISH:
         pClone = Nothing
         pPolylineIn = Nothing
         pPointIn = Nothing
-        Pts = Nothing
+        oDistances = Nothing
         oPoints = Nothing
         pPointCollectionA = Nothing
         pNearestPoint = Nothing
@@ -2698,7 +2698,7 @@ ERROR_HANDLER:
                 strProblemCallingFunctions = m_strUnion
                 pTopoOperator = pGeometry2
 
-                pGeometryOUT = pTopoOperator.Union(CType(pGeometry1, ESRI.ArcGIS.Geometry.IGeometry))
+                pGeometryOUT = pTopoOperator.Union(pGeometry1)
 
             End If
 
