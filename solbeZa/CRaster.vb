@@ -220,7 +220,7 @@
                                ) As ESRI.ArcGIS.Geodatabase.IRasterDataset
         Dim pSystem As CSystem
         Dim pRasterLayer As ESRI.ArcGIS.Carto.IRasterLayer
-        Dim intCheck As Integer, strCheck As String, strFilePath As String
+        Dim intSlashPos As Integer, strRasterName As String, strFilePath As String
         Dim pRasterDataset As ESRI.ArcGIS.Geodatabase.IRasterDataset = Nothing
 
         Try
@@ -229,12 +229,12 @@
 
             pRasterLayer = pLayer
             strFilePath = pRasterLayer.FilePath
-            intCheck = pSystem.SplitFilePath(strFilePath)
-            ' Taking intCheck as the separator position: for "C:\a\grid", intCheck 5 gives the
-            ' folder "C:\a" and, from 9 - 4 - 1 = 4 characters, the name "grid".
-            strFolderPath = Left(strFilePath, intCheck - 1)
-            strCheck = Right(strFilePath, Len(strFilePath) - Len(strFolderPath) - 1)
-            pRasterDataset = OpenRasterDataset(strFolderPath, strCheck)
+            intSlashPos = pSystem.SplitFilePath(strFilePath)
+            ' For "C:\a\grid", intSlashPos 5 gives the folder "C:\a" and, from 9 - 4 - 1 = 4
+            ' characters, the name "grid".
+            strFolderPath = Left(strFilePath, intSlashPos - 1)
+            strRasterName = Right(strFilePath, Len(strFilePath) - Len(strFolderPath) - 1)
+            pRasterDataset = OpenRasterDataset(strFolderPath, strRasterName)
 
         Catch SysExc As System.Exception
             m_CLogMessage.CallingFunction = "solbeZa.GetRasterDataset"
@@ -259,7 +259,7 @@
 
         Dim blnDeleteGridResult As Boolean, intErrTracker As Integer
 
-        Dim pRasterWorkspaceEx As ESRI.ArcGIS.DataSourcesRaster.IRasterWorkspace
+        Dim pRasterWorkspace As ESRI.ArcGIS.DataSourcesRaster.IRasterWorkspace
         Dim pRasterBndCol As ESRI.ArcGIS.DataSourcesRaster.IRasterBandCollection
         Dim pWorkspaceFactory As ESRI.ArcGIS.Geodatabase.IWorkspaceFactory
         Dim strFunction As String = ""
@@ -303,14 +303,14 @@
 
             intErrTracker = 4
             pWorkspaceFactory = New ESRI.ArcGIS.DataSourcesRaster.RasterWorkspaceFactory
-            pRasterWorkspaceEx = pWorkspaceFactory.OpenFromFile(strPath, 0)
+            pRasterWorkspace = pWorkspaceFactory.OpenFromFile(strPath, 0)
 
             intErrTracker = 5
             ' pGeodataset must also implement IRasterBandCollection for SaveAs to be reached.
             pRasterBndCol = pGeodataset
 
             intErrTracker = 6
-            pRasterBndCol.SaveAs(strGridName, pRasterWorkspaceEx, "GRID")
+            pRasterBndCol.SaveAs(strGridName, pRasterWorkspace, "GRID")
 
             intErrTracker = 7
 
@@ -343,10 +343,10 @@
         ) As ESRI.ArcGIS.Geodatabase.IRasterDataset
 
         Try
-            Dim pRasterWorkspaceEx As ESRI.ArcGIS.DataSourcesRaster.IRasterWorkspace = _
+            Dim pRasterWorkspace As ESRI.ArcGIS.DataSourcesRaster.IRasterWorkspace = _
                 SetRasterWorkspace(strPath)
 
-            OpenRasterDataset = pRasterWorkspaceEx.OpenRasterDataset(strFile)
+            OpenRasterDataset = pRasterWorkspace.OpenRasterDataset(strFile)
 
         Catch ex As Exception
             OpenRasterDataset = Nothing
@@ -368,7 +368,7 @@
 
         Dim pRasterIdentifyObj As ESRI.ArcGIS.Carto.IRasterIdentifyObj, intErrTracker As Integer
         Dim pArray As ESRI.ArcGIS.esriSystem.IArray
-        Dim dblCheck As Double
+        Dim dblElev As Double
 
         Try
 
@@ -380,7 +380,7 @@
             ' rather than 0. For example, const 2 and factor 3 give 6.
             If pArray Is Nothing Then
                 intErrTracker = 3
-                dblCheck = 0
+                dblElev = 0
             Else
                 intErrTracker = 4
                 ' Only the first identified element is read. Its Name holds the cell value as
@@ -388,17 +388,17 @@
                 pRasterIdentifyObj = pArray.Element(0)
                 intErrTracker = 5
                 If Not pRasterIdentifyObj.Name = "NoData" Then
-                    dblCheck = CDbl(pRasterIdentifyObj.Name)
+                    dblElev = CDbl(pRasterIdentifyObj.Name)
                 Else
-                    dblCheck = 0
+                    dblElev = 0
                 End If
             End If
 
             intErrTracker = 6
-            dblCheck = (dblCheck + dblElevConst) * dblElevFactor
+            dblElev = (dblElev + dblElevConst) * dblElevFactor
 
             intErrTracker = 7
-            RasterElev = dblCheck
+            RasterElev = dblElev
 
         Catch COMExc As System.Runtime.InteropServices.COMException
             m_CLogMessage.CallingFunction = "solbeZa.CRaster.RasterElev"
@@ -422,14 +422,14 @@
         ) As ESRI.ArcGIS.DataSourcesRaster.IRasterWorkspace
         'Sets a raster workspace
 
-        Dim pRasterWorkspaceEx As ESRI.ArcGIS.DataSourcesRaster.IRasterWorkspace
+        Dim pRasterWorkspace As ESRI.ArcGIS.DataSourcesRaster.IRasterWorkspace
         Dim pWorkspaceFactory As ESRI.ArcGIS.Geodatabase.IWorkspaceFactory
 
         Try
             pWorkspaceFactory = New ESRI.ArcGIS.DataSourcesRaster.RasterWorkspaceFactory 'ArcGIS 9.2
             ' The second argument is the parent window handle for any dialog; 0 means none.
-            pRasterWorkspaceEx = pWorkspaceFactory.OpenFromFile(strName, 0)
-            SetRasterWorkspace = pRasterWorkspaceEx
+            pRasterWorkspace = pWorkspaceFactory.OpenFromFile(strName, 0)
+            SetRasterWorkspace = pRasterWorkspace
         Catch SysExc As System.Exception
             SetRasterWorkspace = Nothing
         End Try

@@ -40,14 +40,14 @@ Public Class CSpatialRef
             Dim pSpatRef As ESRI.ArcGIS.Geometry.ISpatialReference
             Dim dblFalseX As Double
             Dim dblFalseY As Double
-            Dim dblTolerance As Double
+            Dim dblXYUnits As Double
 
             pSpatRef = pGeometry.SpatialReference
             ' The third out value is the XY units value of the spatial reference, and that is what
             ' gets returned. A geometry without a spatial reference raises an error, which is
             ' logged, and the function returns 0.
-            pSpatRef.GetFalseOriginAndUnits(dblFalseX, dblFalseY, dblTolerance)
-            ReturnPrecision = dblTolerance
+            pSpatRef.GetFalseOriginAndUnits(dblFalseX, dblFalseY, dblXYUnits)
+            ReturnPrecision = dblXYUnits
 
         Catch err As COMException
             m_CLogMessage.CallingFunction = "solbeZa.CSpatialRef.ReturnPrecision"
@@ -124,26 +124,26 @@ Public Class CSpatialRef
             Dim pSpatRefFact As ESRI.ArcGIS.Geometry.ISpatialReferenceFactory
             Dim dblFalseX As Double
             Dim dblFalseY As Double
-            Dim dblTolerance As Double
+            Dim dblXYUnits As Double
 
             pSpatRefFact = New ESRI.ArcGIS.Geometry.SpatialReferenceEnvironmentClass
             ' These values are read before the new object is built, so the factory defaults can be
             ' replaced with the source values below.
-            pSpatialRef.GetFalseOriginAndUnits(dblFalseX, dblFalseY, dblTolerance)
+            pSpatialRef.GetFalseOriginAndUnits(dblFalseX, dblFalseY, dblXYUnits)
             intFactoryCode = pSpatialRef.FactoryCode
             If TypeOf (pSpatialRef) Is ESRI.ArcGIS.Geometry.IGeographicCoordinateSystem Then
                 pGeoCoordSys = pSpatRefFact.CreateGeographicCoordinateSystem(intFactoryCode)
                 pSpatRef = pGeoCoordSys
-                pSpatRef.SetFalseOriginAndUnits(dblFalseX, dblFalseY, dblTolerance)
+                pSpatRef.SetFalseOriginAndUnits(dblFalseX, dblFalseY, dblXYUnits)
             ElseIf TypeOf (pSpatialRef) Is ESRI.ArcGIS.Geometry.IProjectedCoordinateSystem Then
                 pProjCoordSys = pSpatRefFact.CreateProjectedCoordinateSystem(intFactoryCode)
                 pSpatRef = pProjCoordSys
-                pSpatRef.SetFalseOriginAndUnits(dblFalseX, dblFalseY, dblTolerance)
+                pSpatRef.SetFalseOriginAndUnits(dblFalseX, dblFalseY, dblXYUnits)
             Else
                 ' A reference that is neither geographic nor projected becomes a fresh unknown
                 ' coordinate system, so only its false origin and units survive.
                 pSpatRef = New ESRI.ArcGIS.Geometry.UnknownCoordinateSystemClass
-                pSpatRef.SetFalseOriginAndUnits(dblFalseX, dblFalseY, dblTolerance)
+                pSpatRef.SetFalseOriginAndUnits(dblFalseX, dblFalseY, dblXYUnits)
             End If
 
             CloneSpatialRef = pSpatRef
@@ -415,11 +415,11 @@ AssignProjection:
         Dim pProjCoordSys As ESRI.ArcGIS.Geometry.IProjectedCoordinateSystem
         Dim pLinearUnit As ESRI.ArcGIS.Geometry.ILinearUnit
         Dim dblMetersPerUnit As Double
-        Dim pRaster As CRaster
+        Dim clsRaster As CRaster
 
         Try
-            pRaster = New CRaster(m_CLogMessage.CallingFunction, m_CLogMessage.LogCategory, m_CLogMessage.LogPath)
-            pRasterDataset = pRaster.OpenRasterDataset(strDEMPath, strDEMName)
+            clsRaster = New CRaster(m_CLogMessage.CallingFunction, m_CLogMessage.LogCategory, m_CLogMessage.LogPath)
+            pRasterDataset = clsRaster.OpenRasterDataset(strDEMPath, strDEMName)
             pGeoDataset = pRasterDataset
             pSpatRef = pGeoDataset.SpatialReference
             pProjCoordSys = pSpatRef
@@ -976,7 +976,7 @@ AssignProjection:
             If blnInputIsGDB And blnOutputIsGDB Then
                 ' Class names are compared ignoring case, as CreateGDBFClass does when it removes
                 ' a same-named class.
-                If strInFClassPath = strOutFClassPath And UCase(strInFClass) = UCase(strOutFClass) Then GoTo EndProjectVector
+                If strInFClassPath = strOutFClassPath And UCase(strInFClass) = UCase(strOutFClass) Then GoTo EndProjectFClass
             End If
             intErrTracker = 3
             clsGDBApp = New CGDB(m_CLogMessage.CallingFunction, m_CLogMessage.LogCategory, m_CLogMessage.LogPath)
@@ -1109,7 +1109,7 @@ AssignProjection:
             intErrTracker = 21
             pOutFeatureCursor.Flush()
             intErrTracker = 22
-EndProjectVector:
+EndProjectFClass:
         Catch err As COMException
             m_CLogMessage.CallingFunction = "solbeZa.CSpatialRef.ProjectFClass"
             m_CLogMessage.LogMessageNew("COM exception: " & err.ErrorCode.ToString & ", " & err.Message & ": intErrTracker = " & intErrTracker)
