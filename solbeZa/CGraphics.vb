@@ -35,7 +35,7 @@ Imports ESRI.ArcGIS.SystemUI
 #Region "Class Construction"
     Public Sub New(ByVal strCallingFunction As String, ByVal logCategory As norbelorLogCategory, ByVal logPath As norbelorLogPath)
         '-------------------------------------------------------------------------------------------------
-        'clsLogMessage is initiated with the calling function, log category, and log path information 
+        'm_CLogMessage is initiated with the calling function, log category, and log path information 
         '-------------------------------------------------------------------------------------------------
         m_CLogMessage = New CLogMessage(strCallingFunction, logCategory, logPath) 'New instance of Log Functions
     End Sub
@@ -73,7 +73,7 @@ Imports ESRI.ArcGIS.SystemUI
 
             'add the graphic
             pElement = New LineElement
-            pElement.Geometry = CType(pPolyline, IGeometry)
+            pElement.Geometry = pPolyline
             pLineElement = CType(pElement, ILineElement)
             '-----------------------------------------------------------------
             Select Case strName
@@ -245,7 +245,7 @@ Imports ESRI.ArcGIS.SystemUI
             Dim pRGBColor As IRgbColor
 
             pElement = New PolygonElement
-            pElement.Geometry = CType(pPolygon, IGeometry)
+            pElement.Geometry = pPolygon
             pFillShapeElement = CType(pElement, IFillShapeElement)
 
             Select Case strPolygonType
@@ -281,7 +281,7 @@ Imports ESRI.ArcGIS.SystemUI
                     End With
             End Select
             'set the symbol into the fill shape
-            pFillShapeElement.Symbol = CType(pFillSymbol, IFillSymbol)
+            pFillShapeElement.Symbol = pFillSymbol
 
             Dim pMap As IMap = pMxDoc.FocusMap
             Dim pCompositeGraphicsLayer As ICompositeGraphicsLayer = CType(pMap.BasicGraphicsLayer, ICompositeGraphicsLayer)
@@ -617,7 +617,7 @@ Imports ESRI.ArcGIS.SystemUI
         'Overview: Returns the number of features in the graphics layer container.
         'Inputs: pMxdoc: Current Map 
         '        strLayerName: layer name (Upstream, downstream limit)                     
-        'Outputs: intElemeentCount
+        'Outputs: intElementCount
         '-------------------------------------------------------------------------------------------------
         Try
             Dim intElementCount As Integer

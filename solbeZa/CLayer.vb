@@ -29,8 +29,7 @@ Public Class CLayer
     ''' </summary>
     Private m_CLogMessage As CLogMessage
     ''' <summary>
-    ''' LayerNames and GroupLayerNames match on these values. All is tested there as the literal 0,
-    ''' so its value has to stay 0.
+    ''' LayerNames and GroupLayerNames match on these values.
     ''' </summary>
     Public Enum LayerType
         All = 0          'Brings back All Layers
@@ -174,22 +173,22 @@ Public Class CLayer
         Dim intErrTracker As Integer
         Try
             intErrTracker = 1
-            Dim pDDoc As IMxDocument
-            pDDoc = CType(pApp.Document, IMxDocument)
+            Dim pMxDoc As IMxDocument
+            pMxDoc = CType(pApp.Document, IMxDocument)
 
             Dim pCurrLayer As ILayer, pMap As IMap, pEnumLayer As IEnumLayer, pRasterLayer As IRasterLayer
             Dim pGroupLayer As ICompositeLayer, pLayer As ILayer, pDataLayer As IDataLayer2
-            Dim pFeatureLayer As IFeatureLayer, pMap2 As IMaps, pFClass As IFeatureClass
+            Dim pFeatureLayer As IFeatureLayer, pMaps As IMaps, pFClass As IFeatureClass
             Dim intIndex1 As Integer, intIndex3 As Integer
 
             'Go through each of the maps in ArcMap
-            pMap2 = pDDoc.Maps
+            pMaps = pMxDoc.Maps
             intErrTracker = 2
-            For intIndex1 = 0 To pMap2.Count - 1
+            For intIndex1 = 0 To pMaps.Count - 1
 
                 'Get each map
                 intErrTracker = 3
-                pMap = pMap2.Item(intIndex1)
+                pMap = pMaps.Item(intIndex1)
                 If pMap.LayerCount = 0 Then Continue For
 
                 'Get enumerated list of layers and go through the list
@@ -227,7 +226,7 @@ Public Class CLayer
                                     pLayer.Visible = False
                                     ' pCurrLayer here is the enclosing group, so the whole group's
                                     ' area is redrawn.
-                                    pDDoc.ActiveView.PartialRefresh(esriViewDrawPhase.esriViewGeography, pCurrLayer, Nothing)
+                                    pMxDoc.ActiveView.PartialRefresh(esriViewDrawPhase.esriViewGeography, pCurrLayer, Nothing)
                                     intErrTracker = 10
                                     pDataLayer = CType(pLayer, IDataLayer2)
                                     pDataLayer.Disconnect()
@@ -243,7 +242,7 @@ Public Class CLayer
                                 If UCase(pFeatureLayer.Name) = UCase(strLayerName) Then
                                     intErrTracker = 12
                                     pLayer.Visible = False
-                                    pDDoc.ActiveView.PartialRefresh(esriViewDrawPhase.esriViewGeography, pCurrLayer, Nothing)
+                                    pMxDoc.ActiveView.PartialRefresh(esriViewDrawPhase.esriViewGeography, pCurrLayer, Nothing)
                                     intErrTracker = 13
                                     pDataLayer = CType(pLayer, IDataLayer2)
                                     pDataLayer.Disconnect()
@@ -260,7 +259,7 @@ Public Class CLayer
                         If UCase(pRasterLayer.FilePath) = UCase(strRasterPath) Then
                             intErrTracker = 15
                             pCurrLayer.Visible = False
-                            pDDoc.ActiveView.PartialRefresh(esriViewDrawPhase.esriViewGeography, pCurrLayer, Nothing)
+                            pMxDoc.ActiveView.PartialRefresh(esriViewDrawPhase.esriViewGeography, pCurrLayer, Nothing)
                             intErrTracker = 16
                             pDataLayer = CType(pCurrLayer, IDataLayer2)
                             pDataLayer.Disconnect()
@@ -273,7 +272,7 @@ Public Class CLayer
                         If UCase(pFeatureLayer.Name) = UCase(strLayerName) Then
                             intErrTracker = 18
                             pCurrLayer.Visible = False
-                            pDDoc.ActiveView.PartialRefresh(esriViewDrawPhase.esriViewGeography, pCurrLayer, Nothing)
+                            pMxDoc.ActiveView.PartialRefresh(esriViewDrawPhase.esriViewGeography, pCurrLayer, Nothing)
                             intErrTracker = 19
                             pDataLayer = CType(pCurrLayer, IDataLayer2)
                             pDataLayer.Disconnect()
@@ -354,17 +353,17 @@ Public Class CLayer
         Try
 
             Dim pCurrLayer As ILayer, pMap As IMap, pEnumLayer As IEnumLayer
-            Dim pMap2 As IMaps
+            Dim pMaps As IMaps
             Dim intIndex1 As Integer
 
 
-            Dim pDDoc As IMxDocument
-            pDDoc = CType(pApp.Document, IMxDocument)
+            Dim pMxDoc As IMxDocument
+            pMxDoc = CType(pApp.Document, IMxDocument)
 
-            pMap2 = pDDoc.Maps
-            For intIndex1 = 0 To pMap2.Count - 1
+            pMaps = pMxDoc.Maps
+            For intIndex1 = 0 To pMaps.Count - 1
 
-                pMap = pMap2.Item(intIndex1)
+                pMap = pMaps.Item(intIndex1)
                 If pMap.LayerCount = 0 Then Continue For
 
                 pEnumLayer = pMap.Layers(Nothing, True)
@@ -404,9 +403,9 @@ Public Class CLayer
             m_CLogMessage.LogMessageNew("Entering")
 
             intErrTracker = 1
-            Dim pAtrybute As IUniqueValueRenderer
-            pAtrybute = New UniqueValueRenderer
-            With pAtrybute
+            Dim pUniqueValueRenderer As IUniqueValueRenderer
+            pUniqueValueRenderer = New UniqueValueRenderer
+            With pUniqueValueRenderer
                 ' The scheme name is stored on the renderer and also used below to look up the
                 ' ramp in the style gallery.
                 .ColorScheme = m_strMutedPastels
@@ -485,7 +484,7 @@ Public Class CLayer
                 pSymbol = CType(pSimpleFillSymbol, ISymbol)
 
                 intErrTracker = 10
-                pAtrybute.AddValue(strUniqueName, "", pSymbol)
+                pUniqueValueRenderer.AddValue(strUniqueName, "", pSymbol)
                 pFeature = pFCursor.NextFeature()
             Loop
             intErrTracker = 11
@@ -506,7 +505,7 @@ Public Class CLayer
 
             Dim pGeoFeatureLayer As IGeoFeatureLayer
             pGeoFeatureLayer = CType(pFeatLayer, IGeoFeatureLayer)
-            pGeoFeatureLayer.Renderer = CType(pAtrybute, IFeatureRenderer)
+            pGeoFeatureLayer.Renderer = CType(pUniqueValueRenderer, IFeatureRenderer)
 
             Dim pMap As IMap
             pMap = pMxDoc.FocusMap
@@ -1114,16 +1113,16 @@ Public Class CLayer
 
 
             Dim pMap As IMap, intIndex1 As Integer, intIndex2 As Integer
-            Dim pMap2 As IMaps
+            Dim pMaps As IMaps
             Dim pMxDoc As IMxDocument
 
             pMxDoc = CType(pApp.Document, IMxDocument)
-            pMap2 = pMxDoc.Maps
+            pMaps = pMxDoc.Maps
 
-            For intIndex1 = 0 To pMap2.Count - 1
+            For intIndex1 = 0 To pMaps.Count - 1
 
                 'Get each map
-                pMap = pMap2.Item(intIndex1)
+                pMap = pMaps.Item(intIndex1)
                 If pMap.LayerCount = 0 Then Continue For
                 For intIndex2 = 0 To pMap.LayerCount - 1
                     pCurrentLayer = pMap.Layer(intIndex2)
@@ -1277,8 +1276,8 @@ Public Class CLayer
                     Else
                         intErrTracker = 6
                         Select Case norbelorLayerType
-                            ' 0 is LayerType.All, so every valid non-group layer is listed.
-                            Case 0 'All
+                            ' Every valid non-group layer is listed.
+                            Case LayerType.All
                                 intErrTracker = 7
                                 scLayerNames.Add(pGroupCurrLayer.Name)
                             Case LayerType.CADLayer 'CADLayer
@@ -1395,7 +1394,7 @@ Public Class CLayer
                     'requested then add the name to collection
                     intErrTracker = 7
                     Select Case norbelorLayerType
-                        Case 0 'All
+                        Case LayerType.All
                             intErrTracker = 8
                             scLayerNames.Add(pCurrLayer.Name)
                         Case LayerType.CADLayer 'CADLayer
