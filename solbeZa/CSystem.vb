@@ -559,7 +559,7 @@ ErrorHandler:
 
         'Code is also in place to cope with the user having the parent folders open
 
-        Dim strTempString As String
+        Dim strParentCategory As String
         Dim strCategory As String
         Dim strFullName As String
         Dim strFileName As String
@@ -602,10 +602,10 @@ ErrorHandler:
                         Do While Not strCategory = m_strFolder
                             pGxObject2 = pGxObject.Parent
                             'Need to check if database is in a folder or directly in catalog
-                            strTempString = UCase(pGxObject2.Category)
+                            strParentCategory = UCase(pGxObject2.Category)
                             ' Only a personal geodatabase parent triggers MoveUp, run through this
                             ' catalog application's command bars.
-                            If strTempString = m_strPersonalGDB Then
+                            If strParentCategory = m_strPersonalGDB Then
                                 'Move it out of the Geodatabase onto the folder
                                 ExecuteMoveUp(pApp)
                                 'Get the geodatabase name
@@ -893,7 +893,7 @@ ErrorHandler:
                 ' any more features to check out in the collection
                 If blnFoundItem Then
                     'Check for end of collection at the second feature
-                    intK = intI + 1 'index of second feature to assign lngSecColItem if the index is less than the total number of features
+                    intK = intI + 1 'index of second feature to assign strSecColItem if the index is less than the total number of features
                     If intK <= intNumIntersectFeats Then
                         'Get second feature
                         strSecColItem = colInputList(intK)
@@ -1015,15 +1015,13 @@ ErrorHandler:
     ''' </summary>
     Public Function SplitFilePath(ByRef strFullPath As String) As Integer
         Dim intI As Integer
-        Dim strSlash As String
         Dim intLen As Integer
 
         'Get length of full path
         intLen = Len(strFullPath)
         'Loop backwards through the words to get to the first "\"
         For intI = intLen To 1 Step -1
-            strSlash = Mid(strFullPath, intI, 1)
-            If strSlash = "\" Then
+            If Mid(strFullPath, intI, 1) = "\" Then
                 Exit For
             End If
         Next intI
@@ -1038,11 +1036,8 @@ ErrorHandler:
     ''' left unchanged.
     ''' </summary>
     Public Sub StripSlash(ByRef strInString As String)
-        Dim strTemp As String
-
         If Not strInString = "" Then
-            strTemp = Right(strInString, 1)
-            If strTemp = "\" Then
+            If Right(strInString, 1) = "\" Then
                 strInString = Left(strInString, Len(strInString) - 1)
             End If
         End If
@@ -1055,10 +1050,10 @@ ErrorHandler:
     Public Sub StripTab(ByRef strInString As String)
         'Input string as word and beginning character position
         'Output as word stripped of a tab character
-        Dim blnFoundTab As Boolean
+        Dim blnNoTrailingTab As Boolean
 
-        blnFoundTab = False
-        Do While Not blnFoundTab
+        blnNoTrailingTab = False
+        Do While Not blnNoTrailingTab
             Dim strLastCharacter As String
             Dim intCharLen As Integer
             Dim intCharValue As Integer
@@ -1066,13 +1061,13 @@ ErrorHandler:
             strLastCharacter = Right(strInString, 1)
             intCharLen = Len(strInString)
             If intCharLen = 0 Then
-                blnFoundTab = True
+                blnNoTrailingTab = True
             Else
                 intCharValue = Asc(strLastCharacter)
                 If intCharValue = 9 Then
                     strInString = Left(strInString, intCharLen - 1)
                 Else
-                    blnFoundTab = True
+                    blnNoTrailingTab = True
                 End If
             End If
         Loop

@@ -20,7 +20,7 @@ Public Class CToolDrawPoint
     Implements ESRI.ArcGIS.SystemUI.ITool
     ''' <summary>
     ''' m_pApp is set in OnCreate. The document, active view and screen display are cached in
-    ''' OnClick and used by the mouse handlers.
+    ''' OnClick; OnMouseDown uses the document.
     ''' </summary>
     Private m_pApp As ESRI.ArcGIS.Framework.IApplication
     Private m_pMxDoc As IMxDocument
@@ -380,7 +380,7 @@ Public Class CToolDrawLine
     Private Sub ITool_OnDblClick() Implements ESRI.ArcGIS.SystemUI.ITool.OnDblClick
         ' Geometry and graphics helpers are created only once the double-click has produced a
         ' line.
-        Dim pGeom As IGeometry, pCPolyline As CGeometry, pCGraphics As CGraphics
+        Dim pGeom As IGeometry, pCGeometry As CGeometry, pCGraphics As CGraphics
         Dim pMap As IMap, pMouseCursor As IMouseCursor
 
         ' Stop drawing line
@@ -394,7 +394,6 @@ Public Class CToolDrawLine
         pMouseCursor.SetCursor(2)
 
         Dim pTopoOp2 As ITopologicalOperator2
-        Dim lngShape As Boolean, blnSimpleFlag As Boolean, bKillSegmentFlag As Boolean
 
         ' If Stop yields no geometry, the user is told, the tool is released and no graphic is
         ' added.
@@ -421,7 +420,7 @@ Public Class CToolDrawLine
                 Exit Sub
             Else
                 ' Simplify the polyline
-                pCPolyline = New CGeometry(m_CLogMessage.CallingFunction, m_CLogMessage.LogCategory, m_CLogMessage.LogPath)
+                pCGeometry = New CGeometry(m_CLogMessage.CallingFunction, m_CLogMessage.LogCategory, m_CLogMessage.LogPath)
 
                 ' Set the spatial reference of polyline to match current map
                 pMap = m_pMxDoc.FocusMap
@@ -430,7 +429,7 @@ Public Class CToolDrawLine
                 pGeom.SpatialReference = pMap.SpatialReference
 
                 ' Simplify the polyline
-                pCPolyline.SimplifyNorbelor(pGeom)
+                pCGeometry.SimplifyNorbelor(pGeom)
 
                 ' Draw the line as a graphic object
                 pCGraphics = New CGraphics(m_CLogMessage.CallingFunction, m_CLogMessage.LogCategory, m_CLogMessage.LogPath)
