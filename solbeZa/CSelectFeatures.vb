@@ -133,7 +133,7 @@ Public Class CSelectFeatures : Implements ESRI.ArcGIS.SystemUI.ICommand, ESRI.Ar
         ' OnMouseDown and OnMouseUp use the document and view cached here, so the tool must be
         ' clicked before it is used.
         m_pMxDoc = m_pApp.Document
-        ' Get the active view and screen display
+        ' Get the active view
         m_pActiveView = m_pMxDoc.ActiveView
     End Sub
 
@@ -209,7 +209,7 @@ Public Class CSelectFeatures : Implements ESRI.ArcGIS.SystemUI.ICommand, ESRI.Ar
         End Set
     End Property
 
-    Public Overloads Property Group() As Boolean Implements ESRI.ArcGIS.Framework.ICommandItem.Group
+    Public Property Group() As Boolean Implements ESRI.ArcGIS.Framework.ICommandItem.Group
         Get
 
         End Get
@@ -281,7 +281,7 @@ Public Class CSelectFeatures : Implements ESRI.ArcGIS.SystemUI.ICommand, ESRI.Ar
 
     End Sub
 
-    Public Overloads Property Style() As esriCommandStyles Implements ESRI.ArcGIS.Framework.ICommandItem.Style
+    Public Property Style() As esriCommandStyles Implements ESRI.ArcGIS.Framework.ICommandItem.Style
         Get
 
         End Get
@@ -290,7 +290,7 @@ Public Class CSelectFeatures : Implements ESRI.ArcGIS.SystemUI.ICommand, ESRI.Ar
         End Set
     End Property
 
-    Public Overloads Property Tag() As String Implements ESRI.ArcGIS.Framework.ICommandItem.Tag
+    Public Property Tag() As String Implements ESRI.ArcGIS.Framework.ICommandItem.Tag
         Get
 
         End Get
@@ -364,9 +364,7 @@ Public Class CSelectFeatures : Implements ESRI.ArcGIS.SystemUI.ICommand, ESRI.Ar
                 'Initialize the rubberband envelope. Start the rubberband envelope.
                 m_pNewEnvelopeFeedback = New NewEnvelopeFeedback
 
-                Dim pScreendisplay As IScreenDisplay
-                pScreendisplay = m_pActiveView.ScreenDisplay
-                m_pNewEnvelopeFeedback.Display = pScreendisplay
+                m_pNewEnvelopeFeedback.Display = m_pActiveView.ScreenDisplay
 
                 ' The box is anchored at the press point, not at the current position.
                 m_pNewEnvelopeFeedback.Start(m_pPoint)

@@ -176,7 +176,6 @@ Public Class CToolDrawPolygon
     Private Sub ITool_OnDblClick() Implements ESRI.ArcGIS.SystemUI.ITool.OnDblClick
         Dim pPolyCurveGeom As IGeometry
         Dim pPolygon As IPolygon
-        Dim pMap As IMap
 
 
         ' Wait cursor for the simplify and graphic steps; it is reset further down on both the
@@ -194,10 +193,9 @@ Public Class CToolDrawPolygon
         If pPolyCurveGeom Is Nothing Then
             MsgBox("The shape drawn is not a polygon." & vbCrLf & "Please try again.", MsgBoxStyle.Critical, "Invalid Polygon")
         Else
-            pMap = m_pMxDoc.FocusMap
             ' The vertices came from CurrentLocation in map coordinates, so the map's spatial
             ' reference is stamped on the sketch before it is simplified and stored.
-            pPolyCurveGeom.SpatialReference = pMap.SpatialReference
+            pPolyCurveGeom.SpatialReference = m_pMxDoc.FocusMap.SpatialReference
 
             Call CGeometry.SimplifyNorbelor(pPolyCurveGeom, False, False, False)
 
@@ -260,12 +258,9 @@ Public Class CToolDrawPolygon
 
     ' Called when the user moves the mouse.
     Private Sub ITool_OnMouseMove(ByVal Button As Integer, ByVal Shift As Integer, ByVal x As Integer, ByVal y As Integer) Implements ESRI.ArcGIS.SystemUI.ITool.OnMouseMove
-        Dim pPoint As IPoint
-
         ' Before the first press there is no sketch, so mouse moves are ignored.
         If Not m_pNewPolygonFeedback Is Nothing Then
-            pPoint = m_pMxDoc.CurrentLocation
-            m_pNewPolygonFeedback.MoveTo(pPoint)
+            m_pNewPolygonFeedback.MoveTo(m_pMxDoc.CurrentLocation)
         End If
 
     End Sub

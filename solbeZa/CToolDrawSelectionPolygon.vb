@@ -253,7 +253,7 @@ Public Class CToolDrawSelectionPolygon
             m_CLogMessage.LogMessageNew("COM exception: " & exc.ErrorCode.ToString & ", " & exc.Message & ": intErrTracker = " & intErrTracker)
         Catch exc As Exception
             m_CLogMessage.CallingFunction = "solbeZa.CToolDrawSelectionPolygon.OnDblClick"
-            m_CLogMessage.LogMessageNew("System exception: " & exc.Message & ": intErrTracker = " & CStr(intErrTracker))
+            m_CLogMessage.LogMessageNew("System exception: " & exc.Message & ": intErrTracker = " & intErrTracker)
         Finally
             ' After a failure too, the stopped sketch is dropped and the wait cursor ends, so the
             ' next click starts a new polygon.
@@ -302,10 +302,8 @@ Public Class CToolDrawSelectionPolygon
         'Make sure NewPolygonFeedback object has been defined
         If (Not m_pNewPolygonFeedback Is Nothing) Then
             ' Before the first click there is no feedback, so mouse moves are ignored.
-            Dim pMovePnt As IPoint = m_pMxDoc.CurrentLocation
-
             'Move the polygon feedback as the mouse moves
-            m_pNewPolygonFeedback.MoveTo(pMovePnt)
+            m_pNewPolygonFeedback.MoveTo(m_pMxDoc.CurrentLocation)
         End If
     End Sub
 
