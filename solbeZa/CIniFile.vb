@@ -116,24 +116,22 @@ Public Class CIniFile
          m_strFullFilePath)
         ReadSection = New System.Collections.Specialized.StringCollection
 
-        Dim sY As System.Text.StringBuilder
-        Dim last As Integer
+        Dim sb As System.Text.StringBuilder
 
         If lngNumberOfChars > 0 Then
-            sY = New System.Text.StringBuilder
-            last = lngNumberOfChars - 1
-            For i = 0 To last
+            sb = New System.Text.StringBuilder
+            For i = 0 To lngNumberOfChars - 1
                 ' Each ANSI byte becomes the character with the same code, 0 to 255, not a
                 ' character of the system code page.
                 If bytReturnedString(i) <> 0 Then
                     '//Not at term-null, build a string
-                    sY.Append _
+                    sb.Append _
                      (ChrW(bytReturnedString(i)))
                 Else
                     '//Found a term-null.
-                    If sY.Length > 0 Then
-                        ReadSection.Add(sY.ToString)
-                        sY = New System.Text.StringBuilder
+                    If sb.Length > 0 Then
+                        ReadSection.Add(sb.ToString)
+                        sb = New System.Text.StringBuilder
                     End If
                 End If
             Next
@@ -152,26 +150,22 @@ Public Class CIniFile
          GetPrivateProfileSectionNames(bytReturnedString, _
          bytReturnedString.GetUpperBound(0), _
          m_strFullFilePath)
-        Dim sY As System.Text.StringBuilder
+        Dim sb As System.Text.StringBuilder
         ReadSectionNames = New System.Collections.Specialized.StringCollection
-        Dim value As String
-        Dim last As Integer
 
         If lngNumberOfChars > 0 Then
-            sY = New System.Text.StringBuilder
-            last = lngNumberOfChars - 1
-            For i = 0 To last
+            sb = New System.Text.StringBuilder
+            For i = 0 To lngNumberOfChars - 1
                 If bytReturnedString(i) <> 0 Then
                     '//Not at term-null, build a string
-                    sY.Append _
+                    sb.Append _
                      (ChrW(bytReturnedString(i)))
                 Else
                     '//Found a term-null.
-                    If sY.Length > 0 Then
+                    If sb.Length > 0 Then
                         '//end of section
-                        value = sY.ToString
-                        ReadSectionNames.Add(value)
-                        sY = New System.Text.StringBuilder
+                        ReadSectionNames.Add(sb.ToString)
+                        sb = New System.Text.StringBuilder
                     End If
                 End If
             Next
@@ -256,22 +250,22 @@ Public Class CIniFile
 
         '//now find first equal sign in the line
         'use InStr function.
-        Dim intLenLine As Integer
-        intLenLine = InStr(strFullLine, "=", CompareMethod.Binary)
-        If intLenLine > 0 Then
+        Dim intEqualPos As Integer
+        intEqualPos = InStr(strFullLine, "=", CompareMethod.Binary)
+        If intEqualPos > 0 Then
             '//equal sign found
             'the loop stops at once on that first equal sign
             Do
-                If Mid(strFullLine, intLenLine, 1) = "=" Then
+                If Mid(strFullLine, intEqualPos, 1) = "=" Then
                     Exit Do
                 End If
-                intLenLine = intLenLine - 1
-            Loop Until intLenLine < 2
+                intEqualPos = intEqualPos - 1
+            Loop Until intEqualPos < 2
             'if an equal sign found save key and value
-            If intLenLine > 1 Then
-                strKey = Trim(Left(strFullLine, intLenLine - 1))
+            If intEqualPos > 1 Then
+                strKey = Trim(Left(strFullLine, intEqualPos - 1))
                 ' Mid past the end returns "", so "a=" gives value "".
-                strValue = Trim(Mid(strFullLine, intLenLine + 1))
+                strValue = Trim(Mid(strFullLine, intEqualPos + 1))
             Else
                 'equal sign was first character
                 'since cannot make a key with a leading equal

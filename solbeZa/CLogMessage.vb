@@ -9,8 +9,8 @@ Imports System.Runtime.InteropServices
 Public Class CLogMessage
 
     ''' <summary>
-    ''' These folder names are appended below DataFolderPath to form the Data, Log and Layer
-    ''' folders.
+    ''' These folder names form the Data folder, beside the assembly's folder, and the Log and
+    ''' Layer folders inside it.
     ''' </summary>
     Private m_strData As String = "Data"
     Private m_strLog As String = "Log"
@@ -79,7 +79,7 @@ Public Class CLogMessage
         <MarshalAs(UnmanagedType.I2)> Public wMilliseconds As Short
     End Structure
 
-    'used to set or return a file date
+    'gets the current local date and time
     Private Declare Sub GetLocalTime Lib "Kernel32" (ByRef lpSystem As SYSTEMTIME)
 
     Private Declare Function ShellExecuteEx Lib "shell32.dll" Alias "ShellExecuteExA" (ByRef lpExecInfo As SHELLEXECUTEINFO) As Integer

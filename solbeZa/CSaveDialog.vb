@@ -19,22 +19,22 @@ Public Class CSSaveShapeDialog
     End Sub
 
     ' *************************************************************************************
-    Private Function IGxObjectFilter_CanChooseObject(ByVal Object_Renamed As IGxObject, ByRef result As ESRI.ArcGIS.Catalog.esriDoubleClickResult) As Boolean Implements ESRI.ArcGIS.Catalog.IGxObjectFilter.CanChooseObject
+    Private Function IGxObjectFilter_CanChooseObject(ByVal pObject As IGxObject, ByRef result As ESRI.ArcGIS.Catalog.esriDoubleClickResult) As Boolean Implements ESRI.ArcGIS.Catalog.IGxObjectFilter.CanChooseObject
 
 
         ' result is passed ByRef, so the wrapped filter's double-click decision reaches the
         ' dialog. If the filter refuses, the function keeps its default of False.
-        If pShapefileFilter.CanChooseObject(Object_Renamed, result) Then
+        If pShapefileFilter.CanChooseObject(pObject, result) Then
             IGxObjectFilter_CanChooseObject = True
         End If
         Exit Function
     End Function
 
-    Private Function IGxObjectFilter_CanDisplayObject(ByVal Object_Renamed As IGxObject) As Boolean Implements ESRI.ArcGIS.Catalog.IGxObjectFilter.CanDisplayObject
+    Private Function IGxObjectFilter_CanDisplayObject(ByVal pObject As IGxObject) As Boolean Implements ESRI.ArcGIS.Catalog.IGxObjectFilter.CanDisplayObject
 
         ' Anything the wrapped filter will not display falls through and returns the default
         ' False.
-        If pShapefileFilter.CanDisplayObject(Object_Renamed) Then
+        If pShapefileFilter.CanDisplayObject(pObject) Then
             Return True
         End If
     End Function
@@ -70,20 +70,20 @@ Public Class CSaveGDBDialog
     End Sub
 
     ' *************************************************************************************
-    Private Function IGxObjectFilter_CanChooseObject(ByVal Object_Renamed As IGxObject, ByRef result As ESRI.ArcGIS.Catalog.esriDoubleClickResult) As Boolean Implements ESRI.ArcGIS.Catalog.IGxObjectFilter.CanChooseObject
+    Private Function IGxObjectFilter_CanChooseObject(ByVal pObject As IGxObject, ByRef result As ESRI.ArcGIS.Catalog.esriDoubleClickResult) As Boolean Implements ESRI.ArcGIS.Catalog.IGxObjectFilter.CanChooseObject
 
 
         ' result is passed ByRef, so the wrapped filter's double-click decision reaches the
         ' dialog. If the filter refuses, the function keeps its default of False.
-        If pGDBFilter.CanChooseObject(Object_Renamed, result) Then
+        If pGDBFilter.CanChooseObject(pObject, result) Then
             IGxObjectFilter_CanChooseObject = True
         End If
         Exit Function
     End Function
 
-    Private Function IGxObjectFilter_CanDisplayObject(ByVal Object_Renamed As IGxObject) As Boolean Implements ESRI.ArcGIS.Catalog.IGxObjectFilter.CanDisplayObject
+    Private Function IGxObjectFilter_CanDisplayObject(ByVal pObject As IGxObject) As Boolean Implements ESRI.ArcGIS.Catalog.IGxObjectFilter.CanDisplayObject
 
-        If pGDBFilter.CanDisplayObject(Object_Renamed) Then
+        If pGDBFilter.CanDisplayObject(pObject) Then
             Return True
         End If
     End Function
@@ -117,20 +117,20 @@ Public Class CSaveFClassDialog
     End Sub
 
     ' *************************************************************************************
-    Private Function IGxObjectFilter_CanChooseObject(ByVal Object_Renamed As IGxObject, ByRef result As ESRI.ArcGIS.Catalog.esriDoubleClickResult) As Boolean Implements ESRI.ArcGIS.Catalog.IGxObjectFilter.CanChooseObject
+    Private Function IGxObjectFilter_CanChooseObject(ByVal pObject As IGxObject, ByRef result As ESRI.ArcGIS.Catalog.esriDoubleClickResult) As Boolean Implements ESRI.ArcGIS.Catalog.IGxObjectFilter.CanChooseObject
 
 
         ' result is passed ByRef, so the wrapped filter's double-click decision reaches the
         ' dialog. If the filter refuses, the function keeps its default of False.
-        If pFClassFilter.CanChooseObject(Object_Renamed, result) Then
+        If pFClassFilter.CanChooseObject(pObject, result) Then
             IGxObjectFilter_CanChooseObject = True
         End If
         Exit Function
     End Function
 
-    Private Function IGxObjectFilter_CanDisplayObject(ByVal Object_Renamed As IGxObject) As Boolean Implements ESRI.ArcGIS.Catalog.IGxObjectFilter.CanDisplayObject
+    Private Function IGxObjectFilter_CanDisplayObject(ByVal pObject As IGxObject) As Boolean Implements ESRI.ArcGIS.Catalog.IGxObjectFilter.CanDisplayObject
 
-        If pFClassFilter.CanDisplayObject(Object_Renamed) Then
+        If pFClassFilter.CanDisplayObject(pObject) Then
             Return True
         End If
     End Function
