@@ -17,11 +17,8 @@ Public Class frmUpdateHydro
 
     Private Sub frmUpdateHydro_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Const strCallingFunction As String = "UpdateHydro.frmUpdateHydro.frmUpdateHydro_Load"
-        Const strEndProgramFile As String = "EndProgram.txt"
-        Const strProgramCancelledFile As String = "Program Cancelled.txt"
         Dim intErrTracker As Integer
         Dim t1 As DateTime
-        Dim i As Integer
         Dim strRunTime As String
 
         Dim strFilePath As String
@@ -39,8 +36,7 @@ Public Class frmUpdateHydro
 
             pBar.Minimum = 0
             pBar.Maximum = 100
-            i = 5
-            pBar.Value = i
+            pBar.Value = 5
             lblProcess.Text = ("Loading input parameters.....")
             ' DoEvents lets the label repaint and a Cancel click be handled before the long work
             ' blocks the UI thread.
@@ -62,8 +58,8 @@ Public Class frmUpdateHydro
             Me.Show()
 
             intErrTracker = 4
-            ' VB's Or does not short-circuit, so ValidateSpRefs runs even when cancel is already
-            ' set. On failure, only the cancelled marker is written, and control still reaches
+            ' ValidateSpRefs is called first, so it runs even when cancel is already set. On
+            ' failure, only the cancelled marker is written, and control still reaches
             ' cleanup.
             If ValidateSpRefs(m_InputParams) = False Or g_blnCancelled = True Then
                 g_blnNoErrors = False
@@ -73,11 +69,11 @@ Public Class frmUpdateHydro
                 intErrTracker = 5
                 If g_blnNoErrors Or g_blnCancelled = True Then
                     'get rid of end program file if it exists
-                    strFilePath = m_InputParams.OutputFolderPath & "\" & strEndProgramFile
+                    strFilePath = m_InputParams.OutputFolderPath & "\" & m_strEndProgramFile
                     If My.Computer.FileSystem.FileExists(strFilePath) Then
                         Kill(strFilePath)
                     End If
-                    strFilePath = m_InputParams.OutputFolderPath & "\" & strProgramCancelledFile
+                    strFilePath = m_InputParams.OutputFolderPath & "\" & m_strProgramCancelledFile
                     If My.Computer.FileSystem.FileExists(strFilePath) Then
                         Kill(strFilePath)
                     End If
@@ -87,8 +83,9 @@ Public Class frmUpdateHydro
                 If m_InputParams.UpdateLandUse Then
                     lblProcess.Text = "Updating land use data....."
                     UpdateLandUse(m_InputParams, pBar)
-                    ' A cancel click takes effect only here, between steps, never inside one. The
-                    ' cancelled marker is written and the remaining steps are skipped.
+                    ' A cancel click is acted on here, between steps; UpdateSoils and UpdateSubBasins
+                    ' also stop inside their loops. The cancelled marker is written and the remaining
+                    ' steps are skipped.
                     If g_blnNoErrors = False Or g_blnCancelled = True Then
                         Call WriteFailure(m_InputParams)
                         GoTo cleanup
@@ -179,8 +176,9 @@ cleanup:
     End Sub
 
     ''' <summary>
-    ''' Only a flag is set here. Work stops at the next check in Load. The button is disabled so the
-    ''' flag is set once, and Esc triggers this too because the form's CancelButton is this button.
+    ''' Only a flag is set here. Work stops at the next check, in Load or in the loops of UpdateSoils
+    ''' and UpdateSubBasins. The button is disabled so the flag is set once, and Esc triggers this
+    ''' too because the form's CancelButton is this button.
     ''' </summary>
     Private Sub cmdCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdCancel.Click
         g_blnCancelled = True

@@ -780,14 +780,8 @@ Module modUpdateHydro
             'use shapefile
             '-------------------------------------------------------------
             Dim blnSupplement As Boolean
-            Dim blnDirectorySaveAs As Boolean
-            Dim booBadFields As Boolean
             Dim strBasinId As String        'Major basin id (from file main table)
-            Dim strSubBasinId As String     'Sub basin id from land use shapefile
-            Dim intLuCode As Integer        'Landuse code if numeric
-            Dim strLuCode As String         'Landuse code if character
-            Dim intAreaSF As Integer        'Area in square feet
-            Dim intSupplement As Integer    'No. of value to be carried through
+            Dim strSubBasinId As String     'Sub basin id from sub basin shapefile
             Dim intLuFieldIndex As Integer
             Dim intSuppFieldIndex As Integer
             Dim intSubBasinFieldIndex As Integer
@@ -796,14 +790,9 @@ Module modUpdateHydro
             Dim intLuCodeIndex As Integer
             Dim intAreaSFIndex As Integer
             Dim intSupplementIndex As Integer
-            Dim strSelectedFolder As String
-            Dim strSelectedName As String
             Dim dblLuCode As Double
-            Dim dblIntersectArea As Double
             Dim intIntersectArea As Integer
             Dim blnContinue As Boolean
-            Dim intIndex As Integer
-            Dim intNumSelected As Integer
 
             g_CLogMessage.CallingFunction = "UpdateHydro.modUpdateHydro.UpdateLandUse"
             g_CLogMessage.LogMessageNew("Entering")
@@ -1232,14 +1221,8 @@ Module modUpdateHydro
             'rainfall shapefile
             '-------------------------------------------------------------
             Dim blnSupplement As Boolean
-            Dim blnDirectorySaveAs As Boolean
-            Dim booBadFields As Boolean
             Dim strBasinId As String        'Basin id from sub basin shapefile
             Dim strSubBasinId As String     'Sub basin id from sub basin shapefile
-            Dim intRainCode As Integer        'Rainfallgeneral code if numeric
-            Dim strRainCode As String         'Rainfallgeneral code if character
-            Dim intAreaSF As Integer        'Area in square feet
-            Dim intSupplement As Integer    'No. of value to be carried through
             Dim intBasinFieldIndex As Integer
             Dim intSubBasinFieldIndex As Integer
             Dim intRainFieldIndex As Integer
@@ -1249,14 +1232,9 @@ Module modUpdateHydro
             Dim intRainCodeIndex As Integer
             Dim intAreaSFIndex As Integer
             Dim intSupplementIndex As Integer
-            Dim strSelectedFolder As String
-            Dim strSelectedName As String
             Dim dblRainCode As Double
-            Dim dblIntersectArea As Double
             Dim intIntersectArea As Integer
             Dim blnContinue As Boolean
-            Dim intIndex As Integer
-            Dim intNumSelected As Integer
 
             g_CLogMessage.CallingFunction = "UpdateHydro.modUpdateHydro.UpdateRainfall"
             g_CLogMessage.LogMessageNew("Entering")
@@ -1342,7 +1320,6 @@ Module modUpdateHydro
             End With
 
             intErrTracker = 6
-            Dim pQueryFilter As IQueryFilter
             Dim pRainFeatCursor As IFeatureCursor
             Dim pRainFeature As IFeature
             Dim pSubBasinFeatCursor As IFeatureCursor
@@ -1694,25 +1671,15 @@ Module modUpdateHydro
             'This function creates a table of attribute data for the soil
             'shapefile
             '-------------------------------------------------------------
-            Dim blnSupplement As Boolean
-            Dim blnDirectorySaveAs As Boolean
-            Dim booBadFields As Boolean
             Dim strBasinId As String        'Major basin id (from file main table)
             Dim strSubBasinId As String     'Sub basin id from sub basin shapefile
-            Dim intLuCode As Integer        'Landuse code if numeric
-            Dim strLuCode As String         'Landuse code if character
-            Dim intAreaSF As Integer        'Area in square feet
-            Dim intSupplement As Integer    'No. of value to be carried through
             Dim intSoilFieldIndex As Integer
             Dim intSubBasinFieldIndex As Integer
             Dim intBasinIdIndex As Integer
             Dim intSubBasinIdIndex As Integer
             Dim intSoilCodeIndex As Integer
             Dim intAreaSFIndex As Integer
-            Dim strSelectedFolder As String
-            Dim strSelectedName As String
             Dim dblSoilCode As Double
-            Dim dblIntersectArea As Double
             Dim intIntersectArea As Integer
             Dim blnContinue As Boolean
             Dim strCurrentSoilCode As String
@@ -2149,7 +2116,7 @@ Module modUpdateHydro
             Dim pSubBasinFeature As IFeature
             Dim geometry As IGeometry
             Dim pPolyline As IPolyline
-            Dim pTcLength As Double
+            Dim dblTcLength As Double
             Dim strBasinId As String
             Dim strSubBasinId As String
 
@@ -2164,10 +2131,10 @@ Module modUpdateHydro
                 ' polyline.
                 pPolyline = DirectCast(geometry, IPolyline)
                 intErrTracker = 6
-                pTcLength = pPolyline.Length
+                dblTcLength = pPolyline.Length
                 ' The length is in the units of the Tc layer's spatial reference; nothing here
                 ' converts it.
-                pTcFeature.Value(intLengthIndex) = pTcLength
+                pTcFeature.Value(intLengthIndex) = dblTcLength
                 '------------------------------------------------
                 'See which sub-basin this line lies within
                 '-------------------------------------------------
