@@ -14,8 +14,8 @@
     ''' <summary>
     ''' Removes the grid's layer from the map, releases the catalog lock, deletes the dataset,
     ''' then removes side files left on disk. This order frees what holds the grid before the
-    ''' delete. blnCanDelete reports the outcome. If an exception occurs, blnCanDelete keeps the
-    ''' value the caller passed in.
+    ''' delete. blnCanDelete reports the outcome. If an exception occurs before CanDelete is read,
+    ''' blnCanDelete keeps the value the caller passed in.
     ''' </summary>
     Public Sub DeleteGrid( _
         ByRef strPath As String, _

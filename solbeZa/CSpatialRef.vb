@@ -60,8 +60,8 @@ Public Class CSpatialRef
     End Function
 
     ''' <summary>
-    ''' Takes an ENVELOPE with CRS info and returns an unknown CRS spatial reference with the
-    ''' same domain.
+    ''' Takes the bounds xMin, xMax, yMin and yMax and returns an unknown CRS spatial reference
+    ''' whose domain is those bounds padded on every side.
     ''' </summary>
     ''' <param name="MinMaxValues">Collection of bounds geometry coordinates xMin, xMax, yMin,
     ''' and yMax derived from geometry.GetBounds.</param>
