@@ -637,7 +637,7 @@ Namespace Carto
             Get
                 If m_FilePath.LastIndexOf("\"c) < 0 Then Return Nothing
                 Dim pFactory As IWorkspaceFactory = New RasterWorkspaceFactory()
-                Return CType(pFactory.OpenFromFile(m_FilePath.Substring(0, m_FilePath.LastIndexOf("\"c)), 0), IWorkspace)
+                Return pFactory.OpenFromFile(m_FilePath.Substring(0, m_FilePath.LastIndexOf("\"c)), 0)
             End Get
         End Property
 
@@ -1054,8 +1054,7 @@ Namespace Display
         Public ReadOnly Property Items(ByVal className As String, ByVal styleSet As Object, ByVal category As String) As IEnumStyleGalleryItem Implements IStyleGallery.Items
             Get
                 Dim all As New List(Of StyleGalleryItem)
-                Dim pArrow As New SimpleLineSymbol()
-                all.Add(NewItem("Line Symbols", "ArrowEnd", "Arrow at End", pArrow))
+                all.Add(NewItem("Line Symbols", "ArrowEnd", "Arrow at End", New SimpleLineSymbol()))
                 Dim pPastels As New RandomColorRamp()
                 pPastels.Name = "Muted Pastels"
                 all.Add(NewItem("Color Ramps", "Default Schemes", pPastels.Name, pPastels))

@@ -1438,7 +1438,7 @@ Namespace Geodatabase
         Public Function CreateFeature() As IFeature Implements IFeatureClass.CreateFeature
             Dim pBuffer As Row = DirectCast(CreateRowBuffer(), Row)
             InsertData(pBuffer, False)
-            Return DirectCast(New Row(Me, m_rows(m_rows.Count - 1)), IFeature)
+            Return New Row(Me, m_rows(m_rows.Count - 1))
         End Function
 
         Public Function CreateFeatureBuffer() As IFeatureBuffer Implements IFeatureClass.CreateFeatureBuffer

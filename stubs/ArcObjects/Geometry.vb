@@ -1500,8 +1500,8 @@ Namespace Geometry
         End Function
 
         ''' <summary>True when the points lie on the boundary (a line's ends, a polygon's rings), within the tolerance.</summary>
-        Private Function Touching(ByVal line As NG.Geometry, ByVal pts As NG.Geometry, ByVal tol As Double) As Boolean
-            Dim b As NG.Geometry = line.Boundary
+        Private Function Touching(ByVal shape As NG.Geometry, ByVal pts As NG.Geometry, ByVal tol As Double) As Boolean
+            Dim b As NG.Geometry = shape.Boundary
             Return Not b.IsEmpty AndAlso b.Distance(pts) <= tol
         End Function
 
@@ -1663,7 +1663,7 @@ Namespace Geometry
         End Function
     End Module
 
-    ''' <summary>The precision grid and projection of a spatial reference, as the geometry needs them.</summary>
+    ''' <summary>The precision grid and XY tolerance of a spatial reference, as the geometry needs them.</summary>
     Friend Module SrGrid
 
         ''' <summary>XY units (cells per map unit) and false origin; 0 when there is no precision.</summary>

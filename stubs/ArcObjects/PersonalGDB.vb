@@ -519,7 +519,8 @@ Namespace Geodatabase
 
     ''' <summary>
     ''' A shapefile that stands for a class of a personal geodatabase or a CAD drawing: the workspace,
-    ''' feature dataset and full name are the container's, and its object id field is OBJECTID.
+    ''' feature dataset and full name are the container's. In a geodatabase its object id field is
+    ''' OBJECTID.
     ''' </summary>
     Public Class ContainedFeatureClass
         Inherits ShapefileFeatureClass
@@ -535,11 +536,10 @@ Namespace Geodatabase
             If TypeOf OwnerWorkspace Is DataSourcesGDB.AccessWorkspace Then CType(m_fields.Field(OidIndex), IFieldEdit).Name = "OBJECTID"
         End Sub
 
-        ''' <summary>Deletes the class and, in a geodatabase, its catalogue line.</summary>
+        ''' <summary>Deletes the class and its catalogue line in a geodatabase; a CAD class is read only.</summary>
         Public Overrides Sub Delete()
             If TypeOf OwnerWorkspace Is DataSourcesGDB.AccessWorkspace Then
-                Dim pName As IDatasetName = FullName
-                CType(OwnerWorkspace, IFeatureWorkspaceManage).DeleteByName(pName)
+                CType(OwnerWorkspace, IFeatureWorkspaceManage).DeleteByName(CType(FullName, IDatasetName))
             Else
                 Throw New COMException(DataSourcesFile.CadWorkspace.ReadOnlyText)
             End If

@@ -349,7 +349,7 @@ Namespace Geometry
                 SyncLock m_pLock
                     If Not m_pParsed.TryGetValue(strWkt, pCS) Then
                         Try
-                            pCS = TryCast(New CoordinateSystemFactory().CreateFromWkt(strWkt), CoordinateSystem)
+                            pCS = New CoordinateSystemFactory().CreateFromWkt(strWkt)
                         Catch ex As Exception
                             pCS = Nothing
                         End Try

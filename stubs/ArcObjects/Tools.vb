@@ -169,8 +169,8 @@ Namespace Display
             End If
             If vertices.Count < 3 Then Return Nothing
             vertices.Add(vertices(0).Copy())
-            Dim ring As New NTS.Polygon(New NTS.LinearRing(vertices.ToArray()))
-            Return GeometryBridge.FromNts(ring, m_pSpatialReference)
+            Dim polygon As New NTS.Polygon(New NTS.LinearRing(vertices.ToArray()))
+            Return GeometryBridge.FromNts(polygon, m_pSpatialReference)
         End Function
     End Class
 

@@ -30,7 +30,7 @@ void GetLocalTime(SYSTEMTIME *st)
     st->wMilliseconds = (short)(tv.tv_usec / 1000);
 }
 
-/* gdi32: the tools free their cursor bitmaps; nothing is held here. */
+/* gdi32: the tools declare it for GDI handles; nothing is held here. */
 int DeleteObject(void *hObject)
 {
     (void)hObject;
@@ -39,8 +39,8 @@ int DeleteObject(void *hObject)
 
 /* kernel32 private-profile (INI) functions. Every call reads the whole file, and a write writes it
  * back at once, so there is no cache and the flush form has nothing to do. Sections and keys are
- * matched ignoring case; values are read trimmed and without surrounding quotes. The file name is
- * the Windows path the caller gives; its backslashes are read as slashes. */
+ * matched ignoring case; values are read trimmed, and a single value without surrounding quotes.
+ * The file name is the Windows path the caller gives; its backslashes are read as slashes. */
 
 typedef struct {
     char **v;
