@@ -85,7 +85,7 @@ Public Class GdbTests
         m_gdb.ShapefileToGDBFClass(Nothing, m_dir, "alone", m_dir & "\g", "")
     End Sub
 
-    ''' <summary>The names of the classes (or, for esriDTFeatureDataset, datasets "name:class,...") in the geodatabase.</summary>
+    ''' <summary>The names of the classes and tables, then the feature datasets as "name:class,...", in the geodatabase.</summary>
     Private Function GdbContents(ByVal strGDB As String) As String()
         Dim pWks As IWorkspace = New ESRI.ArcGIS.DataSourcesGDB.AccessWorkspaceFactory().OpenFromFile(Path.Combine(m_dir, strGDB & ".mdb"), 0)
         Dim result As New List(Of String)
@@ -137,7 +137,7 @@ Public Class GdbTests
         Return m_gdb.SetupFieldsNoAttributes(Nothing, SpatialRef(strLike), esriGeometryType.esriGeometryPolygon, False, False)
     End Function
 
-    '---------------------------------------------------------------- 1. open and find data
+    '---------------------------------------------------------------- open and find data
 
     <Fact>
     Public Sub OpenAndFindData()
@@ -173,7 +173,7 @@ Public Class GdbTests
         Assert.Empty(m_gdb.GDBNames(m_dir & "\nofolder"))
     End Sub
 
-    '---------------------------------------------------------------- 2. field sets
+    '---------------------------------------------------------------- field sets
 
     <Fact>
     Public Sub FieldSets()
@@ -202,7 +202,7 @@ Public Class GdbTests
         Assert.Equal(20, m_gdb.CopyField(TextField("NOTE", 20)).Length)
     End Sub
 
-    '---------------------------------------------------------------- 3. create storage
+    '---------------------------------------------------------------- create storage
 
     <Fact>
     Public Sub CreateStorageReplacingWhatHasTheSameName()
@@ -254,7 +254,7 @@ Public Class GdbTests
         Assert.Equal({"notes"}, GdbContents("g"))
     End Sub
 
-    '---------------------------------------------------------------- 4. delete storage
+    '---------------------------------------------------------------- delete storage
 
     <Fact>
     Public Sub DeleteStorage()
@@ -311,7 +311,7 @@ Public Class GdbTests
         Assert.False(File.Exists(Path.Combine(m_dir, "g.mdb.data", "in_tmpds.shp")))
     End Sub
 
-    '---------------------------------------------------------------- 5. copy and convert
+    '---------------------------------------------------------------- copy and convert
 
     <Fact>
     Public Sub CopyAndConvertFeatureClasses()
@@ -346,9 +346,9 @@ Public Class GdbTests
         ' The index grid of a standalone output, from 1200 extents of 10 by 4.5 (side ratio 0.45,
         ' under one half), is half the longest side.
         WriteShapes("strips", Enumerable.Range(0, 1200).Select(Function(i) CType(TestData.Rect(20 * i, 0, 20 * i + 10, 4.5), NG.Geometry)).ToArray())
-        Dim pGrid As System.Reflection.MethodInfo = GetType(solbeZa.CGDB).GetMethod("DefaultIndexGrid", _
+        Dim pIndexGridMethod As System.Reflection.MethodInfo = GetType(solbeZa.CGDB).GetMethod("DefaultIndexGrid", _
             System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Instance)
-        Assert.Equal(5.0, CDbl(pGrid.Invoke(m_gdb, {FClass("strips")})), 6)
+        Assert.Equal(5.0, CDbl(pIndexGridMethod.Invoke(m_gdb, {FClass("strips")})), 6)
     End Sub
 
     <Fact>
@@ -403,7 +403,7 @@ Public Class GdbTests
         Assert.Equal({"parcels"}, Enumerable.Range(0, pMap.LayerCount).Select(Function(i) pMap.Layer(i).Name).ToArray())
     End Sub
 
-    '---------------------------------------------------------------- 6. one geometry into a class
+    '---------------------------------------------------------------- one geometry into a class
 
     <Fact>
     Public Sub GeometryToFClass()
@@ -420,7 +420,7 @@ Public Class GdbTests
         Assert.Equal(100.0, CType(m_gdb.OpenGDBFClass(m_dir & "\g", "onegdb").Search(Nothing, False).NextFeature.ShapeCopy, IArea).Area, 6)
     End Sub
 
-    '---------------------------------------------------------------- 7. rewrite features
+    '---------------------------------------------------------------- rewrite features
 
     <Fact>
     Public Sub CleanShapesInPlace()

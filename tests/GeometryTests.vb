@@ -52,7 +52,7 @@ Public Class GeometryTests
         Return File.ReadAllLines(strLog).Skip(before).Count(Function(l) l.EndsWith("solbeZa.AlterPrecision - " & strOp & ": Entering"))
     End Function
 
-    ' ---- 1. Overlay two shapes ----
+    ' ---- Overlay two shapes ----
 
     <Fact>
     Public Sub IntersectsTwoPolygonsAsUpdateHydroDoes()
@@ -106,7 +106,7 @@ Public Class GeometryTests
         Assert.Equal(70, CType(pRight, IPolyline).Length, 6)
     End Sub
 
-    ' ---- 2. Relational tests ----
+    ' ---- Relational tests ----
 
     <Fact>
     Public Sub CrossesTellsCrossingLines()
@@ -144,7 +144,7 @@ Public Class GeometryTests
         Assert.False(blnWithin)
     End Sub
 
-    ' ---- 3. Simplify and clone ----
+    ' ---- Simplify and clone ----
 
     <Fact>
     Public Sub SimplifyReplacesTheCallersVariableWithASimplifiedCopy()
@@ -278,7 +278,7 @@ Public Class GeometryTests
         Assert.True(pNone.IsEmpty)
     End Sub
 
-    ' ---- 4. Union of a cursor's features ----
+    ' ---- Union of a cursor's features ----
 
     Private Shared Function SquaresCursor(ByVal intColumns As Integer, ByVal intRows As Integer) As IFeatureCursor
         Dim strFolder As String = TestData.NewTempFolder()
@@ -324,7 +324,7 @@ Public Class GeometryTests
         Assert.Equal(250, pOut.Envelope.XMax, 6)
     End Sub
 
-    ' ---- 5. Build a shape from one input ----
+    ' ---- Build a shape from one input ----
 
     <Fact>
     Public Sub BuffersAPolygonAndVerifiesIt()
@@ -405,7 +405,7 @@ Public Class GeometryTests
         Assert.Equal(220, pOut.ToPoint.X, 6)
     End Sub
 
-    ' ---- 6. Clean polygons and polylines ----
+    ' ---- Clean polygons and polylines ----
 
     ''' <summary>A 100 x 100 square with a 10 x 10 hole (counter-clockwise) at 20,20.</summary>
     Private Shared Function Holed(ByVal pSR As ISpatialReference) As IPolygon
@@ -442,7 +442,7 @@ Public Class GeometryTests
         Assert.Equal(10, pOut.Length, 6)
     End Sub
 
-    ' ---- 7. Distances and positions on lines ----
+    ' ---- Distances and positions on lines ----
 
     <Fact>
     Public Sub MeasuresAPointAgainstALine()
@@ -485,7 +485,7 @@ Public Class GeometryTests
         Assert.Equal(-9999, dblUnused)
     End Sub
 
-    ' ---- 8. Vertex intersections ----
+    ' ---- Vertex intersections ----
 
     <Fact>
     Public Sub VertexIntersectFindsTheMeetingPoint()

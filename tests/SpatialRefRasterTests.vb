@@ -109,7 +109,7 @@ Public Class SpatialRefRasterTests
         Return New CGDB("SpatialRefRasterTests", norbelorLogCategory.norbelorUtilities, norbelorLogPath.norbelorLogPath)
     End Function
 
-    ' ---- Job 1: build spatial references -------------------------------------------------
+    ' ---- build spatial references -------------------------------------------------
 
     <Fact>
     Public Sub BuildsSpatialReferences()
@@ -167,7 +167,7 @@ Public Class SpatialRefRasterTests
         Assert.Null(m_SR.CloneSpatialRef(Nothing))
     End Sub
 
-    ' ---- Job 3: inspect and compare ------------------------------------------------------
+    ' ---- inspect and compare ------------------------------------------------------
 
     <Fact>
     Public Sub InspectsAndComparesSpatialReferences()
@@ -213,7 +213,7 @@ Public Class SpatialRefRasterTests
         Assert.Equal(6378137 * Math.Cos(39.7503 * Math.PI / 180) * Math.PI / 648000, m_SR.ArcSecInMeters(pDem), 2)
     End Sub
 
-    ' ---- Job 2: pick the UTM zone of a dataset ---------------------------------------------
+    ' ---- pick the UTM zone of a dataset ---------------------------------------------
 
     <Fact>
     Public Sub PicksTheUtmZoneOfADataset()
@@ -234,7 +234,7 @@ Public Class SpatialRefRasterTests
         Assert.Empty(Directory.GetFiles(m_strDir, "tmp*"))
     End Sub
 
-    ' ---- Job 4: focus map projection -----------------------------------------------------
+    ' ---- focus map projection -----------------------------------------------------
 
     <Fact>
     Public Sub SetsTheFocusMapProjectionFromTheFirstFeatureLayer()
@@ -257,7 +257,7 @@ Public Class SpatialRefRasterTests
         Assert.Null(m_SR.GetFocusMapProjection(Nothing))
     End Sub
 
-    ' ---- Job 5: reproject vectors --------------------------------------------------------
+    ' ---- reproject vectors --------------------------------------------------------
 
     <Fact>
     Public Sub ReprojectsVectors()
@@ -318,7 +318,7 @@ Public Class SpatialRefRasterTests
         Assert.Equal(2, gdb.OpenGDBFClass(m_strDir & "\hydro", "roads").FeatureCount(Nothing))
     End Sub
 
-    ' ---- Job 6 and 8: reproject a raster, save it as a grid ------------------------------
+    ' ---- reproject a raster, save it as a grid ------------------------------
 
     <Fact>
     Public Sub ReprojectsARasterAndSavesItAsAGrid()
@@ -375,7 +375,7 @@ Public Class SpatialRefRasterTests
         Assert.Equal({"Cellsize must be greater than zero", "Can not determine coordinate system of input raster"}, box.Texts)
     End Sub
 
-    ' ---- Job 7: open rasters and read their properties -----------------------------------
+    ' ---- open rasters and read their properties -----------------------------------
 
     <Fact>
     Public Sub OpensRastersAndReadsTheirProperties()
@@ -419,7 +419,7 @@ Public Class SpatialRefRasterTests
         Assert.False(Directory.Exists(Path.Combine(m_strDir, "x")))
     End Sub
 
-    ' ---- Job 8: delete a grid ------------------------------------------------------------
+    ' ---- delete a grid ------------------------------------------------------------
 
     <Fact>
     Public Sub DeletesAGridItsSideFilesAndItsLayer()
@@ -436,7 +436,7 @@ Public Class SpatialRefRasterTests
         Assert.Equal(0, pMap.LayerCount)
     End Sub
 
-    ' ---- Job 9: cell value under a point -------------------------------------------------
+    ' ---- cell value under a point -------------------------------------------------
 
     <Fact>
     Public Sub ReadsTheCellValueUnderAPoint()

@@ -44,7 +44,7 @@ Public Class UpdateHydroTests
         modUpdateHydro.g_blnCancelled = False
         m_bar = New ProgressBar()
 
-        Dim p As New CInputParams With {
+        Return New CInputParams With {
             .MajorBasinId = "01", .OutputFolderPath = m_folder,
             .LandUseFolderPath = m_folder, .LandUseShapefileName = "landuse",
             .SoilsFolderPath = m_folder, .SoilsShapefileName = "soils",
@@ -54,7 +54,6 @@ Public Class UpdateHydroTests
             .LandUseField = "LU_CODE", .SoilsField = "SOIL_CODE", .TcField = "TC_SUBID",
             .SubBasinsField = "SUB_ID", .RainField = "RAIN_CODE",
             .UpdateLandUse = True, .UpdateSoils = True, .UpdateTc = True, .UpdateSubBasins = True, .UpdateRain = True}
-        Return p
     End Function
 
     ''' <summary>The rows of an output table as "BasinId SubBasinId code area [supplement]", sorted.</summary>

@@ -119,7 +119,7 @@ Public Class UtilityTests
         End Sub
     End Class
 
-    ' ---------------------------------------------------------------- 1. logging
+    ' ---------------------------------------------------------------- logging
 
     <Fact>
     Public Sub LogLinesLandInTheCategoryFileOfTheChosenFolder()
@@ -180,7 +180,7 @@ Public Class UtilityTests
         log.DeleteLogFile()
     End Sub
 
-    ' ---------------------------------------------------------------- 2. INI files
+    ' ---------------------------------------------------------------- INI files
 
     <Fact>
     Public Sub IniFileWritesAndReadsBackThroughKernel32()
@@ -236,7 +236,7 @@ Public Class UtilityTests
         Assert.Equal({"", " no sign "}, {strKey, strValue})
     End Sub
 
-    ' ---------------------------------------------------------------- 3. paths and text
+    ' ---------------------------------------------------------------- paths and text
 
     <Fact>
     Public Sub PathAndTextHelpersSplitStripAndMakeFolders()
@@ -285,7 +285,7 @@ Public Class UtilityTests
         Assert.False(blnMade)
     End Sub
 
-    ' ---------------------------------------------------------------- 4. collections
+    ' ---------------------------------------------------------------- collections
 
     <Fact>
     Public Sub DuplicatesAreRemovedInOrderOfFirstAppearance()
@@ -344,7 +344,7 @@ Public Class UtilityTests
         Assert.Equal(0, same.Count)
     End Sub
 
-    ' ---------------------------------------------------------------- 5. timing and maths
+    ' ---------------------------------------------------------------- timing and maths
 
     <Fact>
     Public Sub TimeToRunAndLog10()
@@ -352,7 +352,7 @@ Public Class UtilityTests
         Assert.Equal(3.0, m_sys.Log10Norbelor(1000.0), 12)
     End Sub
 
-    ' ---------------------------------------------------------------- 6. forms helpers
+    ' ---------------------------------------------------------------- forms helpers
 
     <Fact>
     Public Sub ControlsAreDisabledAndTheSaveFolderIsChosen()
@@ -377,7 +377,7 @@ Public Class UtilityTests
         Assert.Equal("", m_sys.FClassSaveDialog(Nothing, CSystem.SaveDialogPath.UserDefined, m_dir))
     End Sub
 
-    ' ---------------------------------------------------------------- 7. map application queries
+    ' ---------------------------------------------------------------- map application queries
 
     <Fact>
     Public Sub TheMapApplicationIsQueried()
@@ -418,7 +418,7 @@ Public Class UtilityTests
         Assert.Contains("  solbeZa.CSystem.MxdPath: System exception: ", lines(0))
     End Sub
 
-    ' ---------------------------------------------------------------- 8. extension licences
+    ' ---------------------------------------------------------------- extension licences
 
     <Fact>
     Public Sub ExtensionLicencesAreRefused()
@@ -439,7 +439,7 @@ Public Class UtilityTests
         Assert.Contains("  solbeZa.CSystem.EnableSpatialAnalyst: Failed in Spatial Analyst License Checking, Error: ", lines(1))
     End Sub
 
-    ' ---------------------------------------------------------------- 9. save dialog filters
+    ' ---------------------------------------------------------------- save dialog filters
 
     <Fact>
     Public Sub SaveDialogFiltersChooseAndShowByCategory()
@@ -473,7 +473,7 @@ Public Class UtilityTests
         Assert.Equal(esriDoubleClickResult.esriDCRShowChildren, dcr)
     End Sub
 
-    ' ---------------------------------------------------------------- 10. COM release
+    ' ---------------------------------------------------------------- COM release
 
     <Fact>
     Public Sub ReleaseComObjectFreesNothingAndRefusesAPlainObject()
